@@ -95,7 +95,7 @@ Namespace Mondo
             End If
 
             If (String.IsNullOrEmpty(Session.Item("AUTH_USERNAME")) = False) Then
-                Params.Add("Mailbox", CylaTia.Administration.Login.GetMailboxID(CType(Session.Item("AUTH_USERNAME"), String)))
+                Params.Add("Mailbox", CylaTia.Login.GetMailboxID(CType(Session.Item("AUTH_USERNAME"), String)))
             End If
 
             If (String.IsNullOrEmpty(Session.Item("lang")) = False) Then

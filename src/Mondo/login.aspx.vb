@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
-Imports CylaTia.Administration
+Imports CylaTia.Administration, CylaTia.Clients.WebMail.SessionValidation
 
 Namespace Mondo
 Public Class login
@@ -490,14 +490,14 @@ Public Class login
         SiteName = UscStyleHeader1.GetSiteName
         SiteDefaultPostoffice = Features.GetSitePostoffice(SiteName)
 
-        Dim loginResult As CylaTia.Administration.Login.AuthResult
+        Dim loginResult As CylaTia.Login.AuthResult
 
         ' When persistent logins are off, this whole block is skipped, even for a session that is
         ' already signed in.
         If AllowPersistentLogins() Then
-            loginResult = CylaTia.Administration.Login.AuthResult.None
+            loginResult = CylaTia.Login.AuthResult.None
             If IsLoggedIn(Context) Then
-                loginResult = CylaTia.Administration.Login.AuthResult.OK
+                loginResult = CylaTia.Login.AuthResult.OK
             Else
                 'Lookip persitent login cookie.
                 'bind the authentication cookie
@@ -564,7 +564,7 @@ Public Class login
                                     Session("ME_SID") = Guid.NewGuid().ToString()
                                     WebRequest.SetSessionKey(Request, Response, Session, False)
 
-                                    loginResult = CylaTia.Administration.Login.AuthResult.OK
+                                    loginResult = CylaTia.Login.AuthResult.OK
                                 End If
                             End Using
                         End If
@@ -574,7 +574,7 @@ Public Class login
                     End If
                 End If
             End If
-            If loginResult = CylaTia.Administration.Login.AuthResult.OK Then
+            If loginResult = CylaTia.Login.AuthResult.OK Then
                 ' Response.Redirect ends the request, so a signed-in user never sees the login
                 ' form.
                 Context.Response.Redirect("client.aspx" & GetRedirectionParameters())
@@ -736,7 +736,7 @@ Public Class login
         ' Skin resolution order: site or cookie skin, then the "skin" cookie, then GetDefaultSkin.
         SkinFromCookie = SiteSkinName
         If Len(SiteSkinName) <= 0 Then
-            SkinFromCookie = IIf(IsNothing(Response.Cookies("skin").Value), "", Me.Request.Cookies("skin").Value)
+            SkinFromCookie = If(IsNothing(Me.Request.Cookies("skin")), "", Me.Request.Cookies("skin").Value)
             If Len(SkinFromCookie) <= 0 Then
                 SkinFromCookie = GetDefaultSkin()
             End If

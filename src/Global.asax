@@ -1,0 +1,1 @@
+<%@ Application Inherits="CylaTia.Clients.WebMail.GlobalApplication" %>

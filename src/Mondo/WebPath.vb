@@ -1,0 +1,20 @@
+Namespace Mondo
+    ''' <summary>The web paths the pages build their links from.</summary>
+    Public Class WebPath
+
+        ''' <summary>
+        ''' The application's virtual directory without a trailing "/", "" at the site root. The
+        ''' configured default is used when there is no request to read it from.
+        ''' </summary>
+        Public Shared Function GetVirtualDirectoryName(ByVal oRequest As HttpRequest, ByVal sBaseName As String, ByVal sDefault As String) As String
+            If oRequest Is Nothing Then Return If(sDefault, "")
+            Return oRequest.ApplicationPath.TrimEnd("/"c)
+        End Function
+
+        ''' <summary>The folder of the language pages, e.g. "/mewebmail/Mondo/lang/sys/".</summary>
+        Public Shared Function GetLanguageRootPath(ByVal oRequest As HttpRequest) As String
+            Return GetVirtualDirectoryName(oRequest, "Mondo", "") & "/Mondo/lang/sys/"
+        End Function
+
+    End Class
+End Namespace

@@ -1,0 +1,89 @@
+' Stand-in for the host's web mail feature library (MEWebMail.Features): sites, skins and
+' languages. A site is a host name; its settings are the registry key
+' SOFTWARE\CylaTia\CylaTia\Services\WebMail\Sites\<host name>.
+Imports System.Globalization
+Imports CylaTia.Administration
+
+Namespace MEWebMail
+
+    Public Class Features
+
+        Private Const SitesKey As String = "SOFTWARE\CylaTia\CylaTia\Services\WebMail\Sites\"
+
+        Private Shared Function SiteValue(ByVal sSite As String, ByVal sName As String) As String
+            Return RegistryAccess.GetRegistryString(SitesKey & sSite, sName, "", "")
+        End Function
+
+        Public Shared Function GetSitePostoffice(ByVal sSite As String) As String
+            Return SiteValue(sSite, "Postoffice")
+        End Function
+
+        Public Function GetSiteSkinName(ByVal sSite As String, ByVal sBaseName As String) As String
+            Return SiteValue(sSite, sBaseName & " Skin")
+        End Function
+
+        Public Function GetSiteLanguage(ByVal sSite As String) As String
+            Return SiteValue(sSite, "Language")
+        End Function
+
+        Public Function GetSiteBaseName(ByVal sSite As String, ByVal sDefault As Object) As String
+            Dim sBaseName As String = SiteValue(sSite, "Base Name")
+            Return If(String.IsNullOrEmpty(sBaseName), CStr(sDefault), sBaseName)
+        End Function
+
+        Public Shared Function GetDefaultBaseName(ByVal oRequest As HttpRequest) As String
+            Return "Mondo"
+        End Function
+
+        Public Shared Function GetSkinCSSFileName() As String
+            Return "skin.css"
+        End Function
+
+        ''' <summary>The skin folders under the given path that hold a skin stylesheet, tab-separated.</summary>
+        Public Function AvailableSkins(ByVal sPostoffice As String, ByVal sSkinsPath As String, ByVal bIncludeHidden As Boolean) As String
+            If Not Directory.Exists(sSkinsPath) Then Return ""
+            Dim oSkins = (From sDir In Directory.GetDirectories(sSkinsPath)
+                          Where File.Exists(Path.Combine(sDir, GetSkinCSSFileName()))
+                          Select Path.GetFileName(sDir)).OrderBy(Function(s) s)
+            Return String.Join(vbTab, oSkins.ToArray())
+        End Function
+
+        ''' <summary>
+        ''' The languages with a token file (Webmail-&lt;base&gt;.net-tokens-&lt;lang&gt;.map) in the
+        ''' application directory, code to name; Nothing when there is none.
+        ''' </summary>
+        Public Shared Function GetAvailableLangData(ByVal sLangPath As String, ByVal sBaseName As String) As SortedList
+            Dim sAppDir As String = modLibrary.GetApplicationDirectory
+            If String.IsNullOrEmpty(sAppDir) OrElse Not Directory.Exists(sAppDir) Then Return Nothing
+            Dim sPrefix As String = "Webmail-" & sBaseName & ".net-tokens-"
+            Dim oLanguages As New SortedList
+            For Each sFile As String In Directory.GetFiles(sAppDir, sPrefix & "*.map")
+                Dim sCode As String = Path.GetFileNameWithoutExtension(sFile).Substring(sPrefix.Length).ToLower()
+                Dim sName As String = sCode
+                Try
+                    sName = CultureInfo.GetCultureInfo(sCode).EnglishName
+                Catch ex As CultureNotFoundException
+                End Try
+                oLanguages(sCode) = sName
+            Next
+            If oLanguages.Count = 0 Then Return Nothing
+            Return oLanguages
+        End Function
+
+        Public Shared Function AvailableLanguages(ByVal sSite As String, ByVal sLangPath As String) As String
+            Dim oLanguages As SortedList = GetAvailableLangData(sLangPath, "Mondo")
+            If oLanguages Is Nothing Then Return ""
+            Dim sOptions As String = ""
+            For Each oEntry As DictionaryEntry In oLanguages
+                sOptions &= "<option value=""" & HttpUtility.HtmlAttributeEncode(CStr(oEntry.Key)) & """>" & HttpUtility.HtmlEncode(CStr(oEntry.Value)) & "</option>"
+            Next
+            Return sOptions
+        End Function
+
+        Public Function GetServiceStatus(ByVal sPostoffice As String, ByVal sServiceName As String) As Long
+            Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\" & sServiceName, "Status", 0, "")
+        End Function
+
+    End Class
+
+End Namespace

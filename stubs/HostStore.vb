@@ -1,0 +1,140 @@
+' Stand-in for the mail server's own storage (the host's configuration and message store).
+' It keeps the host's state in a folder tree, the store, found through the appSetting
+' CylaTia_StoreRoot (relative paths from the web application's root).
+Imports System.Configuration
+Imports System.Text
+
+Namespace CylaTia.HostStandIn
+
+    Friend NotInheritable Class HostStore
+
+        Private Shared ReadOnly FileLock As New Object
+
+        Public Shared Function Root() As String
+            Dim sRoot As String = ConfigurationManager.AppSettings("CylaTia_StoreRoot")
+            If String.IsNullOrEmpty(sRoot) Then sRoot = "App_Data\Store"
+            sRoot = sRoot.Replace("\"c, Path.DirectorySeparatorChar)
+            If Not Path.IsPathRooted(sRoot) Then sRoot = Path.Combine(AppRoot(), sRoot)
+            Return Path.GetFullPath(sRoot)
+        End Function
+
+        Public Shared Function AppRoot() As String
+            If Not String.IsNullOrEmpty(HttpRuntime.AppDomainAppPath) Then Return HttpRuntime.AppDomainAppPath
+            Return AppDomain.CurrentDomain.BaseDirectory
+        End Function
+
+        Public Shared Function StorePath(ParamArray parts() As String) As String
+            Dim sPath As String = Root()
+            For Each sPart As String In parts
+                For Each sPiece As String In sPart.Split(New Char() {"\"c, "/"c}, StringSplitOptions.RemoveEmptyEntries)
+                    sPath = Path.Combine(sPath, sPiece)
+                Next
+            Next
+            Return sPath
+        End Function
+
+        Public Shared Function PostofficeRoot(ByVal sPostoffice As String) As String
+            Return StorePath("Postoffices", sPostoffice)
+        End Function
+
+        Public Shared Function MailboxRoot(ByVal sPostoffice As String, ByVal sMailbox As String) As String
+            Return StorePath("Postoffices", sPostoffice, "MAILROOT", sMailbox)
+        End Function
+
+        ' ---- plain settings files: [section] then name=value lines, names case-insensitive ----
+
+        Private Shared Function Escape(ByVal s As String) As String
+            Return s.Replace("%", "%25").Replace(vbCr, "%0D").Replace(vbLf, "%0A")
+        End Function
+
+        Private Shared Function Unescape(ByVal s As String) As String
+            Return s.Replace("%0A", vbLf).Replace("%0D", vbCr).Replace("%25", "%")
+        End Function
+
+        Public Shared Function ReadIni(ByVal sFile As String) As Dictionary(Of String, Dictionary(Of String, String))
+            Dim oResult As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+            Dim sPath As String = StorePath(sFile)
+            SyncLock FileLock
+                If Not File.Exists(sPath) Then Return oResult
+                Dim oSection As Dictionary(Of String, String) = Nothing
+                For Each sLine As String In File.ReadAllLines(sPath, Encoding.UTF8)
+                    If sLine.StartsWith("[") AndAlso sLine.TrimEnd().EndsWith("]") Then
+                        Dim sName As String = sLine.Trim().Substring(1, sLine.Trim().Length - 2)
+                        If Not oResult.TryGetValue(sName, oSection) Then
+                            oSection = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                            oResult(sName) = oSection
+                        End If
+                    ElseIf oSection IsNot Nothing AndAlso sLine.Contains("=") Then
+                        Dim iPos As Integer = sLine.IndexOf("="c)
+                        oSection(sLine.Substring(0, iPos).Trim()) = Unescape(sLine.Substring(iPos + 1))
+                    End If
+                Next
+            End SyncLock
+            Return oResult
+        End Function
+
+        Public Shared Sub WriteIni(ByVal sFile As String, ByVal oData As Dictionary(Of String, Dictionary(Of String, String)))
+            Dim oText As New StringBuilder
+            For Each oSection In oData
+                oText.Append("[").Append(oSection.Key).Append("]").Append(vbLf)
+                For Each oValue In oSection.Value
+                    oText.Append(oValue.Key).Append("=").Append(Escape(oValue.Value)).Append(vbLf)
+                Next
+            Next
+            Dim sPath As String = StorePath(sFile)
+            SyncLock FileLock
+                Directory.CreateDirectory(Path.GetDirectoryName(sPath))
+                File.WriteAllText(sPath, oText.ToString(), New UTF8Encoding(False))
+            End SyncLock
+        End Sub
+
+        Public Shared Function GetValue(ByVal sFile As String, ByVal sSection As String, ByVal sName As String, Optional ByVal sDefault As String = Nothing) As String
+            Dim oSection As Dictionary(Of String, String) = Nothing
+            Dim sValue As String = Nothing
+            If ReadIni(sFile).TryGetValue(If(sSection, ""), oSection) AndAlso oSection.TryGetValue(If(sName, ""), sValue) Then Return sValue
+            Return sDefault
+        End Function
+
+        Public Shared Function GetSection(ByVal sFile As String, ByVal sSection As String) As Dictionary(Of String, String)
+            Dim oSection As Dictionary(Of String, String) = Nothing
+            If ReadIni(sFile).TryGetValue(If(sSection, ""), oSection) Then Return oSection
+            Return Nothing
+        End Function
+
+        ''' <summary>A value of Nothing removes the name.</summary>
+        Public Shared Sub SetValue(ByVal sFile As String, ByVal sSection As String, ByVal sName As String, ByVal sValue As String)
+            SyncLock FileLock
+                Dim oData = ReadIni(sFile)
+                Dim oSection As Dictionary(Of String, String) = Nothing
+                If Not oData.TryGetValue(sSection, oSection) Then
+                    oSection = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                    oData(sSection) = oSection
+                End If
+                If sValue Is Nothing Then oSection.Remove(sName) Else oSection(sName) = sValue
+                WriteIni(sFile, oData)
+            End SyncLock
+        End Sub
+
+        Public Shared Sub RemoveSection(ByVal sFile As String, ByVal sSection As String)
+            SyncLock FileLock
+                Dim oData = ReadIni(sFile)
+                If oData.Remove(sSection) Then WriteIni(sFile, oData)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Splits "box@po" into its mailbox and postoffice; a bare name has no postoffice.</summary>
+        Public Shared Sub SplitAddress(ByVal sAddress As String, ByRef sMailbox As String, ByRef sPostoffice As String)
+            sAddress = If(sAddress, "").Trim()
+            Dim iAt As Integer = sAddress.LastIndexOf("@"c)
+            If iAt < 0 Then
+                sMailbox = sAddress
+                sPostoffice = ""
+            Else
+                sMailbox = sAddress.Substring(0, iAt)
+                sPostoffice = sAddress.Substring(iAt + 1)
+            End If
+        End Sub
+
+    End Class
+
+End Namespace
