@@ -1,0 +1,59 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' A browser session against the running web client: keeps its cookies, follows no redirects
+''' by itself and posts ASP.NET forms with their hidden state. The test script passes the
+''' server's address in WEBMAIL_URL.
+''' </summary>
+Public Class Browser
+    Implements IDisposable
+
+    Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("WEBMAIL_URL"), "http://127.0.0.1:8080").TrimEnd("/"c)
+    Public Const Sys As String = "/Mondo/lang/sys/"
+
+    Public ReadOnly Cookies As New CookieContainer
+    Private ReadOnly mClient As HttpClient
+
+    Public Sub New()
+        mClient = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = False})
+    End Sub
+
+    Public Function [Get](ByVal sPath As String) As HttpResponseMessage
+        Return mClient.GetAsync(BaseUrl & sPath).Result
+    End Function
+
+    Public Function Post(ByVal sPath As String, ByVal oFields As IEnumerable(Of KeyValuePair(Of String, String))) As HttpResponseMessage
+        Return mClient.PostAsync(BaseUrl & sPath, New FormUrlEncodedContent(oFields)).Result
+    End Function
+
+    Public Shared Function Text(ByVal oResponse As HttpResponseMessage) As String
+        Return oResponse.Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>Posts the form of the page at sPath with its hidden fields and the given values.</summary>
+    Public Function Submit(ByVal sPath As String, ByVal oValues As Dictionary(Of String, String)) As HttpResponseMessage
+        Dim oFields As New Dictionary(Of String, String)
+        For Each oMatch As Match In Regex.Matches(Text([Get](sPath)), "<input type=""hidden"" name=""(__[A-Z]+)"" id=""\1"" value=""([^""]*)""")
+            oFields(oMatch.Groups(1).Value) = oMatch.Groups(2).Value
+        Next
+        For Each oValue In oValues
+            oFields(oValue.Key) = oValue.Value
+        Next
+        Return Post(sPath, oFields)
+    End Function
+
+    Public Function SignIn(ByVal sUser As String, ByVal sPassword As String, Optional ByVal bRemember As Boolean = False) As HttpResponseMessage
+        Dim oValues As New Dictionary(Of String, String) From {
+            {"txtUsername", sUser}, {"txtPassword", sPassword}, {"ddlLanguages", "en"}, {"ddlSkins", "Default"}, {"loginParam", "SubmitLogin"}}
+        If bRemember Then oValues("chkRemember") = "on"
+        Return Submit(Sys & "login.aspx", oValues)
+    End Function
+
+    Public Function Cookie(ByVal sName As String) As Cookie
+        Return Cookies.GetCookies(New Uri(BaseUrl))(sName)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mClient.Dispose()
+    End Sub
+End Class
