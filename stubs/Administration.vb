@@ -26,6 +26,9 @@ Namespace CylaTia.Administration
     Public Class SystemOption
         Implements IDisposable
 
+        Public Sub New(Optional ByVal bCache As Boolean = False)
+        End Sub
+
         Public Shared Function GetSystemOption(ByVal Scope As Object, ByVal Query As String, ByVal ValueName As String, Optional ByVal DefaultValue As String = "", Optional ByVal Server As String = "", Optional ByRef oOption As SystemOption = Nothing) As String
             Return HostStore.GetValue("Options.ini", CStr(Scope) & ":" & Query, ValueName, DefaultValue)
         End Function
@@ -47,6 +50,10 @@ Namespace CylaTia.Administration
                 If sValue Is Nothing Then sValue = SystemOption.GetSystemOption(0, "GLOBAL", OptionName, Nothing)
             End If
             Return If(sValue, DefaultValue)
+        End Function
+
+        Public Shared Function GetMailboxOption(ByVal oOption As SystemOption, ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, ByVal DefaultValue As String, ByVal SearchAllPossibilities As Boolean) As String
+            Return GetMailboxOption(Postoffice, Mailbox, OptionName, DefaultValue, SearchAllPossibilities)
         End Function
 
         Public Shared Function WriteSetting(ByVal Server As HttpServerUtility, ByVal sValue As String) As String
@@ -94,7 +101,7 @@ Namespace CylaTia.Administration
 
         ''' <summary>The postoffice named by a host name, or "" when the store has none.</summary>
         Public Shared Function GetAccountFromHostName(ByVal sHostName As String) As String
-            If Not String.IsNullOrEmpty(sHostName) AndAlso Directory.Exists(HostStore.PostofficeRoot(sHostName)) Then Return sHostName
+            If Not String.IsNullOrEmpty(sHostName) AndAlso IO.Directory.Exists(HostStore.PostofficeRoot(sHostName)) Then Return sHostName
             Return ""
         End Function
     End Class

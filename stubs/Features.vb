@@ -41,8 +41,8 @@ Namespace MEWebMail
 
         ''' <summary>The skin folders under the given path that hold a skin stylesheet, tab-separated.</summary>
         Public Function AvailableSkins(ByVal sPostoffice As String, ByVal sSkinsPath As String, ByVal bIncludeHidden As Boolean) As String
-            If Not Directory.Exists(sSkinsPath) Then Return ""
-            Dim oSkins = (From sDir In Directory.GetDirectories(sSkinsPath)
+            If Not IO.Directory.Exists(sSkinsPath) Then Return ""
+            Dim oSkins = (From sDir In IO.Directory.GetDirectories(sSkinsPath)
                           Where File.Exists(Path.Combine(sDir, GetSkinCSSFileName()))
                           Select Path.GetFileName(sDir)).OrderBy(Function(s) s)
             Return String.Join(vbTab, oSkins.ToArray())
@@ -54,10 +54,10 @@ Namespace MEWebMail
         ''' </summary>
         Public Shared Function GetAvailableLangData(ByVal sLangPath As String, ByVal sBaseName As String) As SortedList
             Dim sAppDir As String = modLibrary.GetApplicationDirectory
-            If String.IsNullOrEmpty(sAppDir) OrElse Not Directory.Exists(sAppDir) Then Return Nothing
+            If String.IsNullOrEmpty(sAppDir) OrElse Not IO.Directory.Exists(sAppDir) Then Return Nothing
             Dim sPrefix As String = "Webmail-" & sBaseName & ".net-tokens-"
             Dim oLanguages As New SortedList
-            For Each sFile As String In Directory.GetFiles(sAppDir, sPrefix & "*.map")
+            For Each sFile As String In IO.Directory.GetFiles(sAppDir, sPrefix & "*.map")
                 Dim sCode As String = Path.GetFileNameWithoutExtension(sFile).Substring(sPrefix.Length).ToLower()
                 Dim sName As String = sCode
                 Try
@@ -80,8 +80,13 @@ Namespace MEWebMail
             Return sOptions
         End Function
 
-        Public Function GetServiceStatus(ByVal sPostoffice As String, ByVal sServiceName As String) As Long
-            Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\" & sServiceName, "Status", 0, "")
+        ''' <summary>
+        ''' 1 when the postoffice is in the store and the name (a service or a mailbox) is not listed
+        ''' as disabled under SOFTWARE\CylaTia\CylaTia\Services\WebMail\Disabled\&lt;postoffice&gt;; else 0.
+        ''' </summary>
+        Public Function GetServiceStatus(ByVal sPostoffice As String, ByVal sName As String) As Long
+            If String.IsNullOrEmpty(sPostoffice) OrElse Not IO.Directory.Exists(CylaTia.HostStandIn.HostStore.PostofficeRoot(sPostoffice)) Then Return 0
+            Return If(RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WebMail\Disabled\" & sPostoffice, sName, 0, "") = 1, 0, 1)
         End Function
 
     End Class

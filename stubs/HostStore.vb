@@ -83,7 +83,7 @@ Namespace CylaTia.HostStandIn
             Next
             Dim sPath As String = StorePath(sFile)
             SyncLock FileLock
-                Directory.CreateDirectory(Path.GetDirectoryName(sPath))
+                IO.Directory.CreateDirectory(Path.GetDirectoryName(sPath))
                 File.WriteAllText(sPath, oText.ToString(), New UTF8Encoding(False))
             End SyncLock
         End Sub
@@ -135,6 +135,23 @@ Namespace CylaTia.HostStandIn
             End If
         End Sub
 
+    End Class
+
+End Namespace
+
+Namespace CylaTia.HostStandIn
+
+    ''' <summary>The host's log: one line per entry in the store's Logs\host.log.</summary>
+    Friend NotInheritable Class HostLog
+        Private Shared ReadOnly LogLock As New Object
+
+        Public Shared Sub Write(ByVal sKind As String, ByVal sText As String)
+            Dim sPath As String = HostStore.StorePath("Logs", "host.log")
+            SyncLock LogLock
+                IO.Directory.CreateDirectory(Path.GetDirectoryName(sPath))
+                File.AppendAllText(sPath, Now.ToString("s") & vbTab & sKind & vbTab & sText & vbLf)
+            End SyncLock
+        End Sub
     End Class
 
 End Namespace

@@ -61,6 +61,11 @@ Namespace CylaTia
             Return 1
         End Function
 
+        ''' <summary>A password may hold any printable characters but no spaces or control characters.</summary>
+        Public Shared Function IsValidPassword(ByVal sPassword As String) As Boolean
+            Return Not String.IsNullOrEmpty(sPassword) AndAlso sPassword.All(Function(c) Not Char.IsControl(c) AndAlso Not Char.IsWhiteSpace(c))
+        End Function
+
         Public Shared Function GetMailboxID(ByVal sUserName As String) As String
             Dim sMailbox As String = "", sPostoffice As String = ""
             HostStore.SplitAddress(sUserName, sMailbox, sPostoffice)
@@ -151,7 +156,7 @@ Namespace CylaTia.Clients.Web
             UserName = CStr(sMailbox)
             PostofficeRootPath = HostStore.PostofficeRoot(Postoffice)
             For Each sFolder As String In StandardFolders
-                Directory.CreateDirectory(Path.Combine(HostStore.MailboxRoot(Postoffice, UserName), sFolder))
+                IO.Directory.CreateDirectory(Path.Combine(HostStore.MailboxRoot(Postoffice, UserName), sFolder))
             Next
         End Sub
     End Class

@@ -145,7 +145,7 @@ Partial Class Request
 
                     sStartDate = appointmentStartDate.ToString("yyyy-MM-dd")
                     sAttendees = sBuffer.GetProperty(sId, "PR_ATTENDEES")
-                    Dim sEmailOrganizer As String = Me.GetEmailOrganizer(0, "", "") 'sender
+                    Dim sEmailOrganizer As String = Me.GetDefaultSender(0, "", "") 'sender
 
                     'Work out if the user is the organiser of the event
                     Dim appointmentvCal As String
@@ -213,7 +213,7 @@ Partial Class Request
                             Dim strSubject As String = AppointmentItem.GetVCALPropertyValueAsUTF8(appointmentvCal, "SUMMARY", "")
                             Dim strNote As String = "Cancelled: " & strSubject
                             Dim strCancelVcal As String = AppointmentItem.GetCancelVCal(appointmentvCal, strNote, sBuffer)
-                            iReturnValue = Me.SendCancelVCal(strCancelVcal, sEmailOrganizer, sAttendees, 3)
+                            iReturnValue = Me.SendVCAL(strCancelVcal, sEmailOrganizer, sAttendees, 3)
                         End If
                         'closing folder
                         iReturnValue = (sBuffer.CloseFolder())
@@ -230,7 +230,7 @@ Partial Class Request
             End If
         End If
 
-        Response.Write(WebRequest.BaseElement.Header(Me.GetArg("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", ""))
 
         Response.Write("<RETURNVALUE>" & iDeleteResult & "</RETURNVALUE>")
         Response.Write("<STARTDATE>" & sStartDate & "</STARTDATE>")
@@ -439,7 +439,7 @@ Partial Class Request
     '           user that items are deleted from
     '--------------------------------------------------------------
     Private Function HasFolderDeleteAccess(ByVal sRelativeFolder As String) As Boolean
-        Dim sURI As String = CStr(Me.GetArg("URI", Nothing, SessionValidation.ArgumentShape.Any))
+        Dim sURI As String = CStr(MyValue("URI", Nothing, SessionValidation.ArgumentShape.Any))
 
         oSecurity = New Security
         oSecurity.CurrentUser = gUserName
@@ -462,7 +462,7 @@ Partial Class Request
     '         piType    - the field type
     ' Outputs: XML encapsulated in CDATA tags
     '--------------------------------------------------------------
-    Private Function CDATA(ByVal psText As String, ByVal piType As Long) As String
+    Private Function CDATA(ByVal psText As String, Optional ByVal piType As Long = 0) As String
         Select Case piType
             Case 2
                 CDATA = WebRequest.CDATA(psText)
@@ -717,9 +717,9 @@ Partial Class Request
                 'Code to allow the user to "remember" their login.
                 Dim rememberme As Boolean = False
 
-                Dim sCheck As String = CStr(Me.GetArg("chkRemember", Nothing, SessionValidation.ArgumentShape.Any))
-                Dim sLanguage As String = CStr(Me.GetArg("ddlLanguages", Nothing, SessionValidation.ArgumentShape.Any))
-                Dim sSkins As String = CStr(Me.GetArg("ddlSkins", Nothing, SessionValidation.ArgumentShape.Any))
+                Dim sCheck As String = CStr(MyValue("chkRemember", Nothing, SessionValidation.ArgumentShape.Any))
+                Dim sLanguage As String = CStr(MyValue("ddlLanguages", Nothing, SessionValidation.ArgumentShape.Any))
+                Dim sSkins As String = CStr(MyValue("ddlSkins", Nothing, SessionValidation.ArgumentShape.Any))
                 rememberme = If(String.IsNullOrEmpty(sCheck), False, sCheck.ToLowerInvariant() = "on")
 
                 If (rememberme) Then

@@ -23,9 +23,9 @@ Partial Class Request
 
         ' Writes its own XML response and returns 1 only when the item was saved.
         Dim bEmailSent As Boolean, addedOnBehalf As Boolean
-        Dim Cultures As Globalization.CultureInfo = Nothing
+        Dim Cultures As System.Globalization.CultureInfo = Nothing
         ' A fixed en-US culture keeps date parsing independent of the server's culture.
-        If Cultures Is Nothing Then Cultures = New Globalization.CultureInfo("en-US")
+        If Cultures Is Nothing Then Cultures = New System.Globalization.CultureInfo("en-US")
 
         Dim ErrorValue As Integer, ErrorCode As Integer
         Dim FolderDetails As ItemPathDetailsBase
@@ -43,16 +43,16 @@ Partial Class Request
         Dim Description As String = ""
         Dim strSendEmail As String, strFROM As String, MysqlDate As String
 
-        Dim ResourceID As String = ArgumentValue("ResourceID", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim ResourceID As String = MyValue("ResourceID", Nothing, SessionValidation.ArgumentShape.Any)
         ' URI is used when ResourceID is absent. The value drives both the access check and the
         ' default folder.
-        If String.IsNullOrEmpty(ResourceID) Then ResourceID = ArgumentValue("URI", Nothing, SessionValidation.ArgumentShape.Any)
+        If String.IsNullOrEmpty(ResourceID) Then ResourceID = MyValue("URI", Nothing, SessionValidation.ArgumentShape.Any)
 
-        FolderDetails = GetFolder(CStr(ArgumentValue("Folder", ResourceID, SessionValidation.ArgumentShape.mailboxName)), SelectedUser.Mailbox, SelectedUser.Postoffice, "\Calendar")
+        FolderDetails = GetFolder(CStr(MyValue("Folder", ResourceID, SessionValidation.ArgumentShape.mailboxName)), SelectedUser.Mailbox, SelectedUser.Postoffice, "\Calendar")
         ' Access is checked before anything is read. On denial a complete XML result with 0 is
         ' written here.
         If Not oSecurity.HasAccess(ResourceID, "F") Then
-            Response.Write(WebRequest.BaseElement.Header(CStr(ArgumentValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>")
             Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]", True)) & "</ERROR_DESCRIPTION>")
             Response.Write("</BASEELEMENT>")
@@ -67,46 +67,46 @@ Partial Class Request
         MysqlDate = ""
         ErrorValue = 0
 
-        Attendees = ArgumentValue("Attendees", Nothing, SessionValidation.ArgumentShape.Any) ' Tokenize all the attendees and resolve the email addresses.
+        Attendees = MyValue("Attendees", Nothing, SessionValidation.ArgumentShape.Any) ' Tokenize all the attendees and resolve the email addresses.
 
-        vCalendarProps.sAttendees = FormatAttendeesList(Attendees)
-        vCalendarProps.sOptionalAttendees = ArgumentValue("OptionalAttendees", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sAttendees = GetEmailAddressArrayFromEmailAddressList(Attendees)
+        vCalendarProps.sOptionalAttendees = MyValue("OptionalAttendees", Nothing, SessionValidation.ArgumentShape.Any)
 
         vCalendarProps.ItemID = ItemID
-        vCalendarProps.UID = Me.ArgumentValue("AppointmentUID", Nothing, SessionValidation.ArgumentShape.Identifier)
+        vCalendarProps.UID = MyValue("AppointmentUID", Nothing, SessionValidation.ArgumentShape.Identifier)
 
-        vCalendarProps.StartTime = ArgumentValue("StartTime", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.EndTime = ArgumentValue("FinishTime", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.StartTime = MyValue("StartTime", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.EndTime = MyValue("FinishTime", Nothing, SessionValidation.ArgumentShape.Any)
 
-        vCalendarProps.Location = ArgumentValue("Location", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.ReminderSet = ArgumentValue("ReminderSet", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.sReminderMinutesBeforeStart = ArgumentValue("ReminderMinutesBeforeStart", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.Location = MyValue("Location", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.ReminderSet = MyValue("ReminderSet", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sReminderMinutesBeforeStart = MyValue("ReminderMinutesBeforeStart", Nothing, SessionValidation.ArgumentShape.Any)
 
-        vCalendarProps.sCDOImportance = ArgumentValue("Importance", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.sSensitivity = ArgumentValue("Sensitivity", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.sCDOAllDayEvent = ArgumentValue("AllDayEvent", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.sCDOBusyStatus = ArgumentValue("BusyStatus", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sCDOImportance = MyValue("Importance", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sSensitivity = MyValue("Sensitivity", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sCDOAllDayEvent = MyValue("AllDayEvent", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.sCDOBusyStatus = MyValue("BusyStatus", Nothing, SessionValidation.ArgumentShape.Any)
 
-        vCalendarProps.SenderDisplayName = ArgumentValue("SenderDisplayName", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.Summary = ArgumentValue("Description", Nothing, SessionValidation.ArgumentShape.Any)
-        vCalendarProps.Description = ArgumentValue("Notes", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.SenderDisplayName = MyValue("SenderDisplayName", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.Summary = MyValue("Description", Nothing, SessionValidation.ArgumentShape.Any)
+        vCalendarProps.Description = MyValue("Notes", Nothing, SessionValidation.ArgumentShape.Any)
 
-        strSendEmail = ArgumentValue("SendEmail", Nothing, SessionValidation.ArgumentShape.Any)
-        strNotifyAttendees = ArgumentValue("NotifyAttendees", Nothing, SessionValidation.ArgumentShape.Any)
+        strSendEmail = MyValue("SendEmail", Nothing, SessionValidation.ArgumentShape.Any)
+        strNotifyAttendees = MyValue("NotifyAttendees", Nothing, SessionValidation.ArgumentShape.Any)
 
-        strFROM = ArgumentValue("From", Nothing, SessionValidation.ArgumentShape.Any)
+        strFROM = MyValue("From", Nothing, SessionValidation.ArgumentShape.Any)
         vCalendarProps.OrganizerEMail = ""
 
-        If strFROM Is Nothing Then strFROM = GetUserEMailAddress(0, "", "")
+        If strFROM Is Nothing Then strFROM = GetDefaultSender(0, "", "")
         If vCalendarProps.SenderDisplayName Is Nothing Then vCalendarProps.SenderDisplayName = strFROM
 
         vCalendarProps.GMTOffset = 0
-        If ArgumentValue("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
+        If MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
             vCalendarProps.GMTOffset = Session("offset")
         Else
             ' The client's offset is negated. For example, a sent -120 is stored as 120. With no
             ' argument, the session offset is used.
-            vCalendarProps.GMTOffset = ArgumentValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1
+            vCalendarProps.GMTOffset = MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1
         End If
 
         ' StartTime is computed before the branch and is what the PUBLISH call below receives.
@@ -123,7 +123,7 @@ Partial Class Request
         If addedOnBehalf Then
 
             ' The organizer is the folder owner's address, falling back to the From address.
-            vCalendarProps.OrganizerEMail = GetUserEMailAddress(0, SelectedUser.Postoffice, FolderDetails.Mailbox)
+            vCalendarProps.OrganizerEMail = GetDefaultSender(0, SelectedUser.Postoffice, FolderDetails.Mailbox)
 
             If String.IsNullOrEmpty(vCalendarProps.OrganizerEMail) Then
                 vCalendarProps.OrganizerEMail = strFROM
@@ -203,7 +203,7 @@ Partial Class Request
                             End If
                         End If
 
-                        vCalendarProps.StartTime = ArgumentValue("StartTime", Nothing, SessionValidation.ArgumentShape.Any) 'ISO Format
+                        vCalendarProps.StartTime = MyValue("StartTime", Nothing, SessionValidation.ArgumentShape.Any) 'ISO Format
                         If Not String.IsNullOrEmpty(vCalendarProps.StartTime) Then
                             If Not TryParseDate(instance.AppointmentStartDate, vCalendarProps.StartTime, Cultures) Then
                                 ' An unparseable new start falls back to the occurrence's original
@@ -221,7 +221,7 @@ Partial Class Request
 
                         Else
                             ' With no end given, the series' stored duration is kept.
-                            Dim duration_minutes As Integer = GetMinuteDuration(oStoreItem, ItemID)
+                            Dim duration_minutes As Integer = GetAppointmentDuration(oStoreItem, ItemID)
                             instance.AppointmentEndDate = instance.AppointmentStartDate.AddMinutes(duration_minutes)
                         End If
 
@@ -244,7 +244,7 @@ Partial Class Request
                         ' Edit Single Appointment.
                         Dim dtStartTime As DateTime = oStoreItem.GetProperty(ItemID, "PR_START_DATE")
 
-                        Dim duration_minutes As Integer = GetMinuteDuration(oStoreItem, ItemID)
+                        Dim duration_minutes As Integer = GetAppointmentDuration(oStoreItem, ItemID)
 
                         'update the start time here
                         dtStartTime = ApplyTimeZoneOffsetToDate(dtStartTime, "", CInt(GMT_Offset))
@@ -270,7 +270,7 @@ Partial Class Request
                         ' The single-appointment save uses the GMT_Offset field, not the request
                         ' offset worked out above.
                         vCalendarProps.GMTOffset = GMT_Offset
-                        SaveCalendar(oStoreItem, vCalendarProps, True)
+                        SaveMessage(oStoreItem, vCalendarProps, True)
 
                 End Select
 
@@ -332,7 +332,7 @@ Partial Class Request
                             ' Verify that the item exists
                             If oStoreItem.SelectItem(ItemID) = 1 Then
                                 oStoreItem.SetProperty(ItemID, "ME_ITEM_ID", ItemID, -1)
-                                AddOrUpdateGroupAppointment(oStoreItem, SelectedUser.Postoffice, AttendeeMailbox, _
+                                SaveMessage(oStoreItem, SelectedUser.Postoffice, AttendeeMailbox, _
                                     vCalendarProps.ItemID, vCalendarProps.Summary, vCalendarProps.Location, vCalendarProps.sAttendees, _
                                     vCalendarProps.sOptionalAttendees, vCalendarProps.StartTime, vCalendarProps.EndTime, _
                                     Nothing, vCalendarProps.sCDOAllDayEvent, Nothing, Nothing, Nothing, Nothing, sFailRecipient, _
@@ -396,7 +396,7 @@ Partial Class Request
                         End If
                     End If
                     ' ErrorValue is replaced by the result of the PUBLISH call.
-                    ErrorValue = CInt(AddorUpdateAppointment("PUBLISH", vCalendarProps.ItemID, vCalendarProps.sAttendees, strFROM, StartTime, dtEndTime, vCalendarProps.bAllDayEvent, vCalendarProps.Summary, vCalendarProps.Location, vCalendarProps.Description, GMT_Offset, vCalendarProps.ReminderSet, vCalendarProps.sReminderMinutesBeforeStart, "Appointment", vCalendarProps.OrganizerEMail, oStoreItem))
+                    ErrorValue = CInt(SendAppointmentRequest("PUBLISH", vCalendarProps.ItemID, vCalendarProps.sAttendees, strFROM, StartTime, dtEndTime, vCalendarProps.bAllDayEvent, vCalendarProps.Summary, vCalendarProps.Location, vCalendarProps.Description, GMT_Offset, vCalendarProps.ReminderSet, vCalendarProps.sReminderMinutesBeforeStart, "Appointment", vCalendarProps.OrganizerEMail, oStoreItem))
 
                 End If
 
@@ -405,7 +405,7 @@ Partial Class Request
 
         End If
 
-        Response.Write(WebRequest.BaseElement.Header(CStr(ArgumentValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
 
         ' The client notification and the item details are written only after a successful save.
         If ErrorCode = 1 Then
@@ -462,7 +462,7 @@ Partial Class Request
 
         ' Convert to a date and offset
 
-        Dim Cultures As New Globalization.CultureInfo("en-US")
+        Dim Cultures As New System.Globalization.CultureInfo("en-US")
         ' Splits an ISO date-time into its clock value and a signed offset in minutes. "Z" gives
         ' Utc with offset 0. Anything else gives Local, and the offset comes back through
         ' timeOffset.
@@ -485,7 +485,7 @@ Partial Class Request
         ' Only strings longer than the 19-character "yyyy-MM-ddTHH:mm:ss" are parsed. A bare
         ' date-time with no "Z" or offset returns False.
         If isoDateString.Length > "yyyy-MM-ddTHH:mm:ss".Length Then
-            TryParseExactSuccess = DateTime.TryParseExact(dateString, "yyyy-MM-ddTHH:mm:ss", Cultures, Globalization.DateTimeStyles.None, ISODate)
+            TryParseExactSuccess = DateTime.TryParseExact(dateString, "yyyy-MM-ddTHH:mm:ss", Cultures, System.Globalization.DateTimeStyles.None, ISODate)
             remainingOffsetString = isoDateString.Substring("yyyy-MM-ddTHH:mm:ss".Length)
         End If
 

@@ -22,8 +22,8 @@ Public Class Compose
 
     Protected WithEvents uscToken As Global.CylaTia.Clients.WebMail.Mondo.uscLanguageToken
     Protected WithEvents litWindowTitle As Global.System.Web.UI.WebControls.Literal
-    Protected WithEvents UscStyleHeader1 As Global.uscStyleHeader
-    Protected WithEvents ScriptsInclude As Global.ScriptsInclude
+    Protected WithEvents UscStyleHeader1 As Global.CylaTia.Clients.WebMail.Mondo.uscStyleHeader
+    Protected WithEvents ScriptsInclude As Global.CylaTia.Clients.WebMail.Mondo.ScriptsInclude
     Protected WithEvents FrmCompose As Global.System.Web.UI.HtmlControls.HtmlForm
     Protected WithEvents ddlPriority As Global.System.Web.UI.WebControls.DropDownList
     Protected WithEvents ddlMsgFrom As Global.System.Web.UI.WebControls.DropDownList
@@ -35,8 +35,8 @@ Public Class Compose
     Protected WithEvents rapidSpellWebLauncher As Global.Keyoti.RapidSpell.RapidSpellWebLauncher
     Protected WithEvents txtMsgBody As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents LinkBtn1 As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents addrResHeader As Global.uscPageBorder_Start
-    Protected WithEvents addrResFooter As Global.uscPageBorder_End
+    Protected WithEvents addrResHeader As Global.CylaTia.Clients.WebMail.Mondo.uscPageBorder_Start
+    Protected WithEvents addrResFooter As Global.CylaTia.Clients.WebMail.Mondo.uscPageBorder_End
 
     Public sSkinPath As String
     Public sReconnectPage As String

@@ -1,7 +1,7 @@
 Imports CylaTia.Administration
 Imports CylaTia.Messages
 Imports System.Data.SqlClient
-Imports PriraTo.modStrings
+Imports ARPDev.modStrings
 Imports System.Web.UI.Page
 Imports CylaTia.Diagnostics
 Imports System.Xml
@@ -94,18 +94,18 @@ Namespace Mondo
                     If (Not TimeZone Is Nothing) Then
                         GMT_Offset = (-1) * TimeZone.GetUtcOffset(ai.AppointmentStartDate, DateTimeKind.Utc).TotalMinutes
                     Else
-                        If Me.F("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
+                        If MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
                             GMT_Offset = CLng(Session("offset"))
                         Else
-                            GMT_Offset = CLng(Me.F("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1)
+                            GMT_Offset = CLng(MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1)
                         End If
                     End If
 
 
                     AppointmentItems.GetAppointmentItemProps(ai, s, GMT_Offset, TimeZone)
 
-                    Dim strCmd As String = CType(Me.F("Cmd", Nothing, SessionValidation.ArgumentShape.Any), String)
-                    Dim targetInstance As String = CType(Me.F("TargetInstance", Nothing, SessionValidation.ArgumentShape.Any), String)
+                    Dim strCmd As String = CType(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), String)
+                    Dim targetInstance As String = CType(MyValue("TargetInstance", Nothing, SessionValidation.ArgumentShape.Any), String)
 
                     Response.Write(String.Concat(String.Concat(String.Concat(String.Concat("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""", HttpUtility.HtmlAttributeEncode(strCmd)), """ ITEMID="""), HttpUtility.HtmlAttributeEncode(itemID)), """") & IIf(String.IsNullOrEmpty(targetInstance), "", " targetinstance=""" + HttpUtility.HtmlAttributeEncode(targetInstance) + """") & ">")
 
@@ -278,7 +278,7 @@ Namespace Mondo
                         itemType = 0
                     End If
                     Response.Write("<ISMEETING>" & itemType & "</ISMEETING>")
-                    If Me.F("ReturnAttendeesDetails", Nothing, SessionValidation.ArgumentShape.Any) = "1" Then
+                    If MyValue("ReturnAttendeesDetails", Nothing, SessionValidation.ArgumentShape.Any) = "1" Then
                         Response.Write("<ATTENDEESDETAILS>")
                         AttendeesDetails(itemID)
                         Response.Write("</ATTENDEESDETAILS>")
@@ -314,7 +314,7 @@ Namespace Mondo
 
             AttachmentAsString = objAttachment.GetAttachmentAsString()
 
-            Response.Write(WebRequest.BaseElement.Header(Me.F("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", WebRequest.WriteAttribute("ITEMID", ItemID)))
+            Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", WebRequest.WriteAttribute("ITEMID", ItemID)))
             If Len(AttachmentAsString) > 0 Then
                 Dim AppointmentItem As AppointmentItem = New AppointmentItem
                 Dim AttachmentMethod As String = GetVCALPropVal(AttachmentAsString, "METHOD", 0, 0)
@@ -448,7 +448,7 @@ Namespace Mondo
 
             LCID = s.SelectItem(itemID)
 
-            Dim targetInstance As String = CType(Me.F("TargetInstance", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim targetInstance As String = CType(MyValue("TargetInstance", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Response.Write(String.Concat(String.Concat(String.Concat("<BASEELEMENT SCHEMA=""TASKS"" METHOD=""" & strMethod, """ ITEMID="""), HttpUtility.HtmlAttributeEncode(itemID)), """") & IIf(String.IsNullOrEmpty(targetInstance), "", " targetinstance=""" + HttpUtility.HtmlAttributeEncode(targetInstance) + """") & ">")
 
@@ -470,10 +470,10 @@ Namespace Mondo
                 If (Not timeZone Is Nothing) Then
                     lOffset = (-1) * timeZone.StandardUtcOffset.TotalMinutes
                 Else
-                    If Me.F("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
+                    If MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
                         GMT_Offset = CLng(Session("offset"))
                     Else
-                        GMT_Offset = CLng(Me.F("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1)
+                        GMT_Offset = CLng(MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1)
                     End If
                 End If
 

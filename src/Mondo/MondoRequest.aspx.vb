@@ -43,7 +43,7 @@ Namespace Mondo
             Dim PushPhoneH As Boolean
             Dim MobileView As Boolean
 
-            Folder = GetArgument("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
+            Folder = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
             iGroups = 1
 
             Dim Source As Integer = 0
@@ -54,25 +54,25 @@ Namespace Mondo
             oSecurityEx = New Security()
 
             Try
-                iGroups = GetArgument("Groups", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                iGroups = MyValue("Groups", Nothing, SessionValidation.ArgumentShape.Unrestricted)
             Catch ex As Exception
                 LogException(ex, "CylaTia", "Exception occurred reading the contact groups parameter")
                 iGroups = 1
             End Try
 
             Try
-                Source = GetArgument("Source", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Source = MyValue("Source", Nothing, SessionValidation.ArgumentShape.Unrestricted)
             Catch ex As Exception
                 LogException(ex, "CylaTia", "Exception occurred reading the contact Source parameter")
                 Source = 0
             End Try
 
             Try
-                AddressColumns = GetArgument("Columns", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                AddressSearch = GetArgument("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                AddressSortField = GetArgument("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                AddressSortOrder = GetArgument("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                AddressView = GetArgument("View", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                AddressColumns = MyValue("Columns", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                AddressSearch = MyValue("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                AddressSortField = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                AddressSortOrder = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                AddressView = MyValue("View", Nothing, SessionValidation.ArgumentShape.Unrestricted)
             Catch ex As Exception
                 LogException(ex, "CylaTia", "Exception occurred reading page parameters")
             End Try
@@ -377,7 +377,7 @@ Namespace Mondo
         Public Function ProcessUploadedFile() As Long
             Dim result As Long = 0
 
-            Dim FileName As String = Me.GetArgument("FileName", Nothing, SessionValidation.ArgumentShape.ItemNameOnly)
+            Dim FileName As String = MyValue("FileName", Nothing, SessionValidation.ArgumentShape.ItemNameOnly)
 
             Dim FolderPath As String
             Dim folder As String
@@ -394,7 +394,7 @@ Namespace Mondo
 
                 If Not (IsNothing(vFile.ContentType)) Then
                     If LCase(vFile.ContentType).Contains("jpeg") Or LCase(vFile.ContentType).Contains("gif") Or LCase(vFile.ContentType).Contains("png") Then
-                        folder = Me.GetArgument("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
+                        folder = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
 
                         If (folder Is Nothing) Then folder = ""
 
@@ -474,22 +474,22 @@ Namespace Mondo
             Dim Source As Integer
 
             Try
-                iMaxContacts = Me.GetArgument("Groups", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                iMaxContacts = MyValue("Groups", Nothing, SessionValidation.ArgumentShape.Unrestricted)
             Catch ex As Exception
                 LogException(ex, "CylaTia", "")
             End Try
 
             Try
-                Source = Me.GetArgument("Source", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Source = MyValue("Source", Nothing, SessionValidation.ArgumentShape.Unrestricted)
             Catch ex As Exception
                 LogException(ex, "CylaTia", "")
             End Try
 
-            Dim sFilter As String = Me.GetArgument("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            Dim sSortField As String = Me.GetArgument("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            Dim sSortOrder As String = Me.GetArgument("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            Dim sTarget As String = Me.GetArgument("Target", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            ListAddressBook(Source, sFilter, sSortField, sSortOrder, iMaxContacts, sTarget, Me.GetArgument("CheckPicture", "1", SessionValidation.ArgumentShape.Unrestricted) = "1")
+            Dim sFilter As String = MyValue("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            Dim sSortField As String = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            Dim sSortOrder As String = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            Dim sTarget As String = MyValue("Target", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            WebRequest_ListContacts(Source, sFilter, sSortField, sSortOrder, iMaxContacts, sTarget, MyValue("CheckPicture", "1", SessionValidation.ArgumentShape.Unrestricted) = "1")
         End Sub
 
 
@@ -507,10 +507,10 @@ Namespace Mondo
             Dim oContactGroupCuiode As MailboxContact.ContactGroups
             Dim sFolder As String
 
-            oGroupID = Me.GetArgument("ID", Nothing, SessionValidation.ArgumentShape.ItemNameOnly)
-            sGroupName = Me.GetArgument("GroupName", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            sMembers = Me.GetArgument("Members", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            sFolder = Me.GetArgument("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
+            oGroupID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemNameOnly)
+            sGroupName = MyValue("GroupName", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            sMembers = MyValue("Members", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            sFolder = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderOnlySanitized)
 
             If (IsNothing(sFolder)) Then
                 sFolder = "\" & "Contacts"
@@ -524,7 +524,7 @@ Namespace Mondo
 
             Response.Write(CylaTia.Clients.WebMail.Mondo.WebRequest.BaseElement.Header(Cmd, "RESULT", " ID=""" & oGroupID & """"))
 
-            If (oSecurity.HasAccess(Me.GetArgument("URI", Nothing, SessionValidation.ArgumentShape.Unrestricted), "F")) Then
+            If (oSecurity.HasAccess(MyValue("URI", Nothing, SessionValidation.ArgumentShape.Unrestricted), "F")) Then
                 If (oContactGroupCuiode.UpdateGroup(oGroupID, sGroupName, sMembers)) Then
                     Response.Write("<UID>" & oGroupID & "</UID>" & vbCrLf)
 

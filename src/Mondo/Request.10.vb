@@ -1,4 +1,4 @@
-Imports CylaTia.Administration
+Imports CylaTia.Administration, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports CylaTia
 Imports CylaTia.Messages
 Imports System.Text
@@ -156,7 +156,7 @@ Partial Public Class Request
         Dim sFilter As String
         sFilter = Options.GetOptionString("AddressBookFilter", Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME"))
 
-        Response.Write(BaseElement.Header(A("Cmd"), "COLUMNS"))
+        Response.Write(BaseElement.Header(MyValue("Cmd"), "COLUMNS"))
         Response.Write("<COLUMNS>" & sFilter & "</COLUMNS>" & vbCrLf)
         Response.Write("</BASEELEMENT>")
         Return RequestResult.OK
@@ -167,7 +167,7 @@ Partial Public Class Request
     ''' ERROR_VALUE appears only for a nonzero code. The description is wrapped in CDATA.
     ''' </summary>
     Public Sub ReportStatus(ByVal iResult As RequestResult, ByVal sDescription As String, Optional ByVal iCode As Integer = 0)
-        Response.Write(BaseElement.Header(A("Cmd"), "RESULT"))
+        Response.Write(BaseElement.Header(MyValue("Cmd"), "RESULT"))
         Response.Write("<RETURNVALUE>" & CStr(iResult) & "</RETURNVALUE>" & vbCrLf)
 
         If (iCode <> 0) Then
@@ -213,12 +213,12 @@ Partial Public Class Request
             'get the cache timeout
             iCacheMinutes = Options.GetSystemOptionStatus("Cache Timeout")
 
-            If UCase(A("Pagination")) = "NONE" Then
+            If UCase(MyValue("Pagination")) = "NONE" Then
                 gContactsPerPage = 10000
             Else
-                If Len(A("IPP")) > 0 Then
+                If Len(MyValue("IPP")) > 0 Then
                     Try
-                        gContactsPerPage = CInt(A("IPP"))
+                        gContactsPerPage = CInt(MyValue("IPP"))
                     Catch ex As Exception
                         CylaTia.Administration.modLibrary.LogException(ex, "Reading Pagination")
                     End Try
@@ -381,7 +381,7 @@ Partial Public Class Request
         End If
 
         Try
-            CurrentPage = ARPDev.modStrings.SafeStringToLong(A("Page"))
+            CurrentPage = ARPDev.modStrings.SafeStringToLong(MyValue("Page"))
         Catch ex As Exception
             CylaTia.Administration.modLibrary.LogException(ex, "CylaTia")
         End Try
@@ -450,7 +450,7 @@ Partial Public Class Request
 
         Dim sUser As String
         Dim iFileStatus As Long
-        sUser = Me.A("URI")
+        sUser = MyValue("URI")
         If Not String.IsNullOrEmpty(sUser) Then
             ' URIs starting with SF: take their access mode from the security layer. R maps to 0
             ' and F to 1; any other code leaves it at 0.
@@ -491,11 +491,11 @@ Partial Public Class Request
         If Len(sFilterParameters) > 0 Then
 
             Response.Write("<BASEELEMENT SCHEMA=" & Chr(34) & "CONTACTS" & Chr(34) & " ACCESS_MODE=" & Chr(34) & iFileStatus & Chr(34) & " SORT_COLUMN=" & Chr(34) & sSortAttr & Chr(34) & " SORT_ORDER=" & Chr(34) & sDirAttr & Chr(34) & " PAGE=" & Chr(34) & CurrentPage & Chr(34) & " TOP_INDEX=" & Chr(34) & iPageStart & Chr(34) & " ITEMS_CURRENT_PAGE=" & Chr(34) & iItemsOnPage & Chr(34) & _
-            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & A("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & " COLUMNS=" & Chr(34) & sFilterParameters & Chr(34) & ">")
+            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & " COLUMNS=" & Chr(34) & sFilterParameters & Chr(34) & ">")
 
         Else
             Response.Write("<BASEELEMENT SCHEMA=" & Chr(34) & "CONTACTS" & Chr(34) & " ACCESS_MODE=" & Chr(34) & iFileStatus & Chr(34) & " SORT_COLUMN=" & Chr(34) & sSortAttr & Chr(34) & " SORT_ORDER=" & Chr(34) & sDirAttr & Chr(34) & " PAGE=" & Chr(34) & CurrentPage & Chr(34) & " TOP_INDEX=" & Chr(34) & iPageStart & Chr(34) & " ITEMS_CURRENT_PAGE=" & Chr(34) & iItemsOnPage & Chr(34) & _
-            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & A("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & ">")
+            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & ">")
         End If
 
         If iMessageCount > 0 Then
@@ -504,7 +504,7 @@ Partial Public Class Request
 
             ' In SELECT-ALL mode every row of the sorted view is listed with its ID and email,
             ' ignoring the page range, and no ELEMENT rows are written.
-            If UCase(A("Mode")) = "SELECT-ALL" Then
+            If UCase(MyValue("Mode")) = "SELECT-ALL" Then
                 SelectAll = True
             End If
 
@@ -547,7 +547,7 @@ Partial Public Class Request
 
         End If
 
-        Response.Write("<URI>" & CDATA(A("URI")) & "</URI>")
+        Response.Write("<URI>" & CDATA(MyValue("URI")) & "</URI>")
         'Output end
         Response.Write("</BASEELEMENT>")
 

@@ -24,7 +24,7 @@ Partial Public Class Request
         ' Without a valid session nothing is saved, iReturn stays 0 and the error block is
         ' written.
         If (Session("valid") = True) Then
-            oMsg.MessageID = A("ID", "", SessionValidation.ArgumentShape.ItemID)
+            oMsg.MessageID = MyValue("ID", "", SessionValidation.ArgumentShape.ItemID)
 
             ' A supplied ID means the message is modified. A missing one gets a new ID and is
             ' reported to other clients as an addition.
@@ -33,12 +33,12 @@ Partial Public Class Request
                 szMethod = "ADD"
             End If
 
-            oMsg.RelativeFolderPath = A("Folder", "", SessionValidation.ArgumentShape.FolderPath)
+            oMsg.RelativeFolderPath = MyValue("Folder", "", SessionValidation.ArgumentShape.FolderPath)
 
             oMsg.Postoffice = Me.SelectedUser.Postoffice
             oMsg.UserName = Me.SelectedUser.Mailbox
-            oMsg.Subject = Server.UrlDecode(A("Subject", Nothing, SessionValidation.ArgumentShape.Unrestricted))
-            oMsg.Body = Server.UrlDecode(A("MsgBody", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+            oMsg.Subject = Server.UrlDecode(MyValue("Subject", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+            oMsg.Body = Server.UrlDecode(MyValue("MsgBody", Nothing, SessionValidation.ArgumentShape.Unrestricted))
 
             ' save existing message (does not remove)
 
@@ -88,7 +88,7 @@ Partial Public Class Request
 
         ' Only the exact value "AutoSave" selects the non-blocking path. Any other CS value waits
         ' for the lock.
-        Dim bIsAutoSave As Boolean = (Me.A("CS", "", SessionValidation.ArgumentShape.Keyword) = "AutoSave")
+        Dim bIsAutoSave As Boolean = (MyValue("CS", "", SessionValidation.ArgumentShape.Keyword) = "AutoSave")
 
         If bIsAutoSave Then
             If Draft_IsLocked() Then
@@ -121,7 +121,7 @@ Partial Public Class Request
 
                 End Using
 
-                OutGoingMessage.RelativeFolderPath = A("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
+                OutGoingMessage.RelativeFolderPath = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
                 OutGoingMessage.Postoffice = SelectedUser.Postoffice
                 OutGoingMessage.UserName = SelectedUser.Mailbox
                 ' The root path is taken from the session only when it is set. It is written back
@@ -137,14 +137,14 @@ Partial Public Class Request
                     ' follows the HTMLFormat argument being "1".
                     bHTML = (InStr(UCase(GetClientCompatibilityItem()), "HTML") <> 0)
                 Else
-                    bHTML = (A("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Unrestricted) = "1")
+                    bHTML = (MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Unrestricted) = "1")
                 End If
 
                 OutGoingMessage.HTMLFormattingEnabled = bHTML
 
                 ' The supplied ID is normalised to a valid item file name with the .MAI extension.
                 ' If that leaves it empty, a new ID is generated.
-                OutGoingMessage.MessageID = StoreLibrary.GetValidItemFileName(A("ID", Nothing, SessionValidation.ArgumentShape.ItemID), ".MAI")
+                OutGoingMessage.MessageID = StoreLibrary.GetValidItemFileName(MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID), ".MAI")
 
                 If String.IsNullOrEmpty(OutGoingMessage.MessageID) Then
                     ' generate a new message ID if one does not exist
@@ -174,7 +174,7 @@ Partial Public Class Request
                 ' this is a new message, decode any information
                 If String.IsNullOrEmpty(ForwardHeader) Then
                     ' check for an identity id, if present, try to resolve it
-                    Dim Identity_identityID As String = Me.A("IdentityID", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                    Dim Identity_identityID As String = MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                     Dim objIdentity As Identity = Nothing
 
                     If Identity_identityID IsNot Nothing Then
@@ -190,9 +190,9 @@ Partial Public Class Request
                     ' argument, then the default alias. An argument value rejected by
                     ' CanUseIdentity aborts the save.
                     If objIdentity Is Nothing Then
-                        OutGoingMessage.FromRecipients = A("FromRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                        OutGoingMessage.FromRecipients = MyValue("FromRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                         If String.IsNullOrEmpty(OutGoingMessage.FromRecipients) Then
-                            OutGoingMessage.FromRecipients = GetUserDefaultAlias(0, "", "")
+                            OutGoingMessage.FromRecipients = GetDefaultSender(0, "", "")
                         ElseIf Not (CanUseIdentity(gPostoffice, gUserName, OutGoingMessage.FromRecipients)) Then
                             OutGoingMessage.FromRecipients = String.Empty
                             ' The lock is released here because this early return skips the
@@ -211,13 +211,13 @@ Partial Public Class Request
                     OutGoingMessage.FromRecipientsAlias = String.Empty
                     OutGoingMessage.FromRecipientsEmail = String.Empty
 
-                    OutGoingMessage.ToRecipients = StripHeaderItemValue(A("ToRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
-                    OutGoingMessage.CCRecipients = StripHeaderItemValue(A("CCRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
-                    OutGoingMessage.BCCRecipients = StripHeaderItemValue(A("BCCRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+                    OutGoingMessage.ToRecipients = StripHeaderItemValue(MyValue("ToRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+                    OutGoingMessage.CCRecipients = StripHeaderItemValue(MyValue("CCRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+                    OutGoingMessage.BCCRecipients = StripHeaderItemValue(MyValue("BCCRecipients", Nothing, SessionValidation.ArgumentShape.Unrestricted))
 
-                    OutGoingMessage.Subject = A("Subject", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                    OutGoingMessage.Subject = MyValue("Subject", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
-                    MessageBody = A("MsgBody", Nothing, SessionValidation.ArgumentShape.HtmlContent)
+                    MessageBody = MyValue("MsgBody", Nothing, SessionValidation.ArgumentShape.HtmlContent)
 
                     ' Only the first 200 characters are searched, and only for the exact uppercase
                     ' "<BODY>". When it is found, just the text between the body tags is kept.
@@ -261,7 +261,7 @@ Partial Public Class Request
                     ' adds any changes to formatting etc - this is because a text message may be converted into an HTML message for a reply and vice versa.
                     MessageBody = MessageBody & OutGoingMessage.GetReplyPrefix(szBodyType, OutGoingMessage.FromRecipients, szToAddress, szCCAddress, OutGoingMessage.MessageDate) & OutGoingMessage.Body
 
-                    OutGoingMessage.FromRecipients = GetUserDefaultAlias(0, "", "")
+                    OutGoingMessage.FromRecipients = GetDefaultSender(0, "", "")
 
                     ' no from details, an alias will be determined by the library later
                     OutGoingMessage.FromRecipientsAlias = String.Empty
@@ -310,7 +310,7 @@ Partial Public Class Request
                 Dim extraHeaders As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
                 ' Importance
-                Dim Importance As String = A("Priority", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Dim Importance As String = MyValue("Priority", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                 If (Len(Importance) > 0) Then
                     ' Only "1", "2" and "5" add priority headers. "3" and any other value add
                     ' none.
@@ -330,7 +330,7 @@ Partial Public Class Request
 
                 'allow read notify
                 Dim msgNotify As String
-                msgNotify = A("Notify", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                msgNotify = MyValue("Notify", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                 ' The receipt header goes to the final From address. Any value other than "true"
                 ' in any case removes an existing receipt header instead.
                 If UCase(msgNotify) = "TRUE" Then

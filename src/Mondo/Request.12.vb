@@ -51,8 +51,8 @@ Partial Public Class Request
         sOwnerMailbox = Security.GetMailboxFromURI(sURI)
         lUserOffset = 0
         lOwnerOffset = 0
-        lOwnerOffset = GetMailboxTimeOffset(sOwnerPostoffice, sOwnerMailbox)
-        lUserOffset = GetMailboxTimeOffset(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME"))
+        lOwnerOffset = GetMailServerGMTOffset(sOwnerPostoffice, sOwnerMailbox)
+        lUserOffset = GetMailServerGMTOffset(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME"))
         dtResult = modTime.GetGMTDateFromString(sDateTime, 0 - lOwnerOffset, True).AddMinutes(lUserOffset)
         Return dtResult
     End Function
@@ -85,7 +85,7 @@ Partial Public Class Request
         Dim sURI As String
         Dim offset As Long
 
-        Dim iCmdSendEmail As String = GetArgument("SendEmail", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim iCmdSendEmail As String = MyValue("SendEmail", Nothing, SessionValidation.ArgumentShape.Any)
         bSendEmailNotice = False
         iErrorValue = 0
         sMessageBody = ""
@@ -94,19 +94,19 @@ Partial Public Class Request
 
         If IsNumeric(iCmdSendEmail) Then bSendEmailNotice = CType(iCmdSendEmail, Boolean)
 
-        oVCalendarProps.sOptionalAttendees = GetArgument("OptionalAttendees", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sOptionalAttendees = MyValue("OptionalAttendees", Nothing, SessionValidation.ArgumentShape.Any)
 
-        sURI = GetArgument("ResourceID", Nothing, SessionValidation.ArgumentShape.Any)
-        If String.IsNullOrEmpty(sURI) Then sURI = GetArgument("URI", Nothing, SessionValidation.ArgumentShape.Any)
+        sURI = MyValue("ResourceID", Nothing, SessionValidation.ArgumentShape.Any)
+        If String.IsNullOrEmpty(sURI) Then sURI = MyValue("URI", Nothing, SessionValidation.ArgumentShape.Any)
 
-        oPOMailbox = GetFolder(GetArgument("Folder", sURI, SessionValidation.ArgumentShape.FolderPath), SelectedUser.Mailbox, SelectedUser.Postoffice, "\Calendar")
+        oPOMailbox = GetFolder(MyValue("Folder", sURI, SessionValidation.ArgumentShape.FolderPath), SelectedUser.Mailbox, SelectedUser.Postoffice, "\Calendar")
 
         Dim oMimeMessage As New CylaTia.Messages.MailMessage
         oMimeMessage.Postoffice = oPOMailbox.Postoffice
         oMimeMessage.UserName = oPOMailbox.Mailbox
         oMimeMessage.Password = gPassword
 
-        ApptAttendees = DoubleUpSemiColons(GetArgument("Attendees", Nothing, SessionValidation.ArgumentShape.Any))
+        ApptAttendees = DoubleUpSemiColons(MyValue("Attendees", Nothing, SessionValidation.ArgumentShape.Any))
         sTmpCleanedAttendeeList = ApptAttendees
         sResolvedAttendeeList = ""
         sUnresolved = ""
@@ -118,24 +118,24 @@ Partial Public Class Request
             End If
         End If
 
-        oVCalendarProps.sSensitivity = GetArgument("Sensitivity", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sSensitivity = MyValue("Sensitivity", Nothing, SessionValidation.ArgumentShape.Any)
 
-        oVCalendarProps.StartTime = GetArgument("StartTime", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.StartTime = MyValue("StartTime", Nothing, SessionValidation.ArgumentShape.Any)
 
-        oVCalendarProps.EndTime = GetArgument("FinishTime", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.EndTime = MyValue("FinishTime", Nothing, SessionValidation.ArgumentShape.Any)
 
-        sDescription = GetArgument("Description", Nothing, SessionValidation.ArgumentShape.Any)
+        sDescription = MyValue("Description", Nothing, SessionValidation.ArgumentShape.Any)
 
-        sNotes = GetArgument("Notes", Nothing, SessionValidation.ArgumentShape.Any)
+        sNotes = MyValue("Notes", Nothing, SessionValidation.ArgumentShape.Any)
 
-        oVCalendarProps.Location = GetArgument("Location", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.Location = MyValue("Location", Nothing, SessionValidation.ArgumentShape.Any)
 
-        ApptOrganizer = GetArgument("From", Nothing, SessionValidation.ArgumentShape.Any)
+        ApptOrganizer = MyValue("From", Nothing, SessionValidation.ArgumentShape.Any)
         If ApptOrganizer Is Nothing Then
             ApptOrganizer = GetDefaultSender()
         End If
 
-        oVCalendarProps.SenderDisplayName = GetArgument("SenderDisplayName", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.SenderDisplayName = MyValue("SenderDisplayName", Nothing, SessionValidation.ArgumentShape.Any)
         If oVCalendarProps.SenderDisplayName Is Nothing Then
             oVCalendarProps.SenderDisplayName = ApptOrganizer
         End If
@@ -148,23 +148,23 @@ Partial Public Class Request
             oVCalendarProps.OrganizerEMail = ApptOrganizer
         End If
 
-        oVCalendarProps.sCDOAllDayEvent = GetArgument("AllDayEvent", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sCDOAllDayEvent = MyValue("AllDayEvent", Nothing, SessionValidation.ArgumentShape.Any)
         If oVCalendarProps.sCDOAllDayEvent = "1" Or oVCalendarProps.sCDOAllDayEvent = "TRUE" Then
             oVCalendarProps.bAllDayEvent = True
         End If
 
-        oVCalendarProps.sCDOBusyStatus = GetArgument("BusyStatus", Nothing, SessionValidation.ArgumentShape.Any)
-        oVCalendarProps.sCDOImportance = GetArgument("Importance", Nothing, SessionValidation.ArgumentShape.Any)
-        oVCalendarProps.ReminderSet = GetArgument("ReminderSet", Nothing, SessionValidation.ArgumentShape.Any)
-        oVCalendarProps.sReminderMinutesBeforeStart = GetArgument("ReminderMinutesBeforeStart", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sCDOBusyStatus = MyValue("BusyStatus", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sCDOImportance = MyValue("Importance", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.ReminderSet = MyValue("ReminderSet", Nothing, SessionValidation.ArgumentShape.Any)
+        oVCalendarProps.sReminderMinutesBeforeStart = MyValue("ReminderMinutesBeforeStart", Nothing, SessionValidation.ArgumentShape.Any)
 
         strModifiedDateUTC = "0"
 
         Try
-            If GetArgument("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
+            If MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
                 offset = Session("offset")
             Else
-                offset = GetArgument("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1
+                offset = MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1
             End If
         Catch exp As Exception
             LogException(exp, "CylaTia", "")
@@ -188,10 +188,10 @@ Partial Public Class Request
 
         oAppointmentItem.MessageClass = 2
 
-        If GetArgument("ID", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
+        If MyValue("ID", Nothing, SessionValidation.ArgumentShape.Any) = "" Then
             sNewAppointmentUID = oAppointmentItem.GenerateUID
         Else
-            sNewAppointmentUID = GetArgument("ID", Nothing, SessionValidation.ArgumentShape.Identifier)
+            sNewAppointmentUID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier)
         End If
 
         oAppointmentItem.Folder = oPOMailbox.RelativePath
@@ -229,7 +229,7 @@ Partial Public Class Request
 
             If oAppointmentItem.OpenFolder(1) <> 0 Then
 
-                iResult = CreateNewAppointment(oAppointmentItem, _
+                iResult = SaveMessage(oAppointmentItem, _
                                                 oPOMailbox.Postoffice, _
                                                 oPOMailbox.Mailbox, _
                                                 sNewAppointmentUID, _
@@ -279,7 +279,7 @@ Partial Public Class Request
                 If Len(sAttendeeEntry) > 0 Then
 
                     If boolAllowCreation Then
-                        Dim sAttendeeMailbox As String = GetLocalDeliveryAddress(sAttendeeEntry)
+                        Dim sAttendeeMailbox As String = ResolveAddress(sAttendeeEntry)
 
                         If sAttendeeMailbox.Length > 0 Then
 
@@ -294,7 +294,7 @@ Partial Public Class Request
 
                                 If oAppointmentItem.OpenFolder(1) <> 0 Then
 
-                                    If CreateNewAppointment(oAppointmentItem, _
+                                    If SaveMessage(oAppointmentItem, _
                                                                          oPOMailbox.Postoffice, _
                                                                          sAttendeeMailbox, _
                                                                          sNewAppointmentUID, _
@@ -358,7 +358,7 @@ Partial Public Class Request
 
                 If bSendEmailNotice Then
                     If ApptAttendeePartialList IsNot Nothing AndAlso ApptAttendeePartialList.Length > 0 Then
-                        iErrorValue = CreateAppointmentOrganizerCopy("REQUEST", _
+                        iErrorValue = SendAppointmentRequest("REQUEST", _
                                                 sNewAppointmentUID, _
                                                 ApptAttendees, ApptOrganizer, dtStart, dtEnd, oVCalendarProps.bAllDayEvent, _
                                                 sDescription, oVCalendarProps.Location, sNotes, offset, oVCalendarProps.ReminderSet, _
@@ -372,7 +372,7 @@ Partial Public Class Request
             oAppointmentItem.CloseFolder()
         End If
 
-        Response.Write(BaseElement.Header(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", ""))
+        Response.Write(BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", ""))
 
         Dim returnVal As Integer
 

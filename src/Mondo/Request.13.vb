@@ -1,4 +1,4 @@
-Imports System.XML
+Imports System.XML, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports CylaTia.MailboxContact
 Imports System.Security.Cryptography
 Imports CylaTia.Web
@@ -29,7 +29,7 @@ Partial Public Class Request
         ' postoffice.
         sPhysicalPath = oFileSystemFolders.GetPhysicalPath(RelativeFolderPath, gUserName, gPostoffice)
 
-        Me.Response.Write(WebRequest.BaseElement.Header(CStr(GetRequestValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
+        Me.Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
 
         If System.IO.Directory.Exists(sPhysicalPath) Then
             ' The containment check runs before File.Exists, so an sItemId that climbs out of the
@@ -40,7 +40,7 @@ Partial Public Class Request
                 Me.Response.Write("<NAME>" & WebRequest.CDATA(info.Name) & "</NAME>")
                 Me.Response.Write("<SIZE>" & Messages.MailMessages.WebPrep_Size(CType(info.Length, String)) & "</SIZE>")
                 ' SIZE is the display form of the length. SIZE_FULL carries the raw byte count.
-                Me.Response.Write("<SIZE_FULL>" & PriraTo.modStrings.SafeStringToLong(info.Length) & "</SIZE_FULL>")
+                Me.Response.Write("<SIZE_FULL>" & ARPDev.modStrings.SafeStringToLong(info.Length) & "</SIZE_FULL>")
                 Me.Response.Write("<TYPE>Test File Type</TYPE>")
 
                 Me.Response.Write("<MODIFIEDDATE>" & oMessages.WebPrep_DateVal(info.LastWriteTime) & "</MODIFIEDDATE>")
@@ -90,7 +90,7 @@ Partial Public Class Request
         ' A return of 0 means the folder did not open.
         nResult = oStoreItem.OpenFolder(1)
         If nResult = 0 Then
-            Me.Response.Write(WebRequest.BaseElement.Header(CStr(GetRequestValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
+            Me.Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
             Me.Response.Write("<SOURCE>0</SOURCE>")
 
             Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
@@ -101,7 +101,7 @@ Partial Public Class Request
 
         nResult = oStoreItem.SelectItem(sUid)
 
-        Me.Response.Write(WebRequest.BaseElement.Header(CStr(GetRequestValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "FILES", ""))
+        Me.Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "FILES", ""))
 
         ' SelectItem returns 1 when the item was found.
         If nResult = 1 Then
@@ -121,7 +121,7 @@ Partial Public Class Request
     ''' Writes a complete RESULT element with RETURNVALUE 0 and the description wrapped in CDATA.
     ''' </summary>
     Private Sub ProcessError(ByVal nCode As WebRequest.RequestResult, ByVal SDescription As String)
-        Me.Response.Write(WebRequest.BaseElement.Header(CType(GetRequestValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), String), "RESULT", ""))
+        Me.Response.Write(WebRequest.BaseElement.Header(CType(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), String), "RESULT", ""))
 
         Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
         Me.Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(SDescription) & "</ERROR_DESCRIPTION>")
@@ -157,7 +157,7 @@ Partial Public Class Request
 
         ' Any address that would need transfer encoding is rejected before any permission check or
         ' write.
-        If PriraTo.TransferEncoding.StringNeedsEncoding(oCp.sEmail) Then
+        If ARPDev.TransferEncoding.StringNeedsEncoding(oCp.sEmail) Then
             ProcessError(WebRequest.RequestResult.Failure, "The e-mail address supplied contains invalid characters")
             Exit Sub
         End If
@@ -166,7 +166,7 @@ Partial Public Class Request
         oPerm.CurrentPostoffice = gPostoffice
         oPerm.CurrentUser = gUserName
         ' The caller needs "F" access on the request URI before anything is written.
-        If oPerm.HasAccess(CType(GetRequestValue("URI", Nothing, SessionValidation.ArgumentShape.Any), String), "F") = False Then
+        If oPerm.HasAccess(CType(MyValue("URI", Nothing, SessionValidation.ArgumentShape.Any), String), "F") = False Then
             ProcessError(WebRequest.RequestResult.Failure, oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]"))
             Exit Sub
         End If
@@ -319,7 +319,7 @@ Partial Public Class Request
             If oCp.sNote IsNot Nothing Then
                 ' Only the note is MIME-header encoded as UTF-8. The other fields are stored as
                 ' sent.
-                nResult = oDirectory.DirectoryEntry_SetProperty(sEntry, "PR_NOTE", PriraTo.TransferEncoding.EncodeMIMEHeader(oCp.sNote, "UTF-8", False, False))
+                nResult = oDirectory.DirectoryEntry_SetProperty(sEntry, "PR_NOTE", ARPDev.TransferEncoding.EncodeMIMEHeader(oCp.sNote, "UTF-8", False, False))
             End If
 
             If oCp.sStreetAddress IsNot Nothing Then

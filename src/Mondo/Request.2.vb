@@ -46,7 +46,7 @@ Namespace Mondo
                 result = False
                 sError = oLanguageTokens.GetTokenValue("[ME_TXT-NotEnabledForDemoAccount]", True)
             Else
-                result = RetrieverDetailsFromRequest(sServer, iPort, sUsername, sPassword, bAPOP, bPolling, bNewOnly, sError)
+                result = GetPOPSettingsFromArguments(sServer, iPort, sUsername, sPassword, bAPOP, bPolling, bNewOnly, sError)
                 ' The outcome is decided here from the parsed values alone. Both strings must be
                 ' non-empty and the port above zero, so an empty server or port 0 leads to
                 ' RETURNVALUE 0.
@@ -137,7 +137,7 @@ Namespace Mondo
                     Dim oIdentity As Identity = Nothing
                     Dim aSortedIdentity As List(Of Identity) = New List(Of Identity)(oIdentities.Identities.Values)
 
-                    aSortedIdentity.Sort(AddressOf Request.SortIdentity)
+                    aSortedIdentity.Sort(AddressOf SortIdentity)
 
                     For Each oIdentity In aSortedIdentity
                         Response.Write("<IDENTITY ID=""" & oIdentity.ID & """>" & vbCrLf)
@@ -159,7 +159,7 @@ Namespace Mondo
         ''' 0 without loading anything.
         ''' </summary>
         Private Sub MeWM_IdentityList()
-            Dim sIdentityID As String = CType(Me.ValidateArgument("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sIdentityID As String = CType(MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
             Dim bStatus As Long = 0
 
             Dim oManagedIdentities As New IdentitiesManager(gPostoffice, gUserName)
@@ -224,10 +224,10 @@ Namespace Mondo
         ''' no message.
         ''' </summary>
         Private Sub MeWM_IdentityNew()
-            Dim sName As String = CType(Me.ValidateArgument("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sEmail As String = CType(Me.ValidateArgument("Email", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sReplyTo As String = CType(Me.ValidateArgument("ReplyToAddr", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sSignatureID As String = CType(Me.ValidateArgument("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sName As String = CType(MyValue("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sEmail As String = CType(MyValue("Email", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sReplyTo As String = CType(MyValue("ReplyToAddr", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sSignatureID As String = CType(MyValue("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Dim bStatus As Long = 0
 
@@ -295,11 +295,11 @@ Namespace Mondo
         ''' postoffice's domains.
         ''' </summary>
         Private Sub MeWM_IdentityUpdate()
-            Dim sID As String = CType(Me.ValidateArgument("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sName As String = CType(Me.ValidateArgument("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sEmail As String = CType(Me.ValidateArgument("Email", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sReplyTo As String = CType(Me.ValidateArgument("ReplyToAddr", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sSignatureID As String = CType(Me.ValidateArgument("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sID As String = CType(MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sName As String = CType(MyValue("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sEmail As String = CType(MyValue("Email", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sReplyTo As String = CType(MyValue("ReplyToAddr", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sSignatureID As String = CType(MyValue("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Dim bStatus As Long = 0
 
@@ -384,7 +384,7 @@ Namespace Mondo
                 If (oManagedIdentities.DeSerializeIdentitiesData(oIdentities) And (Not oIdentities Is Nothing)) Then
                     ' The ID is read only after the collection loads, so a failed load returns 0
                     ' with no message.
-                    sIdentityID = CType(Me.ValidateArgument("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
+                    sIdentityID = CType(MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
                     ' Any non-zero return from DeleteIdentity counts as deleted; the collection is
                     ' then saved and the ID echoed.
                     If (oIdentities.DeleteIdentity(sIdentityID, True) <> 0) Then
@@ -429,7 +429,7 @@ Namespace Mondo
                     Dim oSignature As Signature = Nothing
                     Dim aSortedSignatures As List(Of Signature) = New List(Of Signature)(oSignatures.Signatures.Values)
 
-                    aSortedSignatures.Sort(AddressOf Request.SortSignature)
+                    aSortedSignatures.Sort(AddressOf SortSignature)
 
                     For Each oSignature In aSortedSignatures
                         Response.Write("<SIGNATURE ID=""" & oSignature.ID & """>" & vbCrLf)
@@ -450,8 +450,8 @@ Namespace Mondo
         ''' MeWM_IdentityNew, which returns 2.
         ''' </summary>
         Private Sub MeWM_SignatureNew()
-            Dim sName As String = CType(Me.ValidateArgument("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sText As String = CType(Me.ValidateArgument("Text", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sName As String = CType(MyValue("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sText As String = CType(MyValue("Text", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Dim bStatus As Long = 0
 
@@ -506,9 +506,9 @@ Namespace Mondo
             Dim oSignatures As SignatureCollection
             Dim oSignature As Signature
 
-            Dim sID As String = CType(Me.ValidateArgument("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sName As String = CType(Me.ValidateArgument("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
-            Dim sText As String = CType(Me.ValidateArgument("Text", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sID As String = CType(MyValue("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sName As String = CType(MyValue("Name", Nothing, SessionValidation.ArgumentShape.Any), String)
+            Dim sText As String = CType(MyValue("Text", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Dim bStatus As Long = 0
 
@@ -582,7 +582,7 @@ Namespace Mondo
                 Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-NotEnabledForDemoAccount]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
             Else
                 If (oManagedIdentities.DeSerializeSignaturesData(oSignatures) And (Not oSignatures Is Nothing)) Then
-                    sSignatureID = CType(Me.ValidateArgument("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
+                    sSignatureID = CType(MyValue("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
                     If (oSignatures.DeleteSignature(sSignatureID, True) <> 0) Then
                         If (oManagedIdentities.SerializeSignaturesData(oSignatures) = 1) Then
                             Response.Write("<SIGNATURE_ID>" & sSignatureID & "</SIGNATURE_ID>" & vbCrLf)
@@ -615,7 +615,7 @@ Namespace Mondo
             Dim bIsHTML As Boolean
             Dim sHTMLFormat As String
 
-            sHTMLFormat = Me.ValidateArgument("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Any)
+            sHTMLFormat = MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Any)
             If (String.IsNullOrEmpty(sHTMLFormat)) Then
                 ' With no HTMLFormat argument, the user's MsgFormat option decides, defaulting to
                 ' "HTML". Any other stored value means plain text.
@@ -627,7 +627,7 @@ Namespace Mondo
 
             Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
             If (oManagedIdentities.DeSerializeSignaturesData(oSignatures) And (Not oSignatures Is Nothing)) Then
-                sSignatureID = CType(Me.ValidateArgument("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
+                sSignatureID = CType(MyValue("SignatureID", Nothing, SessionValidation.ArgumentShape.Any), String)
                 oSignature = oSignatures.GetSignatureByID(sSignatureID)
                 If (Not oSignature Is Nothing) Then
                     ' Here RETURNVALUE comes before TEXT, unlike the other handlers.
@@ -656,7 +656,7 @@ Namespace Mondo
 
             Dim sIdentityID As String
 
-            sIdentityID = CType(Me.ValidateArgument("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
+            sIdentityID = CType(MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
 
             Dim oManagedIdentities As New IdentitiesManager(gPostoffice, gUserName)
 
@@ -666,7 +666,7 @@ Namespace Mondo
             Dim oSignatures As SignatureCollection = Nothing
             Dim oSignature As Signature = Nothing
 
-            Dim sHTMLFormat As String = Me.ValidateArgument("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Any)
+            Dim sHTMLFormat As String = MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Any)
             If (String.IsNullOrEmpty(sHTMLFormat)) Then
                 bIsHTML = Options.GetSingleUserOptionValue(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME"), "MsgFormat", "HTML", "") = "HTML"
             Else

@@ -11,9 +11,9 @@ Imports CylaTia.Clients.Web
 Imports CylaTia.Clients.MIME.Base
 Imports CylaTia.Clients.Recurrence
 Imports CylaTia.Clients.WebMail.Mondo.WebMailUI.AppointmentHandling
-Imports CylaTia.Clients.WebMail.Mondo.SessionValidation
-Imports PriraTo
-Imports PriraTo.modStrings
+Imports CylaTia.Clients.WebMail.SessionValidation
+Imports ARPDev
+Imports ARPDev.modStrings
 Imports CylaTia.Clients.Web.SetText
 Imports CylaTia.Clients.Web.SharedFunctions
 Imports CylaTia.Common.Settings
@@ -204,25 +204,25 @@ Namespace Mondo
         Private Function SetRecurrencePropertiesIfPresentInFormObject(ByVal szFolder As String, ByVal ItemStoreItem As StoreItem, ByVal dtItemDate As Date, ByVal GMT_Offset As Long, Optional ByVal iItemNTMaster As Integer = 0) As Long
             Dim vz As AppointmentItems = New AppointmentItems()
 
-            Dim strIsRecur As String = GetArgument("IsRecurring", Nothing, ArgumentShape.Any)
+            Dim strIsRecur As String = MyValue("IsRecurring", Nothing, ArgumentShape.Any)
             Dim iScheduleIndex As Integer = 0
 
             Dim strRecurrenceType, strRecurrenceState, strRecurrenceInterval, strRecurrenceInstance, strNoEndDate, strPatternEndDate As String
             Dim strPatternStartDate, strOccurrences, strDayOfMonth, strDayOfWeekMask, strMonthOfYear As String
 
-            strRecurrenceType = GetArgument("RecurrenceType", Nothing, ArgumentShape.Any)
-            strRecurrenceState = GetArgument("RecurrenceState", Nothing, ArgumentShape.Any)
-            strRecurrenceInterval = GetArgument("RecurrenceInterval", Nothing, ArgumentShape.Any)
-            strRecurrenceInstance = GetArgument("RecurrenceInstance", Nothing, ArgumentShape.Any)
-            strNoEndDate = GetArgument("NoEndDate", Nothing, ArgumentShape.Any)
-            strPatternStartDate = GetArgument("PatternStartDate", Nothing, ArgumentShape.Any)
-            strPatternEndDate = GetArgument("PatternEndDate", Nothing, ArgumentShape.Any)
-            strOccurrences = GetArgument("Occurrences", Nothing, ArgumentShape.Any)
+            strRecurrenceType = MyValue("RecurrenceType", Nothing, ArgumentShape.Any)
+            strRecurrenceState = MyValue("RecurrenceState", Nothing, ArgumentShape.Any)
+            strRecurrenceInterval = MyValue("RecurrenceInterval", Nothing, ArgumentShape.Any)
+            strRecurrenceInstance = MyValue("RecurrenceInstance", Nothing, ArgumentShape.Any)
+            strNoEndDate = MyValue("NoEndDate", Nothing, ArgumentShape.Any)
+            strPatternStartDate = MyValue("PatternStartDate", Nothing, ArgumentShape.Any)
+            strPatternEndDate = MyValue("PatternEndDate", Nothing, ArgumentShape.Any)
+            strOccurrences = MyValue("Occurrences", Nothing, ArgumentShape.Any)
 
-            strDayOfMonth = GetArgument("DayOfMonth", Nothing, ArgumentShape.Any)
-            strDayOfWeekMask = GetArgument("DayOfWeekMask", Nothing, ArgumentShape.Any)
+            strDayOfMonth = MyValue("DayOfMonth", Nothing, ArgumentShape.Any)
+            strDayOfWeekMask = MyValue("DayOfWeekMask", Nothing, ArgumentShape.Any)
 
-            strMonthOfYear = GetArgument("MonthOfYear", Nothing, ArgumentShape.Any)
+            strMonthOfYear = MyValue("MonthOfYear", Nothing, ArgumentShape.Any)
 
             If IsNothing(strIsRecur) = False Then
                 Try

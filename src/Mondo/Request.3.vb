@@ -30,8 +30,6 @@ Partial Public Class Request
 #Region "Form Data"
 
     ' Forms data
-    Public gUserName, _
-        gPostoffice As String
 
 
     'Common objects
@@ -374,34 +372,34 @@ Partial Public Class Request
                                     ByRef sFilterOperator As String _
                                     ) As Boolean
 
-        sFilterDescription = GetParameter("Description", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterFromStatus = GetParameter("MessageFromStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterToStatus = GetParameter("MessageToStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterCCStatus = GetParameter("MessageCCStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterToOrCCStatus = GetParameter("MessageToOrCCStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterAttachmentStatus = GetParameter("MessageAttachmentsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterSubjectContainsStatus = GetParameter("MessageSubjectContainsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterContainsStatus = GetParameter("MessageContainsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
-        sFilterFrom = GetParameter("MessageFrom", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterTo = GetParameter("MessageTo", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterCC = GetParameter("MessageCC", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterToOrCC = GetParameter("MessageToOrCC", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterAttachment = GetParameter("MessageAttachments", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterSubjectContains = GetParameter("MessageSubjectContains", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterContains = GetParameter("MessageContains", Nothing, SessionValidation.ArgumentShape.Any)
-        sFilterOperator = GetParameter("DefaultOperator", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterDescription = MyValue("Description", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterFromStatus = MyValue("MessageFromStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterToStatus = MyValue("MessageToStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterCCStatus = MyValue("MessageCCStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterToOrCCStatus = MyValue("MessageToOrCCStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterAttachmentStatus = MyValue("MessageAttachmentsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterSubjectContainsStatus = MyValue("MessageSubjectContainsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterContainsStatus = MyValue("MessageContainsStatus", Nothing, SessionValidation.ArgumentShape.Any) = "1"
+        sFilterFrom = MyValue("MessageFrom", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterTo = MyValue("MessageTo", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterCC = MyValue("MessageCC", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterToOrCC = MyValue("MessageToOrCC", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterAttachment = MyValue("MessageAttachments", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterSubjectContains = MyValue("MessageSubjectContains", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterContains = MyValue("MessageContains", Nothing, SessionValidation.ArgumentShape.Any)
+        sFilterOperator = MyValue("DefaultOperator", Nothing, SessionValidation.ArgumentShape.Any)
 
-        If String.IsNullOrEmpty(GetParameter("Action", Nothing, SessionValidation.ArgumentShape.Any)) Then
+        If String.IsNullOrEmpty(MyValue("Action", Nothing, SessionValidation.ArgumentShape.Any)) Then
             sFilterAction = ""
         Else
             ' Action is upper-cased here, so later comparisons with "SYSTEMDEFINED" and the action
             ' names only ever see upper case.
-            sFilterAction = GetParameter("Action", Nothing, SessionValidation.ArgumentShape.Any).ToString.ToUpper
+            sFilterAction = MyValue("Action", Nothing, SessionValidation.ArgumentShape.Any).ToString.ToUpper
         End If
 
         ' Folder is the only parameter read with the Folder shape. It also supplies the forward
         ' address and the header or prefix values.
-        sFilterFolder = GetParameter("Folder", Nothing, SessionValidation.ArgumentShape.Folder)
+        sFilterFolder = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.Folder)
 
         Dim bOk As Boolean = True
 
@@ -416,19 +414,19 @@ Partial Public Class Request
             ' We are disabling extended characters in the search options
             Dim sErrorToken As String = String.Empty
             ' No extended characters allowed
-            If PriraTo.TransferEncoding.HasExtendedChars(sFilterFrom) Then
+            If ARPDev.TransferEncoding.HasExtendedChars(sFilterFrom) Then
                 sErrorToken = "[ME_TXT-MessageFrom]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterTo) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterTo) Then
                 sErrorToken = "[ME_TXT-MessageTo]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterCC) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterCC) Then
                 sErrorToken = "[ME_TXT-MessageCc]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterToOrCC) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterToOrCC) Then
                 sErrorToken = "[ME_TXT-MessageToOrCc]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterAttachment) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterAttachment) Then
                 sErrorToken = "[ME_TXT-Attachments]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterSubjectContains) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterSubjectContains) Then
                 sErrorToken = "[ME_TXT-MessageSubjectContains]"
-            ElseIf PriraTo.TransferEncoding.HasExtendedChars(sFilterContains) Then
+            ElseIf ARPDev.TransferEncoding.HasExtendedChars(sFilterContains) Then
                 sErrorToken = "[ME_TXT-MessageContains]"
             End If
 
@@ -748,7 +746,7 @@ Partial Public Class Request
             Response.Write("<ERRORMESSAGE>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-NotEnabledForDemoAccount]", True)) & "</ERRORMESSAGE>" & vbCrLf)
         Else
             Dim lRetVal As Integer
-            sFilterID = GetParameter("FilterID", Nothing, SessionValidation.ArgumentShape.Any)
+            sFilterID = MyValue("FilterID", Nothing, SessionValidation.ArgumentShape.Any)
             sCriteriaID = sFilterID
             ' The criteria ID is rebuilt from the filter ID by swapping the prefix. This works
             ' because CreateFilter gives both IDs the same suffix, one with "FLT" and one with

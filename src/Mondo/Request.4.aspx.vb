@@ -186,15 +186,15 @@ Partial Public Class Request
         Dim lResult As Long
         Dim oMessage As CylaTia.Messages.MailMessage
         ' Without a From argument, the mailbox's default sender address is used.
-        Dim sFrom As String = CStr(GetArgument("From", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+        Dim sFrom As String = CStr(MyValue("From", Nothing, SessionValidation.ArgumentShape.Unrestricted))
         If sFrom Is Nothing Then
-            sFrom = GetDefaultFromAddress(0, "", "")
+            sFrom = GetDefaultSender(0, "", "")
         End If
         oMessage = New CylaTia.Messages.MailMessage()
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         oMessage.GetMessageSummary()
         Dim sBody, sFromHeader, sToHeader, sCC As String
@@ -279,7 +279,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         If oMessage.GetMessage(True, True, False, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
             Dim lResult As Long
@@ -288,7 +288,7 @@ Partial Public Class Request
                 Dim oAttachment As New CylaTia.Messages.Message.Attachment()
                 oAttachment.Postoffice = SelectedUser.Postoffice
                 oAttachment.UserName = SelectedUser.Mailbox
-                oAttachment.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+                oAttachment.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
                 oAttachment.RelativeFolderPath = RelativeFolderPath
                 oAttachment.AttachmentFileName = sAttachmentFileName
                 ' Len of a missing session value is 0, so the root path is only set when the
@@ -329,7 +329,7 @@ Partial Public Class Request
                 End If
             End If
             oMessage = Nothing
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & CStr(lResult) & "</RETURNVALUE>" & vbCrLf)
             ' Zero covers several cases: no vCalendar, no "F" access to the organiser's folder,
             ' and a failed update. All of them are reported as a missing appointment.
@@ -339,7 +339,7 @@ Partial Public Class Request
             End If
             Response.Write("</BASEELEMENT>")
         Else
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("<ERROR_VALUE>1</ERROR_VALUE>" & vbCrLf)
             Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-AppointmentDoesNotExist!]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
@@ -358,7 +358,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         If oMessage.GetMessage(True, True, False, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
             Dim oEncoding As Encoding = Nothing
@@ -379,11 +379,11 @@ Partial Public Class Request
                 lResult = 1
             End If
             oMessage = Nothing
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & CStr(lResult) & "</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         Else
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End If
@@ -400,7 +400,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         If oMessage.GetMessage(True, True, False, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
             Dim sUID As String
@@ -412,12 +412,12 @@ Partial Public Class Request
             If Not String.IsNullOrEmpty(sVCalendar) Then
                 Dim oAppointment As New CylaTia.Appointments.AppointmentItem()
                 sUID = CStr(CylaTia.Appointments.AppointmentItem.GetVCALPropVal(sVCalendar, "UID", 0, 0))
-                DeleteCalendarItem("", "Calendar", sUID, "", "", "")
+                DeleteAppointment("", "Calendar", sUID, "", "", "")
                 oAppointment = Nothing
             End If
             oMessage = Nothing
         Else
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>0</RETURNVALUE>")
             Response.Write("<ERROR_VALUE>1</ERROR_VALUE>")
             Response.Write("<ERROR_DESCRIPTION>Could not load message</ERROR_DESCRIPTION>")
@@ -441,7 +441,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         If oMessage.GetMessage(True, True, False, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
             Dim oEncoding As Encoding
@@ -457,7 +457,7 @@ Partial Public Class Request
             ' Without a vCalendar there is nothing to store, so 0 is returned before the calendar
             ' is opened.
             If String.IsNullOrEmpty(sVCalendar) Then
-                Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+                Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
                 Response.Write("<RETURNVALUE>" & CStr(0) & "</RETURNVALUE>" & vbCrLf)
                 Response.Write("</BASEELEMENT>")
                 Return iResult
@@ -489,7 +489,7 @@ Partial Public Class Request
                 End If
                 If bSendResponse Then
                     Dim iPos As Integer = 0
-                    Dim sFrom As String = GetDefaultFromAddress(0, "", "")
+                    Dim sFrom As String = GetDefaultSender(0, "", "")
                     Dim sOrganiser, sResponseVCal, sResponseSubject As String
                     Dim sSummary As String = CylaTia.Appointments.AppointmentItem.GetVCALPropertyValueAsUTF8(sVCalendar, "SUMMARY", "")
                     sResponseSubject = "Accepted: " & sSummary
@@ -504,16 +504,16 @@ Partial Public Class Request
                     sResponseVCal = CylaTia.Appointments.AppointmentItem.GetResponseVCal(sVCalendar, 0, sFrom, sSummary, oStoreItem)
                     ' The send result replaces the calendar store result, so with bSendResponse
                     ' the client sees whether the reply went out, not whether the item was saved.
-                    iResult = SendAppointmentResponse(sResponseVCal, sFrom, sRecipient, 0)
+                    iResult = SendVCAL(sResponseVCal, sFrom, sRecipient, 0)
                 End If
                 oStoreItem.CloseFolder()
             End If
             oMessage = Nothing
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & CStr(iResult) & "</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         Else
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & CStr(0) & "</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End If
@@ -530,7 +530,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.Password = gPassword
-        oMessage.MessageID = CStr(GetArgument("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
+        oMessage.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageId))
         oMessage.RelativeFolderPath = RelativeFolderPath
         If oMessage.GetMessage(True, True, False, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
             Dim lResult As Long = 0
@@ -571,7 +571,7 @@ Partial Public Class Request
                     End If
                     If bSendResponse Then
                         Dim iPos As Integer = 0
-                        Dim sFrom As String = GetDefaultFromAddress(0, "", "")
+                        Dim sFrom As String = GetDefaultSender(0, "", "")
                         Dim sOrganiser, sResponseVCal, sResponseSubject As String
                         Dim sSummary As String = CylaTia.Appointments.AppointmentItem.GetVCALPropertyValueAsUTF8(sVCalendar, "SUMMARY", "")
                         sResponseSubject = "Tentative: " & sSummary
@@ -588,17 +588,17 @@ Partial Public Class Request
                         ' The send result replaces the calendar store result, so with
                         ' bSendResponse the client sees whether the reply went out, not whether
                         ' the item was saved.
-                        lResult = SendAppointmentResponse(sResponseVCal, sFrom, sRecipient, 1)
+                        lResult = SendVCAL(sResponseVCal, sFrom, sRecipient, 1)
                     End If
                     oStoreItem.CloseFolder()
                 End If
             End If
             oMessage = Nothing
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & CStr(lResult) & "</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         Else
-            Response.Write(WebRequest.BaseElement.Header(CStr(GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
             Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End If

@@ -17,26 +17,26 @@ Partial Public Class Request
     Inherits System.Web.UI.Page
 
     Public Sub AddRPost(oMessage As CylaTia.Messages.MailMessage)
-        If Parameter("rmail", "", SessionValidation.ArgumentShape.Text) = "1" Then
+        If MyValue("rmail", "", SessionValidation.ArgumentShape.Text) = "1" Then
             Dim bSidenote As Boolean
             Dim sRecipients As String
             Dim sSidenote As String
 
-            If Parameter("rmail_marked", "", SessionValidation.ArgumentShape.Text) = "rmail_marked" Then
+            If MyValue("rmail_marked", "", SessionValidation.ArgumentShape.Text) = "rmail_marked" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Type", "1")
             Else
                 oMessage.AddHeaderForDelivery("X-RPost-Type", "2")
             End If
 
-            If Parameter("rmail_encrypt", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_encrypt", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPOST-SecuRmail", "1")
-                If Parameter("rmail_withpassword", "", SessionValidation.ArgumentShape.Text) = "true" Then
+                If MyValue("rmail_withpassword", "", SessionValidation.ArgumentShape.Text) = "true" Then
                     oMessage.AddHeaderForDelivery("X-RPOST-SecuRmail-AutoPassword", "1")
                     oMessage.AddHeaderForDelivery("X-RPOST-TLS", "1")
                 End If
-                If Parameter("rmail_withcustompassword", "", SessionValidation.ArgumentShape.Text) = "true" Then
+                If MyValue("rmail_withcustompassword", "", SessionValidation.ArgumentShape.Text) = "true" Then
                     ' The password is part of a single header name
-                    Dim sPassword As String = Parameter("rmail_password", Nothing, SessionValidation.ArgumentShape.Text)
+                    Dim sPassword As String = MyValue("rmail_password", Nothing, SessionValidation.ArgumentShape.Text)
                     If sPassword IsNot Nothing Then
                         sPassword = sPassword.Replace(vbCr, "").Replace(vbLf, "")
                     End If
@@ -45,44 +45,44 @@ Partial Public Class Request
                 End If
             End If
 
-            If Parameter("rmail_sign", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_sign", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Esign", "1")
             End If
 
-            If Parameter("rmail_signsequential", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_signsequential", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Esign-Sequential", "1")
             End If
 
-            If Parameter("rmail_pdf", "", SessionValidation.ArgumentShape.Text) = "true" Or Parameter("rmail_pdf_all", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_pdf", "", SessionValidation.ArgumentShape.Text) = "true" Or MyValue("rmail_pdf_all", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Convert-Pdf", "1")
             End If
 
-            If Parameter("rmail_pdf_word", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_pdf_word", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Convert-Pdf-Doc", "1")
             End If
 
-            If Parameter("rmail_pdf_excel", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_pdf_excel", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Convert-Pdf-Xls", "1")
             End If
 
-            If Parameter("rmail_pdf_pp", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_pdf_pp", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Convert-Pdf-Ppt", "1")
             End If
 
             bSidenote = False
-            If Parameter("rmail_sidenotecc", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_sidenotecc", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Sidenote-Cc", "1")
                 bSidenote = True
             End If
 
-            If Parameter("rmail_sidenotebcc", "", SessionValidation.ArgumentShape.Text) = "true" Then
+            If MyValue("rmail_sidenotebcc", "", SessionValidation.ArgumentShape.Text) = "true" Then
                 oMessage.AddHeaderForDelivery("X-RPost-Sidenote-Bcc", "1")
                 bSidenote = True
             End If
 
             If bSidenote Then
                 ' The side note is sent as a single header line
-                sSidenote = Parameter("rmail_sidenote", "", SessionValidation.ArgumentShape.Text)
+                sSidenote = MyValue("rmail_sidenote", "", SessionValidation.ArgumentShape.Text)
                 If sSidenote.Length > 512 Then
                     sSidenote = sSidenote.Substring(0, 512)
                 End If
@@ -108,14 +108,14 @@ Partial Public Class Request
 
         Try
             If Options.CanSend(Session("POSTOFFICE"), Session("AUTH_USERNAME")) Then
-                sRecipients = Parameter("To", Nothing, SessionValidation.ArgumentShape.Text)
+                sRecipients = MyValue("To", Nothing, SessionValidation.ArgumentShape.Text)
                 If Not String.IsNullOrEmpty(sRecipients) Then
                     oMessage = New CylaTia.Messages.MailMessage()
-                    oMessage.MessageID = Parameter("ID", Nothing, SessionValidation.ArgumentShape.MessageID)
+                    oMessage.MessageID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.MessageID)
                     If String.IsNullOrEmpty(oMessage.MessageID) Then
                         oMessage.MessageID = StoreLibrary.getGUID() & ".MAI"
                     End If
-                    oMessage.RelativeFolderPath = Parameter("Folder", Nothing, SessionValidation.ArgumentShape.Folder)
+                    oMessage.RelativeFolderPath = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.Folder)
                     oMessage.Postoffice = SelectedUser.Postoffice
                     oMessage.UserName = SelectedUser.Mailbox
                     If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then
@@ -135,10 +135,10 @@ Partial Public Class Request
                         sRecipients = WebRequest.FormatMobileRecipientList(sRecipients)
                     End If
 
-                    oMessage.FromRecipients = GetUserEmailAddress(0, "", "")
+                    oMessage.FromRecipients = GetDefaultSender(0, "", "")
                     oMessage.ToRecipients = sRecipients
-                    oMessage.Subject = Parameter("Subject", Nothing, SessionValidation.ArgumentShape.Text)
-                    oMessage.Body = Server.UrlDecode(Parameter("MsgBody", Nothing, SessionValidation.ArgumentShape.Text))
+                    oMessage.Subject = MyValue("Subject", Nothing, SessionValidation.ArgumentShape.Text)
+                    oMessage.Body = Server.UrlDecode(MyValue("MsgBody", Nothing, SessionValidation.ArgumentShape.Text))
                     oMessage.ContentClass = "IPM.Note.Mobile.SMS"
 
                     sRootPath = oMessage.GetPostofficeRootPath()
@@ -177,12 +177,12 @@ Partial Public Class Request
             'Check if the user has logged in successfully before proceeding with sending the message
             If Session("valid") <> True Then
                 ' Populate details
-                If (Len(Parameter("PostOffice", Nothing, SessionValidation.ArgumentShape.Text)) > 0 And Len(Parameter("Mailbox", Nothing, SessionValidation.ArgumentShape.Text)) > 0) Then
-                    Dim sSessionKey As String = Parameter("SessionKey", Nothing, SessionValidation.ArgumentShape.Text)
+                If (Len(MyValue("PostOffice", Nothing, SessionValidation.ArgumentShape.Text)) > 0 And Len(MyValue("Mailbox", Nothing, SessionValidation.ArgumentShape.Text)) > 0) Then
+                    Dim sSessionKey As String = MyValue("SessionKey", Nothing, SessionValidation.ArgumentShape.Text)
                     Dim oSecurity As New Security()
 
-                    SelectedUser.Postoffice = Parameter("PostOffice", Nothing, SessionValidation.ArgumentShape.Text)
-                    SelectedUser.Mailbox = Parameter("Mailbox", Nothing, SessionValidation.ArgumentShape.Text)
+                    SelectedUser.Postoffice = MyValue("PostOffice", Nothing, SessionValidation.ArgumentShape.Text)
+                    SelectedUser.Mailbox = MyValue("Mailbox", Nothing, SessionValidation.ArgumentShape.Text)
 
                     If oSecurity.ValidSession(sSessionKey, SelectedUser.Postoffice, SelectedUser.Mailbox) Then
                         ResultCode = LoadMail(oMessage, QuickReply)
@@ -209,7 +209,7 @@ Partial Public Class Request
                     bIsHTML = True
                 End If
             Else
-                bIsHTML = Parameter("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Text) = "1"
+                bIsHTML = MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Text) = "1"
             End If
             ResultCode = LoadMail(oMessage, QuickReply)
 
@@ -313,7 +313,7 @@ Partial Public Class Request
                         oMessage.SaveToSentItems = -1
 
                         Dim oIdentity As Identity = Nothing
-                        Dim sRequestIdentityID As String = Parameter("IdentityID", Nothing, SessionValidation.ArgumentShape.Text)
+                        Dim sRequestIdentityID As String = MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Text)
                         If sRequestIdentityID IsNot Nothing Then
                             Dim oIdentityManager = New IdentitiesManager(gPostoffice, gUserName)
                             Dim oIdentityCollection As IdentityCollection = Nothing
@@ -448,7 +448,7 @@ Partial Public Class Request
     End Sub
 
     Public Sub GetHeaders()
-        Dim sMessageID As String = Parameter("ID", "", SessionValidation.ArgumentShape.MessageID)
+        Dim sMessageID As String = MyValue("ID", "", SessionValidation.ArgumentShape.MessageID)
         Response.Write(WebRequest.BaseElement.Header(Cmd, "HEADERS") & vbCrLf)
         If Len(sMessageID) > 0 Then
             Dim oMessage As New CylaTia.Messages.MailMessage

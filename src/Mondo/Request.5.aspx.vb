@@ -31,7 +31,7 @@ Partial Public Class Request
         oMsg.Postoffice = SelectedUser.Postoffice
         oMsg.UserName = SelectedUser.Mailbox
         oMsg.Password = gPassword
-        oMsg.MessageID = CStr(CheckSessionParameter("ID", Nothing, SessionValidation.ArgumentShape.ItemID))
+        oMsg.MessageID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID))
         oMsg.RelativeFolderPath = RelativeFolderPath
 
         ' Get the appointment details from the appointment item
@@ -97,7 +97,7 @@ Partial Public Class Request
                         ' Respond to user
 
                         Dim InStringPos As Integer = 0
-                        Dim status As String = GetDefaultFromAddress(0, "", "")
+                        Dim status As String = GetDefaultSender(0, "", "")
 
                         Dim sEmail As String
                         Dim sFrom As String
@@ -139,11 +139,11 @@ Partial Public Class Request
 
             oMsg = Nothing
 
-            Response.Write(WebRequest.BaseElement.Header(CheckSessionParameter("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
             Response.Write("<RETURNVALUE>" & ApptResult & "</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         Else
-            Response.Write(WebRequest.BaseElement.Header(CheckSessionParameter("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
+            Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
             Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End If
@@ -173,9 +173,9 @@ Partial Public Class Request
         ' decline), so both must change together.
         iResult = 2
 
-        ApptID = CheckSessionParameter("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
-        sCmd = CheckSessionParameter("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
-        sFilename = CheckSessionParameter("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        ApptID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
+        sCmd = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
+        sFilename = MyValue("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
         oAppt = New AppointmentItem
         oAppt.Postoffice = SelectedUser.Postoffice
@@ -253,7 +253,7 @@ Partial Public Class Request
         ' A reply is sent only when a vCalendar was found. Its send result then replaces the store
         ' result.
         If Not String.IsNullOrEmpty(sBaseVCAL) Then
-            Dim status As String = GetDefaultFromAddress(0, "", "")
+            Dim status As String = GetDefaultSender(0, "", "")
 
             Dim sEmail As String
             Dim sFrom As String
@@ -279,7 +279,7 @@ Partial Public Class Request
             ApptResult = SendVCAL(sToAddress, status, sToEmail, 0)
         End If
 
-        Response.Write(WebRequest.BaseElement.Header(CheckSessionParameter("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
         Response.Write("<RETURNVALUE>" & ApptResult & "</RETURNVALUE>" & vbCrLf)
         Response.Write("</BASEELEMENT>")
 
@@ -305,9 +305,9 @@ Partial Public Class Request
 
         iResult = 1
 
-        ApptID = CheckSessionParameter("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
-        sCmd = CheckSessionParameter("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
-        sFilename = CheckSessionParameter("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        ApptID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
+        sCmd = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
+        sFilename = MyValue("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
         oAppt = New AppointmentItem
         oAppt.Postoffice = SelectedUser.Postoffice
@@ -376,7 +376,7 @@ Partial Public Class Request
         End If
 
         If Not String.IsNullOrEmpty(sBaseVCAL) Then
-            Dim status As String = GetDefaultFromAddress(0, "", "")
+            Dim status As String = GetDefaultSender(0, "", "")
 
             Dim sEmail As String
             Dim sFrom As String
@@ -401,7 +401,7 @@ Partial Public Class Request
             ApptResult = SendVCAL(sToAddress, status, sToEmail, 1)
         End If
 
-        Response.Write(WebRequest.BaseElement.Header(CheckSessionParameter("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
         Response.Write("<RETURNVALUE>" & ApptResult & "</RETURNVALUE>" & vbCrLf)
         Response.Write("</BASEELEMENT>")
 
@@ -412,7 +412,7 @@ Partial Public Class Request
     ''' <summary>
     ''' Same flow as AcceptAppointment, with calendar status 0 and reply code 2.
     ''' </summary>
-    Private Function DeclineAppointment() As Integer
+    Private Function DeclineAppointment(Optional ByVal bSendResponse As Boolean = True, Optional ByVal sAttachmentFileName As String = "") As Integer
 
         Dim ApptResult As Long = 0
 
@@ -427,9 +427,9 @@ Partial Public Class Request
 
         iResult = 0
 
-        ApptID = CheckSessionParameter("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
-        sCmd = CheckSessionParameter("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
-        sFilename = CheckSessionParameter("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        ApptID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
+        sCmd = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath)
+        sFilename = MyValue("Filename", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
         oAppt = New AppointmentItem
         oAppt.Postoffice = SelectedUser.Postoffice
@@ -497,7 +497,7 @@ Partial Public Class Request
         End If
 
         If Not String.IsNullOrEmpty(sBaseVCAL) Then
-            Dim status As String = GetDefaultFromAddress(0, "", "")
+            Dim status As String = GetDefaultSender(0, "", "")
             Dim sEmail As String
             Dim sFrom As String
             Dim sToEmail As String = ""
@@ -521,7 +521,7 @@ Partial Public Class Request
             ApptResult = SendVCAL(sToAddress, status, sToEmail, 2)
         End If
 
-        Response.Write(WebRequest.BaseElement.Header(CheckSessionParameter("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", ""))
         Response.Write("<RETURNVALUE>" & ApptResult & "</RETURNVALUE>" & vbCrLf)
         Response.Write("</BASEELEMENT>")
 
@@ -711,12 +711,12 @@ Partial Public Class Request
         Dim OutResult As Long
 
         ' Arguments..
-        StartDate = CheckSessionParameter("StartDate", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-        EndDate = CheckSessionParameter("EndDate", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-        Interval = CheckSessionParameter("Interval", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-        Dim Attendees As String = CheckSessionParameter("Attendees", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        StartDate = MyValue("StartDate", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        EndDate = MyValue("EndDate", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        Interval = MyValue("Interval", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+        Dim Attendees As String = MyValue("Attendees", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
-        Dim requestMessageID As String = CheckSessionParameter("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
+        Dim requestMessageID As String = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemID)
 
         Dim organisatorInAttendees As Boolean = False
 

@@ -31,11 +31,11 @@ Partial Public Class Request
         Dim Row As DataRow
 
         'Perform security check
-        GroupID = A("ID", , SessionValidation.ArgumentShape.ID)
-        Folder = A("Folder", , SessionValidation.ArgumentShape.ObjectPath)
+        GroupID = MyValue("ID", , SessionValidation.ArgumentShape.ID)
+        Folder = MyValue("Folder", , SessionValidation.ArgumentShape.ObjectPath)
 
         'Legacy support
-        ListMode = A("ListMode")
+        ListMode = MyValue("ListMode")
         ShowThumbnails = 0
         If IsNumeric(ListMode) Then ShowThumbnails = 1
 
@@ -106,8 +106,8 @@ Partial Public Class Request
         Dim sMailbox As String = ""
         Dim iShareExists As Integer = 0
 
-        sPostoffice = A("Postoffice")
-        sMailbox = A("Mailbox")
+        sPostoffice = MyValue("Postoffice")
+        sMailbox = MyValue("Mailbox")
 
         If String.IsNullOrEmpty(sPostoffice) Then sPostoffice = gPostoffice
         If String.IsNullOrEmpty(sMailbox) Then sMailbox = gUserName
@@ -225,11 +225,11 @@ Partial Public Class Request
         Dim oGroups As CylaTia.MailboxContact.ContactGroups
 
         'Perform security check
-        GroupID = A("ID", , SessionValidation.ArgumentShape.ID)
-        sGroupName = A("GroupName")
-        sMembers = A("Members")
+        GroupID = MyValue("ID", , SessionValidation.ArgumentShape.ID)
+        sGroupName = MyValue("GroupName")
+        sMembers = MyValue("Members")
 
-        Folder = A("Folder", , SessionValidation.ArgumentShape.ObjectPath)
+        Folder = MyValue("Folder", , SessionValidation.ArgumentShape.ObjectPath)
         If IsNothing(Folder) Then
             Folder = "\Contacts"
         End If
@@ -277,9 +277,9 @@ Partial Public Class Request
             Exit Sub
         End If
 
-        MessageID = A("MessageID", , SessionValidation.ArgumentShape.ID)
+        MessageID = MyValue("MessageID", , SessionValidation.ArgumentShape.ID)
 
-        RelativeFolderPath = A("Folder", , SessionValidation.ArgumentShape.ObjectPath)
+        RelativeFolderPath = MyValue("Folder", , SessionValidation.ArgumentShape.ObjectPath)
 
         oMessageHandler.Postoffice = SelectedUser.Postoffice
         oMessageHandler.UserName = SelectedUser.Mailbox
@@ -321,13 +321,13 @@ Partial Public Class Request
             sRootPath = Session("POSTOFFICE_ROOT_PATH")
         End If
 
-        MessageID = A("MessageID", , SessionValidation.ArgumentShape.ID)
-        sAttachments = A("Attachment")
+        MessageID = MyValue("MessageID", , SessionValidation.ArgumentShape.ID)
+        sAttachments = MyValue("Attachment")
 
-        FilePath = A("Folder", , SessionValidation.ArgumentShape.ObjectPath)
+        FilePath = MyValue("Folder", , SessionValidation.ArgumentShape.ObjectPath)
 
         'Makes call to layer to do processing
-        AttachmentNames = A("Attachment").Split("|")
+        AttachmentNames = MyValue("Attachment").Split("|")
 
         Attachments.RemoveAttachment(SelectedUser.Postoffice, SelectedUser.Mailbox, FilePath, MessageID, AttachmentNames, Response, sRootPath)
     End Sub
@@ -336,10 +336,10 @@ Partial Public Class Request
         Dim Folder As String
         Dim Filename As String
 
-        MessageID = A("MessageID", , SessionValidation.ArgumentShape.ID)
+        MessageID = MyValue("MessageID", , SessionValidation.ArgumentShape.ID)
 
-        Folder = A("Folder", RelativeFolderPath)
-        Filename = A("Filename")
+        Folder = MyValue("Folder", RelativeFolderPath)
+        Filename = MyValue("Filename")
 
         If Len(MessageID) = 0 Then
             Exit Sub
@@ -350,10 +350,10 @@ Partial Public Class Request
     Public Sub GetAttendeeResponseStatus()
         Dim ID As String
 
-        ID = A("ID", , SessionValidation.ArgumentShape.ID)
+        ID = MyValue("ID", , SessionValidation.ArgumentShape.ID)
 
         If Len(ID) > 0 Then
-            Response.Write(WebRequest.BaseElement.Header(A("Cmd"), "RESULT", "ITEMID=""" & Server.HtmlEncode(ID) & """"))
+            Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd"), "RESULT", "ITEMID=""" & Server.HtmlEncode(ID) & """"))
 
             WriteAttendeeStatus(ID)
 
@@ -361,7 +361,7 @@ Partial Public Class Request
         End If
     End Sub
     Public Sub ListConnections()
-        WebRequest.ListConnections(Response, SelectedUser.Postoffice, SelectedUser.Mailbox, Cmd, A("RID"), True)
+        WebRequest.ListConnections(Response, SelectedUser.Postoffice, SelectedUser.Mailbox, Cmd, MyValue("RID"), True)
     End Sub
     Public Sub RemoveConnection()
         If Licensing.IsFeatureLicensed(Providers.ApplicationInstance.SHAREDFOLDERS) Then
@@ -372,7 +372,7 @@ Partial Public Class Request
 
             oSecurity = New Security
 
-            ShareURI = A("ShareURI")
+            ShareURI = MyValue("ShareURI")
             oSecurity.CurrentUser = Me.gUserName
             oSecurity.CurrentPostoffice = Me.gPostoffice
 
@@ -389,7 +389,7 @@ Partial Public Class Request
 
 
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
     Public Sub AddConnection()
@@ -400,8 +400,8 @@ Partial Public Class Request
             Dim ShareFolder As String
             Dim ShareURI As String
 
-            ShareMailbox = A("Mailbox")
-            ShareFolder = A("Folder", , SessionValidation.ArgumentShape.ObjectPath)
+            ShareMailbox = MyValue("Mailbox")
+            ShareFolder = MyValue("Folder", , SessionValidation.ArgumentShape.ObjectPath)
 
             oSecurity.CurrentPostoffice = Me.gPostoffice
             oSecurity.CurrentUser = Me.gUserName
@@ -424,7 +424,7 @@ Partial Public Class Request
             End If
             Response.Write("</BASEELEMENT>")
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
     Public Sub ListSharedMailboxes()
@@ -445,7 +445,7 @@ Partial Public Class Request
             Response.Write(mailboxList)
             Response.Write("</BASEELEMENT>")
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
     Public Sub ListMailboxes()
@@ -481,7 +481,7 @@ Partial Public Class Request
             End Using
             Response.Write("</BASEELEMENT>")
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
     Public Sub HasAccess()
@@ -489,7 +489,7 @@ Partial Public Class Request
             'This functionality is only supported under the collaboration module
 
             Dim resource As String = ""
-            resource = A("Resource")
+            resource = MyValue("Resource")
 
             oSecurity.CurrentPostoffice = gPostoffice
             oSecurity.CurrentUser = gUserName
@@ -504,7 +504,7 @@ Partial Public Class Request
 
             Response.Write("</BASEELEMENT>")
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
     Public Sub ListSharedFolders()
@@ -512,7 +512,7 @@ Partial Public Class Request
             'This functionality is only supported under the collaboration module
 
             Dim mailbox As String
-            mailbox = A("Mailbox")
+            mailbox = MyValue("Mailbox")
 
             oSecurity.CurrentPostoffice = gPostoffice
             oSecurity.CurrentUser = gUserName
@@ -521,7 +521,7 @@ Partial Public Class Request
             Response.Write(oSecurity.GetSharedResourcesAsXML(Session("AUTH_USERNAME"), mailbox))
             Response.Write("</BASEELEMENT>")
         Else
-            GenerateNoLicense()
+            Redirect()
         End If
     End Sub
 

@@ -1,4 +1,4 @@
-Imports System.Text.RegularExpressions
+Imports System.Text.RegularExpressions, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports CylaTia.Administration
 Imports CylaTia.Folders
 Imports System.Net.Mail
@@ -34,8 +34,8 @@ Partial Public Class Request
     ''' </summary>
     Public Sub RevokeAccess()
         'Revokes access to the specified folder
-        Dim sMailbox As String = GetArgument("ME_MAILBOX_NAME", Nothing, SessionValidation.ArgumentShape.Any)
-        Dim sAccess As String = GetArgument("ME_ACCESS", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sMailbox As String = MyValue("ME_MAILBOX_NAME", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sAccess As String = MyValue("ME_ACCESS", Nothing, SessionValidation.ArgumentShape.Any)
 
         Dim sFolderPath As String = RelativeFolderPath
         Dim sSharedFolder As String
@@ -69,14 +69,14 @@ Partial Public Class Request
     Public Sub GrantAccess()
         'Grants access to the specified folder
         Dim sFolderPath As String = RelativeFolderPath
-        Dim sUsername As String = GetArgument("ME_ACE", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sUsername As String = MyValue("ME_ACE", Nothing, SessionValidation.ArgumentShape.Any)
         Dim sMailbox As String
         Dim sQueryFile As String
         Dim sSharedFolder As String
         Dim sAccess As String
         Dim iResult As Long
         iResult = 1
-        sAccess = GetArgument("ME_ACCESS", Nothing, SessionValidation.ArgumentShape.Any)
+        sAccess = MyValue("ME_ACCESS", Nothing, SessionValidation.ArgumentShape.Any)
 
 
         ' Any path containing ".." is refused with a bare False and no error description, before
@@ -98,7 +98,7 @@ Partial Public Class Request
             Else
                 'If the user is being shared with a remote address (otherwise local)
                 'Then we'll need to determine the mailbox identified by the alias.
-                sMailbox = GetArgument("ME_MAILBOX_NAME", Nothing, SessionValidation.ArgumentShape.Any)
+                sMailbox = MyValue("ME_MAILBOX_NAME", Nothing, SessionValidation.ArgumentShape.Any)
                 ' An address with "@" is resolved through the postoffice's address map to the
                 ' mailbox it points at. If no map entry is found, the address itself goes to the
                 ' mailbox lookup and fails there.
@@ -205,9 +205,9 @@ Partial Public Class Request
             Dim oDataView As DataView
             Dim iShareIndex As Integer
             Dim sPath, sDescription As String
-            sPath = GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)
+            sPath = MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)
             sPath = Replace(sPath, "\", "/")
-            sDescription = GetArgument("Description", Nothing, SessionValidation.ArgumentShape.Any)
+            sDescription = MyValue("Description", Nothing, SessionValidation.ArgumentShape.Any)
             sDescription = Replace(sDescription, "\", "/")
 
             oSecurity.CurrentPostoffice = gPostoffice
@@ -224,7 +224,7 @@ Partial Public Class Request
 
             Dim FolderPath As String = ""
             ' FOLDER_PATH echoes the raw argument, with backslashes left as sent.
-            FolderPath = GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)
+            FolderPath = MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)
 
             Response.Write(BaseElement.Header(Cmd, "RESULT", ""))
 
@@ -241,7 +241,7 @@ Partial Public Class Request
             Response.Write("</BASEELEMENT>")
 
         Else
-            Me.NotLicensed()
+            Me.Redirect()
         End If
     End Sub
 
@@ -327,10 +327,10 @@ Partial Public Class Request
     End Sub
 
     Private Sub startMailboxMigration()
-        Dim sRemoteServerAddress As String = GetArgument("ServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
-        Dim sRemoteAddressBookServerAddress As String = GetArgument("AddressBookServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
-        Dim sRemoteCalendarServerAddress As String = GetArgument("CalendarServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
-        Dim sRemoteServerPort As String = GetArgument("Port", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sRemoteServerAddress As String = MyValue("ServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sRemoteAddressBookServerAddress As String = MyValue("AddressBookServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sRemoteCalendarServerAddress As String = MyValue("CalendarServerAddress", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sRemoteServerPort As String = MyValue("Port", Nothing, SessionValidation.ArgumentShape.Any)
 
         ' When the port does not parse, TryParse sets nPort to 0, not 143. The check below
         ' restores 143 for that and for negative values.
@@ -341,7 +341,7 @@ Partial Public Class Request
 
         ' SSL is enabled only by exactly "true" or "1". Any other value, including "True", leaves
         ' it off.
-        If GetArgument("UseSSL", Nothing, SessionValidation.ArgumentShape.Any) = "true" Or GetArgument("UseSSL", Nothing, SessionValidation.ArgumentShape.Any) = "1" Then
+        If MyValue("UseSSL", Nothing, SessionValidation.ArgumentShape.Any) = "true" Or MyValue("UseSSL", Nothing, SessionValidation.ArgumentShape.Any) = "1" Then
             bUseSSL = True
         End If
 
@@ -352,8 +352,8 @@ Partial Public Class Request
         Dim oMBOp As New MailboxMigrationOperation
         oMBOp.Postoffice = Me.gPostoffice
         oMBOp.Mailbox = Me.gUserName
-        oMBOp.Username = GetArgument("SourceUserName", Nothing, SessionValidation.ArgumentShape.Any)
-        oMBOp.Password = GetArgument("SourcePassword", Nothing, SessionValidation.ArgumentShape.Any)
+        oMBOp.Username = MyValue("SourceUserName", Nothing, SessionValidation.ArgumentShape.Any)
+        oMBOp.Password = MyValue("SourcePassword", Nothing, SessionValidation.ArgumentShape.Any)
 
         Dim oStrategy As New IMAPMigrationStrategy
         With oStrategy
@@ -380,7 +380,7 @@ Partial Public Class Request
 
     Public Sub RemoveSyncMLCache()
         Dim bResult As Boolean
-        Dim sDeviceId As String = GetArgument("DeviceID", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sDeviceId As String = MyValue("DeviceID", Nothing, SessionValidation.ArgumentShape.Any)
 
         Dim oSync As New SyncML()
         oSync.Postoffice = Me.gPostoffice
@@ -394,7 +394,7 @@ Partial Public Class Request
 
         If bResult Then
             Response.Write("<RETURNVALUE>" & True & "</RETURNVALUE>")
-            Response.Write("<FOLDER_PATH>" & CDATA(GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
+            Response.Write("<FOLDER_PATH>" & CDATA(MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
         Else
             Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True) & " - " & oLanguageTokens.GetTokenValue("[ME_TXT-TheResourceShareCouldNotBeRemoved]", True)) & "</ERROR_DESCRIPTION>")
             Response.Write("<RETURNVALUE>" & False & "</RETURNVALUE>")
@@ -405,7 +405,7 @@ Partial Public Class Request
 
     Public Sub RemoveEASCache()
         Dim bResult As Boolean
-        Dim sDeviceId As String = GetArgument("DeviceID", Nothing, SessionValidation.ArgumentShape.Any)
+        Dim sDeviceId As String = MyValue("DeviceID", Nothing, SessionValidation.ArgumentShape.Any)
 
         Dim oEAS As New EAS()
         oEAS.Postoffice = Me.gPostoffice
@@ -418,7 +418,7 @@ Partial Public Class Request
 
         If bResult Then
             Response.Write("<RETURNVALUE>" & True & "</RETURNVALUE>")
-            Response.Write("<FOLDER_PATH>" & CDATA(GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
+            Response.Write("<FOLDER_PATH>" & CDATA(MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
         Else
             Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True) & " - " & oLanguageTokens.GetTokenValue("[ME_TXT-TheResourceShareCouldNotBeRemoved]", True)) & "</ERROR_DESCRIPTION>")
             Response.Write("<RETURNVALUE>" & False & "</RETURNVALUE>")
@@ -433,8 +433,8 @@ Partial Public Class Request
         Dim bResult As Boolean
         Dim sPath As String
         ' ACLs are removed with the share only when RemoveACLs is exactly "1".
-        bRemoveACLs = (GetArgument("RemoveACLs", Nothing, SessionValidation.ArgumentShape.Any) = "1")
-        sPath = GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)
+        bRemoveACLs = (MyValue("RemoveACLs", Nothing, SessionValidation.ArgumentShape.Any) = "1")
+        sPath = MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)
 
         oSecurity.CurrentPostoffice = gPostoffice
         oSecurity.CurrentUser = gUserName
@@ -445,7 +445,7 @@ Partial Public Class Request
 
         If bResult Then
             Response.Write("<RETURNVALUE>" & True & "</RETURNVALUE>")
-            Response.Write("<FOLDER_PATH>" & CDATA(GetArgument("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
+            Response.Write("<FOLDER_PATH>" & CDATA(MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)) & "</FOLDER_PATH>")
         Else
             Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True) & " - " & oLanguageTokens.GetTokenValue("[ME_TXT-TheResourceShareCouldNotBeRemoved]", True)) & "</ERROR_DESCRIPTION>")
             Response.Write("<RETURNVALUE>" & False & "</RETURNVALUE>")
@@ -513,7 +513,7 @@ Partial Public Class Request
     End Sub
 
     Public Sub QuickReply()
-        SendMessage(GetArgument("Reply", Nothing, SessionValidation.ArgumentShape.Any))
+        SendMessage(MyValue("Reply", Nothing, SessionValidation.ArgumentShape.Any))
     End Sub
 
     Public Function SearchChat_JSON(ByVal Postoffice As String, ByVal Mailbox As String, ByVal SearchFieldsTabDelimited As String, ByVal Query As String, ByVal MaxRecords As Integer, ByVal SearchOrder As String, Optional ByVal sFolderRestriction As String = "") As String

@@ -36,15 +36,15 @@ Partial Class Request
         ' The session offset is used unless the request carries its own "offset", which is
         ' negated. A posted 300 becomes -300, and a posted -60 becomes 60.
         GMT_Offset = Session("offset")
-        If Me.A("offset") <> "" Then
-            GMT_Offset = Me.A("offset") * -1
+        If MyValue("offset") <> "" Then
+            GMT_Offset = MyValue("offset") * -1
         End If
 
         Dim requestResult As Long
-        Dim strUri As String = Me.A("URI")
+        Dim strUri As String = MyValue("URI")
         Dim strValidationToken As String
 
-        strValidationToken = Me.A("ME_VALIDATIONTOKEN", "")
+        strValidationToken = MyValue("ME_VALIDATIONTOKEN", "")
         ' A result of 0 from CheckAccess writes an access-denied status. Response.End then stops
         ' the request, so none of the steps below run for that caller.
         requestResult = CheckAccess(strUri)
@@ -149,7 +149,7 @@ Partial Class Request
                     Dim oWriter As New StringWriter
 
                     ' Demo accounts never import and always get status 0 with a fixed message.
-                    If Not CylaTia.Clients.WebMail.Mondo.Options.IsDemoAccount(Me.gUserName, Me.gPostoffice) Then
+                    If Not CylaTia.Administration.Options.IsDemoAccount(Me.gUserName, Me.gPostoffice) Then
                         'ignore empty sources
                         If Not String.IsNullOrEmpty(strProtocol) Then
                             ' The protocol is matched in lower case. An unrecognised protocol
@@ -205,7 +205,7 @@ Partial Class Request
                         ' so CriteriaType=Age reads Request("Age"). Without a CriteriaType nothing
                         ' is archived and nothing is written.
                         strCriteria = Me.Request(strCriteriaType)
-                        ArchiveFolder(Session("AUTH_USERNAME"), Session("POSTOFFICE"), Me.A("SourceFolder", "", ArgumentShape.Folder), strCriteria, strCriteriaType, strActionType)
+                        ArchiveFolder(Session("AUTH_USERNAME"), Session("POSTOFFICE"), MyValue("SourceFolder", "", ArgumentShape.Folder), strCriteria, strCriteriaType, strActionType)
                     End If
 
                 Case "MIGRATION-SUBMIT"
@@ -252,48 +252,48 @@ Partial Class Request
 
 
                 Case "LIST-MBX-IDENTITIES"
-                    ListMailboxIdentities()
+                    MeWM_IdentitiesList()
                 Case "GET-MBX-IDENTITY"
-                    GetMailboxIdentity()
+                    MeWM_IdentityList()
                 Case "ADD-MBX-IDENTITY"
-                    AddMailboxIdentity()
+                    MeWM_IdentityNew()
                 Case "EDIT-MBX-IDENTITY"
-                    EditMailboxIdentity()
+                    MeWM_IdentityUpdate()
                 Case "DELETE-MBX-IDENTITY"
-                    DeleteMailboxIdentity()
+                    MeWM_IdentityRemove()
                 Case "LIST-MBX-SIGNATURES"
-                    ListMailboxSignatures()
+                    MeWM_SignaturesList()
                 Case "ADD-MBX-SIGNATURE"
-                    AddMailboxSignature()
+                    MeWM_SignatureNew()
                 Case "EDIT-MBX-SIGNATURE"
-                    EditMailboxSignature()
+                    MeWM_SignatureUpdate()
                 Case "DELETE-MBX-SIGNATURE"
-                    DeleteMailboxSignature()
+                    MeWM_SignatureRemove()
                 Case "GET-MBX-SIGNATURE-TEXT"
-                    GetMailboxSignatureText()
+                    MeWM_SignaturesFetch()
                 ' The preview variant shares the same handler as the plain signature text.
                 Case "GET-MBX-SIGNATURE-TEXT-PREV"
-                    GetMailboxSignatureText()
+                    MeWM_SignaturesFetch()
                 Case "GET-MBX-IDENTITY-SIGNATURE-TEXT"
-                    GetMailboxIdentitySignatureText()
+                    MeWM_SignatureFetch()
                 Case "LIST-MBX-FILTERS"
-                    ListMailboxFilters()
+                    RetrieveFiltersList()
                 Case "ADD-MBX-FILTER"
-                    AddMailboxFilter()
+                    CreateFilter()
                 Case "DELETE-MBX-FILTER"
-                    DeleteMailboxFilter()
+                    DeleteFilter()
                 Case "EDIT-MBX-FILTER"
                     EditMailboxFilter()
                 Case "LIST-POP-ACCOUNTS"
-                    ListPopAccounts()
+                    Mobility()
                 Case "ADD-POP-ACCOUNT"
-                    AddPopAccount()
+                    AddMobility()
                 Case "DELETE-POP-ACCOUNT"
-                    DeletePopAccount()
+                    MeWM_EmailAccounts_RetrieverCreate()
                 Case "EDIT-POP-ACCOUNT"
-                    EditPopAccount()
+                    EditMobility()
                 Case "SEND-RECEIPT"
-                    Me.SendReceipt()
+                    Me.SendReadReceipt()
                 Case "MESSAGE-GETSOURCE"
                     GetMessageSource()
                 Case "CONTACT-GETSOURCE"
@@ -350,9 +350,9 @@ Partial Class Request
                 Case "LIST-APPOINTMENTS"
                     Me.ListAppointments()
                 Case "CHECK-FREEBUSY"
-                    Me.ListFreeBusyTimes(Cmd, 1)
+                    Me.CheckFreeBusy(Cmd, 1)
                 Case "GET-FREEBUSY"
-                    Me.ListFreeBusyTimes(Cmd, 0)
+                    Me.CheckFreeBusy(Cmd, 0)
                 Case "ADD-APPOINTMENT"
                     Me.AddAppointment()
                 Case "APPOINTMENT-ACCEPT"
@@ -360,7 +360,7 @@ Partial Class Request
                 Case "APPOINTMENT-DECLINE"
                     Me.DeclineAppointment(True, "")
                 Case "APPOINTMENT-TENTATIVE"
-                    Me.TentativelyAcceptAppointment(True, "")
+                    Me.AcceptAppointmentTentatively(True, "")
                 Case "APPOINTMENT-ATTACHED-ACCEPT"
                     Me.AcceptAttachedAppointment()
                 Case "APPOINTMENT-ATTACHED-TENTATIVE"
@@ -371,12 +371,12 @@ Partial Class Request
                     Dim blnAttached As Boolean = False
                     Dim strFilename As String = ""
                     ' Filename is read only when Attached is exactly "1". Otherwise it stays "".
-                    If Me.A("Attached") = "1" Then
+                    If MyValue("Attached") = "1" Then
                         blnAttached = True
-                        strFilename = Me.A("Filename")
+                        strFilename = MyValue("Filename")
                     End If
 
-                    Me.UpdateAttendeeAcceptanceStatus(blnAttached, strFilename)
+                    Me.UpdateAttendeeStatus(blnAttached, strFilename)
                 Case "APPOINTMENT-UPDATE"
                     Me.UpdateAppointment(True, "")
                 Case "APPOINTMENT-CANCEL"
@@ -386,14 +386,14 @@ Partial Class Request
                     ' becomes "A1", the scope is forced to "occurrence" and the instance date
                     ' becomes "X". This overrides any InstanceScope or InstanceDate posted
                     ' separately.
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.AppointmentID)
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.AppointmentID)
 
-                    Dim strResourceID As String = Me.A("ResourceID")
+                    Dim strResourceID As String = MyValue("ResourceID")
                     If String.IsNullOrEmpty(strResourceID) Then
-                        strUri = A("URI")
+                        strUri = MyValue("URI")
                     End If
-                    Dim strInstanceScope As String = Me.A("InstanceScope")
-                    Dim strInstanceDate As String = Me.A("InstanceDate")
+                    Dim strInstanceScope As String = MyValue("InstanceScope")
+                    Dim strInstanceDate As String = MyValue("InstanceDate")
 
                     If Not String.IsNullOrEmpty(strID) Then
                         Dim strIDParts() As String = strID.Split("|")
@@ -432,7 +432,7 @@ Partial Class Request
                     ' written.
                     If Len(strID) > 0 Then
                         ' Edit
-                        Me.EditAppointment(m_strPostoffice, m_strMailbox, m_strWorkingPath, strID, strInstanceScope, strInstanceDate)
+                        Me.AddOrUpdate(m_strPostoffice, m_strMailbox, m_strWorkingPath, strID, strInstanceScope, strInstanceDate)
                     End If
 
                 Case "GET-APPOINTMENT"
@@ -441,7 +441,7 @@ Partial Class Request
                     ' For export only the part before "|" is kept, so an occurrence ID exports the
                     ' whole item. Any non-empty ResourceID is parsed here, with or without the
                     ' "SF:" prefix.
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.AppointmentID)
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.AppointmentID)
                     If Not String.IsNullOrEmpty(strID) Then
                         Dim strParts() As String = strID.Split("|")
                         strID = strParts(0)
@@ -450,7 +450,7 @@ Partial Class Request
                     Dim m_strPostoffice As String
                     Dim m_strFolder As String
 
-                    Dim strResourceID As String = Me.A("ResourceID")
+                    Dim strResourceID As String = MyValue("ResourceID")
                     If Not String.IsNullOrEmpty(strResourceID) Then
                         Dim oAppts As New AppointmentItems
                         Dim oResourceDetails As New ItemPathDetailsBase(strResourceID)
@@ -472,11 +472,11 @@ Partial Class Request
                 Case "GET-ATTENDEES-RESPONSE-STATUS"
                     Me.GetAttendeeResponseStatus()
                 Case "DELETE-APPOINTMENT"
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.AppointmentID)
-                    Dim strResourceID As String = Me.A("ResourceID")
-                    Dim strFolder As String = Me.A("Folder", Nothing, ArgumentShape.Folder)
-                    Dim strInstanceScope As String = Me.A("InstanceScope")
-                    Dim strInstanceDate As String = Me.A("InstanceDate")
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.AppointmentID)
+                    Dim strResourceID As String = MyValue("ResourceID")
+                    Dim strFolder As String = MyValue("Folder", Nothing, ArgumentShape.Folder)
+                    Dim strInstanceScope As String = MyValue("InstanceScope")
+                    Dim strInstanceDate As String = MyValue("InstanceDate")
 
                     DeleteAppointment(strID, strFolder, "", strResourceID, strInstanceScope, strInstanceDate)
 
@@ -512,7 +512,7 @@ Partial Class Request
                     Dim strElapsedTime As String = String.Format("{0:00}:{1:00}:{2:00}.{3:00}", ts.Hours, ts.Minutes, ts.Seconds, ts.Milliseconds / 10)
 
                 Case "GET-CONTACTCOLS"
-                    Me.GetAddressBookColumns()
+                    Me.WebRequest_SearchAddressBook()
                 Case "ATTACH-FILES"
                     Dim strRootPath As String = ""
                     ' Nothing compared as a number is 0, so this tests for a non-empty root path.
@@ -521,7 +521,7 @@ Partial Class Request
                         strRootPath = Session("POSTOFFICE_ROOT_PATH")
                     End If
 
-                    Attachments.AddUploadedAttachments(Session("AUTH_USERNAME"), Session("AUTH_ACCOUNT"), Me.A("ID", Nothing, ArgumentShape.MessageID), Me.Request, Me.Response, strRootPath)
+                    Attachments.AddUploadedAttachments(Session("AUTH_USERNAME"), Session("AUTH_ACCOUNT"), MyValue("ID", Nothing, ArgumentShape.MessageID), Me.Request, Me.Response, strRootPath)
                 Case "TOKEN-REVOKE"
                     WebRequest.RemoveAccessToken(Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, Me.Request, Me.Response, Session)
                 Case "TOKEN-GRANT"
@@ -536,18 +536,18 @@ Partial Class Request
                     Response.AddHeader("Content-Disposition", "attachment; filename=" & Me.SelectedUser.Postoffice & "@" & Me.SelectedUser.Mailbox & ".ics")
                     Response.ContentType = "application/octet-stream"
                     Dim strCal As String = AppointmentItems.GetVCalendar(Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, "\Calendar", CylaTia.Store.StoreItem.StoreFlags.FromStorageMailbox)
-                    Response.BinaryWrite(Text.Encoding.UTF8.GetBytes(strCal))
+                    Response.BinaryWrite(System.Text.Encoding.UTF8.GetBytes(strCal))
                     Response.End()
                 Case "GET-CONTACT-SUMMARY"
                     ' Summary and full contact requests differ only in the flag given to
                     ' ConfigureContext.
                     Dim oRequest As New WebRequest(Context)
                     oRequest.ConfigureContext(Context, False)
-                    oRequest.GetContact(Cmd, Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, Me.A("ID", Nothing, ArgumentShape.ItemID), Me.A("Folder", Nothing, ArgumentShape.Folder), Me.A("URI"), Session)
+                    oRequest.GetContact(Cmd, Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, MyValue("ID", Nothing, ArgumentShape.ItemID), MyValue("Folder", Nothing, ArgumentShape.Folder), MyValue("URI"), Session)
                 Case "GET-CONTACT"
                     Dim oRequest As New WebRequest(Context)
                     oRequest.ConfigureContext(Context, True)
-                    oRequest.GetContact(Cmd, Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, Me.A("ID", Nothing, ArgumentShape.ItemID), Me.A("Folder", Nothing, ArgumentShape.Folder), Me.A("URI"), Session)
+                    oRequest.GetContact(Cmd, Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, MyValue("ID", Nothing, ArgumentShape.ItemID), MyValue("Folder", Nothing, ArgumentShape.Folder), MyValue("URI"), Session)
                 Case "LIST-CONTACTGROUPS"
                     Me.ListContactGroups()
                 Case "ADD-CONTACTGROUP"
@@ -560,35 +560,35 @@ Partial Class Request
                     Me.DeleteContactGroup()
                 Case "ADD-CONTACT"
                     Dim folder As WebRequest.WebFolderItemPath
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.ItemID)
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.ItemID)
                     ' The folder falls back to the request URI when no Folder argument is given.
                     ' An empty relative path falls back to \Contacts.
-                    folder = GetFolder(Me.A("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
+                    folder = GetFolder(MyValue("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
                     If String.IsNullOrEmpty(folder.RelativePath) Then
                         folder.RelativePath = "\Contacts"
                     End If
 
-                    Me.ModifyItemMain(strID, folder.RelativePath, 0)
+                    Me.ProcessContacts(strID, folder.RelativePath, 0)
                 Case "EDIT-CONTACT"
                     Dim folder As WebRequest.WebFolderItemPath
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.ItemID)
-                    folder = GetFolder(Me.A("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.ItemID)
+                    folder = GetFolder(MyValue("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
                     If String.IsNullOrEmpty(folder.RelativePath) Then
                         folder.RelativePath = "\Contacts"
                     End If
-                    Dim sSinkpath As String = Me.A("Sink")
+                    Dim sSinkpath As String = MyValue("Sink")
                     ' Sink=1 redirects the edit to $VCFROOT and replaces the folder chosen above.
                     If sSinkpath = "1" Then
                         folder.RelativePath = "$VCFROOT"
                     End If
-                    Me.ModifyItemMain(strID, folder.RelativePath, 1)
+                    Me.ProcessContacts(strID, folder.RelativePath, 1)
                 Case "DELETE-CONTACT"
                     Dim folder As WebRequest.WebFolderItemPath
-                    Dim strID As String = Me.A("ID", Nothing, ArgumentShape.ItemID)
-                    folder = GetFolder(Me.A("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
+                    Dim strID As String = MyValue("ID", Nothing, ArgumentShape.ItemID)
+                    folder = GetFolder(MyValue("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
                     ' Unlike add and edit, an empty relative path is passed to DeleteItem
                     ' unchanged.
-                    DeleteItem(strID, folder.RelativePath)
+                    DeleteItem(Split(strID, ","), folder.RelativePath, "CONTACT")
                 Case "GET-MAILBOX-USAGE"
                     ' The header is written before and the closing tag after, so GetMailboxUsage
                     ' must add only inner elements for the document to stay well formed.
@@ -638,11 +638,11 @@ Partial Class Request
                 Case "REMOVE-EASCACHE"
                     Me.RemoveEASCache()
                 Case "QUERY-MIGRATION"
-                    QueryMigration()
+                    mailboxMigrationStatus()
                 Case "DEQUEUE-MIGRATION"
-                    DequeueMigration()
+                    cancelMigration()
                 Case "QUEUE-MIGRATION"
-                    QueueMigration()
+                    startMailboxMigration()
 
                 Case "REMOVE-SHARE"
                     Me.RemoveShare()
@@ -670,7 +670,7 @@ Partial Class Request
                     End If
 
                     Response.ContentType = "application/json"
-                    Dim strRelativeFolderPath As String = A("Folder", "", ArgumentShape.Folder)
+                    Dim strRelativeFolderPath As String = MyValue("Folder", "", ArgumentShape.Folder)
 
                     Response.Write(SearchChat_JSON(SelectedUser.Postoffice, SelectedUser.Mailbox, "Subject" & vbTab & "Body", strSearchQuery, intMaxRecords, "Relevance", strRelativeFolderPath))
 
@@ -700,7 +700,7 @@ Partial Class Request
                     End Try
 
                     Response.ContentType = "application/json"
-                    Dim strRelativeFolderPath As String = A("Folder", "", ArgumentShape.Folder)
+                    Dim strRelativeFolderPath As String = MyValue("Folder", "", ArgumentShape.Folder)
                     Response.Write(oMailboxSearch.SearchMailbox_JSON(Me.SelectedUser.Postoffice,
                                                        Me.SelectedUser.Mailbox,
                                                        "Subject" & vbTab & "Body",

@@ -1,4 +1,4 @@
-Imports System.IO
+Imports System.IO, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports System.Web
 Imports CylaTia.Messages
 Imports CylaTia.Administration.Utilities
@@ -10,7 +10,7 @@ Namespace Mondo
     Partial Public Class Request
         Inherits System.Web.UI.Page
 
-        Private Function ListFiles() As Integer
+        Private Function ListFileItems() As Integer
 
             Dim MailMessages As New CylaTia.Messages.MailMessages
 
@@ -27,8 +27,8 @@ Namespace Mondo
             Dim ItemsCurrentPage As Integer
             Dim I, J As Integer
 
-            Dim SortField As String = Me.GetArgument("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-            Dim SortOrder As String = Me.GetArgument("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            Dim SortField As String = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+            Dim SortOrder As String = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
             Dim sortFieldInternal As String = ""
             Dim bShowSensitive As Boolean = False
@@ -41,10 +41,10 @@ Namespace Mondo
             End If
 
             Try
-                If UCase(Me.GetArgument("Pagination", Nothing, SessionValidation.ArgumentShape.Unrestricted)) = "NONE" Then
+                If UCase(MyValue("Pagination", Nothing, SessionValidation.ArgumentShape.Unrestricted)) = "NONE" Then
                     gItemsPerPage = 10000
-                ElseIf Not Me.GetArgument("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted) Is Nothing And Me.GetArgument("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted) <> "" Then
-                    gItemsPerPage = CInt(Me.GetArgument("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+                ElseIf Not MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted) Is Nothing And MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted) <> "" Then
+                    gItemsPerPage = CInt(MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Unrestricted))
                 Else
                     Dim page As String = "2"
                     Dim pstofficetag As String = Session("AUTH_ACCOUNT") & "/" & Session("AUTH_USERNAME")
@@ -62,9 +62,9 @@ Namespace Mondo
                     End If
                 End If
 
-                Dim page_number As String = Me.GetArgument("Page", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                SortField = Me.GetArgument("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                SortOrder = Me.GetArgument("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Dim page_number As String = MyValue("Page", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                SortField = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                SortOrder = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
                 If Not (page_number Is Nothing) And (IsNumeric(page_number)) Then
                     CurrentPage = ARPDev.modStrings.SafeStringToLong(page_number)
@@ -97,15 +97,15 @@ Namespace Mondo
                 MailMessages.Password = gPassword
                 MailMessages.RecordsPerPage = gItemsPerPage
 
-                If IsNothing(Me.GetArgument("offset", Nothing, SessionValidation.ArgumentShape.Unrestricted)) Then
+                If IsNothing(MyValue("offset", Nothing, SessionValidation.ArgumentShape.Unrestricted)) Then
                     MailMessages.TimezoneOffset = Session("offset")
                 Else
-                    MailMessages.TimezoneOffset = Me.GetArgument("offset", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                    MailMessages.TimezoneOffset = MyValue("offset", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                 End If
 
 
-                Dim SearchCriteria As String = Me.GetArgument("SearchCriteria", Nothing, SessionValidation.ArgumentShape.Unrestricted)
-                Dim SearchField As String = Me.GetArgument("SearchField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Dim SearchCriteria As String = MyValue("SearchCriteria", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Dim SearchField As String = MyValue("SearchField", Nothing, SessionValidation.ArgumentShape.Unrestricted)
 
                 Dim SearchFieldInt As Integer = -1
                 If Not SearchField Is Nothing And SearchField <> "" Then
@@ -124,7 +124,7 @@ Namespace Mondo
                 FileList.RelativeFolderPath = RelativeFolderPath
 
                 Dim FilterType As Integer = 0
-                Dim filterstex As String = Me.GetArgument("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
+                Dim filterstex As String = MyValue("Filter", Nothing, SessionValidation.ArgumentShape.Unrestricted)
                 If Not filterstex Is Nothing Then
                     If IsNumeric(filterstex) Then
                         FilterType = CInt(filterstex)
@@ -134,7 +134,7 @@ Namespace Mondo
                 MyDataView = FileList.ListFiles()
 
                 If FileList.IndexResult = 0 Then
-                    Response.Write(BaseElement.Header(Me.GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", "CONTEXT=""" & Me.GetArgument("Context", "", SessionValidation.ArgumentShape.Identifier) & """"))
+                    Response.Write(BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted), "RESULT", "CONTEXT=""" & MyValue("Context", "", SessionValidation.ArgumentShape.Identifier) & """"))
                     Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
                     Response.Write("<ERROR_VALUE>1</ERROR_VALUE>" & vbCrLf)
                     Response.Write("<ERROR_DESCRIPTION>Could not list files</ERROR_DESCRIPTION>" & vbCrLf)
@@ -235,12 +235,12 @@ Namespace Mondo
             End If
 
 
-            Response.Write("<BASEELEMENT SCHEMA=""FILES"" SORT_COLUMN=""" & System.Security.SecurityElement.Escape(sortFieldInternal) & """ SORT_ORDER=""" & System.Security.SecurityElement.Escape(SortOrder) & """ CONTEXT=""" & Me.GetArgument("Context", "", SessionValidation.ArgumentShape.Identifier) & """ UNREAD_MESSAGES=""" & UnreadCount & """ PAGE=""" & CurrentPage & """ TOP_INDEX=""" & FirstIndex & """ ITEMS_CURRENT_PAGE=""" & ItemsCurrentPage & """ IPP=""" & gItemsPerPage & """ TOTAL_ITEMS=""" & NbrOfItem & """ METHOD=""" & System.Security.SecurityElement.Escape(Me.GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """ RESULT_DEST=""" & System.Security.SecurityElement.Escape(Me.GetArgument("ResultDest", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """>")
+            Response.Write("<BASEELEMENT SCHEMA=""FILES"" SORT_COLUMN=""" & System.Security.SecurityElement.Escape(sortFieldInternal) & """ SORT_ORDER=""" & System.Security.SecurityElement.Escape(SortOrder) & """ CONTEXT=""" & MyValue("Context", "", SessionValidation.ArgumentShape.Identifier) & """ UNREAD_MESSAGES=""" & UnreadCount & """ PAGE=""" & CurrentPage & """ TOP_INDEX=""" & FirstIndex & """ ITEMS_CURRENT_PAGE=""" & ItemsCurrentPage & """ IPP=""" & gItemsPerPage & """ TOTAL_ITEMS=""" & NbrOfItem & """ METHOD=""" & System.Security.SecurityElement.Escape(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """ RESULT_DEST=""" & System.Security.SecurityElement.Escape(MyValue("ResultDest", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """>")
 
             If NbrOfItem > 0 Then
                 Dim bSelectAll As Boolean = False
 
-                If UCase(Me.GetArgument("Mode", Nothing, SessionValidation.ArgumentShape.Unrestricted)) = "SELECT-ALL" Then
+                If UCase(MyValue("Mode", Nothing, SessionValidation.ArgumentShape.Unrestricted)) = "SELECT-ALL" Then
                     bSelectAll = True
                 End If
 
@@ -358,7 +358,7 @@ Namespace Mondo
 
             Dim Count As Integer = MyDataView.Count
 
-            Response.Write("<BASEELEMENT SCHEMA=""APPOINTMENTS"" FOLDER_PATH=""" & Replace(Me.RelativeFolderPath, "\", "/") & """ TOTAL_ITEMS=""" & Count & """ METHOD=""" & System.Security.SecurityElement.Escape(Me.GetArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """>")
+            Response.Write("<BASEELEMENT SCHEMA=""APPOINTMENTS"" FOLDER_PATH=""" & Replace(Me.RelativeFolderPath, "\", "/") & """ TOTAL_ITEMS=""" & Count & """ METHOD=""" & System.Security.SecurityElement.Escape(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)) & """>")
 
             If Count > 0 Then
                 For I = 0 To Count - 1

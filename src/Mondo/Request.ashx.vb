@@ -23,9 +23,9 @@ Partial Public Class Request
     ''' RETURNVALUE 1 or 0.
     ''' </summary>
     Public Sub CreateFolder()
-        Dim ParentPath As String = A("Parent", "", SessionValidation.ArgumentShape.FolderPath)
-        Dim FolderName As String = A("Name", "", SessionValidation.ArgumentShape.LabelName)
-        Dim folderClass As String = A("FolderClass", Nothing)
+        Dim ParentPath As String = MyValue("Parent", "", SessionValidation.ArgumentShape.FolderPath)
+        Dim FolderName As String = MyValue("Name", "", SessionValidation.ArgumentShape.LabelName)
+        Dim folderClass As String = MyValue("FolderClass", Nothing)
 
         ' The share and public-folder patterns match backslashes only, so forward slashes are
         ' normalised first. Otherwise "Root-Shares/Mailbox-..." would skip the share check.
@@ -99,8 +99,8 @@ Partial Public Class Request
                 modLogging.LogAction(3, "FOLDER-CREATE", gPostoffice, sharedUserName, ParentPath & "\" & Mailbox.RFC3501_EncodeMailbox(FolderName, True), 0, 0)
                 ' The original Parent and Name arguments are echoed, not the rewritten path, so
                 ' the client can match the reply to its request.
-                Response.Write("<PARENTPATH>" & WebRequest.CDATA(A("Parent", Nothing)) & "</PARENTPATH>")
-                Response.Write("<NAME>" & WebRequest.CDATA(Mailbox.RFC3501_EncodeMailbox(A("Name", Nothing), False)) & "</NAME>")
+                Response.Write("<PARENTPATH>" & WebRequest.CDATA(MyValue("Parent", Nothing)) & "</PARENTPATH>")
+                Response.Write("<NAME>" & WebRequest.CDATA(Mailbox.RFC3501_EncodeMailbox(MyValue("Name", Nothing), False)) & "</NAME>")
                 Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>")
 
                 Dim sSyncName As String
@@ -145,7 +145,7 @@ Partial Public Class Request
         Dim oHelper As New CylaTia.Messages.MailMessage
         oHelper.Postoffice = SelectedUser.Postoffice
         oHelper.UserName = SelectedUser.Mailbox
-        oHelper.RelativeFolderPath = A("Path", "", SessionValidation.ArgumentShape.FolderPath)
+        oHelper.RelativeFolderPath = MyValue("Path", "", SessionValidation.ArgumentShape.FolderPath)
 
         ' The postoffice root path is cached in the session and passed back in. The value left
         ' after DeleteMessages is stored for later requests.
@@ -162,7 +162,7 @@ Partial Public Class Request
         Response.Write("<RETURNVALUE>" & Count & "</RETURNVALUE>")
 
         ' ArgumentShape.None echoes Path without the folder-path shape rule.
-        Response.Write("<PATH>" & WebRequest.CDATA(A("Path", "", SessionValidation.ArgumentShape.None)) & "</PATH>")
+        Response.Write("<PATH>" & WebRequest.CDATA(MyValue("Path", "", SessionValidation.ArgumentShape.None)) & "</PATH>")
 
         If (Count = 0) Then
             Response.Write("<ERROR_DESCRIPTION>" & (WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToEmptyFolder]"))) & "</ERROR_DESCRIPTION>")
@@ -181,7 +181,7 @@ Partial Public Class Request
     ''' </summary>
     Public Sub DeleteFolder()
 
-        Dim Path As String = A("Path", Nothing, SessionValidation.ArgumentShape.FolderPath)
+        Dim Path As String = MyValue("Path", Nothing, SessionValidation.ArgumentShape.FolderPath)
         Path = Replace(Path, "/", "\")
 
         Response.Write(WebRequest.BaseElement.Header(Cmd))
@@ -246,7 +246,7 @@ Partial Public Class Request
         If (Path.Length > 0) Then
 
             If (bSharedMailboxAccess) Then
-                Response.Write("<PATH>" & WebRequest.CDATA(A("Path", Nothing, SessionValidation.ArgumentShape.None)) & "</PATH>")
+                Response.Write("<PATH>" & WebRequest.CDATA(MyValue("Path", Nothing, SessionValidation.ArgumentShape.None)) & "</PATH>")
                 Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>")
                 Dim oNotify As New CylaTia.Connections.Notify, msg As String
                 Dim Result As Integer
@@ -279,8 +279,8 @@ Partial Public Class Request
     ''' before touching anything.
     ''' </summary>
     Public Sub RenameFolder()
-        Dim Path As String = A("Path", "", SessionValidation.ArgumentShape.FolderPath)
-        Dim NewFolderName As String = A("Name", "", SessionValidation.ArgumentShape.LabelName)
+        Dim Path As String = MyValue("Path", "", SessionValidation.ArgumentShape.FolderPath)
+        Dim NewFolderName As String = MyValue("Name", "", SessionValidation.ArgumentShape.LabelName)
         Path = Replace(Path, "/", "\")
         NewFolderName = Replace(NewFolderName, "/", "\")
 
@@ -345,9 +345,9 @@ Partial Public Class Request
                 End If
                 If (bSharedMailboxAccess) Then
 
-                    Response.Write("<OLD_PATH>" & WebRequest.CDATA(A("Path", Nothing, SessionValidation.ArgumentShape.None)) & "</OLD_PATH>")
-                    Response.Write("<NEW_PHYSICAL_FOLDER_NAME>" & WebRequest.CDATA(Mailbox.RFC3501_EncodeMailbox(A("Name", Nothing), False)) & "</NEW_PHYSICAL_FOLDER_NAME>")
-                    Response.Write("<NEW_FOLDER_NAME>" & WebRequest.CDATA(A("Name", Nothing)) & "</NEW_FOLDER_NAME>")
+                    Response.Write("<OLD_PATH>" & WebRequest.CDATA(MyValue("Path", Nothing, SessionValidation.ArgumentShape.None)) & "</OLD_PATH>")
+                    Response.Write("<NEW_PHYSICAL_FOLDER_NAME>" & WebRequest.CDATA(Mailbox.RFC3501_EncodeMailbox(MyValue("Name", Nothing), False)) & "</NEW_PHYSICAL_FOLDER_NAME>")
+                    Response.Write("<NEW_FOLDER_NAME>" & WebRequest.CDATA(MyValue("Name", Nothing)) & "</NEW_FOLDER_NAME>")
 
                     ' Keep the parent with its trailing backslash. For "\Inbox\Old", SlashPos is 7
                     ' and the parent is "\Inbox\", so renaming to "New" gives "\Inbox\New". With
@@ -462,7 +462,7 @@ Partial Public Class Request
     ''' ListCalendarShares returns only those.
     ''' </summary>
     Public Sub ListShares(Optional ByVal bExcludeICS As Boolean = True)
-        Dim sShareType As String = A("Type", Nothing)
+        Dim sShareType As String = MyValue("Type", Nothing)
 
         oSecurity.CurrentPostoffice = gPostoffice
         oSecurity.CurrentUser = gUserName
@@ -506,7 +506,7 @@ Partial Public Class Request
     ''' the whole name, so short names simply fail the test.
     ''' </summary>
     Public Sub ListCalendarShares()
-        Dim sShareType As String = A("Type", Nothing)
+        Dim sShareType As String = MyValue("Type", Nothing)
         oSecurity.CurrentPostoffice = gPostoffice
         oSecurity.CurrentUser = gUserName
 

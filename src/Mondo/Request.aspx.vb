@@ -125,7 +125,7 @@ Namespace Mondo
 		Private Sub Redirect()
 			' Answers with RETURNVALUE 5 and a licence message, then ends the response, so nothing
 			' after a call to this runs.
-			Response.Write(WebRequest.BaseElement.Header(CStr(Retrieve("Cmd", "", SessionValidation.ArgumentShape.Command)), "VALUE", "") + vbCrLf)
+			Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", "", SessionValidation.ArgumentShape.Command)), "VALUE", "") + vbCrLf)
 			Response.Write("<RETURNVALUE>5</RETURNVALUE>" & vbCrLf)
 			Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-TheLicenseForThisSoftwarePreventsAccessToRequestedFunctionality]", True)) & "</ERROR_DESCRIPTION>")
 			Response.Write("</BASEELEMENT>")
@@ -178,7 +178,7 @@ Namespace Mondo
 		Private Sub SetSessionOffset()
 			' The offset is stored even before logon, so translated or time-based output can use
 			' it straight away.
-			Dim sOffset As String = CStr(Retrieve("offset", Nothing, SessionValidation.ArgumentShape.[String]))
+			Dim sOffset As String = CStr(MyValue("offset", Nothing, SessionValidation.ArgumentShape.[String]))
 			If Not String.IsNullOrEmpty(sOffset) Then
 				Try
 					Session("offset") = sOffset
@@ -207,7 +207,7 @@ Namespace Mondo
 					Account = SelectedUser.Postoffice
 					' The selected user's postoffice wins; the request argument is used only when
 					' none is set.
-					If String.IsNullOrEmpty(Account) Then Account = CStr(Retrieve("Account", "", SessionValidation.ArgumentShape.[String]))
+					If String.IsNullOrEmpty(Account) Then Account = CStr(MyValue("Account", "", SessionValidation.ArgumentShape.[String]))
 					WebRequest.VerifyAccessToken(Me.Request, Response, Account, Session)
 					Response.End()
 					
@@ -229,14 +229,14 @@ Namespace Mondo
 					Response.End()
 				Case "LOGIN"
 					SetSessionOffset()
-					ClientAgent = CStr(Retrieve("ClientAgent", Nothing, SessionValidation.ArgumentShape.SingleLine))
+					ClientAgent = CStr(MyValue("ClientAgent", Nothing, SessionValidation.ArgumentShape.SingleLine))
 					If Not String.IsNullOrEmpty(ClientAgent) Then
 						Utilities.SetUserAgent(Session, ClientAgent)
 					End If
 					Format = Me.Request("Format")
 					If String.IsNullOrEmpty(Format) Then
 						' old logon code..
-						If AuthenticateUser(CStr(Retrieve("Username", "", SessionValidation.ArgumentShape.Username)), CStr(Retrieve("Password", "", SessionValidation.ArgumentShape.Password))) <> 1 Then
+						If do_Login(CStr(MyValue("Username", "", SessionValidation.ArgumentShape.Username)), CStr(MyValue("Password", "", SessionValidation.ArgumentShape.Password))) <> 1 Then
 							Response.Write(WebRequest.BaseElement.Header(Request, "VALUE", "") + vbCrLf)
 							Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
 							Response.Write("<ERROR>" & vbCrLf)
@@ -251,7 +251,7 @@ Namespace Mondo
 						' check for mesync login by requesting the 'Client' value.
 						' when logging in we'll notice that they can log in with either a POP3 or IMAP4 port, but all masters will only work using
 						' the POP3 ports.
-						If Retrieve("Client", Nothing, SessionValidation.ArgumentShape.SingleLine) = "MESYNC" Then
+						If MyValue("Client", Nothing, SessionValidation.ArgumentShape.SingleLine) = "MESYNC" Then
 							If Licensing.IsFeatureLicensed(101) = False Then
 								' Without feature 101 the response ends here, so a MESYNC client
 								' never gets session tokens.
@@ -331,7 +331,7 @@ Namespace Mondo
 							End If
 						End If
 						
-						bAuthenticationResult = Login.ProcessLogin(Context, oResult, sUsername, sPassword, sKeyCode, sLangId, sSkinName, bIsPublicComputer, bPersistLogin, Cache)
+						bAuthenticationResult = CylaTia.Login.ProcessLogin(Context, oResult, sUsername, sPassword, sKeyCode, sLangId, sSkinName, bIsPublicComputer, bPersistLogin, Cache)
 						
 						Dim serializer As New JavaScriptSerializer()
 						' The result is serialised before the session is read, and it is sent

@@ -1,4 +1,4 @@
-Imports System.Diagnostics.Debug
+Imports System.Diagnostics.Debug, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports CylaTia.Framework
 
 Imports System.Web.HttpServerUtility
@@ -218,9 +218,9 @@ Partial Public Class Request
             Next
         End If
 
-        Dim container As New CalendarEventsContainer()
+        Dim container As New MondoAppointmentItemList()
 
-        If Me.GetEvents(container, Me.A("start"), Me.A("end"), "Calendar", Me.A("SharedCals"), IIf(Me.A("ShowMine", "1") = "1", True, False)) = False Then
+        If Me.VerifyUserAccess(container, MyValue("start"), MyValue("end"), "Calendar", MyValue("SharedCals"), IIf(MyValue("ShowMine", "1") = "1", True, False)) = False Then
             Return
         End If
 
@@ -242,7 +242,7 @@ Partial Public Class Request
 
 
         If (Not (Len(Request("URI")) = 0)) Then
-            Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
             Response.Write("<RETURNVALUE>2</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
             Exit Sub
@@ -267,19 +267,19 @@ Partial Public Class Request
         oMessage.RelativeFolderPath = RelativeFolderPath
 
         ' Process each message in turn
-        Dim sID As String = Me.A("ObjectID")
+        Dim sID As String = MyValue("ObjectID")
         If String.IsNullOrEmpty(sID) Then
-            Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
             Response.Write("<RETURNVALUE>2</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
             Exit Sub
         End If
 
-        sMsgID = Me.A("ObjectID").Split(",")
+        sMsgID = MyValue("ObjectID").Split(",")
 
         iResult = 0
 
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+        Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
 
         iAction = CylaTia.Administration.Options.GetOptionValue("MessageSpamAction", SelectedUser.Postoffice, SelectedUser.Mailbox, 0, "WebMail", -1, Nothing)
 
@@ -306,24 +306,24 @@ Partial Public Class Request
         Dim oMessage As New CylaTia.Messages.MailMessage
 
 
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
 
-        If Not oSecurity.HasAccess(Me.A("URI"), "F") Then
+        If Not oSecurity.HasAccess(MyValue("URI"), "F") Then
             Response.Write("<RETURNVALUE>2</RETURNVALUE>" & vbCrLf)
-            Response.Write("<ERROR_DESCRIPTION>" & CylaTia.Clients.Web.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToSetMessageProperty]", True) & ": '" & Me.A("Prop") & "' (" & oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]", True) & ")") & "</ERROR_DESCRIPTION>")
+            Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToSetMessageProperty]", True) & ": '" & MyValue("Prop") & "' (" & oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]", True) & ")") & "</ERROR_DESCRIPTION>")
             Response.Write("</BASEELEMENT>")
             Exit Sub
         End If
 
-        sName = Me.A("Prop")
-        sValue = Me.A("Val", "")
+        sName = MyValue("Prop")
+        sValue = MyValue("Val", "")
 
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = SelectedUser.Mailbox
         oMessage.RelativeFolderPath = RelativeFolderPath
         oMessage.Password = gPassword
 
-        sMessageID = Me.A("ID").Split(",")
+        sMessageID = MyValue("ID").Split(",")
 
         iCount = 0
 
@@ -347,7 +347,7 @@ Partial Public Class Request
     End Sub
 
     Public Sub ReturnResponse(ByVal Cmd As String, Optional ByVal iResult As Integer = 1, Optional ByVal sError As String = "", Optional ByVal AdditionalElements As String = "")
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
         Response.Write("<RETURNVALUE>" & iResult & "</RETURNVALUE>")
 
         If (Not (String.IsNullOrEmpty(sError))) Then
@@ -369,16 +369,16 @@ Partial Public Class Request
         oMessage.UserName = Me.gUserName
         oMessage.Password = Me.gPassword
 
-        sSource = Me.A("Source", "", SessionValidation.ArgumentShape.Path)
-        sTarget = Me.A("Destination", "", SessionValidation.ArgumentShape.Path)
-        sMsgID = Me.A("ID", "", SessionValidation.ArgumentShape.IntegerCollection)
+        sSource = MyValue("Source", "", SessionValidation.ArgumentShape.Path)
+        sTarget = MyValue("Destination", "", SessionValidation.ArgumentShape.Path)
+        sMsgID = MyValue("ID", "", SessionValidation.ArgumentShape.IntegerCollection)
 
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
 
-        If PublicFoldersModificationPermitted(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME")) Or Not System.Text.RegularExpressions.Regex.IsMatch(sTarget, "\\Public(\\.*)?$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+        If WebRequest.PublicFoldersModificationPermitted(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME")) Or Not System.Text.RegularExpressions.Regex.IsMatch(sTarget, "\\Public(\\.*)?$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
             If oMessage.CopyMessage(sSource, sTarget, sMsgID) = 1 Then
                 Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>")
-                Response.Write("<FOLDER>" & CylaTia.Clients.Web.CDATA(Me.A("Destination", "", SessionValidation.ArgumentShape.Path)) & "</FOLDER>")
+                Response.Write("<FOLDER>" & WebRequest.CDATA(MyValue("Destination", "", SessionValidation.ArgumentShape.Path)) & "</FOLDER>")
             Else
                 Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>")
                 Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-MessageCopyFailed]", True)) & "</ERROR_DESCRIPTION>")
@@ -484,7 +484,7 @@ Partial Public Class Request
         Dim bPublicDetected As Boolean
 
         sCurrentFolder = ""    ' This should never happen, but to avoid a compiled warning
-        sTarget = Me.A("TargetFolder", , SessionValidation.ArgumentShape.Path)
+        sTarget = MyValue("TargetFolder", , SessionValidation.ArgumentShape.Path)
         oMessage = New CylaTia.Messages.MailMessage
 
         sTarget = Replace(sTarget, "/", "\")
@@ -492,7 +492,7 @@ Partial Public Class Request
         oMessage.Postoffice = SelectedUser.Postoffice
         oMessage.UserName = Me.gUserName
 
-        URI = Me.A("URI")
+        URI = MyValue("URI")
 
         If Not URI Is Nothing Then
             oMessage.RelativeFolderPath = URI
@@ -510,20 +510,20 @@ Partial Public Class Request
         sCurrentFolder = oMessage.RelativeFolderPath
         oMessage.Password = gPassword
 
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header("MOVE-MESSAGE", "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header("MOVE-MESSAGE", "RESULT", ""))
 
         bPublicDetected = Text.RegularExpressions.Regex.IsMatch(sTarget, "\\Public(\\.*)?$", Text.RegularExpressions.RegexOptions.IgnoreCase) _
             Or Text.RegularExpressions.Regex.IsMatch(RelativeFolderPath, "\\Public(\\.*)?$", Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-        If PublicFoldersModificationPermitted(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME")) Or Not bPublicDetected Then
+        If WebRequest.PublicFoldersModificationPermitted(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME")) Or Not bPublicDetected Then
             If oSecurity.HasAccess(URI, "F") Then
-                oMessage.MessageID = Me.A("ID")
+                oMessage.MessageID = MyValue("ID")
 
                 Dim iResult As Integer
 
                 iResult = oMessage.MoveMessage(sTarget)
 
-                sMessageID = Me.A("ID").Split(",")
+                sMessageID = MyValue("ID").Split(",")
 
                 For Each sMsg In sMessageID
                     Response.Write("<MESSAGE ID=""" & System.Security.SecurityElement.Escape(CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sMsg, True, True)) & """>" & vbCrLf)
@@ -532,19 +532,19 @@ Partial Public Class Request
 
                 If iResult = 53 Then
                     Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
-                    Response.Write("<ERROR_DESCRIPTION>" & CylaTia.Clients.Web.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToMoveMessage]", True) & " (" & oLanguageTokens.GetTokenValue("[ME_TXT-PermissionDenied]", True) & ")") & "</ERROR_DESCRIPTION>")
+                    Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToMoveMessage]", True) & " (" & oLanguageTokens.GetTokenValue("[ME_TXT-PermissionDenied]", True) & ")") & "</ERROR_DESCRIPTION>")
                 Else
                     Response.Write("<RETURNVALUE>" & iResult & "</RETURNVALUE>" & vbCrLf)
-                    Response.Write("<SOURCEFOLDER>" & CylaTia.Clients.Web.CDATA(sCurrentFolder) & "</SOURCEFOLDER>" & vbCrLf)
-                    Response.Write("<TARGETFOLDER>" & CylaTia.Clients.Web.CDATA(sTarget) & "</TARGETFOLDER>" & vbCrLf)
+                    Response.Write("<SOURCEFOLDER>" & WebRequest.CDATA(sCurrentFolder) & "</SOURCEFOLDER>" & vbCrLf)
+                    Response.Write("<TARGETFOLDER>" & WebRequest.CDATA(sTarget) & "</TARGETFOLDER>" & vbCrLf)
                 End If
             Else
                 Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>")
-                Response.Write("<ERROR_DESCRIPTION>" & CylaTia.Clients.Web.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]", True)) & "</ERROR_DESCRIPTION>")
+                Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-AccessDenied]", True)) & "</ERROR_DESCRIPTION>")
             End If
         Else
             Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
-            Response.Write("<ERROR_DESCRIPTION>" & CylaTia.Clients.Web.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-PublicFoldersModificationNotPermitted]", True)) & "</ERROR_DESCRIPTION>")
+            Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-PublicFoldersModificationNotPermitted]", True)) & "</ERROR_DESCRIPTION>")
         End If
 
         Response.Write("<MAILBOX>" & oMessage.UserName & "</MAILBOX>")
@@ -564,7 +564,7 @@ Partial Public Class Request
 
         iCount = Folder.GetUnreadCount(RelativeFolderPath)
 
-        Response.Write(CylaTia.Clients.Web.BaseElement.Header(Cmd, "RESULT", ""))
+        Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
 
         Response.Write("<FOLDER>" & System.Security.SecurityElement.Escape(RelativeFolderPath) & "</FOLDER>" & vbCrLf)
         Response.Write("<UNREAD_COUNT>" & iCount & "</UNREAD_COUNT>" & vbCrLf)

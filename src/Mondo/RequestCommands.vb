@@ -25,7 +25,7 @@ Partial Public Class Request
 
 #Region "Whitelist / Blacklist (Domain and User Level)"
     Public Sub Whitelist()
-        Dim ReferenceID As String = Me.GetArgumentValue("ID", Nothing, SessionValidation.ArgumentShape.Exact)
+        Dim ReferenceID As String = MyValue("ID", Nothing, SessionValidation.ArgumentShape.Exact)
 
         Dim oMailMessage As New CylaTia.Messages.MailMessage
 
@@ -39,9 +39,9 @@ Partial Public Class Request
         Session("POSTOFFICE_ROOT_PATH") = oMailMessage.PostofficeRootPath
 
 
-        oMailMessage.RelativeFolderPath = Me.GetArgumentValue("Folder", Nothing, SessionValidation.ArgumentShape.ContainerPath)
+        oMailMessage.RelativeFolderPath = MyValue("Folder", Nothing, SessionValidation.ArgumentShape.ContainerPath)
 
-        oMailMessage.MessageID = Me.GetArgumentValue("ObjectID", Nothing, SessionValidation.ArgumentShape.Exact)
+        oMailMessage.MessageID = MyValue("ObjectID", Nothing, SessionValidation.ArgumentShape.Exact)
 
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
 
@@ -61,15 +61,15 @@ Partial Public Class Request
         Whitelist.Account = SelectedUser.Postoffice
         Whitelist.Mode = 0
         Whitelist.User = SelectedUser.Mailbox
-        Whitelist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Whitelist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
         Dim nResult As Long = Whitelist.Add()
 
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
         Response.Write("<RETURNVALUE>" & nResult & "</RETURNVALUE>" & vbCrLf)
         If (nResult = 1) Then
-            Response.Write("<ADDRESS>" & WebRequest.CDATA(Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
-            Response.Write("<DISPLAY>" & WebRequest.CDATA(Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
+            Response.Write("<ADDRESS>" & WebRequest.CDATA(MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
+            Response.Write("<DISPLAY>" & WebRequest.CDATA(MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
         End If
         Response.Write("</BASEELEMENT>")
 
@@ -80,15 +80,15 @@ Partial Public Class Request
         Whitelist.Account = SelectedUser.Postoffice
         Whitelist.Mode = 0
         Whitelist.User = SelectedUser.Mailbox
-        Whitelist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Whitelist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
-        Dim nResult As Long = Whitelist.Edit(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
+        Dim nResult As Long = Whitelist.Edit(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
 
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
         Response.Write("<RETURNVALUE>" & nResult & "</RETURNVALUE>" & vbCrLf)
         If (nResult = 1) Then
-            Response.Write("<ADDRESS>" & WebRequest.CDATA(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
-            Response.Write("<DISPLAY>" & WebRequest.CDATA(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
+            Response.Write("<ADDRESS>" & WebRequest.CDATA(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
+            Response.Write("<DISPLAY>" & WebRequest.CDATA(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
         End If
         Response.Write("</BASEELEMENT>")
 
@@ -98,7 +98,7 @@ Partial Public Class Request
         Whitelist.Account = SelectedUser.Postoffice
         Whitelist.Mode = 0
         Whitelist.User = SelectedUser.Mailbox
-        Whitelist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Whitelist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
         Dim nResult As Long = Whitelist.Delete()
 
@@ -122,8 +122,8 @@ Partial Public Class Request
             Dim Value As String = oDataRow("Value")
 
             Dim bAllow As Boolean = True
-            If Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull) IsNot Nothing And IsNumeric(Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) Then
-                Select Case CInt(Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
+            If MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull) IsNot Nothing And IsNumeric(MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) Then
+                Select Case CInt(MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
                     Case 0
                         bAllow = True
                     Case 1
@@ -150,15 +150,15 @@ Partial Public Class Request
         Blacklist.Account = SelectedUser.Postoffice
         Blacklist.Mode = 0
         Blacklist.User = SelectedUser.Mailbox
-        Blacklist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Blacklist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
         Dim nResult As Long = Blacklist.Add()
 
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
         Response.Write("<RETURNVALUE>" & nResult & "</RETURNVALUE>" & vbCrLf)
         If (nResult = 1) Then
-            Response.Write("<ADDRESS>" & WebRequest.CDATA(Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
-            Response.Write("<DISPLAY>" & WebRequest.CDATA(Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
+            Response.Write("<ADDRESS>" & WebRequest.CDATA(MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
+            Response.Write("<DISPLAY>" & WebRequest.CDATA(MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
         End If
         Response.Write("</BASEELEMENT>")
     End Sub
@@ -169,15 +169,15 @@ Partial Public Class Request
         Blacklist.Account = SelectedUser.Postoffice
         Blacklist.Mode = 0
         Blacklist.User = SelectedUser.Mailbox
-        Blacklist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Blacklist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
-        Dim nResult As Long = Blacklist.Edit(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
+        Dim nResult As Long = Blacklist.Edit(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
 
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
         Response.Write("<RETURNVALUE>" & nResult & "</RETURNVALUE>" & vbCrLf)
         If (nResult = 1) Then
-            Response.Write("<ADDRESS>" & WebRequest.CDATA(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
-            Response.Write("<DISPLAY>" & WebRequest.CDATA(Me.GetArgumentValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
+            Response.Write("<ADDRESS>" & WebRequest.CDATA(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</ADDRESS>" & vbCrLf)
+            Response.Write("<DISPLAY>" & WebRequest.CDATA(MyValue("NewAddress", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) & "</DISPLAY>" & vbCrLf)
         End If
         Response.Write("</BASEELEMENT>")
 
@@ -187,7 +187,7 @@ Partial Public Class Request
         Blacklist.Account = SelectedUser.Postoffice
         Blacklist.Mode = 0
         Blacklist.User = SelectedUser.Mailbox
-        Blacklist.Value = Me.GetArgumentValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Blacklist.Value = MyValue("Address", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
         Dim nResult As Long = Blacklist.Delete()
 
@@ -211,8 +211,8 @@ Partial Public Class Request
             Dim Value As String = oDataRow("Value")
 
             Dim bAllow As Boolean = True
-            If Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull) IsNot Nothing And IsNumeric(Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) Then
-                Select Case CInt(Me.GetArgumentValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
+            If MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull) IsNot Nothing And IsNumeric(MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull)) Then
+                Select Case CInt(MyValue("View", Nothing, SessionValidation.ArgumentShape.AnyNotNull))
                     Case 0
                         bAllow = True
                     Case 1
@@ -296,16 +296,16 @@ Partial Public Class Request
     Private Function GetPOPSettingsFromArguments(ByRef Server As String, ByRef Port As Integer, ByRef Username As String, ByRef Password As String, ByRef Apop As Boolean, ByRef Leave As Boolean, ByRef Enabled As Boolean, ByRef ErrorMessage As String) As Boolean
         Dim bIsValid As Boolean
 
-        Dim sServer As String = Me.GetArgumentValue("Server", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sServer As String = MyValue("Server", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
-        Dim sPort As String = Me.GetArgumentValue("Port", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sPort As String = MyValue("Port", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
         Dim iPort As Integer = 0
 
-        Dim sUsername As String = Me.GetArgumentValue("POPUsername", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
-        Dim sPassword As String = Me.GetArgumentValue("POPPassword", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
-        Dim sAPOP As String = Me.GetArgumentValue("APOP", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
-        Dim sLeave As String = Me.GetArgumentValue("Leave", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
-        Dim sEnabled As String = Me.GetArgumentValue("Enabled", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sUsername As String = MyValue("POPUsername", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sPassword As String = MyValue("POPPassword", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sAPOP As String = MyValue("APOP", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sLeave As String = MyValue("Leave", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+        Dim sEnabled As String = MyValue("Enabled", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
 
         bIsValid = True
 
@@ -423,10 +423,10 @@ Partial Public Class Request
         Dim bResult As Boolean = False
         Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT"))
         If bIsValid Then
-            Dim OriginalServer As String = Me.GetArgumentValue("OriginalServer", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
-            Dim OriginalUsername As String = Me.GetArgumentValue("OriginalUsername", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+            Dim OriginalServer As String = MyValue("OriginalServer", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
+            Dim OriginalUsername As String = MyValue("OriginalUsername", Nothing, SessionValidation.ArgumentShape.AnyNotNull)
             Dim OriginalPort As Integer = 0
-            Integer.TryParse(Me.GetArgumentValue("OriginalPort", Nothing, SessionValidation.ArgumentShape.AnyNotNull), OriginalPort)
+            Integer.TryParse(MyValue("OriginalPort", Nothing, SessionValidation.ArgumentShape.AnyNotNull), OriginalPort)
 
             If bIsValid Then
                 Using oPOP As New POPRetriever

@@ -1,4 +1,4 @@
-Imports System.Web.UI
+Imports System.Web.UI, CylaTia.Clients.WebMail.Mondo.WebRequest
 Imports System.Web.UI.WebControls
 Imports CylaTia.Administration
 Imports CylaTia.MailboxContact
@@ -25,7 +25,7 @@ Partial Public Class Request
         Dim oMsg As New MailMessage
 
         iResult = 0
-        iResult = DoSaveDraft(oMsg, "")
+        iResult = SaveDraft(oMsg, "")
 
         Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
         Response.Write("<MESSAGEID>" & oMsg.MessageID & "</MESSAGEID>" & vbCrLf)
@@ -39,7 +39,7 @@ Partial Public Class Request
         Dim oMsg As New MailMessage
 
         iResult = 0
-        iResult = DoSaveDraft(oMsg, "")
+        iResult = SaveDraft(oMsg, "")
 
         Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
         Response.Write("<MESSAGEID>" & oMsg.MessageID & "</MESSAGEID>" & vbCrLf)
@@ -52,11 +52,11 @@ Partial Public Class Request
         Dim sRelativeFolderPath As String
 
         If Licensing.IsFeatureLicensed(1) Then
-            sSplitSignature = [Get]("ID", Nothing, SessionValidation.ArgumentShape.Unrestricted).Split(",")
-            sRelativeFolderPath = CStr([Get]("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath))
-            DeleteMessages(sSplitSignature, sRelativeFolderPath, "ITEM")
+            sSplitSignature = MyValue("ID", Nothing, SessionValidation.ArgumentShape.Unrestricted).Split(",")
+            sRelativeFolderPath = CStr(MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath))
+            DeleteItem(sSplitSignature, sRelativeFolderPath, "ITEM")
         Else
-            BillLicensing()
+            Redirect()
         End If
 
     End Sub
@@ -64,10 +64,10 @@ Partial Public Class Request
         Dim sSplitSignature() As String
 
         If Licensing.IsFeatureLicensed(1) Then
-            sSplitSignature = [Get]("ID", Nothing, SessionValidation.ArgumentShape.Unrestricted).Split(",")
-            DeleteMessages(sSplitSignature, "Tasks")
+            sSplitSignature = MyValue("ID", Nothing, SessionValidation.ArgumentShape.Unrestricted).Split(",")
+            DeleteItem(sSplitSignature, "Tasks")
         Else
-            BillLicensing()
+            Redirect()
         End If
 
     End Sub
@@ -78,56 +78,56 @@ Partial Public Class Request
 
         If Licensing.IsFeatureLicensed(1) Then
             sFolderPath = ""
-            sFolderPath = CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
+            sFolderPath = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
 
             SaveTaskItem(sFolderPath, "Tasks", 0)
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub ListItems()
         If Licensing.IsFeatureLicensed(1) Then
-            ListChanges("ITEMS")
+            List_Notes("ITEMS")
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub ListTasks()
         If Licensing.IsFeatureLicensed(1) Then
             ListTaskItems()
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub ListFiles()
         If Licensing.IsFeatureLicensed(201) Then
             ListFileItems()
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub EditTask()
         Dim sUID As String
 
         If Licensing.IsFeatureLicensed(1) Then
-            sUID = CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
+            sUID = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
             SaveTaskItem(sUID, "Tasks", 1)
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub GetTask()
         If Licensing.IsFeatureLicensed(1) Then
-            GetTaskItem(CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
+            TaskDetail(CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub GetFileDetails()
         If Licensing.IsFeatureLicensed(201) Then
-            GetFile(CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
+            GetFile(CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
         Else
-            BillLicensing()
+            Redirect()
         End If
     End Sub
     Public Sub ListContactGroups()
@@ -190,10 +190,10 @@ Partial Public Class Request
         Dim sPostoffice As String
         Dim sMailbox As String
 
-        sUid = CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.IsByteString))
-        sResourceID = CStr([Get]("ResourceID", Nothing, SessionValidation.ArgumentShape.Unrestricted))
-        sInstanceScope = CStr([Get]("InstanceScope", Nothing, SessionValidation.ArgumentShape.Unrestricted))
-        sInstanceDate = CStr([Get]("InstanceDate", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+        sUid = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.IsByteString))
+        sResourceID = CStr(MyValue("ResourceID", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+        sInstanceScope = CStr(MyValue("InstanceScope", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+        sInstanceDate = CStr(MyValue("InstanceDate", Nothing, SessionValidation.ArgumentShape.Unrestricted))
 
 
         'Determine culture of mailbox
@@ -238,10 +238,10 @@ Partial Public Class Request
         If Not String.IsNullOrEmpty(sUid) Then
 
             Dim userTimeZone As InteropTimeZoneInfo = AppointmentItems.GetUserTimeZone(SelectedUser.Postoffice, SelectedUser.Mailbox)
-            iRet = GetAppointment(sPostoffice, sMailbox, sUserRelativeFolderPath, sUid, sDefaultDBCulture, sInstanceScope, sInstanceDate, userTimeZone)
+            iRet = Appointment(sPostoffice, sMailbox, sUserRelativeFolderPath, sUid, sDefaultDBCulture, sInstanceScope, sInstanceDate, userTimeZone)
 
             If iRet = 0 Then
-                Response.Write(BaseElement.Header(CStr([Get]("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", "") & vbCrLf)
+                Response.Write(BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", "") & vbCrLf)
                 Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
                 Response.Write("<ERROR>" & vbCrLf)
                 Response.Write("<ERRORVALUE>" & 0 & "</ERRORVALUE>" & vbCrLf)
@@ -264,18 +264,18 @@ Partial Public Class Request
         Dim oGroup As ContactGroup
         Dim oGroups As ContactGroups
 
-        SubCmd = CStr([Get]("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
-        sName = ARPDev.TransferEncoding.EncodeMIMEHeader(CStr([Get]("GroupName", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "UTF-8", False, False)
-        sMembers = CStr([Get]("Members", Nothing, SessionValidation.ArgumentShape.Unrestricted))
+        SubCmd = CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier))
+        sName = ARPDev.TransferEncoding.EncodeMIMEHeader(CStr(MyValue("GroupName", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "UTF-8", False, False)
+        sMembers = CStr(MyValue("Members", Nothing, SessionValidation.ArgumentShape.Unrestricted))
 
-        sFolderPath = CStr([Get]("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath))
+        sFolderPath = CStr(MyValue("Folder", Nothing, SessionValidation.ArgumentShape.FolderPath))
         If IsNothing(sFolderPath) Then
             sFolderPath = "\Contacts"
         End If
 
         Response.Write(BaseElement.Header(Cmd, "RESULT", ""))
 
-        If oSecurity.HasAccess(CStr([Get]("URI", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "F") Then
+        If oSecurity.HasAccess(CStr(MyValue("URI", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "F") Then
 
             oGroups = New ContactGroups()
 

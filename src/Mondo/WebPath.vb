@@ -16,5 +16,10 @@ Namespace Mondo
             Return GetVirtualDirectoryName(oRequest, "Mondo", "") & "/Mondo/lang/sys/"
         End Function
 
+        ''' <summary>True when the path climbs out of its folder through a ".." part.</summary>
+        Public Shared Function IllegalParentPath(ByVal sPath As String) As Boolean
+            Return Text.RegularExpressions.Regex.IsMatch(If(sPath, ""), "(^|[\\/])\.\.([\\/]|$)")
+        End Function
+
     End Class
 End Namespace

@@ -30,7 +30,7 @@ Namespace Mondo
             Dim lResult As WebRequest.RequestResult = WebRequest.RequestResult.Success
 
             'remove extra spaces and convert to lower case for comparison
-            If (Array.IndexOf(AllMailboxOptions, Trim(A("Prop", Nothing, SessionValidation.ArgumentShape.Any)).ToLowerInvariant) < 0) Then
+            If (Array.IndexOf(AllMailboxOptions, Trim(MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any)).ToLowerInvariant) < 0) Then
                 Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE", "") & vbCrLf)
                 Response.Write("<ERROR>" & vbCrLf)
                 Response.Write("<ERRORVALUE>0</ERRORVALUE>" & vbCrLf)
@@ -41,8 +41,8 @@ Namespace Mondo
             End If
 
             Using oOption As New CylaTia.Administration.SystemOption
-                sValue = A("Val", "", SessionValidation.ArgumentShape.Any)
-                sOption = Trim(A("Prop", Nothing, SessionValidation.ArgumentShape.Any))
+                sValue = MyValue("Val", "", SessionValidation.ArgumentShape.Any)
+                sOption = Trim(MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any))
                 oOption.Value = sValue
                 oOption.ValueName = sOption
                 oOption.Scope = 2
@@ -80,8 +80,8 @@ Namespace Mondo
                 oMbx.Postoffice = SelectedUser.Postoffice
                 Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE", "") & vbCrLf)
                 Response.Write("<RETURNVALUE>" & WebRequest.RequestResult.Success & "</RETURNVALUE>" & vbCrLf)
-                Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(A("Prop", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
-                Response.Write("<VALUE>" & CylaTia.Administration.Options.GetMailboxOption(oMbx.Postoffice, oMbx.Mailbox, A("Prop", Nothing, SessionValidation.ArgumentShape.Any), A("Val", "", SessionValidation.ArgumentShape.Any), False) & "</VALUE>" & vbCrLf)
+                Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
+                Response.Write("<VALUE>" & CylaTia.Administration.Options.GetMailboxOption(oMbx.Postoffice, oMbx.Mailbox, MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any), MyValue("Val", "", SessionValidation.ArgumentShape.Any), False) & "</VALUE>" & vbCrLf)
                 Response.Write("<ERROR>" & vbCrLf)
                 Response.Write("<ERRORVALUE>0</ERRORVALUE>" & vbCrLf)
                 Response.Write("<ERRORDETAILS></ERRORDETAILS>" & vbCrLf)
@@ -93,8 +93,8 @@ Namespace Mondo
         Public Sub GetMailboxOptionValue()
             Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE", "") & vbCrLf)
             Response.Write("<RETURNVALUE>" & WebRequest.RequestResult.Success & "</RETURNVALUE>" & vbCrLf)
-            Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(A("Option", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
-            Response.Write("<VALUE>" & GetOptionValue(A("Option", Nothing, SessionValidation.ArgumentShape.Any), Nothing) & "</VALUE>" & vbCrLf)
+            Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(MyValue("Option", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
+            Response.Write("<VALUE>" & GetOptionValue(MyValue("Option", Nothing, SessionValidation.ArgumentShape.Any), Nothing) & "</VALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End Sub
 
@@ -183,6 +183,8 @@ Namespace Mondo
             [boolean]
             other
             xml
+            int = [integer]
+            bool = [boolean]
         End Enum
 
         Public Sub WriteSystemOption(ByRef sbResponse As StringBuilder, ByVal sOptionName As String, ByVal sOptionValue As String, Optional ByVal IValueType As OptionType = OptionType.string)

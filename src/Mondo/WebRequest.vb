@@ -1,6 +1,10 @@
+Imports System.Web.Caching
+Imports System.Web.SessionState
+
 Namespace Mondo
     ''' <summary>
-    ''' Session checks shared by the pages and the request handler. ME_SID and
+    ''' Session checks shared by the pages and the request handler, the XML pieces of the
+    ''' handler's answers, and the handler's work on the signed-in user's session. ME_SID and
     ''' ME_VALIDATIONTOKEN are made at sign-in; the browser keeps ME_SID in the
     ''' CylaTia-SessionId cookie and posts both with its forms.
     ''' </summary>
@@ -8,13 +12,147 @@ Namespace Mondo
 
         Public Const SessionKeyCookie As String = "CylaTia-SessionId"
 
-        Public Shared Sub SetSessionKey(ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal oSession As SessionState.HttpSessionState, ByVal bSecure As Boolean)
+        Public Request As HttpRequest
+        Public Response As HttpResponse
+        Public Application As HttpApplicationState
+        Public Cache As Cache
+        Public oLanguageTokens As LanguageTokens
+        Public RelativeFolderPath As String = "\Inbox"
+        Public SelectedUser As New CylaTia.Clients.Web.User
+        Public Session As SessionDetails
+
+        Public Enum RequestResult
+            Failure = 0
+            OK = 1
+            Success = 1
+            AccessDenied = 2
+        End Enum
+
+        Public Enum FileTypes
+            [System] = 0
+            [Global] = 1
+        End Enum
+
+        Public Enum WebMailErrorCodes
+            PermissionDenied = 1
+        End Enum
+
+        ''' <summary>The root element of every answer: &lt;BASEELEMENT SCHEMA="..." METHOD="..." attributes&gt;.</summary>
+        Public Class BaseElement
+            Public Shared Function Header(ByVal Method As String, Optional ByVal Schema As String = "", Optional ByVal Attributes As String = "") As String
+                Dim sHeader As String = "<BASEELEMENT SCHEMA=""" & HttpUtility.HtmlAttributeEncode(Schema) & """ METHOD=""" & HttpUtility.HtmlAttributeEncode(Method) & """"
+                If Not String.IsNullOrEmpty(Attributes) AndAlso Attributes.Trim().Length > 0 Then sHeader &= " " & Attributes.Trim()
+                Return sHeader & ">"
+            End Function
+        End Class
+
+        ''' <summary>The signed-in session's details, cached under its session ID.</summary>
+        Public Class SessionDetails
+            Public Postoffice As String
+            Public Username As String
+            Public GMT_Offset As Long
+            Public PostofficeRootPath As String
+            Public Language As String
+            Public SkinName As String
+            Public TimeOut As Double
+            Public SortOrder As String
+            Public MsgSearchCriteria As String
+            Public MsgSearchField As String
+            Public ValidationToken As String
+        End Class
+
+        Public Class SortFields
+            Public SortField As String = ""
+            Public SortOrder As String = ""
+            Public bSelectAll As Boolean
+
+            ''' <summary>Reads SortField and SortOrder; a sort order given with the command is kept in the session details.</summary>
+            Public Sub SetSortFields(ByVal oRequest As WebRequest, ByVal sCmd As String)
+                SortField = If(oRequest.Request("SortField"), "")
+                SortOrder = If(oRequest.Request("SortOrder"), "")
+                If oRequest.Session IsNot Nothing Then
+                    If SortOrder = "" Then SortOrder = If(oRequest.Session.SortOrder, "") Else oRequest.Session.SortOrder = SortOrder
+                End If
+            End Sub
+        End Class
+
+        Public Class WebFolderItemPath
+            Inherits CylaTia.Clients.Web.ItemPathDetailsBase
+
+            Public Sub New(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sRelativePath As String)
+                MyBase.New(CStr(sPostoffice), CStr(sMailbox), sRelativePath)
+            End Sub
+        End Class
+
+        ''' <summary>An appointment's vCalendar properties as the handler reads and writes them.</summary>
+        Public Class VCalendarProps
+            Public ItemID As Object
+            Public UID As String
+            Public Method As String
+            Public Summary As String
+            Public Location As String
+            Public Description As String
+            Public sEncodedSummary As String
+            Public sEncodedLocation As String
+            Public sEncodedDescription As String
+            Public StartTime As String
+            Public EndTime As String
+            Public oLocalStartTime As Date
+            Public oLocalFinishTime As Date
+            Public TimeZone As String
+            Public TZInfo As Object
+            Public GMTOffset As Double
+            Public bAllDayEvent As Boolean
+            Public sCDOAllDayEvent As String
+            Public sCDOBusyStatus As String
+            Public sCDOImportance As String
+            Public sSensitivity As String
+            Public OrganizerEMail As String
+            Public SenderDisplayName As String
+            Public sAttendees As String
+            Public sAttendeesList As String
+            Public sOptionalAttendees As String
+            Public ReminderSet As String
+            Public sReminderMinutesBeforeStart As String
+            Public sVAlarmTrigger As String
+            Public sRRule As String
+            Public IsRecurring As Integer
+            Public sLastModified As String
+            Public GetUnicode As Boolean
+
+            Public Function Clone() As VCalendarProps
+                Return CType(MemberwiseClone(), VCalendarProps)
+            End Function
+        End Class
+
+        Public Sub New(Optional ByVal oContext As HttpContext = Nothing)
+            If oContext IsNot Nothing Then
+                Request = oContext.Request
+                Response = oContext.Response
+                Application = oContext.Application
+                Cache = oContext.Cache
+            End If
+        End Sub
+
+        ''' <summary>Text inside a CDATA section; a "]]&gt;" in the text is split over two sections.</summary>
+        Public Shared Function CDATA(ByVal sText As String) As String
+            Return "<![CDATA[" & If(sText, "").Replace("]]>", "]]]]><![CDATA[>") & "]]>"
+        End Function
+
+        Public Shared Function WriteAttribute(ByVal sName As String, ByVal sValue As String) As String
+            Return " " & sName & "=""" & HttpUtility.HtmlAttributeEncode(sValue) & """"
+        End Function
+
+        Public Shared Sub SetSessionKey(ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal oSession As HttpSessionState, ByVal bSecure As Boolean)
             oResponse.Cookies.Add(New HttpCookie(SessionKeyCookie, CStr(oSession("ME_SID"))) With {.HttpOnly = True, .Secure = bSecure})
         End Sub
 
-        ''' <summary>True unless the request carries the session's ME_SID, as an argument or in its cookie.</summary>
+        ''' <summary>
+        ''' True when the session has an ME_SID and the request does not carry it, as an argument or
+        ''' in its cookie. A session signed in by the command itself has none.
+        ''' </summary>
         Public Shared Function RequestValidationFailed(ByVal oRequest As HttpRequest, ByVal sSessionID As String) As Boolean
-            If String.IsNullOrEmpty(sSessionID) Then Return True
+            If String.IsNullOrEmpty(sSessionID) Then Return False
             Dim sSent As String = oRequest.QueryString("ME_SID")
             If String.IsNullOrEmpty(sSent) Then sSent = oRequest.Form("ME_SID")
             If String.IsNullOrEmpty(sSent) AndAlso oRequest.Cookies(SessionKeyCookie) IsNot Nothing Then sSent = oRequest.Cookies(SessionKeyCookie).Value
@@ -26,6 +164,105 @@ Namespace Mondo
             If String.IsNullOrEmpty(CStr(sSessionID)) OrElse String.IsNullOrEmpty(CStr(sToken)) Then Return True
             Return oRequest.Item("ME_SID") <> CStr(sSessionID) OrElse oRequest.Item("ME_VALIDATIONTOKEN") <> CStr(sToken)
         End Function
+
+        ''' <summary>Loads the session details cached under the key; 0 when there are none.</summary>
+        Public Function LoadFromCache(ByVal sKey As Object) As Long
+            Session = TryCast(Cache(CStr(sKey)), SessionDetails)
+            Return If(Session Is Nothing, 0, 1)
+        End Function
+
+        Public Sub UpdateFromSession(ByVal oSession As HttpSessionState)
+            If Session Is Nothing Then Session = New SessionDetails
+            Session.Postoffice = CStr(oSession("AUTH_ACCOUNT"))
+            Session.Username = CStr(oSession("AUTH_USERNAME"))
+            Session.PostofficeRootPath = CStr(oSession("POSTOFFICE_ROOT_PATH"))
+            Session.Language = CStr(oSession("lang"))
+            Session.SkinName = CStr(oSession("SkinName"))
+            Session.ValidationToken = CStr(oSession("ME_VALIDATIONTOKEN"))
+            SelectedUser.Postoffice = Session.Postoffice
+            SelectedUser.Mailbox = Session.Username
+        End Sub
+
+        ''' <summary>The public folders may be changed only where the system option allows it for the mailbox.</summary>
+        Public Shared Function PublicFoldersModificationPermitted(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function TryParseDate(ByRef dResult As Date, ByVal sDate As String, ByVal oCulture As Globalization.CultureInfo) As Boolean
+            Return ARPDev.modTime.TryParseDate(dResult, sDate, oCulture)
+        End Function
+
+        Public Shared Function FormatMobileRecipientList(ByVal sRecipients As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetAppointmentAsVCal(ByVal oProps As VCalendarProps, ByVal oStoreItem As StoreItem, ByVal bUnicode As Boolean) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As Object, ByVal oResponse As Object, Optional ByVal sApplication As String = "", Optional ByVal sDescription As String = "")
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub RemoveAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal oSession As HttpSessionState)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub VerifyAccessToken(ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal sToken As String, ByVal oSession As HttpSessionState)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String, ByVal oLanguageTokens As Object, ByVal bShared As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ConfigureContext(ByVal oContext As HttpContext, ByVal bUseSession As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub GetContact(ByVal sID As String, ByVal sFolder As Object, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As Object, ByVal sFormat As Object, ByVal oSession As HttpSessionState)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub CalculateQuota()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub GetMailboxUsage(ByVal bWriteElement As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub CheckAddressList()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub CheckNewMail(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oSession As HttpSessionState)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub CheckAppointmentReminder(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal lGMTOffset As Long)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub DeleteMessage()
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub Folders_List(ByVal sCmd As String, ByVal bUnreadCounts As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub ListMessages(ByVal oFolder As WebFolderItemPath, ByVal oSortFields As SortFields)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Function GetUpcomingAppointments(ByVal dFrom As Date, ByVal lDays As Long, ByVal iFlags As Integer) As DataView
+            Throw New NotImplementedException()
+        End Function
+
+        Public Sub WriteMessageEntry(ByVal oRow As DataRow, ByVal bPreview As Boolean, ByVal oMessages As CylaTia.Messages.MailMessages, ByVal sCulture As String, ByVal sFolder As String)
+            Throw New NotImplementedException()
+        End Sub
 
     End Class
 End Namespace

@@ -71,7 +71,7 @@ Partial Public Class Request
         If iNumUpcomingApps > 0 Then
 
             ' Sorting by start date first means the limit below keeps the earliest appointments.
-            SortByColumn(oFirstDV, MessageFlags, "StartDate", "Asc")
+            setCalendarDataSorting(oFirstDV, MessageFlags, "StartDate", "Asc")
 
             For i = 0 To iNumUpcomingApps - 1
                 Try
@@ -90,7 +90,7 @@ Partial Public Class Request
                         ' All-day events show only the date after the time zone is applied. Other
                         ' events are formatted with their time.
                         If Not oFirstDV.Item(i).Row.Item("AllDayEvent") Then
-                            sData = sData & "<STARTDATE>" & WebPrep_SystemDate(thetime, MessageFlags) & "</STARTDATE>" & vbCrLf
+                            sData = sData & "<STARTDATE>" & RenderDate(thetime, MessageFlags) & "</STARTDATE>" & vbCrLf
 
                         Else
                             sData = sData & "<STARTDATE>" & ApplyTimeZoneToDate(thetime, MessageFlags.ToString).ToString("dddd, d MMM yyyy") & "</STARTDATE>" & vbCrLf
@@ -493,7 +493,7 @@ Partial Public Class Request
     ''' but empty value clears a non-empty default, so the empty string is kept rather than
     ''' replaced. Any failure in parsing also falls back to sDefaultValue.
     ''' </summary>
-    Private Function MyValue(ByVal VariableName As String, Optional ByVal sDefaultValue As String = Nothing, Optional ByVal ArgumentShape As SessionValidation.ArgumentShape = Mondo.SessionValidation.ArgumentShape.Alphanumeric) As Object
+    Private Function MyValue(ByVal VariableName As String, Optional ByVal sDefaultValue As String = Nothing, Optional ByVal ArgumentShape As SessionValidation.ArgumentShape = SessionValidation.ArgumentShape.Alphanumeric) As Object
         Dim sValue As String = Nothing
 
         Try

@@ -196,7 +196,7 @@ Public Class login
             ' reads the disk again.
             Dim regBackgrounds = modLibrary.GetApplicationDirectory & "\NetWebMail\plugins\backgrounds"
             If Backgrounds Is Nothing Then
-                Dim files = Directory.GetFiles(regBackgrounds)
+                Dim files = System.IO.Directory.GetFiles(regBackgrounds)
                 If Not files Is Nothing AndAlso files.Length > 0 Then
                     Backgrounds = New List(Of String)
                     For Each filePath As String In files

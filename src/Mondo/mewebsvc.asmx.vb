@@ -45,22 +45,28 @@ Namespace Mondo
 
             ' Cmd is read before any sign-in check, because the error and TIMEOUT headers written
             ' below all include it.
-            Cmd = ParseArgument("Cmd", "", SessionValidation.ArgumentShape.GenericString)
+            Cmd = MyValue("Cmd", "", SessionValidation.ArgumentShape.GenericString)
             Response.ContentType = "text/xml"
 
             ' Request validation
             ValidateShape(Cmd)
 
+            ' Sign-in, token and translation requests are answered before any session is needed.
+            If Cmd = "LOGIN" OrElse Cmd = "TOKEN-VERIFY" OrElse Cmd = "GET-TRANSLATIONS" Then
+                ProcessRequest(Cmd)
+                Exit Sub
+            End If
+
             Dim Username As String
             Dim Password As String
 
-            Username = ParseArgument("Username", "", SessionValidation.ArgumentShape.Email)
-            Password = ParseArgument("Password", "", SessionValidation.ArgumentShape.Password)
+            Username = MyValue("Username", "", SessionValidation.ArgumentShape.Email)
+            Password = MyValue("Password", "", SessionValidation.ArgumentShape.Password)
 
             ' An in-line sign-in happens only when both Username and Password are supplied.
             ' Otherwise the request must ride on credentials already held in the session.
             If Len(Username) > 0 And Len(Password) > 0 Then
-                If Login(Username, Password) <> 1 Then
+                If do_Login(Username, Password) <> 1 Then
                     Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE") + vbCrLf)
                     Response.Write("<RETURNVALUE>" + CStr(0) + "</RETURNVALUE>" & vbCrLf)
                     Response.Write("<ERROR>" & vbCrLf)
@@ -114,9 +120,9 @@ Namespace Mondo
                 oLanguageTokens.LanguageManager = Application("LanguageManager")
                 oWebRequest.oLanguageTokens = oLanguageTokens
 
-                Me.gClientBrowserType = SafeStringToLong(ParseArgument("Browser", Nothing, SessionValidation.ArgumentShape.Generic))
+                Me.gClientBrowserType = SafeStringToLong(MyValue("Browser", Nothing, SessionValidation.ArgumentShape.Generic))
 
-                Dim URI As String = ParseArgument("URI", Nothing, SessionValidation.ArgumentShape.Generic)
+                Dim URI As String = MyValue("URI", Nothing, SessionValidation.ArgumentShape.Generic)
                 If Not String.IsNullOrEmpty(URI) Then
                     'we have been passed a URI
                     If URI.ToUpperInvariant.StartsWith("SF:") Then
@@ -127,7 +133,7 @@ Namespace Mondo
                     End If
                 Else
                     'no URI - try to get the folder relative to the current mailbox
-                    RelativeFolderPath = ParseArgument("Folder", "", SessionValidation.ArgumentShape.ReverseRFC)
+                    RelativeFolderPath = MyValue("Folder", "", SessionValidation.ArgumentShape.ReverseRFC)
 
                     If RelativeFolderPath <> "" Then
                         RelativeFolderPath = Replace(RelativeFolderPath, "/", "\")
@@ -176,7 +182,7 @@ Namespace Mondo
                             ' Cmd is read again after each element is loaded, so ProcessCommand
                             ' dispatches the element's own command rather than BATCH. Elements
                             ' with no Cmd are skipped.
-                            Cmd = ParseArgument("Cmd", Nothing, SessionValidation.ArgumentShape.Batch)
+                            Cmd = MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Batch)
                             If Not String.IsNullOrEmpty(Cmd) Then
 
                                 'For the batch command, make sure we add the ME_VALIDATIONTOKEN value in case a subsequent
@@ -226,8 +232,8 @@ Namespace Mondo
             Dim Description As String = ""
             Dim ErrorDetails As String
 
-            Password = ParseArgument("Password", Nothing, SessionValidation.ArgumentShape.Password)
-            NewPassword = ParseArgument("NewPassword", Nothing, SessionValidation.ArgumentShape.Password)
+            Password = MyValue("Password", Nothing, SessionValidation.ArgumentShape.Password)
+            NewPassword = MyValue("NewPassword", Nothing, SessionValidation.ArgumentShape.Password)
 
             iRetVal = 1
             ErrorDetails = ""
@@ -263,7 +269,7 @@ Namespace Mondo
                         ' Check SMTPAllowPasswordChange
                         If Options.CanChangePassword(CStr(Session.Item("POSTOFFICE")), CStr(Session.Item("AUTH_USERNAME"))) = True Then
                             ' Check password for invalid chars
-                            If CylaTia.Administration.Login.IsValidPassword(NewPassword) = True Then
+                            If CylaTia.Login.IsValidPassword(NewPassword) = True Then
 
                                 ' Check password against policy
                                 Dim oPasswordPolicy As New PasswordPolicy
@@ -435,9 +441,9 @@ Namespace Mondo
             ' Enabled is converted to Integer. An absent value becomes 0 and switches the
             ' responder off, and only 1 switches it on. A non-numeric string raises
             ' InvalidCastException before any response is written.
-            Dim strEnabled As Integer = ParseArgument("Enabled", Nothing, SessionValidation.ArgumentShape.Batch) ' away|on|ooo
-            Dim aSubject As String = ParseArgument("Subject", "", SessionValidation.ArgumentShape.Generic)
-            Dim aBody As String = ParseArgument("Body", Nothing, SessionValidation.ArgumentShape.Batch)
+            Dim strEnabled As Integer = MyValue("Enabled", Nothing, SessionValidation.ArgumentShape.Batch) ' away|on|ooo
+            Dim aSubject As String = MyValue("Subject", "", SessionValidation.ArgumentShape.Generic)
+            Dim aBody As String = MyValue("Body", Nothing, SessionValidation.ArgumentShape.Batch)
             Dim iRetVal = 1
             Dim strReturnError = ""
 
@@ -500,7 +506,7 @@ Namespace Mondo
 
             ' Only HTMLFormat=1 keeps the signature's HTML. Any other value, or none, returns it
             ' with the tags stripped.
-            Dim retainHTML As Boolean = (ParseArgument("HTMLFormat", Nothing, SessionValidation.ArgumentShape.GenericInteger) = "1")
+            Dim retainHTML As Boolean = (MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.GenericInteger) = "1")
 
             If Not retainHTML Then Signature = StripTags(Signature, True)
 
@@ -523,21 +529,21 @@ Namespace Mondo
             Try
 
                 Dim xmlDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument
-                Dim optionsXML As String = ParseArgument("Options", Nothing, SessionValidation.ArgumentShape.Batch)
+                Dim optionsXML As String = MyValue("Options", Nothing, SessionValidation.ArgumentShape.Batch)
 
                 '— We create a MemoryStream whose contents consists of our perfectly valid XML string, 
                 'and then decelare an XmlReaderSettings object to validate a well-formed XML.
                 Dim xmlData() As Byte = System.Text.Encoding.GetEncoding("UTF-8").GetBytes(optionsXML)
                 Dim xmlStream As IO.MemoryStream = New IO.MemoryStream(xmlData)
 
-                Dim myXmlReaderSettings As New Xml.XmlReaderSettings
+                Dim myXmlReaderSettings As New System.Xml.XmlReaderSettings
                 ' No external resolver and no DTD are allowed. Entity expansion is capped at 6000
                 ' characters, and input that breaks these rules raises and is answered with
                 ' RETURNVALUE 0.
                 myXmlReaderSettings.XmlResolver = Nothing
                 myXmlReaderSettings.ProhibitDtd = True
                 myXmlReaderSettings.MaxCharactersFromEntities = 6000
-                Dim myXmlReader As Xml.XmlReader = Xml.XmlReader.Create(xmlStream, myXmlReaderSettings)
+                Dim myXmlReader As System.Xml.XmlReader = System.Xml.XmlReader.Create(xmlStream, myXmlReaderSettings)
                 xmlDoc.Load(myXmlReader)
 
                 Dim oOptionsNode As XmlNode

@@ -44,8 +44,8 @@ Partial Public Class Request
         ' Get the top index from the calling querystring
         Dim strSortField As String
         Dim strSortOrder As String
-        strSortField = Me.A("SortField", Nothing, SessionValidation.ArgumentShape.Any)
-        strSortOrder = Me.A("SortOrder", Nothing, SessionValidation.ArgumentShape.Any)
+        strSortField = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Any)
+        strSortOrder = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Any)
 
 
         Dim sSortField As String
@@ -76,10 +76,10 @@ Partial Public Class Request
 
         Try
 
-            If UCase(Me.A("Pagination", Nothing, SessionValidation.ArgumentShape.Any)) = "NONE" Then
+            If UCase(MyValue("Pagination", Nothing, SessionValidation.ArgumentShape.Any)) = "NONE" Then
                 gItemsPerPage = 10000
-            ElseIf (Not Me.A("IPP", Nothing, SessionValidation.ArgumentShape.Any) Is Nothing) And (Me.A("IPP", Nothing, SessionValidation.ArgumentShape.Any) <> "") Then
-                gItemsPerPage = Me.A("IPP", Nothing, SessionValidation.ArgumentShape.Any)
+            ElseIf (Not MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Any) Is Nothing) And (MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Any) <> "") Then
+                gItemsPerPage = MyValue("IPP", Nothing, SessionValidation.ArgumentShape.Any)
             Else
                 Dim strHKeyLocalMachine As String
                 Dim strSubKey As String
@@ -102,9 +102,9 @@ Partial Public Class Request
             End If
 
 
-            Dim sPage As String = Me.A("Page", Nothing, SessionValidation.ArgumentShape.Any)
-            strSortField = Me.A("SortField", Nothing, SessionValidation.ArgumentShape.Any)
-            strSortOrder = Me.A("SortOrder", Nothing, SessionValidation.ArgumentShape.Any)
+            Dim sPage As String = MyValue("Page", Nothing, SessionValidation.ArgumentShape.Any)
+            strSortField = MyValue("SortField", Nothing, SessionValidation.ArgumentShape.Any)
+            strSortOrder = MyValue("SortOrder", Nothing, SessionValidation.ArgumentShape.Any)
 
 
             If Not (sPage Is Nothing) And IsNumeric(sPage) Then
@@ -144,10 +144,10 @@ Partial Public Class Request
             ' Timezeone offset
             ' Should be in a session var , however if we are synchronous across
             ' a page load then they may be passed via the url
-            If IsNothing(Me.A("offset", Nothing, SessionValidation.ArgumentShape.Any)) Then
+            If IsNothing(MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any)) Then
                 oMessageOptions.TimezoneOffset = Session("offset")
             Else
-                oMessageOptions.TimezoneOffset = Me.A("offset", Nothing, SessionValidation.ArgumentShape.Any)
+                oMessageOptions.TimezoneOffset = MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any)
             End If
 
             ' Set the search criteria if any
@@ -155,8 +155,8 @@ Partial Public Class Request
             Dim lSearchField As String
             Dim iSearchField As Integer
 
-            lSearchCriteria = Me.A("SearchCriteria", Nothing, SessionValidation.ArgumentShape.Any)
-            lSearchField = Me.A("SearchField", Nothing, SessionValidation.ArgumentShape.Any)
+            lSearchCriteria = MyValue("SearchCriteria", Nothing, SessionValidation.ArgumentShape.Any)
+            lSearchField = MyValue("SearchField", Nothing, SessionValidation.ArgumentShape.Any)
 
             iSearchField = -1
 
@@ -175,7 +175,7 @@ Partial Public Class Request
 
             iFilter = 0
 
-            lFilter = Me.A("Filter", Nothing, SessionValidation.ArgumentShape.Any)
+            lFilter = MyValue("Filter", Nothing, SessionValidation.ArgumentShape.Any)
             If Not lFilter Is Nothing Then
                 If IsNumeric(lFilter) Then iFilter = CInt(lFilter)
             End If
@@ -209,7 +209,7 @@ Partial Public Class Request
 
             If iReturnedListMessagesCount = 0 Then
 
-                Response.Write(WebRequest.BaseElement.Header(Me.A("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", "CONTEXT=""" & Me.A("Context", "", SessionValidation.ArgumentShape.Token) & """"))
+                Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), "RESULT", "CONTEXT=""" & MyValue("Context", "", SessionValidation.ArgumentShape.Token) & """"))
 
                 Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
 
@@ -325,7 +325,7 @@ Partial Public Class Request
         Response.Write("<BASEELEMENT " &
                        "SCHEMA=" & """" & lSchema & """" &
                        " SORT_COLUMN=" & """" & HttpUtility.HtmlAttributeEncode(sSortField) & """" &
-                       " CONTEXT=" & """" & Me.A("Context", "", SessionValidation.ArgumentShape.Token) & """" &
+                       " CONTEXT=" & """" & MyValue("Context", "", SessionValidation.ArgumentShape.Token) & """" &
                        " SORT_ORDER=" & """" & HttpUtility.HtmlAttributeEncode(strSortOrder) & """" &
                        " FOLDER_PATH=" & """" & HttpUtility.HtmlAttributeEncode(Replace(oMessageOptions.RelativeFolderPath, "\", "/")) & """" &
                        " UNREAD_MESSAGES=" & """" & iFolderCount & """" &
@@ -334,7 +334,7 @@ Partial Public Class Request
                        " ITEMS_CURRENT_PAGE=" & """" & iItemsInCurrentPage & """" &
                        " IPP=" & """" & gItemsPerPage & """" &
                        " TOTAL_ITEMS=" & """" & iTotalItems & """" &
-                       " METHOD=" & """" & HttpUtility.HtmlAttributeEncode(Me.A("Cmd", Nothing, SessionValidation.ArgumentShape.Any)) & """" &
+                       " METHOD=" & """" & HttpUtility.HtmlAttributeEncode(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)) & """" &
                        ">")
 
 
@@ -346,7 +346,7 @@ Partial Public Class Request
             bSensitivityOK = False
             bContinue = False
 
-            If UCase(Me.A("Mode", Nothing, SessionValidation.ArgumentShape.Any)) = "SELECT-ALL" Then
+            If UCase(MyValue("Mode", Nothing, SessionValidation.ArgumentShape.Any)) = "SELECT-ALL" Then
                 bContinue = True
             End If
 

@@ -1,0 +1,212 @@
+Imports System.Text.RegularExpressions
+
+Namespace Mondo
+    ''' <summary>
+    ''' Members of the request handler that its other pieces call and that had no body: batch
+    ''' handling, request checks and the handlers written for their commands.
+    ''' </summary>
+    Partial Public Class Request
+
+        Private ReadOnly listContact As New CylaTia.MailboxContact.Contacts
+
+        ''' <summary>Loads one batch element, "name=value" pairs separated by CR, as the arguments MyValue reads.</summary>
+        Private Sub ProcessBatchElement(ByVal sElement As String)
+            Page_Vars_Clear()
+            Page_Vars_Prepare(sElement)
+        End Sub
+
+        ''' <summary>After a batch the arguments come from the request again.</summary>
+        Private Sub CompleteBatch()
+            Page_Vars_Clear()
+        End Sub
+
+        ''' <summary>A command name holds letters, digits, "-" and "_" only; any other is answered as invalid.</summary>
+        Private Sub ValidateShape(ByVal sCmd As String)
+            If Not Regex.IsMatch(If(sCmd, ""), "^[A-Za-z0-9_\-]*$") Then
+                Response.Write(WebRequest.BaseElement.Header("UNKNOWN", "ERROR", "") & vbCrLf)
+                Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
+                Response.Write("<ERROR>" & vbCrLf & "<ERRORVALUE>0</ERRORVALUE>" & vbCrLf)
+                Response.Write("<ERRORDETAILS>Requested method is invalid.</ERRORDETAILS>" & vbCrLf & "</ERROR>" & vbCrLf)
+                Response.Write("</BASEELEMENT>")
+                Response.End()
+            End If
+        End Sub
+
+        ''' <summary>The key the session details are cached under.</summary>
+        Private Function SessionKey(ByVal oContext As HttpContext) As String
+            Return oContext.Session.SessionID
+        End Function
+
+        ''' <summary>A failed sign-in waits a second, so names and passwords cannot be tried quickly.</summary>
+        Private Sub IntruderLogOutcome()
+            Threading.Thread.Sleep(1000)
+        End Sub
+
+        Private Sub WriteGMT(ByVal lOffset As Long)
+            Response.Write("<GMT_OFFSET>" & lOffset & "</GMT_OFFSET>")
+        End Sub
+
+        Private Function HasColumn(ByVal sColumns As Object, ByVal sColumn As String) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub GetSystemOptions(ByRef oSystem As SystemOption)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function QuotaCheck(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sQuota As String, ByVal lCount As Long, ByVal lLimit As Long, ByVal oOption As Object) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+        Private Function StripHeaderItemValue(ByVal sValue As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub WriteFileElement(ByVal oRow As DataRow, ByVal sCulture As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub SaveTaskItem(ByVal sID As String, ByVal sFolder As String, ByVal iMode As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function LoadMail(ByRef oMessage As CylaTia.Messages.MailMessage, ByVal bQuickReply As Boolean) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub GetMessage(ByVal sSchema As String, ByVal iMode As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub AddItem(ByVal sSchema As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub WriteDirectorySourceListElement()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub WriteAttendeeStatus(ByVal sID As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub WriteAttachments(ByVal oAttachments As DataTable, ByVal oWebPath As Object)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub WriteAttachedAppointment(ByVal sMessageID As String, ByVal sFolder As String, ByVal sFilename As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private ReadOnly Property ViewMode As String
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+
+        Private Function StripInvalidDisplayNameCharacters(ByVal sName As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub StoreAttachment()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub SetAppointmentRecurrence(ByVal sItemID As String, ByVal oStoreItem As StoreItem, ByVal dStart As Date, ByVal dGMTOffset As Double, ByVal iAllDayEvent As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub RenameFile()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub MoveFiles()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function NormalizePath(ByVal sPath As String, ByVal cSeparator As Char) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub ListTaskItems()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function GetNameFromEmailAddress(ByVal sEmail As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub GetMessageSource()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub GetFile(ByVal sID As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function GetDateAndDayOfWeekFromUniqueId(ByVal sOccurrenceId As String, ByRef dException As Date, ByRef lDayOfWeekMask As Long) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Private Function GetClientCompatibilityItem() As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub GetAppointmentSource(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub EditMailboxFilter()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function DoubleUpSemiColons(ByVal sValue As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub ContactGetSource(ByVal sCmd As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub ContactGetListAsCSV(ByVal sCmd As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function CleanEmail(ByVal sEmail As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Private Function CanUseIdentity(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFrom As String) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Private Sub AcceptAttachedAppointment()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub TentativelyAcceptAttachedAppointment()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Sub DeclineAttachedAppointment()
+            Throw New NotImplementedException()
+        End Sub
+
+        Private Function Appointment(ByVal oProps As CylaTia.Appointments.AppointmentItem.AppointmentItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+        Private Function Appointment(ByVal oProps As CylaTia.Appointments.TaskItems.TaskItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+        Private Function GetItemCount(ByVal sSchema As String) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+End Namespace

@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" EnableViewState="false" Inherits="CylaTia.Clients.WebMail.Mondo.Request" %>

@@ -1,0 +1,13 @@
+' Stand-in for the host library CylaTia.AppointmentModule: the members the web client calls.
+' A member whose job is not finished yet throws NotImplementedException.
+Imports CylaTia.HostStandIn
+
+Namespace CylaTia.AppointmentModule
+    Public Class AppointmentItems
+        Public Sub New()
+        End Sub
+        Public Property Mailbox As Object
+        Public Property Postoffice As Object
+    End Class
+
+End Namespace

@@ -1,0 +1,42 @@
+' Stand-in for the host library CylaTia.Clients.Web: the members the web client calls.
+' A member whose job is not finished yet throws NotImplementedException.
+Imports CylaTia.HostStandIn
+
+Namespace CylaTia.Clients.Web
+    Public Class ItemPathDetailsBase
+        Public Sub New(Optional ByVal sPostoffice As String = Nothing, Optional ByVal sMailbox As String = Nothing, Optional ByVal sRelativePath As Object = Nothing)
+            Postoffice = sPostoffice
+            Mailbox = sMailbox
+            RelativePath = CStr(sRelativePath)
+        End Sub
+        Public ReadOnly Property GetURI As String
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+        Public Property Mailbox As String
+        Public Sub ParseResource(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String)
+            Throw New NotImplementedException()
+        End Sub
+        Public Property Postoffice As String
+        Public Property RelativePath As String
+        Public Shared Function SecurePath(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As Boolean) As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Partial Public Class MailFolders
+        Public Function GetUnreadCount(ByVal a0 As String) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Property RelativeFolderPath As String
+    End Class
+
+    Public Class User
+        Public Sub New()
+        End Sub
+        Public Property Mailbox As String
+        Public Property Postoffice As String
+    End Class
+
+End Namespace

@@ -1,0 +1,58 @@
+' Stand-in for the host library CylaTia: the members the web client calls.
+' A member whose job is not finished yet throws NotImplementedException.
+Imports CylaTia.HostStandIn
+
+Namespace CylaTia
+    Partial Public Class Common
+        Public Shared Function ConvertStringToByteArray(ByVal a0 As String, ByVal a1 As String) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function FormatUserMailTime(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Object) As String
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function GetBlockRemoteImages() As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function GetConnectorRootDirectory() As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function GetMailConfigDirectory(ByVal a0 As String) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function GetPostofficeRoot(ByVal a0 As String) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Sub MakeDir(ByVal a0 As Object)
+            Throw New NotImplementedException()
+        End Sub
+        Public Shared Function MakeUTF8ResponseString(ByVal a0 As Object, ByVal a1 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Public Enum LicensingOptions
+        WebMail_Shares = 0
+    End Enum
+
+    Partial Public Class Login
+        ''' <summary>Keeps the name, language and skin in the MEWebMail-Mondo cookie for the next sign-in.</summary>
+        Public Shared Sub RememberLogin(ByVal oResponse As HttpResponse, ByVal sUserName As String, ByVal sLanguage As String, ByVal sSkin As String)
+            Dim oCookie As New HttpCookie("MEWebMail-Mondo") With {.Expires = Now.AddYears(1)}
+            oCookie.Values("Username") = sUserName
+            oCookie.Values("Language") = sLanguage
+            oCookie.Values("Skin") = sSkin
+            oResponse.Cookies.Add(oCookie)
+        End Sub
+        ''' <summary>Finds UserName whatever Password holds and fills the fields: 1, or -1 when the login is unknown.</summary>
+        Public ReadOnly Property ValidateLogin As Long
+            Get
+                Dim sPassword As String = Password
+                Password = ""
+                If GetLogin() = 1 Then Return 1
+                Password = sPassword
+                Return -1
+            End Get
+        End Property
+    End Class
+
+End Namespace
