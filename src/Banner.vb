@@ -5,7 +5,7 @@ Public Class Banner
 
     Public ReadOnly Property FetchDefaultCampaignAsXMLString As String
         Get
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Banner.FetchDefaultCampaignAsXMLString")
         End Get
     End Property
 End Class

@@ -1,71 +1,144 @@
-' Stand-in for the host library ARPDev: the members the web client calls.
-' A member whose job is not finished yet throws NotImplementedException.
-Imports CylaTia.HostStandIn
+' Stand-in for the host's utility library ARPDev (also published under the name PriraTo): string,
+' MIME-encoding and date helpers. MIME header words are encoded and decoded with MimeKit.
+Imports System.Globalization
+Imports System.Text
+Imports System.Text.RegularExpressions
 
 Namespace ARPDev
     Public Module modQuotedPrintable
-        Public Function QuotedPrintableEncode(ByVal a0 As Byte(), ByVal a1 As Boolean) As String
-            Throw New NotImplementedException()
+        ''' <summary>The bytes as quoted-printable text, lines folded at 76 characters with soft breaks.</summary>
+        Public Function QuotedPrintableEncode(ByVal aBytes As Byte(), ByVal bBinary As Boolean) As String
+            Dim oText As New StringBuilder
+            Dim iLine As Integer = 0
+            For i As Integer = 0 To aBytes.Length - 1
+                Dim b As Byte = aBytes(i)
+                Dim sPiece As String
+                If Not bBinary AndAlso b = 13 AndAlso i + 1 < aBytes.Length AndAlso aBytes(i + 1) = 10 Then
+                    oText.Append(vbCrLf)
+                    iLine = 0
+                    i += 1
+                    Continue For
+                ElseIf (b >= 33 AndAlso b <= 126 AndAlso b <> 61) OrElse (b = 32 AndAlso i + 1 < aBytes.Length AndAlso aBytes(i + 1) <> 13) Then
+                    sPiece = Chr(b)
+                Else
+                    sPiece = "=" & b.ToString("X2")
+                End If
+                If iLine + sPiece.Length > 75 Then
+                    oText.Append("=" & vbCrLf)
+                    iLine = 0
+                End If
+                oText.Append(sPiece)
+                iLine += sPiece.Length
+            Next
+            Return oText.ToString()
         End Function
     End Module
 
     Public Module modStrings
-        Public Function FormatAddressHeader(ByVal a0 As Object) As String
-            Throw New NotImplementedException()
+        ''' <summary>Puts each address of a comma- or semicolon-separated list on its own folded header line.</summary>
+        Public Function FormatAddressHeader(ByVal sAddresses As Object) As String
+            Dim aParts = CStr(If(sAddresses, "")).Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).Where(Function(s) s.Length > 0)
+            Return String.Join("," & vbCrLf & vbTab, aParts)
         End Function
-        Public Function GetFieldCount(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
+
+        ''' <summary>How many non-empty fields the separator splits the text into.</summary>
+        Public Function GetFieldCount(ByVal sText As Object, ByVal sSeparator As String) As Integer
+            Return CStr(If(sText, "")).Split(New String() {sSeparator}, StringSplitOptions.RemoveEmptyEntries).Count(Function(s) s.Trim().Length > 0)
         End Function
-        Public Function HTMLEncode(ByVal a0 As String, ByVal a1 As Boolean) As String
-            Throw New NotImplementedException()
+
+        ''' <summary>HTML-encoded text; with bLineBreaks, line ends become &lt;br&gt;.</summary>
+        Public Function HTMLEncode(ByVal sText As String, ByVal bLineBreaks As Boolean) As String
+            Dim sResult As String = HttpUtility.HtmlEncode(If(sText, ""))
+            If bLineBreaks Then sResult = sResult.Replace(vbCrLf, "<br>").Replace(vbLf, "<br>")
+            Return sResult
         End Function
-        Public Function HTMLFormatText(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+
+        ''' <summary>Plain text as HTML: encoded, with line breaks.</summary>
+        Public Function HTMLFormatText(ByVal sText As String) As String
+            Return HTMLEncode(sText, True)
         End Function
-        Public Function SafeStringToLong(ByVal a0 As String) As Long
-            Throw New NotImplementedException()
+
+        ''' <summary>The leading whole number of the text, 0 when there is none.</summary>
+        Public Function SafeStringToLong(ByVal sText As String) As Long
+            Dim oMatch As Match = Regex.Match(If(sText, "").Trim(), "^[+-]?\d+")
+            Dim lValue As Long
+            If oMatch.Success AndAlso Long.TryParse(oMatch.Value, lValue) Then Return lValue
+            Return 0
         End Function
-        Public Function StripTags(ByVal a0 As String, ByVal a1 As Boolean) As String
-            Throw New NotImplementedException()
+
+        ''' <summary>The text without its markup; bDecode also turns entities back into characters.</summary>
+        Public Function StripTags(ByVal sText As String, ByVal bDecode As Boolean) As String
+            Dim sResult As String = Regex.Replace(If(sText, ""), "<(script|style)[^>]*>.*?</\1>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            sResult = Regex.Replace(sResult, "<br\s*/?>|</p>", vbCrLf, RegexOptions.IgnoreCase)
+            sResult = Regex.Replace(sResult, "<[^>]*>", "")
+            If bDecode Then sResult = HttpUtility.HtmlDecode(sResult)
+            Return sResult
         End Function
     End Module
 
     Public Module modTime
         Public Function ApplyTimeZoneOffsetToDate(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As Long) As Date
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTime.ApplyTimeZoneOffsetToDate")
         End Function
         Public Function ApplyTimeZoneToDate(ByVal a0 As Date, ByVal a1 As String) As Date
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTime.ApplyTimeZoneToDate")
         End Function
-        Public Function ConvertLanguageToCulture(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+
+        ''' <summary>The culture name for a language code, e.g. "en" gives "en-US"; an unknown code gives "en-US".</summary>
+        Public Function ConvertLanguageToCulture(ByVal sLanguage As String) As String
+            Try
+                Return CultureInfo.CreateSpecificCulture(If(sLanguage, "en")).Name
+            Catch ex As CultureNotFoundException
+                Return "en-US"
+            End Try
         End Function
+
         Public Function GetDateFromString(ByVal a0 As String) As Date
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTime.GetDateFromString")
         End Function
         Public Function GetGMTDateFromString(ByVal a0 As String, ByVal a1 As Long, ByVal a2 As Boolean) As Date
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTime.GetGMTDateFromString")
         End Function
-        Public Function TryParseDate(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As System.Globalization.CultureInfo) As Boolean
-            Throw New NotImplementedException()
+
+        Public Function TryParseDate(ByRef dResult As Date, ByVal sDate As String, ByVal oCulture As CultureInfo) As Boolean
+            Return Date.TryParse(sDate, oCulture, DateTimeStyles.None, dResult)
         End Function
+
         Public Function VCalDateToVBDate(ByVal a0 As String) As Date
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTime.VCalDateToVBDate")
         End Function
     End Module
 
     Public Class TransferEncoding
-        Public Shared Function DecodeMIMEHeader(ByVal a0 As Object, ByVal a1 As String, Optional ByVal a2 As Boolean = Nothing, Optional ByVal a3 As Boolean = Nothing) As String
-            Throw New NotImplementedException()
+        ''' <summary>Decodes the RFC 2047 encoded words of a header value.</summary>
+        Public Shared Function DecodeMIMEHeader(ByVal sValue As Object, ByVal sCharset As String, Optional ByVal bStrict As Boolean = False, Optional ByVal bUnfold As Boolean = False) As String
+            Dim sText As String = CStr(If(sValue, ""))
+            If Not sText.Contains("=?") Then Return sText
+            Return MimeKit.Utils.Rfc2047.DecodeText(Encoding.UTF8.GetBytes(sText))
         End Function
-        Public Shared Function EncodeMIMEHeader(ByVal a0 As String, Optional ByVal a1 As String = "utf-8", Optional ByVal a2 As Boolean = False, Optional ByVal a3 As Boolean = False) As String
-            Throw New NotImplementedException()
+
+        ''' <summary>The text as RFC 2047 encoded words in the charset when it needs encoding, else unchanged.</summary>
+        Public Shared Function EncodeMIMEHeader(ByVal sText As Object, Optional ByVal sCharset As String = "utf-8", Optional ByVal bPhrase As Boolean = False, Optional ByVal bFold As Boolean = False) As String
+            Dim sValue As String = CStr(If(sText, ""))
+            If Not StringNeedsEncoding(sValue) Then Return sValue
+            Dim oEncoding As Encoding = Encoding.UTF8
+            Try
+                oEncoding = Encoding.GetEncoding(If(String.IsNullOrEmpty(sCharset), "utf-8", sCharset))
+            Catch ex As ArgumentException
+            End Try
+            If bPhrase Then Return Encoding.ASCII.GetString(MimeKit.Utils.Rfc2047.EncodePhrase(oEncoding, sValue))
+            Return Encoding.ASCII.GetString(MimeKit.Utils.Rfc2047.EncodeText(oEncoding, sValue))
         End Function
-        Public Shared Function HasExtendedChars(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException()
+
+        ''' <summary>True when the text holds characters outside printable ASCII.</summary>
+        Public Shared Function HasExtendedChars(ByVal sText As String) As Boolean
+            Return If(sText, "").Any(Function(c) AscW(c) > 126 OrElse (AscW(c) < 32 AndAlso c <> vbTab))
         End Function
-        Public Shared Function StringNeedsEncoding(ByVal a0 As Object) As Boolean
-            Throw New NotImplementedException()
+
+        ''' <summary>True when the text has extended characters or already looks like an encoded word.</summary>
+        Public Shared Function StringNeedsEncoding(ByVal sText As Object) As Boolean
+            Dim sValue As String = CStr(If(sText, ""))
+            Return HasExtendedChars(sValue) OrElse sValue.Contains("=?")
         End Function
     End Class
 

@@ -26,6 +26,10 @@ Namespace CylaTia.Administration
     Public Class SystemOption
         Implements IDisposable
 
+        ''' <summary>The option scopes; OPTION_CORP options belong to a mailbox ("postoffice/mailbox").</summary>
+        Public Enum SystemOptionType
+            OPTION_CORP = 2
+        End Enum
         Public Sub New(Optional ByVal bCache As Boolean = False)
         End Sub
 
@@ -56,6 +60,70 @@ Namespace CylaTia.Administration
             Return GetMailboxOption(Postoffice, Mailbox, OptionName, DefaultValue, SearchAllPossibilities)
         End Function
 
+        ''' <summary>
+        ''' An option of a section ("WebMail", "XMPP"), named "section-name": the mailbox's own value,
+        ''' else its postoffice's, else the global one, else the default.
+        ''' </summary>
+        Public Shared Function GetOptionValue(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, Optional ByVal DefaultValue As Long = 0, Optional ByVal Section As String = "WebMail", Optional ByVal Unset As Long = -1, Optional ByVal oOption As SystemOption = Nothing) As Object
+            Dim sValue As String = GetOptionString(OptionName, Postoffice, Mailbox, Section)
+            If String.IsNullOrEmpty(sValue) Then Return DefaultValue
+            Return sValue
+        End Function
+
+        Public Shared Function GetOptionString(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, Optional ByVal Section As String = "WebMail") As String
+            Dim sName As String = If(String.IsNullOrEmpty(Section), "", Section & "-") & OptionName
+            Dim sValue As String = Nothing
+            If Not String.IsNullOrEmpty(Mailbox) Then sValue = SystemOption.GetSystemOption(2, Postoffice & "/" & Mailbox, sName, Nothing)
+            If sValue Is Nothing AndAlso Not String.IsNullOrEmpty(Postoffice) Then sValue = SystemOption.GetSystemOption(1, Postoffice, sName, Nothing)
+            If sValue Is Nothing Then sValue = SystemOption.GetSystemOption(0, "GLOBAL", sName, Nothing)
+            Return If(sValue, "")
+        End Function
+
+        Public Shared Function GetSystemOptionStatus(ByVal OptionName As String, Optional ByVal Postoffice As String = "", Optional ByVal Mailbox As String = "", Optional ByVal Section As String = "WebMail") As Integer
+            Return CInt(Val(GetOptionValue(OptionName, Postoffice, Mailbox, 0, Section)))
+        End Function
+
+        ''' <summary>The mailbox's own option, without a section prefix, else the default.</summary>
+        Public Shared Function GetSingleUserOptionValue(ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, ByVal DefaultValue As String, Optional ByVal Server As String = "") As String
+            Return SystemOption.GetSystemOption(2, Postoffice & "/" & Mailbox, OptionName, DefaultValue)
+        End Function
+
+        Public Shared Function GetEditorFont(ByVal Postoffice As String, ByVal Mailbox As String, ByVal oOption As SystemOption) As String
+            Return GetMailboxOption(Postoffice, Mailbox, "WebMail-EditorFont", "", True)
+        End Function
+
+        Public Shared Function GetEditorFontSize(ByVal Postoffice As String, ByVal Mailbox As String, ByVal oOption As SystemOption) As String
+            Return GetMailboxOption(Postoffice, Mailbox, "WebMail-EditorFontSize", "", True)
+        End Function
+
+        ''' <summary>The address replies go to: the mailbox's default sender.</summary>
+        Public Shared Function GetReplyAddress(ByVal Postoffice As String, ByVal Mailbox As String) As String
+            Return CylaTia.Administration.Mailbox.GetDefaultSender(Postoffice, Mailbox, 0)
+        End Function
+
+        ''' <summary>Allowed unless the "Allow Auto Responder" option is 0.</summary>
+        Public Shared Function CanConfigureAutoResponder(ByVal Postoffice As String, ByVal Mailbox As String) As Boolean
+            Return GetOptionString("Allow Auto Responder", Postoffice, Mailbox) <> "0"
+        End Function
+
+        ''' <summary>Allowed unless the "Allow Password Change" option is 0.</summary>
+        Public Shared Function CanChangePassword(ByVal Postoffice As String, ByVal Mailbox As String) As Boolean
+            Return GetOptionString("Allow Password Change", Postoffice, Mailbox) <> "0"
+        End Function
+
+        ''' <summary>Allowed unless the "Allow Send" option is 0.</summary>
+        Public Shared Function CanSend(ByVal Postoffice As String, ByVal Mailbox As String) As Boolean
+            Return GetOptionString("Allow Send", Postoffice, Mailbox) <> "0"
+        End Function
+
+        ''' <summary>A demo account has its "Demo Account" option set to 1.</summary>
+        Public Shared Function IsDemoAccount(ByVal Mailbox As String, ByVal Postoffice As String) As Boolean
+            Return GetOptionString("Demo Account", Postoffice, Mailbox) = "1"
+        End Function
+
+        Public Shared Function UseDeletedItemsFolder(ByVal Postoffice As Object, ByVal Mailbox As Object) As Boolean
+            Return GetMailboxOption(CStr(Postoffice), CStr(Mailbox), "WebMail-UseDeletedItemsFolder", "0", True) = "1"
+        End Function
         Public Shared Function WriteSetting(ByVal Server As HttpServerUtility, ByVal sValue As String) As String
             Return Server.HtmlEncode(sValue)
         End Function
@@ -168,16 +236,27 @@ Namespace CylaTia.Administration
     End Class
 
     Public Class Settings
+        ''' <summary>A setting's value for the Postoffice and Mailbox the keys name: the mailbox's, else the postoffice's, else the global value, else the default.</summary>
+        Public Shared Function GetControlValue(ByVal sName As String, ByVal sDefault As String, ByVal oKeys As Dictionary(Of String, String)) As String
+            Dim sPostoffice As String = "", sMailbox As String = ""
+            If oKeys IsNot Nothing Then
+                oKeys.TryGetValue("Postoffice", sPostoffice)
+                oKeys.TryGetValue("Mailbox", sMailbox)
+            End If
+            Dim sValue As String = Options.GetOptionString(sName, sPostoffice, sMailbox, "")
+            Return If(String.IsNullOrEmpty(sValue), sDefault, sValue)
+        End Function
+
         Public Shared Function RenderSetting(ByVal sName As String, ByVal bShowLabel As Boolean, ByVal sLang As String, ByVal arrParams As System.Collections.Specialized.NameValueCollection) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Settings.RenderSetting")
         End Function
 
         Public Shared Function RenderSettings(ByVal sNameList As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Settings.RenderSettings")
         End Function
 
         Public Shared Function RenderLabels(ByVal sName As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Settings.RenderLabels")
         End Function
     End Class
 

@@ -10,28 +10,28 @@ Namespace CylaTia.Administration
         Public Property Account As String
         Public Property DestinationAddress As String
         Public Sub FindClose()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("AddressMap.FindClose")
         End Sub
         Public ReadOnly Property FindFirstAddressMap As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("AddressMap.FindFirstAddressMap")
             End Get
         End Property
         Public ReadOnly Property FindNextAddressMap As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("AddressMap.FindNextAddressMap")
             End Get
         End Property
         Public Function GetAddressMap() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("AddressMap.GetAddressMap")
         End Function
         Public Property Host As String
         Public Shared Function ResolveMailboxFromEmailAddress(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("AddressMap.ResolveMailboxFromEmailAddress")
         End Function
         Public Property Scope As String
         Public Sub SetHost()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("AddressMap.SetHost")
         End Sub
         Public Property SourceAddress As String
         Public Property Status As Object
@@ -41,10 +41,10 @@ Namespace CylaTia.Administration
 
     Public Class Attachments
         Public Shared Sub AddUploadedAttachments(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As Object, ByVal a3 As System.Web.HttpRequest, ByVal a4 As System.Web.HttpResponse, ByVal a5 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Attachments.AddUploadedAttachments")
         End Sub
         Public Shared Sub RemoveAttachment(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String(), ByVal a5 As System.Web.HttpResponse, ByVal a6 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Attachments.RemoveAttachment")
         End Sub
     End Class
 
@@ -56,14 +56,14 @@ Namespace CylaTia.Administration
         Public Sub New()
         End Sub
         Public Sub AddCriteria()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Criteria.AddCriteria")
         End Sub
         Public Property CriteriaID As String
         Public Property CriteriaType As String
         Public Property Description As String
         Public Property Frequency As Integer
         Public Sub GetCriteria()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Criteria.GetCriteria")
         End Sub
         Public Property Mailbox As String
         Public Property Postoffice As String
@@ -76,7 +76,7 @@ Namespace CylaTia.Administration
 
     Public Class DefaultIdentity
         Public Function GetEmail() As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("DefaultIdentity.GetEmail")
         End Function
     End Class
 
@@ -89,32 +89,32 @@ Namespace CylaTia.Administration
         Public Property Account As String
         Public ReadOnly Property Directory_ClearFilter As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Directory.Directory_ClearFilter")
             End Get
         End Property
         Public ReadOnly Property Directory_CreateEntry As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Directory.Directory_CreateEntry")
             End Get
         End Property
         Public ReadOnly Property Directory_GetEntry As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Directory.Directory_GetEntry")
             End Get
         End Property
         Public Function Directory_SetFilterProperty(ByVal a0 As String, ByVal a1 As String) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Directory.Directory_SetFilterProperty")
         End Function
         Public ReadOnly Property DirectoryEntry_Clear As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Directory.DirectoryEntry_Clear")
             End Get
         End Property
         Public Sub DirectoryEntry_Commit()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Directory.DirectoryEntry_Commit")
         End Sub
         Public Function DirectoryEntry_SetProperty(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Object) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Directory.DirectoryEntry_SetProperty")
         End Function
         Public Property DirectoryEntryID As String
         Public Property DirectoryLocatorID As String
@@ -123,16 +123,16 @@ Namespace CylaTia.Administration
         Public Property Filter As String
         Public Property FilterParameters As String
         Public Sub FilterTable(ByVal a0 As System.Data.DataTable, ByVal a1 As Object)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Directory.FilterTable")
         End Sub
         Public Function ListDirectory(ByVal a0 As Object) As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Directory.ListDirectory")
         End Function
         Public Property MailAddress As String
         Public Property RecordsPerPage As Integer
         Public ReadOnly Property RemoveDirectory As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Directory.RemoveDirectory")
             End Get
         End Property
     End Class
@@ -148,11 +148,11 @@ Namespace CylaTia.Administration
         Public Property DomainRedirectionHosts As String
         Public Property DomainRedirectionStatus As Integer
         Public Function FindFirstDomain() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Domain.FindFirstDomain")
         End Function
         Public ReadOnly Property GetDomain As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Domain.GetDomain")
             End Get
         End Property
         Public Property Host As String
@@ -167,11 +167,11 @@ Namespace CylaTia.Administration
         Public Sub New()
         End Sub
         Public Function DeleteDeviceCache() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("EAS.DeleteDeviceCache")
         End Function
         Public Property DeviceID As String
         Public Function ListDevices(ByVal a0 As String) As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("EAS.ListDevices")
         End Function
         Public Property MailboxName As String
         Public Property Postoffice As String
@@ -184,7 +184,7 @@ Namespace CylaTia.Administration
         Public Property ActionID As String
         Public ReadOnly Property AddFilter As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Filter.AddFilter")
             End Get
         End Property
         Public Property CriteriaID As String
@@ -192,16 +192,16 @@ Namespace CylaTia.Administration
         Public Property Description As String
         Public Property FilterEntryID As String
         Public Sub FindClose()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Filter.FindClose")
         End Sub
         Public ReadOnly Property FindFirstFilter As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Filter.FindFirstFilter")
             End Get
         End Property
         Public ReadOnly Property FindNextFilter As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Filter.FindNextFilter")
             End Get
         End Property
         Public Property Mailbox As String
@@ -209,7 +209,7 @@ Namespace CylaTia.Administration
         Public Property Postoffice As String
         Public ReadOnly Property RemoveFilter As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Filter.RemoveFilter")
             End Get
         End Property
         Public Property Status As Integer
@@ -221,19 +221,19 @@ Namespace CylaTia.Administration
         Public Sub New()
         End Sub
         Public Sub New(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentitiesManager.New")
         End Sub
         Public Function DeSerializeIdentitiesData(ByVal a0 As CylaTia.Administration.IdentityCollection) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentitiesManager.DeSerializeIdentitiesData")
         End Function
         Public Function DeSerializeSignaturesData(ByVal a0 As CylaTia.Administration.SignatureCollection) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentitiesManager.DeSerializeSignaturesData")
         End Function
         Public Function SerializeIdentitiesData(ByVal a0 As CylaTia.Administration.IdentityCollection) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentitiesManager.SerializeIdentitiesData")
         End Function
         Public Function SerializeSignaturesData(ByVal a0 As CylaTia.Administration.SignatureCollection) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentitiesManager.SerializeSignaturesData")
         End Function
     End Class
 
@@ -241,76 +241,76 @@ Namespace CylaTia.Administration
         Public Property DisplayName As String
         Public Property EmailAddress As String
         Public Function GetEmail() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Identity.GetEmail")
         End Function
         Public ReadOnly Property GetReplyToAddress As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Identity.GetReplyToAddress")
             End Get
         End Property
         Public ReadOnly Property GetSignatureID As String
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Identity.GetSignatureID")
             End Get
         End Property
         Public Function ID() As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Identity.ID")
         End Function
         Public Property Mailbox As String
         Public Property Postoffice As String
         Public Property ReplyToAddress As String
         Public Sub SetDisplayName(ByVal a0 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Identity.SetDisplayName")
         End Sub
         Public Property SignatureID As String
         Public Function Update(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Identity.Update")
         End Function
     End Class
 
     Public Class IdentityCollection
         Public Function AddIdentity(ByVal a0 As CylaTia.Administration.Identity) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.AddIdentity")
         End Function
         Public Function DeleteIdentity(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.DeleteIdentity")
         End Function
         Public Function GetIdentityByID(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.GetIdentityByID")
         End Function
         Public Function GetIdentityByName(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.GetIdentityByName")
         End Function
         Public Function GetMissingAddressMapIdentities() As IEnumerable(Of CylaTia.Administration.Identity)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.GetMissingAddressMapIdentities")
         End Function
         Public ReadOnly Property Identities As Dictionary(Of String, CylaTia.Administration.Identity)
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("IdentityCollection.Identities")
             End Get
         End Property
         Public Function IdentityExists(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("IdentityCollection.IdentityExists")
         End Function
     End Class
 
     Public Class InteropTimeZoneInfo
         Public ReadOnly Property CurrentUtcOffset As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("InteropTimeZoneInfo.CurrentUtcOffset")
             End Get
         End Property
         Public ReadOnly Property DisplayName As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("InteropTimeZoneInfo.DisplayName")
             End Get
         End Property
         Public Function GetUtcOffset(ByVal a0 As Date, ByVal a1 As DateTimeKind) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("InteropTimeZoneInfo.GetUtcOffset")
         End Function
         Public ReadOnly Property StandardUtcOffset As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("InteropTimeZoneInfo.StandardUtcOffset")
             End Get
         End Property
     End Class
@@ -321,121 +321,53 @@ Namespace CylaTia.Administration
     Partial Public Class Licensing
         Public Shared ReadOnly Property Features As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Licensing.Features")
             End Get
         End Property
     End Class
 
     Public Class Localization
-        Public Shared Function GetCultureCodeFromLangId(ByVal a0 As Object) As String
-            Throw New NotImplementedException()
+        ''' <summary>The culture name for a language id, e.g. "en" gives "en-US".</summary>
+        Public Shared Function GetCultureCodeFromLangId(ByVal sLangId As Object) As String
+            Return ARPDev.modTime.ConvertLanguageToCulture(CStr(sLangId))
         End Function
     End Class
 
-    Public Class Mailbox
+    Partial Public Class Mailbox
         Implements IDisposable
         Public Sub New()
         End Sub
         Public Shared ReadOnly Property ActionCriteriaOperator As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Mailbox.ActionCriteriaOperator")
             End Get
         End Property
-        Public Shared Function BuildMailboxOptionNode(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function EditMailbox(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Long, ByVal a4 As Object, ByVal a5 As Object, ByVal a6 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
         Public Sub FindClose()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Mailbox.FindClose")
         End Sub
         Public ReadOnly Property FindFirstMailbox As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Mailbox.FindFirstMailbox")
             End Get
         End Property
         Public ReadOnly Property FindNextMailbox As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Mailbox.FindNextMailbox")
             End Get
         End Property
-        Public Function GetAutoResponderContents() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetAutoResponderStatus() As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetAutoResponderSubject() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetAutoSignatureStatus(ByVal a0 As String, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetCharset() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetCulture() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetDefaultSender(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Integer) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetDisplayName(Optional ByVal a0 As String = Nothing, Optional ByVal a1 As String = Nothing, Optional ByVal a2 As String = Nothing, Optional ByVal a3 As Object = Nothing) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetMailbox() As Long
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetMailboxOptionsValues(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetSignature(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetTimeZone() As String
-            Throw New NotImplementedException()
-        End Function
         Public Property Host As String
-        Public Property Limit As Integer
-        Public Property Mailbox As String
         Public Shared Function MailboxHasAddress(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Mailbox.MailboxHasAddress")
         End Function
-        Public Property MailboxName As String
-        Public Property Postoffice As String
-        Public Property PostofficeRootPath As String
         Public Shared Function ProcessFolderItems(ByVal a0 As CylaTia.Administration.Mailbox.ProcessResults, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As CylaTia.Administration.Mailbox.TargetActions, ByVal a5 As String, ByVal a6 As Object, ByVal a7 As CylaTia.Administration.Mailbox.ActionCriteriaMode, ByVal a8 As Date, ByVal a9 As Integer, ByVal a10 As Boolean, ByVal a11 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Mailbox.ProcessFolderItems")
         End Function
-        Public Property RedirectAddress As String
-        Public Property RedirectStatus As Integer
         Public Shared Function RFC3501_DecodeMailbox(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Mailbox.RFC3501_DecodeMailbox")
         End Function
         Public Shared Function RFC3501_EncodeMailbox(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Mailbox.RFC3501_EncodeMailbox")
         End Function
-        Public Sub SetAutoResponderContents(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub SetAutoResponderStatus(ByVal a0 As Boolean)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub SetAutoSignatureStatus(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Object)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub SetDisplayName(ByVal a0 As Object)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub SetMailboxStringValue(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub SetSignature(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String)
-            Throw New NotImplementedException()
-        End Sub
-        Public Property Size As Integer
-        Public Property Status As Integer
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
         Public Enum ActionCriteriaMode
@@ -464,16 +396,16 @@ Namespace CylaTia.Administration
         End Sub
         Public Property Account As Object
         Public Function Add() As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxBlacklist.Add")
         End Function
         Public Function Delete() As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxBlacklist.Delete")
         End Function
         Public Function Edit(ByVal a0 As Object) As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxBlacklist.Edit")
         End Function
         Public Function ListItems() As System.Data.DataTable
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxBlacklist.ListItems")
         End Function
         Public Property Mode As Integer
         Public Property User As Object
@@ -485,16 +417,16 @@ Namespace CylaTia.Administration
         End Sub
         Public Property Account As Object
         Public Function Add() As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxWhitelist.Add")
         End Function
         Public Function Delete() As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxWhitelist.Delete")
         End Function
         Public Function Edit(ByVal a0 As Object) As Long
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxWhitelist.Edit")
         End Function
         Public Function ListItems() As System.Data.DataTable
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("MailboxWhitelist.ListItems")
         End Function
         Public Property Mode As Integer
         Public Property User As Object
@@ -507,19 +439,19 @@ Namespace CylaTia.Administration
 
     Public Module modAudit
         Public Sub AuditEntry(ByVal a0 As Integer, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As Integer, ByVal a5 As Integer)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modAudit.AuditEntry")
         End Sub
     End Module
 
     Partial Public Module modConfig
         Public Function GetMailConfigDirectory(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modConfig.GetMailConfigDirectory")
         End Function
         Public Function GetSMTPAddress(ByVal a0 As Object) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modConfig.GetSMTPAddress")
         End Function
         Public Function IsValidEmail(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modConfig.IsValidEmail")
         End Function
     End Module
 
@@ -534,69 +466,48 @@ Namespace CylaTia.Administration
 
     Public Module modTimeZone
         Public Function GetCurrentTimeZone() As CylaTia.Administration.InteropTimeZoneInfo
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTimeZone.GetCurrentTimeZone")
         End Function
         Public Function GetTimeZonebyID(ByVal a0 As String) As CylaTia.Administration.InteropTimeZoneInfo
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("modTimeZone.GetTimeZonebyID")
         End Function
     End Module
 
     Partial Public Class Options
-        Public Shared Function CanChangePassword(ByVal a0 As String, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function CanConfigureAutoResponder(ByVal a0 As String, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function CanSend(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetEditorFont(ByVal a0 As String, ByVal a1 As String, ByVal a2 As CylaTia.Administration.SystemOption) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetEditorFontSize(ByVal a0 As String, ByVal a1 As String, ByVal a2 As CylaTia.Administration.SystemOption) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetOptionString(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, Optional ByVal a3 As String = Nothing) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetOptionValue(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, Optional ByVal a3 As Long = Nothing, Optional ByVal a4 As String = Nothing, Optional ByVal a5 As Long = Nothing, Optional ByVal a6 As CylaTia.Administration.SystemOption = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetReplyAddress(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetSingleUserOptionValue(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, Optional ByVal a4 As String = Nothing) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetSystemOptionStatus(ByVal a0 As String, Optional ByVal a1 As String = Nothing, Optional ByVal a2 As String = Nothing, Optional ByVal a3 As String = Nothing) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function IsDemoAccount(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function UseDeletedItemsFolder(ByVal a0 As Object, ByVal a1 As Object) As Boolean
-            Throw New NotImplementedException()
-        End Function
     End Class
 
+    ''' <summary>
+    ''' The password policy, in the registry key SOFTWARE\CylaTia\CylaTia\Services\WebMail\Password Policy:
+    ''' Status 1 turns it on; Minimum Length and Require Digits (1) are its rules.
+    ''' </summary>
     Public Class PasswordPolicy
-        Public Sub New()
-        End Sub
+        Private Const PolicyKey As String = "SOFTWARE\CylaTia\CylaTia\Services\WebMail\Password Policy"
+        Private mMinimumLength As Long
+        Private mRequireDigits As Boolean
+
         Public Sub Load()
-            Throw New NotImplementedException()
+            mMinimumLength = RegistryAccess.GetRegistryLong(PolicyKey, "Minimum Length", 0, "")
+            mRequireDigits = RegistryAccess.GetRegistryLong(PolicyKey, "Require Digits", 0, "") = 1
         End Sub
-        Public Shared ReadOnly Property PasswordPolicyStatus As Object
+
+        Public Shared ReadOnly Property PasswordPolicyStatus As Boolean
             Get
-                Throw New NotImplementedException()
+                Return RegistryAccess.GetRegistryLong(PolicyKey, "Status", 0, "") = 1
             End Get
         End Property
-        Public Function ValidatePasswordPolicy(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As CylaTia.Administration.PasswordPolicy.PasswordPolicyViolations
-            Throw New NotImplementedException()
+
+        Public Function ValidatePasswordPolicy(ByVal sPassword As String, ByVal sPostoffice As String, ByVal sMailbox As String) As PasswordPolicyViolations
+            Dim oViolations As New PasswordPolicyViolations
+            If Len(sPassword) < mMinimumLength Then oViolations.Add(PasswordPolicyReason.MinimumLength)
+            If mRequireDigits AndAlso Not If(sPassword, "").Any(Function(c) Char.IsDigit(c)) Then oViolations.Add(PasswordPolicyReason.RequireDigits)
+            Return oViolations
         End Function
+
         Public Enum PasswordPolicyReason
-            None = 0
+            MinimumLength = 1
+            RequireDigits = 2
         End Enum
+
         Public Class PasswordPolicyViolations
             Inherits List(Of PasswordPolicyReason)
         End Class
@@ -607,26 +518,26 @@ Namespace CylaTia.Administration
         Public Sub New()
         End Sub
         Public Function AddPOPRetreiver() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("POPRetriever.AddPOPRetreiver")
         End Function
         Public Property APOP As Integer
         Public Property CheckEvery As Integer
         Public Property DownloadNewOnly As Integer
         Public Function EditPOPRetreiver(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Integer, ByVal a4 As Object, ByVal a5 As Object, ByVal a6 As Object, ByVal a7 As String, ByVal a8 As String, ByVal a9 As Object, ByVal a10 As Integer, ByVal a11 As Integer) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("POPRetriever.EditPOPRetreiver")
         End Function
         Public Sub FindClose()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("POPRetriever.FindClose")
         End Sub
         Public Function FindFirstPOPRetreiver() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("POPRetriever.FindFirstPOPRetreiver")
         End Function
         Public Function FindNextPOPRetreiver() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("POPRetriever.FindNextPOPRetreiver")
         End Function
         Public ReadOnly Property GetPOPRetreiver As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("POPRetriever.GetPOPRetreiver")
             End Get
         End Property
         Public Property LastUsed As Integer
@@ -638,7 +549,7 @@ Namespace CylaTia.Administration
         Public Property Port As Integer
         Public ReadOnly Property RemovePOPRetreiver As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("POPRetriever.RemovePOPRetreiver")
             End Get
         End Property
         Public Property Status As Integer
@@ -650,7 +561,7 @@ Namespace CylaTia.Administration
     Public Class Postoffice
         Public Shared ReadOnly Property GetDefaultPostoffice As String
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Postoffice.GetDefaultPostoffice")
             End Get
         End Property
     End Class
@@ -676,149 +587,148 @@ Namespace CylaTia.Administration
 
     Partial Public Class Security
         Public Function AddConnection(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.AddConnection")
         End Function
         Public Function AddShare(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.AddShare")
         End Function
+        ''' <summary>Archiving is allowed when the registry's "Allow Archiving" option is 1.</summary>
         Public Shared Function AllowArchiving() As Boolean
-            Throw New NotImplementedException()
+            Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Allow Archiving", 0, "") = 1
         End Function
-        Public Shared ReadOnly Property AllowSharing As Object
+        ''' <summary>Sharing needs its licence, which the licence server refuses.</summary>
+        Public Shared ReadOnly Property AllowSharing As Boolean
             Get
-                Throw New NotImplementedException()
+                Return Licensing.AllowSharing()
             End Get
         End Property
         Public Shared Function BuildURI(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.BuildURI")
         End Function
         Public Property CurrentPostoffice As String
         Public Property CurrentUser As String
         Public Shared Function GetMailboxFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetMailboxFromURI")
         End Function
         Public Shared Function GetPostofficeFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetPostofficeFromURI")
         End Function
         Public Shared Function GetResourceFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetResourceFromURI")
         End Function
         Public Function GetSessionKey(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetSessionKey")
         End Function
         Public Function GetSharedResourcesAsXML(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetSharedResourcesAsXML")
         End Function
         Public Function GetShares(ByVal a0 As String, ByVal a1 As Boolean) As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetShares")
         End Function
         Public Function GetUserAccess(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.GetUserAccess")
         End Function
         Public Function HasAccess(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.HasAccess")
         End Function
         Public Function ListSharedMailboxesAsXML(ByVal a0 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.ListSharedMailboxesAsXML")
         End Function
         Public Sub RemoveAccess(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.RemoveAccess")
         End Sub
         Public Function RemoveConnection(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.RemoveConnection")
         End Function
         Public Function RemoveShare(ByVal a0 As String, ByVal a1 As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.RemoveShare")
         End Function
         Public Sub SetAccess(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.SetAccess")
         End Sub
         Public Function ShareExists(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.ShareExists")
         End Function
         Public Function ValidSession(ByVal a0 As String, ByVal a1 As Object, ByVal a2 As Object) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Security.ValidSession")
         End Function
     End Class
 
     Partial Public Class Settings
         Public Shared Function GetControl(ByVal a0 As String, ByVal a1 As Dictionary(Of String, String)) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetControlValue(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Dictionary(Of String, String)) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Settings.GetControl")
         End Function
         Public Shared Sub GetSettingList(ByVal a0 As Dictionary(Of String, String))
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Settings.GetSettingList")
         End Sub
     End Class
 
     Public Class Signature
         Public ReadOnly Property DisplayName As String
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Signature.DisplayName")
             End Get
         End Property
         Public Function GetText(ByVal a0 As Boolean) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Signature.GetText")
         End Function
         Public ReadOnly Property ID As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Signature.ID")
             End Get
         End Property
         Public Sub SetDisplayName(ByVal a0 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Signature.SetDisplayName")
         End Sub
         Public Function SetText(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Signature.SetText")
         End Function
     End Class
 
     Public Class SignatureCollection
         Public Function AddSignature(ByVal a0 As String, ByVal a1 As String, ByVal a2 As CylaTia.Administration.Signature, ByVal a3 As String, ByVal a4 As Boolean) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SignatureCollection.AddSignature")
         End Function
         Public Function DeleteSignature(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SignatureCollection.DeleteSignature")
         End Function
         Public Function GetSignatureByID(ByVal a0 As String) As CylaTia.Administration.Signature
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SignatureCollection.GetSignatureByID")
         End Function
         Public Function GetSignatureByName(ByVal a0 As String) As CylaTia.Administration.Signature
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SignatureCollection.GetSignatureByName")
         End Function
         Public ReadOnly Property Signatures As Dictionary(Of String, CylaTia.Administration.Signature)
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("SignatureCollection.Signatures")
             End Get
         End Property
     End Class
 
     Public Class StoreLibrary
         Public Shared Function getGUID() As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreLibrary.getGUID")
         End Function
         Public Shared Function GetValidItemFileName(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreLibrary.GetValidItemFileName")
         End Function
     End Class
 
     Partial Public Class StoreUtilities
         Public Sub CloseDialog(ByVal a0 As System.Web.HttpResponse)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreUtilities.CloseDialog")
         End Sub
         Public Function Date_FormatMailTime(ByVal a0 As Date) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreUtilities.Date_FormatMailTime")
         End Function
-        Public Function FileExists(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException()
+        Public Function FileExists(ByVal sPath As String) As Boolean
+            Return File.Exists(sPath)
         End Function
         Public Shared Function GetSubString(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreUtilities.GetSubString")
         End Function
         Public Shared Function ValidMailEmailAddress(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("StoreUtilities.ValidMailEmailAddress")
         End Function
     End Class
 
@@ -829,11 +739,11 @@ Namespace CylaTia.Administration
         Public Sub New()
         End Sub
         Public Function DeleteCache() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SyncML.DeleteCache")
         End Function
         Public Property DeviceID As String
         Public Function ListDevices(ByVal a0 As String) As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SyncML.ListDevices")
         End Function
         Public Property MailboxName As String
         Public Property Postoffice As String
@@ -841,25 +751,22 @@ Namespace CylaTia.Administration
 
     Partial Public Class SystemOption
         Public Shared Function CountryIsPermitted(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("SystemOption.CountryIsPermitted")
         End Function
         ''' <summary>The country the store's address table gives the address, or "".</summary>
         Public Shared Function GetCountryCodeByIPAddress(ByVal sAddress As String) As String
             Return RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\GeoIP", sAddress, "", "")
         End Function
+        ''' <summary>Reads Value for ValueName in Scope and Query.</summary>
         Public Sub GetOption()
-            Throw New NotImplementedException()
+            Value = GetSystemOption(Scope, Query, ValueName, "")
         End Sub
         Public Property Query As String
         Public Property Scope As Integer
+        ''' <summary>Stores Value as ValueName in Scope and Query.</summary>
         Public Sub SetOption()
-            Throw New NotImplementedException()
+            SetSystemOption(Scope, Query, ValueName, Value)
         End Sub
-        Public Shared ReadOnly Property SystemOptionType As Object
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
         Public Property Value As String
         Public Property ValueName As String
     End Class
@@ -874,18 +781,18 @@ Namespace CylaTia.Administration
         End Sub
         Public Property ActionID As String
         Public Sub AddTask()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Task.AddTask")
         End Sub
         Public Property Description As String
         Public Sub FindClose()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Task.FindClose")
         End Sub
         Public Function FindFirstTask() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Task.FindFirstTask")
         End Function
         Public ReadOnly Property FindNextTask As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Task.FindNextTask")
             End Get
         End Property
         Public Property Mailbox As String
@@ -914,7 +821,7 @@ Namespace CylaTia.Administration
         End Sub
         Public Property Account As String
         Public Function GetItem() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Whitelist.GetItem")
         End Function
         Public Property Mode As Integer
         Public Property User As String

@@ -11,24 +11,21 @@ Namespace CylaTia.Clients.Web
         End Sub
         Public ReadOnly Property GetURI As String
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("ItemPathDetailsBase.GetURI")
             End Get
         End Property
         Public Property Mailbox As String
         Public Sub ParseResource(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("ItemPathDetailsBase.ParseResource")
         End Sub
         Public Property Postoffice As String
         Public Property RelativePath As String
         Public Shared Function SecurePath(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As Boolean) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("ItemPathDetailsBase.SecurePath")
         End Function
     End Class
 
     Partial Public Class MailFolders
-        Public Function GetUnreadCount(ByVal a0 As String) As Integer
-            Throw New NotImplementedException()
-        End Function
         Public Property RelativeFolderPath As String
     End Class
 

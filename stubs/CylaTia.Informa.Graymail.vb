@@ -5,7 +5,7 @@ Imports CylaTia.HostStandIn
 Namespace CylaTia.Informa.Graymail
     Public Class Options
         Public Shared Function UserCanConfigureGreyListing(ByVal a0 As Object, ByVal a1 As Object) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Options.UserCanConfigureGreyListing")
         End Function
     End Class
 

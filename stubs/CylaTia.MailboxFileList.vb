@@ -8,11 +8,11 @@ Namespace CylaTia.MailboxFileList
         End Sub
         Public ReadOnly Property IndexResult As Object
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("FileList.IndexResult")
             End Get
         End Property
         Public Function ListFiles() As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("FileList.ListFiles")
         End Function
         Public Property Postoffice As Object
         Public Property RelativeFolderPath As String

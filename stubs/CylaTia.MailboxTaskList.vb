@@ -8,11 +8,11 @@ Namespace CylaTia.MailboxTaskList
         End Sub
         Public ReadOnly Property IndexResult As Integer
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("TaskList.IndexResult")
             End Get
         End Property
         Public Function ListTasks(ByVal a0 As Integer) As System.Data.DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("TaskList.ListTasks")
         End Function
         Public Property Postoffice As Object
         Public Property RelativeFolderPath As String

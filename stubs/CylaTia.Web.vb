@@ -4,23 +4,33 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Web
     Partial Public Class Utilities
-        Public Shared Sub EnsureValidSkin(ByVal a0 As System.Web.HttpContext, ByVal a1 As String, ByVal a2 As String)
-            Throw New NotImplementedException()
+        ''' <summary>Points the session's skin at the default skin when its own has no stylesheet.</summary>
+        Public Shared Sub EnsureValidSkin(ByVal oContext As System.Web.HttpContext, ByVal sVirtualDirectory As String, ByVal sBaseName As String)
+            Dim sSkin As String = CStr(oContext.Session("skin"))
+            If Not String.IsNullOrEmpty(sSkin) AndAlso File.Exists(oContext.Server.MapPath(sSkin & MEWebMail.Features.GetSkinCSSFileName())) Then Return
+            oContext.Session("SkinName") = "Default"
+            oContext.Session("skin") = sVirtualDirectory & "/" & sBaseName & "/skins/Default/"
         End Sub
         Public Sub FillCharsetList(ByVal a0 As System.Web.UI.WebControls.DropDownList)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Utilities.FillCharsetList")
         End Sub
-        Public Shared Function IsTouchClient(ByVal a0 As Object) As Boolean
-            Throw New NotImplementedException()
+        ''' <summary>True for the user agent of a touch device, the session's own (ClientAgent) first.</summary>
+        Public Shared Function IsTouchClient(ByVal oSource As Object) As Boolean
+            Dim oContext As HttpContext = If(TypeOf oSource Is HttpContext, CType(oSource, HttpContext), HttpContext.Current)
+            Dim sAgent As String = Nothing
+            If oContext.Session IsNot Nothing Then sAgent = CStr(oContext.Session("USER_AGENT"))
+            If String.IsNullOrEmpty(sAgent) Then sAgent = If(oContext.Request.UserAgent, "")
+            Return New String() {"iPhone", "iPad", "Android", "Touch", "Mobile"}.Any(Function(s) sAgent.IndexOf(s, StringComparison.OrdinalIgnoreCase) >= 0)
         End Function
         Public Shared Function RandomPassword(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Utilities.RandomPassword")
         End Function
         Public Shared Function ServiceIsRunning(ByVal a0 As String, ByVal a1 As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Utilities.ServiceIsRunning")
         End Function
-        Public Shared Function UseSummaryToolBar(ByVal a0 As System.Web.HttpRequest, ByVal a1 As System.Web.SessionState.HttpSessionState) As Boolean
-            Throw New NotImplementedException()
+        ''' <summary>The summary tool bar is used on touch clients.</summary>
+        Public Shared Function UseSummaryToolBar(ByVal oRequest As System.Web.HttpRequest, ByVal oSession As System.Web.SessionState.HttpSessionState) As Boolean
+            Return IsTouchClient(HttpContext.Current)
         End Function
     End Class
 

@@ -5,28 +5,28 @@ Imports CylaTia.HostStandIn
 Namespace CylaTia
     Partial Public Class Common
         Public Shared Function ConvertStringToByteArray(ByVal a0 As String, ByVal a1 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.ConvertStringToByteArray")
         End Function
         Public Shared Function FormatUserMailTime(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Object) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.FormatUserMailTime")
         End Function
         Public Shared Function GetBlockRemoteImages() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.GetBlockRemoteImages")
         End Function
         Public Shared Function GetConnectorRootDirectory() As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.GetConnectorRootDirectory")
         End Function
         Public Shared Function GetMailConfigDirectory(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.GetMailConfigDirectory")
         End Function
         Public Shared Function GetPostofficeRoot(ByVal a0 As String) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.GetPostofficeRoot")
         End Function
         Public Shared Sub MakeDir(ByVal a0 As Object)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.MakeDir")
         End Sub
         Public Shared Function MakeUTF8ResponseString(ByVal a0 As Object, ByVal a1 As Object) As Object
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Common.MakeUTF8ResponseString")
         End Function
     End Class
 

@@ -11,13 +11,13 @@ End Module
 
 Public Module modCalendar
     Public Function DataStringNeedsEncoding(ByVal a0 As String) As Boolean
-        Throw New NotImplementedException()
+        Throw New NotImplementedException("modCalendar.DataStringNeedsEncoding")
     End Function
     Public Function EncodeDataString(ByVal a0 As Object, ByVal a1 As String, ByVal a2 As Boolean) As String
-        Throw New NotImplementedException()
+        Throw New NotImplementedException("modCalendar.EncodeDataString")
     End Function
     Public Function GetVCalTimeString(ByVal a0 As Date, ByVal a1 As Boolean, ByVal a2 As String) As Object
-        Throw New NotImplementedException()
+        Throw New NotImplementedException("modCalendar.GetVCalTimeString")
     End Function
 End Module
 

@@ -155,3 +155,50 @@ Namespace CylaTia.HostStandIn
     End Class
 
 End Namespace
+
+Namespace CylaTia.HostStandIn
+
+    ''' <summary>
+    ''' The message store: a mailbox folder holds one MIME message per &lt;id&gt;.MAI file; the flags
+    ''' of its messages (Read, Flagged, Answered ...) are kept in the folder's Flags.ini, a section per id.
+    ''' </summary>
+    Friend NotInheritable Class MessageStore
+
+        Public Const FlagsFile As String = "Flags.ini"
+
+        Public Shared Function FolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRelativeFolder As String) As String
+            Return HostStore.StorePath("Postoffices", sPostoffice, "MAILROOT", sMailbox, If(sRelativeFolder, ""))
+        End Function
+
+        Public Shared Function MessageIDs(ByVal sFolderPath As String) As List(Of String)
+            If Not IO.Directory.Exists(sFolderPath) Then Return New List(Of String)
+            Return IO.Directory.GetFiles(sFolderPath, "*.MAI").Select(Function(s) Path.GetFileNameWithoutExtension(s)).ToList()
+        End Function
+
+        Private Shared Function FlagsPath(ByVal sFolderPath As String) As String
+            Return Path.Combine(sFolderPath, FlagsFile).Substring(HostStore.Root().Length)
+        End Function
+
+        Public Shared Function GetFlag(ByVal sFolderPath As String, ByVal sID As String, ByVal sFlag As String) As String
+            Return HostStore.GetValue(FlagsPath(sFolderPath), sID, sFlag, "")
+        End Function
+
+        Public Shared Sub SetFlag(ByVal sFolderPath As String, ByVal sID As String, ByVal sFlag As String, ByVal sValue As String)
+            HostStore.SetValue(FlagsPath(sFolderPath), sID, sFlag, sValue)
+        End Sub
+
+        Public Shared Function UnreadCount(ByVal sFolderPath As String) As Integer
+            Dim oFlags = HostStore.ReadIni(FlagsPath(sFolderPath))
+            Return MessageIDs(sFolderPath).Where(Function(sID) Not (oFlags.ContainsKey(sID) AndAlso oFlags(sID).ContainsKey("Read") AndAlso oFlags(sID)("Read") = "1")).Count()
+        End Function
+
+        ''' <summary>The bytes the mailbox's files take up.</summary>
+        Public Shared Function MailboxSize(ByVal sPostoffice As String, ByVal sMailbox As String) As Long
+            Dim sRoot As String = HostStore.MailboxRoot(sPostoffice, sMailbox)
+            If Not IO.Directory.Exists(sRoot) Then Return 0
+            Return IO.Directory.GetFiles(sRoot, "*", SearchOption.AllDirectories).Where(Function(s) Path.GetFileName(s) <> ".keep").Sum(Function(s) New FileInfo(s).Length)
+        End Function
+
+    End Class
+
+End Namespace

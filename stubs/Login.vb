@@ -73,11 +73,15 @@ Namespace CylaTia
         End Function
 
         ''' <summary>
-        ''' Checks the name and password and, when they match an enabled login, fills the session
+        ''' Checks the name (a bare one takes the site's postoffice) and password and, when they match an enabled login, fills the session
         ''' the web client reads. Remember writes the MEWebMail-Mondo cookie with the name,
         ''' language and skin; otherwise that cookie is cleared.
         ''' </summary>
         Public Shared Function ProcessLogin(ByVal oContext As HttpContext, ByVal oResult As WebMailLoginResult, ByVal sUserName As String, ByVal sPassword As String, ByVal sKey As String, ByVal sLanguage As String, ByVal sSkin As String, ByVal bIsSecure As Boolean, ByVal bRemember As Boolean, ByVal oCache As Caching.Cache) As Boolean
+            If Not String.IsNullOrEmpty(sUserName) AndAlso Not sUserName.Contains("@") Then
+                Dim sSitePostoffice As String = MEWebMail.Features.GetSitePostoffice(oContext.Request.Url.Host)
+                If Not String.IsNullOrEmpty(sSitePostoffice) Then sUserName &= "@" & sSitePostoffice
+            End If
             Dim oLogin As New Login With {.UserName = If(sUserName, ""), .Password = If(sPassword, "")}
             If String.IsNullOrEmpty(sUserName) OrElse String.IsNullOrEmpty(sPassword) OrElse oLogin.GetLogin() <> 1 OrElse oLogin.Status <> 1 Then
                 oResult.AuthenticationResult = 0
@@ -150,6 +154,10 @@ Namespace CylaTia.Clients.Web
         Public UserName As String = ""
         Public PostofficeRootPath As String = ""
 
+        ''' <summary>The messages of the folder that are not marked read.</summary>
+        Public Function GetUnreadCount(ByVal sFolder As String) As Integer
+            Return MessageStore.UnreadCount(MessageStore.FolderPath(Postoffice, UserName, sFolder))
+        End Function
         ''' <summary>Makes sure the mailbox has its standard folders.</summary>
         Public Sub InitialiseFolders(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sPassword As Object)
             Postoffice = CStr(sPostoffice)

@@ -47,165 +47,172 @@ Namespace Mondo
         End Sub
 
         Private Function HasColumn(ByVal sColumns As Object, ByVal sColumn As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.HasColumn")
         End Function
 
+        ''' <summary>Writes the client's timing settings as SYSOPTION elements.</summary>
         Private Sub GetSystemOptions(ByRef oSystem As SystemOption)
-            Throw New NotImplementedException()
+            Dim sbOptions As New Text.StringBuilder
+            WriteSystemOption(sbOptions, "MessagePollFrequency", CStr(GetMessagePollFrequency()), OptionType.integer)
+            WriteSystemOption(sbOptions, "MarkAsReadDelay", CStr(GetMarkAsReadDelay()), OptionType.integer)
+            WriteSystemOption(sbOptions, "SelectNextMessage", CStr(GetSelectNextMessage()), OptionType.integer)
+            WriteSystemOption(sbOptions, "AppointmentReminderPollFrequency", CStr(GetAppointmentReminderPollFrequency()), OptionType.integer)
+            Response.Write(sbOptions.ToString())
         End Sub
 
         Private Function QuotaCheck(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sQuota As String, ByVal lCount As Long, ByVal lLimit As Long, ByVal oOption As Object) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.QuotaCheck")
         End Function
 
         Private Function StripHeaderItemValue(ByVal sValue As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.StripHeaderItemValue")
         End Function
 
         Private Sub WriteFileElement(ByVal oRow As DataRow, ByVal sCulture As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.WriteFileElement")
         End Sub
 
         Private Sub SaveTaskItem(ByVal sID As String, ByVal sFolder As String, ByVal iMode As Integer)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.SaveTaskItem")
         End Sub
 
         Private Function LoadMail(ByRef oMessage As CylaTia.Messages.MailMessage, ByVal bQuickReply As Boolean) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.LoadMail")
         End Function
 
         Private Sub GetMessage(ByVal sSchema As String, ByVal iMode As Integer)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetMessage")
         End Sub
 
         Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetListItem")
         End Function
 
         Private Sub AddItem(ByVal sSchema As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.AddItem")
         End Sub
 
         Private Sub WriteDirectorySourceListElement()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.WriteDirectorySourceListElement")
         End Sub
 
         Private Sub WriteAttendeeStatus(ByVal sID As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.WriteAttendeeStatus")
         End Sub
 
         Private Sub WriteAttachments(ByVal oAttachments As DataTable, ByVal oWebPath As Object)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.WriteAttachments")
         End Sub
 
         Private Sub WriteAttachedAppointment(ByVal sMessageID As String, ByVal sFolder As String, ByVal sFilename As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.WriteAttachedAppointment")
         End Sub
 
         Private ReadOnly Property ViewMode As String
             Get
-                Throw New NotImplementedException()
+                Throw New NotImplementedException("Request.ViewMode")
             End Get
         End Property
 
+        ''' <summary>The name without the characters that would break it in an address header: quotes, angle brackets, backslashes and control characters.</summary>
         Private Function StripInvalidDisplayNameCharacters(ByVal sName As String) As String
-            Throw New NotImplementedException()
+            Return Regex.Replace(If(sName, ""), "[""<>\\\p{Cc}]", "").Trim()
         End Function
 
         Private Sub StoreAttachment()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.StoreAttachment")
         End Sub
 
         Private Sub SetAppointmentRecurrence(ByVal sItemID As String, ByVal oStoreItem As StoreItem, ByVal dStart As Date, ByVal dGMTOffset As Double, ByVal iAllDayEvent As Integer)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.SetAppointmentRecurrence")
         End Sub
 
         Private Sub RenameFile()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.RenameFile")
         End Sub
 
         Private Sub MoveFiles()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.MoveFiles")
         End Sub
 
         Private Function NormalizePath(ByVal sPath As String, ByVal cSeparator As Char) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.NormalizePath")
         End Function
 
         Private Sub ListTaskItems()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.ListTaskItems")
         End Sub
 
         Private Function GetNameFromEmailAddress(ByVal sEmail As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetNameFromEmailAddress")
         End Function
 
         Private Sub GetMessageSource()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetMessageSource")
         End Sub
 
         Private Sub GetFile(ByVal sID As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetFile")
         End Sub
 
         Private Function GetDateAndDayOfWeekFromUniqueId(ByVal sOccurrenceId As String, ByRef dException As Date, ByRef lDayOfWeekMask As Long) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetDateAndDayOfWeekFromUniqueId")
         End Function
 
         Private Function GetClientCompatibilityItem() As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetClientCompatibilityItem")
         End Function
 
         Private Sub GetAppointmentSource(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetAppointmentSource")
         End Sub
 
         Private Sub EditMailboxFilter()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.EditMailboxFilter")
         End Sub
 
         Private Function DoubleUpSemiColons(ByVal sValue As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.DoubleUpSemiColons")
         End Function
 
         Private Sub ContactGetSource(ByVal sCmd As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.ContactGetSource")
         End Sub
 
         Private Sub ContactGetListAsCSV(ByVal sCmd As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.ContactGetListAsCSV")
         End Sub
 
         Private Function CleanEmail(ByVal sEmail As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.CleanEmail")
         End Function
 
         Private Function CanUseIdentity(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFrom As String) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.CanUseIdentity")
         End Function
 
         Private Sub AcceptAttachedAppointment()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.AcceptAttachedAppointment")
         End Sub
 
         Private Sub TentativelyAcceptAttachedAppointment()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.TentativelyAcceptAttachedAppointment")
         End Sub
 
         Private Sub DeclineAttachedAppointment()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.DeclineAttachedAppointment")
         End Sub
 
         Private Function Appointment(ByVal oProps As CylaTia.Appointments.AppointmentItem.AppointmentItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.Appointment")
         End Function
 
         Private Function Appointment(ByVal oProps As CylaTia.Appointments.TaskItems.TaskItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.Appointment")
         End Function
 
         Private Function GetItemCount(ByVal sSchema As String) As Integer
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("Request.GetItemCount")
         End Function
 
     End Class

@@ -185,7 +185,7 @@ Namespace Mondo
 
         ''' <summary>The public folders may be changed only where the system option allows it for the mailbox.</summary>
         Public Shared Function PublicFoldersModificationPermitted(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.PublicFoldersModificationPermitted")
         End Function
 
         Public Shared Function TryParseDate(ByRef dResult As Date, ByVal sDate As String, ByVal oCulture As Globalization.CultureInfo) As Boolean
@@ -193,75 +193,121 @@ Namespace Mondo
         End Function
 
         Public Shared Function FormatMobileRecipientList(ByVal sRecipients As String) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.FormatMobileRecipientList")
         End Function
 
         Public Shared Function GetAppointmentAsVCal(ByVal oProps As VCalendarProps, ByVal oStoreItem As StoreItem, ByVal bUnicode As Boolean) As String
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.GetAppointmentAsVCal")
         End Function
 
         Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As Object, ByVal oResponse As Object, Optional ByVal sApplication As String = "", Optional ByVal sDescription As String = "")
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.GrantAccessToken")
         End Sub
 
         Public Shared Sub RemoveAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.RemoveAccessToken")
         End Sub
 
-        Public Shared Sub VerifyAccessToken(ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal sToken As String, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Answers whether the browser's persistent-login token (the AuthenticationToken cookie) is
+        ''' valid for its mailbox, within sAccount when one is given. A valid token signs the session in
+        ''' and the answer carries its ME_VALIDATIONTOKEN and ME_SID.
+        ''' </summary>
+        Public Shared Sub VerifyAccessToken(ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal sAccount As String, ByVal oSession As HttpSessionState)
+            Dim oCookie As HttpCookie = oRequest.Cookies("AuthenticationToken")
+            Dim iResult As Integer = 0
+            If oCookie IsNot Nothing AndAlso (String.IsNullOrEmpty(sAccount) OrElse String.Equals(sAccount, oCookie("Postoffice"), StringComparison.OrdinalIgnoreCase)) _
+                AndAlso New WebSecurityTokenRepository().ValidateToken(oCookie("Token"), oCookie("Mailbox"), oCookie("Postoffice"), oRequest.UserHostAddress) Then
+                Using oLogin As New CylaTia.Login
+                    oLogin.UserName = oCookie("Mailbox") & "@" & oCookie("Postoffice")
+                    If oLogin.GetLogin() = 1 AndAlso oLogin.Status = 1 Then
+                        oSession("AUTH_USERNAME") = oCookie("Mailbox")
+                        oSession("AUTH_PASSWORD") = oLogin.Password
+                        oSession("AUTH_ACCOUNT") = oLogin.Account
+                        oSession("POSTOFFICE") = oLogin.Account
+                        oSession("VALID") = True
+                        oSession("ME_VALIDATIONTOKEN") = Guid.NewGuid().ToString()
+                        oSession("ME_SID") = Guid.NewGuid().ToString()
+                        SetSessionKey(oRequest, oResponse, oSession, False)
+                        iResult = 1
+                    End If
+                End Using
+            End If
+            oResponse.Write(BaseElement.Header("TOKEN-VERIFY", "VALUE", "") & vbCrLf)
+            oResponse.Write("<RETURNVALUE>" & iResult & "</RETURNVALUE>" & vbCrLf)
+            If iResult = 1 Then
+                oResponse.Write("<ME_VALIDATIONTOKEN>" & oSession("ME_VALIDATIONTOKEN") & "</ME_VALIDATIONTOKEN>" & vbCrLf)
+                oResponse.Write("<ME_SID>" & oSession("ME_SID") & "</ME_SID>" & vbCrLf)
+            End If
+            oResponse.Write("</BASEELEMENT>")
         End Sub
 
         Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String, ByVal oLanguageTokens As Object, ByVal bShared As Boolean)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.ListConnections")
         End Sub
 
         Public Sub ConfigureContext(ByVal oContext As HttpContext, ByVal bUseSession As Boolean)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.ConfigureContext")
         End Sub
 
         Public Sub GetContact(ByVal sID As String, ByVal sFolder As Object, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As Object, ByVal sFormat As Object, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.GetContact")
         End Sub
 
+        ''' <summary>Answers the command with the selected mailbox's usage, counted again from the store.</summary>
         Public Sub CalculateQuota()
-            Throw New NotImplementedException()
+            Response.Write(BaseElement.Header(Request("Cmd"), "QUOTA", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
+            GetMailboxUsage(True)
+            Response.Write("</BASEELEMENT>")
         End Sub
 
+        ''' <summary>
+        ''' Writes the selected mailbox's size and limit in KB (a limit of 0 is none) and the share of
+        ''' the limit used, as the MAILBOX_USAGE element when bWriteElement is set, else as bare elements.
+        ''' </summary>
         Public Sub GetMailboxUsage(ByVal bWriteElement As Boolean)
-            Throw New NotImplementedException()
+            Using oMailbox As New Mailbox
+                oMailbox.Postoffice = SelectedUser.Postoffice
+                oMailbox.Mailbox = SelectedUser.Mailbox
+                If oMailbox.GetMailbox() <> 1 Then Return
+                Dim iPercent As Integer = If(oMailbox.Limit > 0, CInt(Math.Min(100, oMailbox.Size * 100L \ oMailbox.Limit)), 0)
+                If bWriteElement Then Response.Write("<MAILBOX_USAGE>")
+                Response.Write("<SIZE>" & oMailbox.Size & "</SIZE><LIMIT>" & oMailbox.Limit & "</LIMIT><PERCENT>" & iPercent & "</PERCENT>")
+                If bWriteElement Then Response.Write("</MAILBOX_USAGE>")
+            End Using
         End Sub
 
         Public Sub CheckAddressList()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.CheckAddressList")
         End Sub
 
         Public Sub CheckNewMail(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.CheckNewMail")
         End Sub
 
         Public Sub CheckAppointmentReminder(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal lGMTOffset As Long)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.CheckAppointmentReminder")
         End Sub
 
         Public Sub DeleteMessage()
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.DeleteMessage")
         End Sub
 
         Public Sub Folders_List(ByVal sCmd As String, ByVal bUnreadCounts As Boolean)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.Folders_List")
         End Sub
 
         Public Sub ListMessages(ByVal oFolder As WebFolderItemPath, ByVal oSortFields As SortFields)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.ListMessages")
         End Sub
 
         Public Function GetUpcomingAppointments(ByVal dFrom As Date, ByVal lDays As Long, ByVal iFlags As Integer) As DataView
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.GetUpcomingAppointments")
         End Function
 
         Public Sub WriteMessageEntry(ByVal oRow As DataRow, ByVal bPreview As Boolean, ByVal oMessages As CylaTia.Messages.MailMessages, ByVal sCulture As String, ByVal sFolder As String)
-            Throw New NotImplementedException()
+            Throw New NotImplementedException("WebRequest.WriteMessageEntry")
         End Sub
 
     End Class
