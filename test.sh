@@ -14,7 +14,7 @@ PORT=$PORT ./start.sh > /dev/null || exit 1
 trap './start.sh stop' EXIT
 
 RUNNER=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe)
-WEBMAIL_URL=http://127.0.0.1:$PORT mono "$RUNNER" tests/WebMail.Tests/bin/Debug/net48/WebMail.Tests.dll \
+WEBMAIL_STORE=$ROOT/src/App_Data/Store WEBMAIL_URL=http://127.0.0.1:$PORT mono "$RUNNER" tests/WebMail.Tests/bin/Debug/net48/WebMail.Tests.dll \
   -noshadow -parallel none -xml "$RUN_DIR/results.xml"
 python3 - "$RUN_DIR/results.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET

@@ -49,6 +49,32 @@ Public Class Browser
         Return Submit(Sys & "login.aspx", oValues)
     End Function
 
+    Public Const Handler As String = Sys & "Request.aspx"
+    Public Shared ReadOnly StoreRoot As String = Environment.GetEnvironmentVariable("WEBMAIL_STORE")
+    Public ValidationToken As String = ""
+
+    ''' <summary>Signs in through the request handler's LOGIN command and keeps the validation token it answers.</summary>
+    Public Function Login(ByVal sUser As String, ByVal sPassword As String) As String
+        Dim sAnswer = Text(Post(Handler, New Dictionary(Of String, String) From {{"Cmd", "LOGIN"}, {"Username", sUser}, {"Password", sPassword}}))
+        ValidationToken = Element(sAnswer, "ME_VALIDATIONTOKEN")
+        Return sAnswer
+    End Function
+
+    ''' <summary>Posts a command to the request handler with the session's validation token and answers its text.</summary>
+    Public Function Command(ByVal sCmd As String, ParamArray aArgs() As String) As String
+        Dim oFields As New Dictionary(Of String, String) From {{"Cmd", sCmd}, {"ME_VALIDATIONTOKEN", ValidationToken}}
+        For i As Integer = 0 To aArgs.Length - 2 Step 2
+            oFields(aArgs(i)) = aArgs(i + 1)
+        Next
+        Return Text(Post(Handler, oFields))
+    End Function
+
+    ''' <summary>The text of the first element of that name, CDATA unwrapped; Nothing when there is none.</summary>
+    Public Shared Function Element(ByVal sXml As String, ByVal sName As String) As String
+        Dim oMatch As Match = Regex.Match(sXml, "<" & sName & "(?: [^>]*)?>(?:<!\[CDATA\[)?(.*?)(?:\]\]>)?</" & sName & ">", RegexOptions.Singleline)
+        Return If(oMatch.Success, oMatch.Groups(1).Value, Nothing)
+    End Function
+
     Public Function Cookie(ByVal sName As String) As Cookie
         Return Cookies.GetCookies(New Uri(BaseUrl))(sName)
     End Function
