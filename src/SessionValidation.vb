@@ -55,7 +55,7 @@ Public Class SessionValidation
         LabelName = 9
         SingleLine = 9
         ParseType_Validate = 9
-        Alphanumeric = 5
+        Alphanumeric = 12
         EmailAddress = 17
         Email = 17
         Username = 17
@@ -73,6 +73,7 @@ Public Class SessionValidation
         {7, New Regex("^(?!.*(^|[\\/])\.\.([\\/]|$))[^<>""\r\n]*$")},
         {8, New Regex("^[^<>""\\/\r\n:*?|]*$")},
         {9, New Regex("^[^<>\r\n]*$")},
+        {12, New Regex("^[^<>""'\r\n]*$")},
         {17, New Regex("^[^\s<>""',;()]*$")}}
 
     Public Shared Function ParseArgument(ByVal sValue As String, Optional ByVal Shape As ArgumentShape = ArgumentShape.None, Optional ByVal DefaultValue As String = "", Optional ByVal bUseDefaultOnFailure As Boolean = True) As String

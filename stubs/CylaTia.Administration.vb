@@ -362,12 +362,6 @@ Namespace CylaTia.Administration
         Public Shared Function ProcessFolderItems(ByVal a0 As CylaTia.Administration.Mailbox.ProcessResults, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As CylaTia.Administration.Mailbox.TargetActions, ByVal a5 As String, ByVal a6 As Object, ByVal a7 As CylaTia.Administration.Mailbox.ActionCriteriaMode, ByVal a8 As Date, ByVal a9 As Integer, ByVal a10 As Boolean, ByVal a11 As String) As Object
             Throw New NotImplementedException("Mailbox.ProcessFolderItems")
         End Function
-        Public Shared Function RFC3501_DecodeMailbox(ByVal a0 As String) As String
-            Throw New NotImplementedException("Mailbox.RFC3501_DecodeMailbox")
-        End Function
-        Public Shared Function RFC3501_EncodeMailbox(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException("Mailbox.RFC3501_EncodeMailbox")
-        End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
         Public Enum ActionCriteriaMode
@@ -437,10 +431,7 @@ Namespace CylaTia.Administration
         Inherits Identity
     End Class
 
-    Public Module modAudit
-        Public Sub AuditEntry(ByVal a0 As Integer, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As Integer, ByVal a5 As Integer)
-            Throw New NotImplementedException("modAudit.AuditEntry")
-        End Sub
+    Partial Public Module modAudit
     End Module
 
     Partial Public Module modConfig
@@ -574,7 +565,7 @@ Namespace CylaTia.Administration
             SECUREEMAIL = 0
         End Enum
         Public Enum ServerResponse
-            ResponseOK = 0
+            ResponseOK = 1
         End Enum
     End Class
 
@@ -602,20 +593,6 @@ Namespace CylaTia.Administration
                 Return Licensing.AllowSharing()
             End Get
         End Property
-        Public Shared Function BuildURI(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException("Security.BuildURI")
-        End Function
-        Public Property CurrentPostoffice As String
-        Public Property CurrentUser As String
-        Public Shared Function GetMailboxFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException("Security.GetMailboxFromURI")
-        End Function
-        Public Shared Function GetPostofficeFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException("Security.GetPostofficeFromURI")
-        End Function
-        Public Shared Function GetResourceFromURI(ByVal a0 As String) As String
-            Throw New NotImplementedException("Security.GetResourceFromURI")
-        End Function
         Public Function GetSessionKey(ByVal a0 As String, ByVal a1 As String) As String
             Throw New NotImplementedException("Security.GetSessionKey")
         End Function
@@ -628,9 +605,6 @@ Namespace CylaTia.Administration
         Public Function GetUserAccess(ByVal a0 As String) As String
             Throw New NotImplementedException("Security.GetUserAccess")
         End Function
-        Public Function HasAccess(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException("Security.HasAccess")
-        End Function
         Public Function ListSharedMailboxesAsXML(ByVal a0 As String) As String
             Throw New NotImplementedException("Security.ListSharedMailboxesAsXML")
         End Function
@@ -640,15 +614,9 @@ Namespace CylaTia.Administration
         Public Function RemoveConnection(ByVal a0 As String) As Boolean
             Throw New NotImplementedException("Security.RemoveConnection")
         End Function
-        Public Function RemoveShare(ByVal a0 As String, ByVal a1 As Boolean) As Boolean
-            Throw New NotImplementedException("Security.RemoveShare")
-        End Function
         Public Sub SetAccess(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String)
             Throw New NotImplementedException("Security.SetAccess")
         End Sub
-        Public Function ShareExists(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException("Security.ShareExists")
-        End Function
         Public Function ValidSession(ByVal a0 As String, ByVal a1 As Object, ByVal a2 As Object) As Boolean
             Throw New NotImplementedException("Security.ValidSession")
         End Function

@@ -3,7 +3,7 @@
 Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Clients.Web
-    Public Class ItemPathDetailsBase
+    Partial Public Class ItemPathDetailsBase
         Public Sub New(Optional ByVal sPostoffice As String = Nothing, Optional ByVal sMailbox As String = Nothing, Optional ByVal sRelativePath As Object = Nothing)
             Postoffice = sPostoffice
             Mailbox = sMailbox
@@ -11,7 +11,7 @@ Namespace CylaTia.Clients.Web
         End Sub
         Public ReadOnly Property GetURI As String
             Get
-                Throw New NotImplementedException("ItemPathDetailsBase.GetURI")
+                Return CylaTia.Administration.Security.BuildURI(Postoffice, Mailbox, RelativePath)
             End Get
         End Property
         Public Property Mailbox As String
@@ -20,9 +20,6 @@ Namespace CylaTia.Clients.Web
         End Sub
         Public Property Postoffice As String
         Public Property RelativePath As String
-        Public Shared Function SecurePath(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As Boolean) As String
-            Throw New NotImplementedException("ItemPathDetailsBase.SecurePath")
-        End Function
     End Class
 
     Partial Public Class MailFolders

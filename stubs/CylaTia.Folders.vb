@@ -3,27 +3,11 @@
 Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Folders
-    Public Class MailFolder
+    Partial Public Class MailFolder
         Public Sub New()
-        End Sub
-        Public Shared Function AppendRelativePath(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException("MailFolder.AppendRelativePath")
-        End Function
-        Public Shared Function CreateFolder(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As Object, ByVal a5 As String) As Boolean
-            Throw New NotImplementedException("MailFolder.CreateFolder")
-        End Function
-        Public Shared Function DeleteFolder(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String) As Boolean
-            Throw New NotImplementedException("MailFolder.DeleteFolder")
-        End Function
-        Public Shared Sub EmptyFolder(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String)
-            Throw New NotImplementedException("MailFolder.EmptyFolder")
         End Sub
         Public Shared Function GetContainerClassFromRelativeFolderPath(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As Object) As String
             Throw New NotImplementedException("MailFolder.GetContainerClassFromRelativeFolderPath")
-        End Function
-        Public Property PostofficeRootPath As Object
-        Public Shared Function RenameFolder(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As Object) As Boolean
-            Throw New NotImplementedException("MailFolder.RenameFolder")
         End Function
         Public Shared Sub UpdateIndexCache(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String, ByVal a5 As String, ByVal a6 As String, ByVal a7 As String)
             Throw New NotImplementedException("MailFolder.UpdateIndexCache")

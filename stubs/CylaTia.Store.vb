@@ -3,12 +3,9 @@
 Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Store
-    Public Class StoreFolders
+    Partial Public Class StoreFolders
         Public Sub New()
         End Sub
-        Public Function GetPhysicalPath(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException("StoreFolders.GetPhysicalPath")
-        End Function
     End Class
 
     Public Class StoreItem

@@ -10,17 +10,15 @@ Namespace CylaTia
         Public Shared Function FormatUserMailTime(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Object) As String
             Throw New NotImplementedException("Common.FormatUserMailTime")
         End Function
-        Public Shared Function GetBlockRemoteImages() As Object
-            Throw New NotImplementedException("Common.GetBlockRemoteImages")
+        ''' <summary>1 when the server blocks the remote images of messages (the registry's "Block Remote Images"), else 0.</summary>
+        Public Shared Function GetBlockRemoteImages() As Long
+            Return CylaTia.Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Block Remote Images", 0, "")
         End Function
         Public Shared Function GetConnectorRootDirectory() As Object
             Throw New NotImplementedException("Common.GetConnectorRootDirectory")
         End Function
         Public Shared Function GetMailConfigDirectory(ByVal a0 As String) As Object
             Throw New NotImplementedException("Common.GetMailConfigDirectory")
-        End Function
-        Public Shared Function GetPostofficeRoot(ByVal a0 As String) As Object
-            Throw New NotImplementedException("Common.GetPostofficeRoot")
         End Function
         Public Shared Sub MakeDir(ByVal a0 As Object)
             Throw New NotImplementedException("Common.MakeDir")

@@ -159,23 +159,27 @@ End Namespace
 Namespace CylaTia.HostStandIn
 
     ''' <summary>
-    ''' The message store: a mailbox folder holds one MIME message per &lt;id&gt;.MAI file; the flags
+    ''' The message store: a mailbox folder holds one MIME message per file, the message id being the file name (&lt;name&gt;.MAI); the flags
     ''' of its messages (Read, Flagged, Answered ...) are kept in the folder's Flags.ini, a section per id.
     ''' </summary>
     Friend NotInheritable Class MessageStore
 
         Public Const FlagsFile As String = "Flags.ini"
 
+        ''' <summary>The folder's place in the store; a folder given as a URI "SF:postoffice/mailbox/folder" names its own mailbox.</summary>
         Public Shared Function FolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRelativeFolder As String) As String
+            If If(sRelativeFolder, "").StartsWith("SF:", StringComparison.OrdinalIgnoreCase) Then
+                Return FolderPath(CylaTia.Administration.Security.GetPostofficeFromURI(sRelativeFolder), CylaTia.Administration.Security.GetMailboxFromURI(sRelativeFolder), CylaTia.Administration.Security.GetResourceFromURI(sRelativeFolder))
+            End If
             Return HostStore.StorePath("Postoffices", sPostoffice, "MAILROOT", sMailbox, If(sRelativeFolder, ""))
         End Function
 
         Public Shared Function MessageIDs(ByVal sFolderPath As String) As List(Of String)
             If Not IO.Directory.Exists(sFolderPath) Then Return New List(Of String)
-            Return IO.Directory.GetFiles(sFolderPath, "*.MAI").Select(Function(s) Path.GetFileNameWithoutExtension(s)).ToList()
+            Return IO.Directory.GetFiles(sFolderPath, "*.MAI").Select(Function(s) Path.GetFileName(s)).ToList()
         End Function
 
-        Private Shared Function FlagsPath(ByVal sFolderPath As String) As String
+        Public Shared Function FlagsPath(ByVal sFolderPath As String) As String
             Return Path.Combine(sFolderPath, FlagsFile).Substring(HostStore.Root().Length)
         End Function
 
@@ -185,6 +189,10 @@ Namespace CylaTia.HostStandIn
 
         Public Shared Sub SetFlag(ByVal sFolderPath As String, ByVal sID As String, ByVal sFlag As String, ByVal sValue As String)
             HostStore.SetValue(FlagsPath(sFolderPath), sID, sFlag, sValue)
+        End Sub
+
+        Public Shared Sub RemoveFlags(ByVal sFolderPath As String, ByVal sID As String)
+            HostStore.RemoveSection(FlagsPath(sFolderPath), sID)
         End Sub
 
         Public Shared Function UnreadCount(ByVal sFolderPath As String) As Integer

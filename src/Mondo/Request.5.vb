@@ -296,7 +296,7 @@ Partial Public Class Request
             Response.Write("<FOLDER>" & WebRequest.CDATA(RelativeFolderPath) & "</FOLDER>")
             Response.Write("<MESSAGEID>" & WebRequest.CDATA(oMessageHandler.MessageID) & "</MESSAGEID>")
 
-            WriteAttachments(dsAttachments.Tables(0), oWebPath)
+            DisplayAttachments(dsAttachments.Tables(0), oWebPath)
 
             Response.Write("</BASEELEMENT>")
         Else

@@ -80,8 +80,36 @@ Namespace Mondo
             Throw New NotImplementedException("Request.LoadMail")
         End Function
 
-        Private Sub GetMessage(ByVal sSchema As String, ByVal iMode As Integer)
-            Throw New NotImplementedException("Request.GetMessage")
+        ''' <summary>
+        ''' Answers the message ID of the folder in the schema's element: its subject, addresses,
+        ''' date, flags and body (HTML when HTMLFormat is 1, else text) and its attachments.
+        ''' iMarkAsRead -1 marks it read.
+        ''' </summary>
+        Private Sub GetMessage(ByVal sSchema As String, ByVal iMarkAsRead As Integer)
+            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .Password = gPassword, .RelativeFolderPath = RelativeFolderPath}
+            oMessage.MessageID = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(MyValue("ID", "", SessionValidation.ArgumentShape.ItemID), True, True)
+            oMessage.HTMLFormattingEnabled = MyValue("HTMLFormat", "0", SessionValidation.ArgumentShape.Number) = "1"
+            oMessage.MarkAsRead = iMarkAsRead
+            Response.Write(WebRequest.BaseElement.Header(Cmd, sSchema, "") & vbCrLf)
+            If Not oMessage.GetMessage(True, True, True, True, True, True, Common.GetBlockRemoteImages() = 1, "") Then
+                Response.Write("<RETURNVALUE>0</RETURNVALUE>")
+                Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]", True)) & "</ERROR_DESCRIPTION>")
+                Response.Write("</BASEELEMENT>")
+                Return
+            End If
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
+            Response.Write("<" & sSchema & " ID=""" & HttpUtility.HtmlAttributeEncode(oMessage.MessageID) & """>")
+            Response.Write("<SUBJECT>" & CDATA(oMessage.Subject) & "</SUBJECT>")
+            Response.Write("<FROM>" & CDATA(oMessage.FromRecipientsAlias) & "</FROM><FROM_EMAIL>" & CDATA(oMessage.FromRecipientsEmail) & "</FROM_EMAIL>")
+            Response.Write("<TO>" & CDATA(oMessage.ToRecipients) & "</TO><CC>" & CDATA(oMessage.CCRecipients) & "</CC><BCC>" & CDATA(oMessage.BCCRecipients) & "</BCC>")
+            Response.Write("<REPLY_TO>" & CDATA(oMessage.ReplyTo) & "</REPLY_TO><DATE>" & CDATA(oMessage.MessageDate) & "</DATE>")
+            Response.Write("<IMPORTANCE>" & oMessage.Importance & "</IMPORTANCE><FLAGSTATUS>" & oMessage.FlagStatus & "</FLAGSTATUS>")
+            Response.Write("<CHARSET>" & CDATA(oMessage.CharSet) & "</CHARSET><CONTENT_TYPE>" & CDATA(oMessage.HeaderContentType) & "</CONTENT_TYPE>")
+            Response.Write("<BODY>" & CDATA(oMessage.Body) & "</BODY>")
+            Response.Write("<ATTACHMENTS>")
+            DisplayAttachments(oMessage.GetAttachments(False, False).Tables(0), Nothing)
+            Response.Write("</ATTACHMENTS>")
+            Response.Write("</" & sSchema & ">" & vbCrLf & "</BASEELEMENT>")
         End Sub
 
         Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
@@ -98,10 +126,6 @@ Namespace Mondo
 
         Private Sub WriteAttendeeStatus(ByVal sID As String)
             Throw New NotImplementedException("Request.WriteAttendeeStatus")
-        End Sub
-
-        Private Sub WriteAttachments(ByVal oAttachments As DataTable, ByVal oWebPath As Object)
-            Throw New NotImplementedException("Request.WriteAttachments")
         End Sub
 
         Private Sub WriteAttachedAppointment(ByVal sMessageID As String, ByVal sFolder As String, ByVal sFilename As String)
@@ -147,8 +171,18 @@ Namespace Mondo
             Throw New NotImplementedException("Request.GetNameFromEmailAddress")
         End Function
 
+        ''' <summary>Answers the message ID of the folder as it is stored: its headers and MIME source.</summary>
         Private Sub GetMessageSource()
-            Throw New NotImplementedException("Request.GetMessageSource")
+            Dim sID As String = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(MyValue("ID", "", SessionValidation.ArgumentShape.ItemID), True, True)
+            Dim sFile As String = New CylaTia.Store.StoreFolders().GetPhysicalPath(SelectedUser.Postoffice, SelectedUser.Mailbox, RelativeFolderPath) & "\" & sID
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "SOURCE", "") & vbCrLf)
+            If sID = "" OrElse Not IO.File.Exists(sFile) Then
+                Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
+                Return
+            End If
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
+            Response.Write("<SOURCE>" & CDATA(IO.File.ReadAllText(sFile)) & "</SOURCE>" & vbCrLf)
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         Private Sub GetFile(ByVal sID As String)

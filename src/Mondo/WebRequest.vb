@@ -67,7 +67,7 @@ Namespace Mondo
             Public bSelectAll As Boolean
 
             ''' <summary>Reads SortField and SortOrder; a sort order given with the command is kept in the session details.</summary>
-            Public Sub SetSortFields(ByVal oRequest As WebRequest, ByVal sCmd As String)
+            Public Sub SetSortFields(ByVal oRequest As WebRequest, ByVal sFolder As String)
                 SortField = If(oRequest.Request("SortField"), "")
                 SortOrder = If(oRequest.Request("SortOrder"), "")
                 If oRequest.Session IsNot Nothing Then
@@ -282,32 +282,136 @@ Namespace Mondo
             Throw New NotImplementedException("WebRequest.CheckAddressList")
         End Sub
 
+        ''' <summary>
+        ''' Answers the Inbox's unread count and whether it grew since the session's last check
+        ''' (NEW_MAIL 1), which it then remembers.
+        ''' </summary>
         Public Sub CheckNewMail(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException("WebRequest.CheckNewMail")
+            Dim oFolders As New MailFolders With {.Postoffice = CStr(sPostoffice), .UserName = CStr(sMailbox)}
+            Dim iUnread As Integer = oFolders.GetUnreadCount("\Inbox")
+            Dim iLast As Integer = CInt(Val(oSession("LastUnreadCount")))
+            oSession("LastUnreadCount") = iUnread
+            Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>")
+            Response.Write("<UNREAD_COUNT>" & iUnread & "</UNREAD_COUNT>")
+            Response.Write("<NEW_MAIL>" & If(iUnread > iLast, 1, 0) & "</NEW_MAIL>")
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         Public Sub CheckAppointmentReminder(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal lGMTOffset As Long)
             Throw New NotImplementedException("WebRequest.CheckAppointmentReminder")
         End Sub
 
+        ''' <summary>
+        ''' Deletes the messages of the comma-separated ID from the folder, into Deleted Items when
+        ''' the mailbox's option says so, and answers each message's result and the mailbox usage.
+        ''' </summary>
         Public Sub DeleteMessage()
-            Throw New NotImplementedException("WebRequest.DeleteMessage")
+            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+            Dim bUseDeletedItems As Boolean = Options.UseDeletedItemsFolder(SelectedUser.Postoffice, SelectedUser.Mailbox)
+            Dim iDeleted As Integer = 0
+            Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+            For Each sID As String In If(Request("ID"), "").Split(","c).Where(Function(s) s.Length > 0)
+                oMessage.MessageID = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sID, True, True)
+                Dim iResult As Integer = oMessage.DeleteMessage(bUseDeletedItems, True)
+                iDeleted += iResult
+                Response.Write("<MESSAGE ID=""" & HttpUtility.HtmlAttributeEncode(oMessage.MessageID) & """><RESULT>" & iResult & "</RESULT></MESSAGE>")
+            Next
+            Response.Write("<RETURNVALUE>" & If(iDeleted > 0, 1, 0) & "</RETURNVALUE>")
+            Response.Write("<FOLDER>" & CDATA(RelativeFolderPath) & "</FOLDER>")
+            GetMailboxUsage(True)
+            Response.Write("</BASEELEMENT>")
         End Sub
 
-        Public Sub Folders_List(ByVal sCmd As String, ByVal bUnreadCounts As Boolean)
-            Throw New NotImplementedException("WebRequest.Folders_List")
+        ''' <summary>
+        ''' Answers the selected mailbox's folder tree, or with bFiles its My Files folders: a FOLDER
+        ''' element each with its PATH, NAME and, for mail folders, UNREAD count.
+        ''' </summary>
+        Public Sub Folders_List(ByVal sCmd As String, ByVal bFiles As Boolean)
+            Dim sRoot As String
+            If bFiles Then
+                sRoot = CylaTia.Common.GetPostofficeRoot(SelectedUser.Postoffice) & "\FILEROOT\" & SelectedUser.Mailbox
+            Else
+                sRoot = New CylaTia.Store.StoreFolders().GetPhysicalPath(SelectedUser.Postoffice, SelectedUser.Mailbox, "")
+            End If
+            Response.Write(BaseElement.Header(sCmd, "FOLDERS", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
+            Dim oFolders As New MailFolders With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox}
+            WriteFolders(IO.Path.GetFullPath(sRoot), "", oFolders, bFiles)
+            Response.Write("</BASEELEMENT>")
         End Sub
 
+        Private Sub WriteFolders(ByVal sPath As String, ByVal sRelativePath As String, ByVal oFolders As MailFolders, ByVal bFiles As Boolean)
+            If Not IO.Directory.Exists(sPath) Then Return
+            For Each sFolder As String In IO.Directory.GetDirectories(sPath).OrderBy(Function(s) s, StringComparer.OrdinalIgnoreCase)
+                Dim sName As String = IO.Path.GetFileName(sFolder)
+                Dim sRelative As String = sRelativePath & "\" & sName
+                Response.Write("<FOLDER><PATH>" & CDATA(sRelative) & "</PATH><NAME>" & CDATA(Mailbox.RFC3501_DecodeMailbox(sName)) & "</NAME>")
+                If Not bFiles Then Response.Write("<UNREAD>" & oFolders.GetUnreadCount(sRelative) & "</UNREAD>")
+                Response.Write("</FOLDER>" & vbCrLf)
+                WriteFolders(sFolder, sRelative, oFolders, bFiles)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Answers a page of the folder's messages: Page (from 1) of IPP messages (the mailbox's
+        ''' WebMail-MessagesPerPage, else 20), sorted by the sort fields, limited to those holding
+        ''' SearchCriteria and to Filter (1 unread, 2 flagged). With bSelectAll and Mode=SELECT-ALL
+        ''' the ids of every listed message follow in SELECTED_MESSAGES.
+        ''' </summary>
         Public Sub ListMessages(ByVal oFolder As WebFolderItemPath, ByVal oSortFields As SortFields)
-            Throw New NotImplementedException("WebRequest.ListMessages")
+            Dim oList As New CylaTia.Messages.MailMessages With {.Postoffice = oFolder.Postoffice, .UserName = oFolder.Mailbox, .RelativeFolderPath = oFolder.RelativePath}
+            Dim oView As DataView = oList.ListMessages(CInt(Val(Request("Filter"))), Request("SearchCriteria"))
+            If oList.IndexResult = 0 Then
+                Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+                Response.Write("<RETURNVALUE>0</RETURNVALUE><ERROR_VALUE>7</ERROR_VALUE>")
+                Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-NotFound!]", True)) & "</ERROR_DESCRIPTION></BASEELEMENT>")
+                Return
+            End If
+            Dim sSortField As String = If(oView.Table.Columns.Contains(oSortFields.SortField), oSortFields.SortField, "Received")
+            Dim sSortOrder As String = If(String.Equals(oSortFields.SortOrder, "Asc", StringComparison.OrdinalIgnoreCase), "Asc", "Desc")
+            oView.Sort = sSortField & " " & sSortOrder
+
+            Dim iPerPage As Integer = CInt(Val(Request("IPP")))
+            If iPerPage <= 0 Then iPerPage = CInt(Val(SystemOption.GetSystemOption(2, oFolder.Postoffice & "/" & oFolder.Mailbox, "WebMail-MessagesPerPage", "")))
+            If iPerPage <= 0 Then iPerPage = 20
+            Dim iPage As Integer = Math.Max(1, CInt(Val(Request("Page"))))
+            Dim iFirst As Integer = (iPage - 1) * iPerPage
+            Dim iLast As Integer = Math.Min(oView.Count, iFirst + iPerPage) - 1
+            Dim sCulture As String = ARPDev.modTime.ConvertLanguageToCulture(Session.Language)
+            Dim oFolders As New MailFolders With {.Postoffice = oFolder.Postoffice, .UserName = oFolder.Mailbox}
+
+            Response.Write("<BASEELEMENT SCHEMA=""MESSAGES"" METHOD=""" & HttpUtility.HtmlAttributeEncode(Request("Cmd")) & """" &
+                           WriteAttribute("FOLDER_PATH", oFolder.RelativePath.Replace("\", "/")) & WriteAttribute("SORT_COLUMN", sSortField) &
+                           WriteAttribute("SORT_ORDER", sSortOrder) & WriteAttribute("UNREAD_MESSAGES", CStr(oFolders.GetUnreadCount(oFolder.RelativePath))) &
+                           WriteAttribute("PAGE", CStr(iPage)) & WriteAttribute("IPP", CStr(iPerPage)) & WriteAttribute("TOTAL_ITEMS", CStr(oView.Count)) & ">" & vbCrLf)
+            For i As Integer = iFirst To iLast
+                WriteMessageEntry(oView(i).Row, False, oList, sCulture, oFolder.RelativePath)
+            Next
+            If oSortFields.bSelectAll AndAlso String.Equals(Request("Mode"), "SELECT-ALL", StringComparison.OrdinalIgnoreCase) Then
+                Response.Write("<SELECTED_MESSAGES>" & String.Join(",", oView.Cast(Of DataRowView)().Select(Function(r) CStr(r("MessageID")))) & "</SELECTED_MESSAGES>")
+            End If
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         Public Function GetUpcomingAppointments(ByVal dFrom As Date, ByVal lDays As Long, ByVal iFlags As Integer) As DataView
             Throw New NotImplementedException("WebRequest.GetUpcomingAppointments")
         End Function
 
+        ''' <summary>Writes one listed message as an ELEMENT with its subject, sender, recipients, date (and the date as shown in the culture), size and flags.</summary>
         Public Sub WriteMessageEntry(ByVal oRow As DataRow, ByVal bPreview As Boolean, ByVal oMessages As CylaTia.Messages.MailMessages, ByVal sCulture As String, ByVal sFolder As String)
-            Throw New NotImplementedException("WebRequest.WriteMessageEntry")
+            Response.Write("<ELEMENT ID=""" & HttpUtility.HtmlAttributeEncode(CStr(oRow("MessageID"))) & """>")
+            Response.Write("<SUBJECT>" & CDATA(CylaTia.Messages.MailMessages.WebPrep_Subject(CStr(oRow("Subject")))) & "</SUBJECT>")
+            Response.Write("<FROM>" & CDATA(CStr(oRow("FromAlias"))) & "</FROM>")
+            Response.Write("<FROM_EMAIL>" & CDATA(CStr(oRow("FromRecipients"))) & "</FROM_EMAIL>")
+            Response.Write("<TO>" & CDATA(CStr(oRow("ToRecipients"))) & "</TO>")
+            Response.Write("<RECEIVED>" & CylaTia.Messages.MailMessages.WebPrep_DateVal(CDate(oRow("Received"))) & "</RECEIVED>")
+            Response.Write("<DATE>" & CDATA(oMessages.WebPrep_Date(oRow("Received"), sCulture)) & "</DATE>")
+            Response.Write("<SIZE>" & CylaTia.Messages.MailMessages.WebPrep_Size(CStr(oRow("Size"))) & "</SIZE>")
+            For Each sFlag As String In New String() {"Read", "FlagStatus", "Attachment", "Importance"}
+                Response.Write("<" & sFlag.ToUpperInvariant() & ">" & oRow(sFlag) & "</" & sFlag.ToUpperInvariant() & ">")
+            Next
+            Response.Write("</ELEMENT>" & vbCrLf)
         End Sub
 
     End Class

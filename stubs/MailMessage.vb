@@ -1,0 +1,427 @@
+' Stand-in for the host's message library (CylaTia.Messages): the messages of a mailbox folder
+' in the store, one MIME message per file (its id is the file name, <name>.MAI), parsed and written with MimeKit. The flags of a
+' message (Read, Answered, FlagStatus ...) are kept in the folder's Flags.ini.
+Imports System.Data
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports CylaTia.HostStandIn
+Imports MimeKit
+
+Namespace CylaTia.Messages
+
+    Partial Public Class MailMessage
+
+        Public Postoffice As String = ""
+        Public UserName As String = ""
+        Public Password As String = ""
+        Public RelativeFolderPath As String = "\Inbox"
+        Public MessageID As String = ""
+        Public PostofficeRootPath As Object = ""
+        Public HTMLFormattingEnabled As Boolean = True
+        Public MarkAsRead As Object = 0
+
+        Public Subject As String = ""
+        Public Body As String = ""
+        Public FromRecipients As String = ""
+        Public FromRecipientsAlias As String = ""
+        Public FromRecipientsEmail As String = ""
+        Public ToRecipients As String = ""
+        Public CCRecipients As String = ""
+        Public BCCRecipients As String = ""
+        Public ReplyTo As String = ""
+        Public CharSet As String = ""
+        Public HeaderContentType As String = ""
+        Public ContentClass As String = ""
+        Public FlagStatus As String = "0"
+        Public Received As String = ""
+        Private mMessage As MimeMessage
+        Private mHeaderText As String = ""
+
+        Private ReadOnly Property FolderPath As String
+            Get
+                Return MessageStore.FolderPath(Postoffice, UserName, RelativeFolderPath)
+            End Get
+        End Property
+
+        Private Function FileOf(ByVal sFolderPath As String, ByVal sID As String) As String
+            Return Path.Combine(sFolderPath, sID)
+        End Function
+
+        Public Function GetPostofficeRootPath() As String
+            Return HostStore.PostofficeRoot(Postoffice)
+        End Function
+
+        ''' <summary>A new message id, unique in any folder.</summary>
+        Public Shared Function GetUniqueMessageID() As String
+            Return Date.UtcNow.ToString("yyyyMMddHHmmssfff") & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant() & ".MAI"
+        End Function
+
+        Private Shared Function AddressText(ByVal oList As InternetAddressList) As String
+            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, """" & m.Name & """ <" & m.Address & ">")))
+        End Function
+
+        Private Shared Function AliasText(ByVal oList As InternetAddressList) As String
+            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, m.Name)))
+        End Function
+
+        Private Shared Function EmailText(ByVal oList As InternetAddressList) As String
+            Return String.Join(";", oList.Mailboxes.Select(Function(m) m.Address))
+        End Function
+
+        Private Function Load() As Boolean
+            Dim sFile As String = FileOf(FolderPath, MessageID)
+            If String.IsNullOrEmpty(MessageID) OrElse Not File.Exists(sFile) Then Return False
+            mMessage = MimeMessage.Load(sFile)
+            Using oHeaders As New MemoryStream
+                mMessage.Headers.WriteTo(oHeaders)
+                mHeaderText = System.Text.Encoding.UTF8.GetString(oHeaders.ToArray())
+            End Using
+            Subject = If(mMessage.Subject, "")
+            FromRecipients = AddressText(mMessage.From)
+            FromRecipientsAlias = AliasText(mMessage.From)
+            FromRecipientsEmail = EmailText(mMessage.From)
+            ToRecipients = AddressText(mMessage.To)
+            CCRecipients = AddressText(mMessage.Cc)
+            BCCRecipients = AddressText(mMessage.Bcc)
+            ReplyTo = AddressText(mMessage.ReplyTo)
+            HeaderContentType = mMessage.Body.ContentType.MimeType
+            ContentClass = If(mMessage.Headers("Content-Class"), "")
+            Dim oPart = TryCast(If(mMessage.HtmlBody IsNot Nothing, CType(mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault(Function(p) p.IsHtml), MimeEntity), mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault()), TextPart)
+            CharSet = If(oPart IsNot Nothing AndAlso oPart.ContentType.Charset IsNot Nothing, oPart.ContentType.Charset, "utf-8")
+            Received = MessageDate
+            FlagStatus = If(MessageStore.GetFlag(FolderPath, MessageID, "FlagStatus"), "")
+            If FlagStatus = "" Then FlagStatus = "0"
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Loads MessageID from the folder: headers, addresses and body (HTML when
+        ''' HTMLFormattingEnabled and the message has it, else text). With bBlockImages the
+        ''' remote images of an HTML body are left out. MarkAsRead marks the message read.
+        ''' </summary>
+        Public Function GetMessage(ByVal bHeaders As Boolean, ByVal bBody As Boolean, ByVal bAttachments As Boolean, ByVal bRecipients As Boolean, ByVal bReplyTo As Boolean, ByVal bHeaderFields As Boolean, ByVal bBlockImages As Boolean, Optional ByVal sCharset As String = Nothing) As Boolean
+            If Not Load() Then Return False
+            If HTMLFormattingEnabled AndAlso mMessage.HtmlBody IsNot Nothing Then
+                Body = mMessage.HtmlBody
+                If bBlockImages Then Body = Regex.Replace(Body, "(<img\b[^>]*?\bsrc\s*=\s*[""']?)https?://[^""'\s>]*", "$1", RegexOptions.IgnoreCase)
+            ElseIf mMessage.TextBody IsNot Nothing Then
+                Body = mMessage.TextBody
+            Else
+                Body = ARPDev.modStrings.StripTags(If(mMessage.HtmlBody, ""), True)
+            End If
+            If CBool(MarkAsRead) Then MessageStore.SetFlag(FolderPath, MessageID, "Read", "1")
+            Return True
+        End Function
+
+        ''' <summary>Loads the message's headers only; MessageHeader holds them as text.</summary>
+        Public Function GetMessageSummary() As Boolean
+            Return Load()
+        End Function
+
+        Public ReadOnly Property MessageHeader As String
+            Get
+                Return mHeaderText
+            End Get
+        End Property
+
+        Public ReadOnly Property MessageDate As String
+            Get
+                If mMessage Is Nothing OrElse mMessage.Date = DateTimeOffset.MinValue Then Return ""
+                Return mMessage.Date.ToString("r", CultureInfo.InvariantCulture)
+            End Get
+        End Property
+
+        Public ReadOnly Property Importance As String
+            Get
+                If mMessage Is Nothing Then Return "1"
+                Select Case mMessage.Importance
+                    Case MessageImportance.High : Return "2"
+                    Case MessageImportance.Low : Return "0"
+                    Case Else : Return "1"
+                End Select
+            End Get
+        End Property
+
+        Public ReadOnly Property Attachment As Boolean
+            Get
+                Return mMessage IsNot Nothing AndAlso mMessage.Attachments.Any()
+            End Get
+        End Property
+
+        Public ReadOnly Property ToRecipientsAlias As String
+            Get
+                Return If(mMessage Is Nothing, "", AliasText(mMessage.To))
+            End Get
+        End Property
+
+        Public ReadOnly Property ToRecipientsEmail As String
+            Get
+                Return If(mMessage Is Nothing, "", EmailText(mMessage.To))
+            End Get
+        End Property
+
+        Public ReadOnly Property CCRecipientsAlias As String
+            Get
+                Return If(mMessage Is Nothing, "", AliasText(mMessage.Cc))
+            End Get
+        End Property
+
+        Public ReadOnly Property CCRecipientsEmail As String
+            Get
+                Return If(mMessage Is Nothing, "", EmailText(mMessage.Cc))
+            End Get
+        End Property
+
+        Public ReadOnly Property ReplyToEmail As String
+            Get
+                If mMessage Is Nothing Then Return ""
+                Return If(mMessage.ReplyTo.Count > 0, EmailText(mMessage.ReplyTo), EmailText(mMessage.From))
+            End Get
+        End Property
+
+        ''' <summary>For a reply to all: the To and Cc addresses other than the mailbox's own.</summary>
+        Public ReadOnly Property ReplyToCCEmail As String
+            Get
+                If mMessage Is Nothing Then Return ""
+                Return String.Join(";", mMessage.To.Mailboxes.Concat(mMessage.Cc.Mailboxes).Select(Function(m) m.Address).Where(Function(a) Not String.Equals(a, Recipient, StringComparison.OrdinalIgnoreCase)))
+            End Get
+        End Property
+        Public ReadOnly Property Recipient As String
+            Get
+                Return UserName & "@" & Postoffice
+            End Get
+        End Property
+
+        Public ReadOnly Property DispositionNotificationTo As String
+            Get
+                Return If(mMessage Is Nothing, "", If(mMessage.Headers("Disposition-Notification-To"), ""))
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayCharset As String
+            Get
+                Return If(GetHeaderField("X-ME-Charset"), CharSet)
+            End Get
+        End Property
+
+        ''' <summary>True when the message was changed after it arrived (its Updated flag).</summary>
+        Public ReadOnly Property Updated As Boolean
+            Get
+                Return MessageStore.GetFlag(FolderPath, MessageID, "Updated") = "1"
+            End Get
+        End Property
+
+        Public Function GetHeaderField(ByVal sName As String) As String
+            If mMessage Is Nothing AndAlso Not Load() Then Return Nothing
+            Return mMessage.Headers(sName)
+        End Function
+
+        ''' <summary>Adds a header to the stored message.</summary>
+        Public Sub AddHeader(ByVal sName As String, ByVal sValue As String)
+            If mMessage Is Nothing AndAlso Not Load() Then Return
+            mMessage.Headers.Add(sName, sValue)
+            mMessage.WriteTo(FileOf(FolderPath, MessageID))
+        End Sub
+
+        ''' <summary>Removes every header of that name from the stored message.</summary>
+        Public Sub RemoveHeader(ByVal sName As String)
+            If mMessage Is Nothing AndAlso Not Load() Then Return
+            mMessage.Headers.RemoveAll(sName)
+            mMessage.WriteTo(FileOf(FolderPath, MessageID))
+        End Sub
+
+        ''' <summary>Sets a flag of each message in the comma-separated MessageID; answers how many were set.</summary>
+        Public Function SetProperty(ByVal sName As String, ByVal sValue As String, ByVal iOptions As Integer) As Integer
+            Dim iCount As Integer = 0
+            For Each sID As String In MessageID.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) File.Exists(FileOf(FolderPath, s)))
+                MessageStore.SetFlag(FolderPath, sID, sName, sValue)
+                iCount += 1
+            Next
+            Return iCount
+        End Function
+
+        Private Shared Function Relocate(ByVal sFromFolder As String, ByVal sID As String, ByVal sToFolder As String, ByVal bKeepSource As Boolean) As Boolean
+            Dim sSource As String = Path.Combine(sFromFolder, sID)
+            If Not File.Exists(sSource) OrElse Not System.IO.Directory.Exists(sToFolder) Then Return False
+            Dim sNewID As String = sID
+            If File.Exists(Path.Combine(sToFolder, sNewID)) Then sNewID = GetUniqueMessageID()
+            If bKeepSource Then File.Copy(sSource, Path.Combine(sToFolder, sNewID)) Else File.Move(sSource, Path.Combine(sToFolder, sNewID))
+            For Each sFlag As String In New String() {"Read", "FlagStatus", "Answered", "$Forwarded"}
+                Dim sValue As String = MessageStore.GetFlag(sFromFolder, sID, sFlag)
+                If Not String.IsNullOrEmpty(sValue) Then MessageStore.SetFlag(sToFolder, sNewID, sFlag, sValue)
+            Next
+            If Not bKeepSource Then MessageStore.RemoveFlags(sFromFolder, sID)
+            Return True
+        End Function
+
+        ''' <summary>Moves each message of the comma-separated MessageID to the folder: 1 when all moved, else 0.</summary>
+        Public Function MoveMessage(ByVal sTargetFolder As String) As Integer
+            Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, sTargetFolder)
+            Dim bAll As Boolean = True
+            For Each sID As String In MessageID.Split(","c).Select(Function(s) s.Trim())
+                bAll = Relocate(FolderPath, sID, sTarget, False) AndAlso bAll
+            Next
+            Return If(bAll, 1, 0)
+        End Function
+
+        ''' <summary>Copies the comma-separated messages from one folder of the mailbox to another: 1 when all copied, else 0.</summary>
+        Public Function CopyMessage(ByVal sSourceFolder As String, ByVal sTargetFolder As String, ByVal sIDs As String) As Integer
+            Dim sSource As String = MessageStore.FolderPath(Postoffice, UserName, sSourceFolder)
+            Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, sTargetFolder)
+            Dim bAll As Boolean = True
+            For Each sID As String In If(sIDs, "").Split(","c).Select(Function(s) s.Trim())
+                bAll = Relocate(sSource, sID, sTarget, True) AndAlso bAll
+            Next
+            Return If(bAll, 1, 0)
+        End Function
+
+        Private Function Remove(ByVal sID As String, ByVal bUseDeletedItems As Boolean) As Boolean
+            Dim sDeleted As String = MessageStore.FolderPath(Postoffice, UserName, "\Deleted Items")
+            If bUseDeletedItems AndAlso Not String.Equals(Path.GetFullPath(FolderPath), Path.GetFullPath(sDeleted), StringComparison.OrdinalIgnoreCase) Then
+                System.IO.Directory.CreateDirectory(sDeleted)
+                Return Relocate(FolderPath, sID, sDeleted, False)
+            End If
+            Dim sFile As String = FileOf(FolderPath, sID)
+            If Not File.Exists(sFile) Then Return False
+            File.Delete(sFile)
+            MessageStore.RemoveFlags(FolderPath, sID)
+            Return True
+        End Function
+
+        ''' <summary>Deletes MessageID, into Deleted Items when bUseDeletedItems: 1, or 0 when it is not there.</summary>
+        Public Function DeleteMessage(ByVal bUseDeletedItems As Boolean, ByVal bNotify As Boolean) As Integer
+            Return If(Remove(MessageID, bUseDeletedItems), 1, 0)
+        End Function
+
+        ''' <summary>Deletes every message of the folder, into Deleted Items when bUseDeletedItems; answers how many.</summary>
+        Public Function DeleteMessages(ByVal bUseDeletedItems As Boolean) As Integer
+            Return MessageStore.MessageIDs(FolderPath).Where(Function(sID) Remove(sID, bUseDeletedItems)).Count()
+        End Function
+
+        ''' <summary>Moves the message to Junk E-Mail, or to Quarantine when iAction is 2: 1 when moved, else 0.</summary>
+        Public Function ReportAsSpam(ByVal iAction As Integer) As Integer
+            Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, If(iAction = 2, "\Quarantine", "\Junk E-Mail"))
+            System.IO.Directory.CreateDirectory(sTarget)
+            Return If(Relocate(FolderPath, MessageID, sTarget, False), 1, 0)
+        End Function
+
+        ''' <summary>
+        ''' The message's attachments as a table: ContentCount (1-based), ContentTypeName,
+        ''' ContentDepositionFileName, ContentType, ContentSize and ContentID.
+        ''' </summary>
+        Public Function GetAttachments(ByVal bIncludeInline As Boolean, ByVal bData As Boolean) As DataSet
+            Dim oTable As New DataTable("Attachments")
+            oTable.Columns.Add("ContentCount", GetType(Integer))
+            oTable.Columns.Add("ContentTypeName", GetType(String))
+            oTable.Columns.Add("ContentDepositionFileName", GetType(String))
+            oTable.Columns.Add("ContentType", GetType(String))
+            oTable.Columns.Add("ContentSize", GetType(Long))
+            oTable.Columns.Add("ContentID", GetType(String))
+            If mMessage IsNot Nothing OrElse Load() Then
+                Dim iCount As Integer = 0
+                For Each oPart As MimePart In mMessage.BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse (bIncludeInline AndAlso Not TypeOf p Is TextPart))
+                    iCount += 1
+                    Dim lSize As Long
+                    Using oData As New MemoryStream
+                        oPart.Content.DecodeTo(oData)
+                        lSize = oData.Length
+                    End Using
+                    oTable.Rows.Add(iCount, If(oPart.ContentType.Name, oPart.FileName), If(oPart.FileName, ""), oPart.ContentType.MimeType, lSize, If(CObj(oPart.ContentId), DBNull.Value))
+                Next
+            End If
+            Dim oSet As New DataSet
+            oSet.Tables.Add(oTable)
+            Return oSet
+        End Function
+
+    End Class
+
+    Partial Public Class MailMessages
+
+        Public Postoffice As String = ""
+        Public UserName As String = ""
+        Public Password As String = ""
+        Public RelativeFolderPath As String = "\Inbox"
+        Public SortOrder As String = ""
+        Public RecordsPerPage As Integer
+        Public TimezoneOffset As Object
+        Public IndexResult As Integer
+
+        ''' <summary>
+        ''' The folder's messages, one row each: MessageID, Subject, FromRecipients, FromAlias,
+        ''' ToRecipients, Received (a date), Size, Read, FlagStatus, Attachment, Importance and
+        ''' Sensitivity. iFilter 1 keeps the unread ones, 2 the flagged ones; sSearch keeps the
+        ''' ones whose subject, sender or recipients hold it. IndexResult is 1 once the folder is read.
+        ''' </summary>
+        Public Function ListMessages(ByVal iFilter As Integer, ByVal sSearch As String) As DataView
+            Dim oTable As New DataTable("Messages")
+            For Each sColumn As String In New String() {"MessageID", "Subject", "FromRecipients", "FromAlias", "ToRecipients"}
+                oTable.Columns.Add(sColumn, GetType(String))
+            Next
+            oTable.Columns.Add("Received", GetType(Date))
+            oTable.Columns.Add("Size", GetType(Long))
+            For Each sColumn As String In New String() {"Read", "FlagStatus", "Attachment", "Importance", "Sensitivity"}
+                oTable.Columns.Add(sColumn, GetType(Integer))
+            Next
+            Dim sFolder As String = MessageStore.FolderPath(Postoffice, UserName, RelativeFolderPath)
+            IndexResult = If(System.IO.Directory.Exists(sFolder), 1, 0)
+            Dim oFlags = HostStore.ReadIni(MessageStore.FlagsPath(sFolder))
+            For Each sID As String In MessageStore.MessageIDs(sFolder)
+                Dim sFile As String = Path.Combine(sFolder, sID)
+                Dim oHeaders As HeaderList = HeaderList.Load(sFile)
+                Dim oMessage As New MailMessage With {.Postoffice = Postoffice, .UserName = UserName, .RelativeFolderPath = RelativeFolderPath, .MessageID = sID}
+                oMessage.GetMessageSummary()
+                Dim oMine As Dictionary(Of String, String) = Nothing
+                oFlags.TryGetValue(sID, oMine)
+                Dim Flag = Function(sName As String) If(oMine IsNot Nothing AndAlso oMine.ContainsKey(sName), CInt(Val(oMine(sName))), 0)
+                Dim dReceived As Date = File.GetLastWriteTimeUtc(sFile)
+                Dim oDate As DateTimeOffset
+                If DateTimeOffset.TryParse(oMessage.MessageDate, CultureInfo.InvariantCulture, DateTimeStyles.None, oDate) Then dReceived = oDate.UtcDateTime
+                If iFilter = 1 AndAlso Flag("Read") = 1 Then Continue For
+                If iFilter = 2 AndAlso Flag("FlagStatus") = 0 Then Continue For
+                If Not String.IsNullOrEmpty(sSearch) AndAlso Not (oMessage.Subject & " " & oMessage.FromRecipients & " " & oMessage.ToRecipients).ToLowerInvariant().Contains(sSearch.ToLowerInvariant()) Then Continue For
+                oTable.Rows.Add(sID, oMessage.Subject, oMessage.FromRecipientsEmail, oMessage.FromRecipientsAlias, oMessage.ToRecipients, dReceived, New FileInfo(sFile).Length,
+                                Flag("Read"), Flag("FlagStatus"), If(oMessage.Attachment, 1, 0), CInt(oMessage.Importance), Flag("Sensitivity"))
+            Next
+            Return New DataView(oTable, "", If(String.IsNullOrEmpty(SortOrder), "Received Desc", SortOrder), DataViewRowState.CurrentRows)
+        End Function
+
+        ''' <summary>A subject as shown: its encoded words decoded.</summary>
+        Public Shared Function WebPrep_Subject(ByVal sSubject As String) As String
+            Return ARPDev.TransferEncoding.DecodeMIMEHeader(If(sSubject, ""), "UTF-8")
+        End Function
+
+        ''' <summary>A size in bytes as shown: bytes, KB or MB.</summary>
+        Public Shared Function WebPrep_Size(ByVal sBytes As String) As String
+            Dim dBytes As Double = Val(sBytes)
+            If dBytes < 1024 Then Return CLng(dBytes) & " B"
+            If dBytes < 1048576 Then Return Math.Round(dBytes / 1024, 1).ToString(CultureInfo.InvariantCulture) & " KB"
+            Return Math.Round(dBytes / 1048576, 1).ToString(CultureInfo.InvariantCulture) & " MB"
+        End Function
+
+        ''' <summary>A date as the client reads it: yyyy-MM-dd HH:mm:ss.</summary>
+        Public Shared Function WebPrep_DateVal(ByVal dDate As Date) As String
+            Return dDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>A date in the culture's short date and time.</summary>
+        Public Function WebPrep_Date(ByVal oDate As Object, ByVal sCulture As String) As String
+            If oDate Is Nothing OrElse IsDBNull(oDate) Then Return ""
+            Dim oCulture As CultureInfo = CultureInfo.InvariantCulture
+            Try
+                oCulture = CultureInfo.GetCultureInfo(sCulture)
+            Catch ex As CultureNotFoundException
+            End Try
+            Return CDate(oDate).ToString("g", oCulture)
+        End Function
+
+        ''' <summary>The display names of an address list, without the addresses.</summary>
+        Public Shared Function WebPrep_AddressAlias(ByVal sAddresses As Object) As String
+            Dim oList As InternetAddressList = Nothing
+            If Not InternetAddressList.TryParse(CStr(If(sAddresses, "")), oList) Then Return CStr(If(sAddresses, ""))
+            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, m.Name)))
+        End Function
+
+    End Class
+
+End Namespace
