@@ -47,6 +47,7 @@ Public Class SessionValidation
         FolderName = 7
         MailboxRelativePath = 7
         FolderOnlySanitized = 7
+        ReverseRFC = 7
         ItemNameOnly = 8
         Text = 9
         Command = 9
@@ -60,13 +61,12 @@ Public Class SessionValidation
         Email = 17
         Username = 17
         mailboxName = 17
-        ReverseRFC = 17
     End Enum
 
     Private Shared ReadOnly Shapes As New Dictionary(Of Integer, Regex) From {
         {1, New Regex("^[^<>""'\\/\r\n]*$")},
         {2, New Regex("^-?\d+$")},
-        {3, New Regex("^[\d,;\s-]*$")},
+        {3, New Regex("^[\w.\-]*(\s*[,;]\s*[\w.\-]+)*$")},
         {4, New Regex("^[^<>""\r\n]*$")},
         {5, New Regex("^[A-Za-z0-9_.\-]*$")},
         {6, New Regex("^[A-Za-z0-9_\-]*$")},

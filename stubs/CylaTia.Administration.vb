@@ -43,8 +43,30 @@ Namespace CylaTia.Administration
         Public Shared Sub AddUploadedAttachments(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As Object, ByVal a3 As System.Web.HttpRequest, ByVal a4 As System.Web.HttpResponse, ByVal a5 As String)
             Throw New NotImplementedException("Attachments.AddUploadedAttachments")
         End Sub
-        Public Shared Sub RemoveAttachment(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String(), ByVal a5 As System.Web.HttpResponse, ByVal a6 As String)
-            Throw New NotImplementedException("Attachments.RemoveAttachment")
+        ''' <summary>Removes the attachments of those names from the stored message and answers how many it removed.</summary>
+        Public Shared Sub RemoveAttachment(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, ByVal sMessageID As String, ByVal aNames As String(), ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
+            Dim sFile As String = Path.Combine(MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), sFolder), If(sMessageID, ""))
+            Dim iRemoved As Integer = 0
+            If Not String.IsNullOrEmpty(sMessageID) AndAlso File.Exists(sFile) Then
+                Dim oMessage As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(sFile)
+                For Each oPart As MimeKit.MimeEntity In oMessage.Attachments.ToList()
+                    Dim sName As String = If(TryCast(oPart, MimeKit.MimePart)?.FileName, oPart.ContentType.Name)
+                    If aNames.Contains(sName, StringComparer.OrdinalIgnoreCase) Then
+                        Dim oIterator As New MimeKit.MimeIterator(oMessage)
+                        While oIterator.MoveNext()
+                            If oIterator.Current Is oPart Then
+                                CType(oIterator.Parent, MimeKit.Multipart).Remove(oPart)
+                                iRemoved += 1
+                                Exit While
+                            End If
+                        End While
+                    End If
+                Next
+                If iRemoved > 0 Then oMessage.WriteTo(sFile)
+            End If
+            oResponse.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""REMOVE-ATTACHMENT"">")
+            oResponse.Write("<RETURNVALUE>" & If(iRemoved > 0, 1, 0) & "</RETURNVALUE><COUNT>" & iRemoved & "</COUNT>")
+            oResponse.Write("</BASEELEMENT>")
         End Sub
     End Class
 
@@ -337,11 +359,9 @@ Namespace CylaTia.Administration
         Implements IDisposable
         Public Sub New()
         End Sub
-        Public Shared ReadOnly Property ActionCriteriaOperator As Object
-            Get
-                Throw New NotImplementedException("Mailbox.ActionCriteriaOperator")
-            End Get
-        End Property
+        Public Enum ActionCriteriaOperator
+            Include = 0
+        End Enum
         Public Sub FindClose()
             Throw New NotImplementedException("Mailbox.FindClose")
         End Sub
@@ -359,8 +379,46 @@ Namespace CylaTia.Administration
         Public Shared Function MailboxHasAddress(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As Boolean
             Throw New NotImplementedException("Mailbox.MailboxHasAddress")
         End Function
-        Public Shared Function ProcessFolderItems(ByVal a0 As CylaTia.Administration.Mailbox.ProcessResults, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As CylaTia.Administration.Mailbox.TargetActions, ByVal a5 As String, ByVal a6 As Object, ByVal a7 As CylaTia.Administration.Mailbox.ActionCriteriaMode, ByVal a8 As Date, ByVal a9 As Integer, ByVal a10 As Boolean, ByVal a11 As String) As Object
-            Throw New NotImplementedException("Mailbox.ProcessFolderItems")
+        ''' <summary>
+        ''' Finds the folder's messages that meet the criterion (older than dAge, subject or sender
+        ''' holding sCriteria, at least iSize bytes, or marked bulk) and counts them in oResults.
+        ''' Compute only counts; HardDelete deletes them, SoftDelete moves them to Deleted Items and
+        ''' DoNothing files them in the archive folder.
+        ''' </summary>
+        Public Shared Function ProcessFolderItems(ByVal oResults As ProcessResults, ByVal sMailbox As String, ByVal sPostoffice As String, ByVal sFolder As String, ByVal iAction As TargetActions, ByVal sArchiveFolder As String, ByVal oOperator As Object, ByVal iCriteria As ActionCriteriaMode, ByVal dAge As Date, ByVal iSize As Integer, ByVal bRecursive As Boolean, ByVal sCriteria As String) As Boolean
+            Dim sFolderPath As String = MessageStore.FolderPath(sPostoffice, sMailbox, sFolder)
+            If Not IO.Directory.Exists(sFolderPath) OrElse iCriteria = ActionCriteriaMode.DoNothing Then Return False
+            Dim sText As String = If(sCriteria, "").ToLowerInvariant()
+            For Each sID As String In MessageStore.MessageIDs(sFolderPath)
+                Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = sPostoffice, .UserName = sMailbox, .RelativeFolderPath = sFolder, .MessageID = sID}
+                oMessage.GetMessageSummary()
+                Dim bMatch As Boolean
+                Select Case iCriteria
+                    Case ActionCriteriaMode.Age
+                        Dim oDate As DateTimeOffset
+                        bMatch = DateTimeOffset.TryParse(oMessage.MessageDate, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, oDate) AndAlso oDate.LocalDateTime < dAge
+                    Case ActionCriteriaMode.Subject
+                        bMatch = oMessage.Subject.ToLowerInvariant().Contains(sText)
+                    Case ActionCriteriaMode.Sender
+                        bMatch = oMessage.FromRecipients.ToLowerInvariant().Contains(sText)
+                    Case ActionCriteriaMode.Size
+                        bMatch = New FileInfo(Path.Combine(sFolderPath, sID)).Length >= iSize
+                    Case Else
+                        bMatch = String.Equals(oMessage.GetHeaderField("Precedence"), "bulk", StringComparison.OrdinalIgnoreCase)
+                End Select
+                If Not bMatch Then Continue For
+                oResults.ItemCount += 1
+                Select Case iAction
+                    Case TargetActions.HardDelete
+                        oMessage.DeleteMessage(False, False)
+                    Case TargetActions.SoftDelete
+                        oMessage.DeleteMessage(True, False)
+                    Case TargetActions.DoNothing
+                        IO.Directory.CreateDirectory(MessageStore.FolderPath(sPostoffice, sMailbox, sArchiveFolder))
+                        oMessage.MoveMessage(sArchiveFolder)
+                End Select
+            Next
+            Return True
         End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
@@ -780,7 +838,7 @@ Namespace CylaTia.Administration
     End Class
 
     Public Enum WebMailOptionSwitch
-        ForceOnSearch = 0
+        ForceOnSearch = 2
         MinorOnSearch = 1
     End Enum
 

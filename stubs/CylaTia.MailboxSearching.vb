@@ -10,17 +10,47 @@ Namespace CylaTia.MailboxSearching
     Public Class MailboxSearch
         Public Sub New()
         End Sub
-        Public Shared Function IndexUpdateRequired(ByVal a0 As Object, ByVal a1 As Object) As Boolean
-            Throw New NotImplementedException("MailboxSearch.IndexUpdateRequired")
+        ''' <summary>The stand-in searches the stored messages themselves, so there is never an index to update.</summary>
+        Public Shared Function IndexUpdateRequired(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
+            Return False
         End Function
         Public Shared Function MailboxIsIndexedForSearching(ByVal a0 As String, ByVal a1 As String) As Boolean
             Throw New NotImplementedException("MailboxSearch.MailboxIsIndexedForSearching")
         End Function
-        Public Shared Function MinorIndexUpdateRequired(ByVal a0 As Object, ByVal a1 As Object) As Boolean
-            Throw New NotImplementedException("MailboxSearch.MinorIndexUpdateRequired")
+        Public Shared Function MinorIndexUpdateRequired(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
+            Return IndexUpdateRequired(sPostoffice, sMailbox)
         End Function
-        Public Function SearchMailbox_JSON(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String, ByVal a4 As Integer, ByVal a5 As String, ByVal a6 As String) As Object
-            Throw New NotImplementedException("MailboxSearch.SearchMailbox_JSON")
+        ''' <summary>
+        ''' The messages of the folder (of every folder when none is given) whose fields (tab-separated:
+        ''' Subject, Body) hold every word of the query, as JSON: {"total": n, "results": [{"id",
+        ''' "folder", "subject", "from", "date", "score"}]}, best first, at most iMax.
+        ''' </summary>
+        Public Function SearchMailbox_JSON(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFields As String, ByVal sQuery As String, ByVal iMax As Integer, ByVal sOrder As String, ByVal sFolder As String) As String
+            Dim aWords = If(sQuery, "").ToLowerInvariant().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim sRoot As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "")
+            Dim sStart As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), sFolder)
+            Dim aFolders As New List(Of String)
+            If IO.Directory.Exists(sStart) Then
+                aFolders.Add(sStart)
+                If String.IsNullOrEmpty(sFolder) Then aFolders.AddRange(IO.Directory.GetDirectories(sStart, "*", SearchOption.AllDirectories))
+            End If
+            Dim aResults As New List(Of Dictionary(Of String, Object))
+            For Each sPath As String In aFolders
+                Dim sRelative As String = "\" & sPath.Substring(sRoot.Length).Trim(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, "\"c)
+                For Each sID As String In MessageStore.MessageIDs(sPath)
+                    Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = CStr(sPostoffice), .UserName = CStr(sMailbox), .RelativeFolderPath = sRelative, .MessageID = sID, .HTMLFormattingEnabled = False}
+                    If Not oMessage.GetMessage(True, True, False, False, False, False, False) Then Continue For
+                    Dim sText As String = ""
+                    For Each sField As String In If(sFields, "").Split(vbTab(0))
+                        sText &= " " & If(sField = "Body", oMessage.Body, If(sField = "Subject", oMessage.Subject, "")).ToLowerInvariant()
+                    Next
+                    If aWords.Length = 0 OrElse Not aWords.All(Function(w) sText.Contains(w)) Then Continue For
+                    Dim iScore As Integer = aWords.Sum(Function(w) (sText.Length - sText.Replace(w, "").Length) \ w.Length)
+                    aResults.Add(New Dictionary(Of String, Object) From {{"id", sID}, {"folder", sRelative}, {"subject", oMessage.Subject}, {"from", oMessage.FromRecipients}, {"date", oMessage.MessageDate}, {"score", iScore}})
+                Next
+            Next
+            Dim aBest = aResults.OrderByDescending(Function(r) CInt(r("score"))).Take(Math.Max(0, iMax)).ToList()
+            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"total", aResults.Count}, {"results", aBest}})
         End Function
         Public Shared Sub UpdateSearchIndex(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As CylaTia.MailboxSearching.IndexingOptions)
             Throw New NotImplementedException("MailboxSearch.UpdateSearchIndex")

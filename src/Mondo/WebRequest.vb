@@ -185,7 +185,8 @@ Namespace Mondo
 
         ''' <summary>The public folders may be changed only where the system option allows it for the mailbox.</summary>
         Public Shared Function PublicFoldersModificationPermitted(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
-            Throw New NotImplementedException("WebRequest.PublicFoldersModificationPermitted")
+            If RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Public Folders Modification Permitted") = 0 Then Return False
+            Return Options.GetOptionValue("Public Folders Modification Permitted", CStr(sPostoffice), CStr(sMailbox), 0, "WebMail") = 1
         End Function
 
         Public Shared Function TryParseDate(ByRef dResult As Date, ByVal sDate As String, ByVal oCulture As Globalization.CultureInfo) As Boolean
