@@ -660,9 +660,6 @@ Namespace CylaTia.Administration
         Public Function GetShares(ByVal a0 As String, ByVal a1 As Boolean) As System.Data.DataView
             Throw New NotImplementedException("Security.GetShares")
         End Function
-        Public Function GetUserAccess(ByVal a0 As String) As String
-            Throw New NotImplementedException("Security.GetUserAccess")
-        End Function
         Public Function ListSharedMailboxesAsXML(ByVal a0 As String) As String
             Throw New NotImplementedException("Security.ListSharedMailboxesAsXML")
         End Function

@@ -47,9 +47,6 @@ Namespace CylaTia.Messages
         Public Function FormatRecipientHeader(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As Boolean) As String
             Throw New NotImplementedException("MailMessage.FormatRecipientHeader")
         End Function
-        Public Function GetAttachmentsJSList(ByVal a0 As Object, ByVal a1 As System.Web.HttpRequest) As String
-            Throw New NotImplementedException("MailMessage.GetAttachmentsJSList")
-        End Function
         Public Function GetFirstVCalendar() As String
             Throw New NotImplementedException("MailMessage.GetFirstVCalendar")
         End Function
@@ -75,9 +72,6 @@ Namespace CylaTia.Messages
                 Throw New NotImplementedException("MailMessage.ReferencedYouTubeVideoIds")
             End Get
         End Property
-        Public Sub Reset()
-            Throw New NotImplementedException("MailMessage.Reset")
-        End Sub
         Public Function ResolveAddressList(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Boolean, ByVal a4 As Integer, ByVal a5 As Boolean) As Boolean
             Throw New NotImplementedException("MailMessage.ResolveAddressList")
         End Function

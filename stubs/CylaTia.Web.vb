@@ -11,8 +11,11 @@ Namespace CylaTia.Web
             oContext.Session("SkinName") = "Default"
             oContext.Session("skin") = sVirtualDirectory & "/" & sBaseName & "/skins/Default/"
         End Sub
-        Public Sub FillCharsetList(ByVal a0 As System.Web.UI.WebControls.DropDownList)
-            Throw New NotImplementedException("Utilities.FillCharsetList")
+        ''' <summary>Adds the character sets the server can convert, by name, to the list.</summary>
+        Public Sub FillCharsetList(ByVal oList As System.Web.UI.WebControls.DropDownList)
+            For Each oEncoding In System.Text.Encoding.GetEncodings().OrderBy(Function(e) e.Name)
+                oList.Items.Add(New System.Web.UI.WebControls.ListItem(oEncoding.DisplayName, oEncoding.Name))
+            Next
         End Sub
         ''' <summary>True for the user agent of a touch device, the session's own (ClientAgent) first.</summary>
         Public Shared Function IsTouchClient(ByVal oSource As Object) As Boolean

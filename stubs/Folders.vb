@@ -171,17 +171,21 @@ Namespace CylaTia.Administration
 
         ''' <summary>True when the current user holds every right letter asked for (R read, W write, F full ...) on the resource.</summary>
         Public Function HasAccess(ByVal sURI As String, ByVal sRights As String) As Boolean
-            If String.Equals(GetMailboxFromURI(sURI), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(GetPostofficeFromURI(sURI), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Return True
-            Dim sGranted As String = ""
-            Dim sResource As String = BuildURI(GetPostofficeFromURI(sURI), GetMailboxFromURI(sURI), GetResourceFromURI(sURI)).TrimEnd("/"c)
-            While sResource.Length > 0
-                sGranted = HostStore.GetValue("Shares.ini", sResource, CurrentPostoffice & "/" & CurrentUser, "")
-                If sGranted <> "" OrElse Not sResource.Contains("/") Then Exit While
-                sResource = sResource.Substring(0, sResource.LastIndexOf("/"c))
-            End While
+            Dim sGranted As String = GetUserAccess(sURI)
             Return sGranted <> "" AndAlso (sGranted.Contains("F") OrElse If(sRights, "").All(Function(c) sGranted.Contains(c)))
         End Function
 
+        ''' <summary>The current user's rights on the resource: "F" on their own mailbox, else the rights a share grants, else "".</summary>
+        Public Function GetUserAccess(ByVal sURI As String) As String
+            If String.Equals(GetMailboxFromURI(sURI), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(GetPostofficeFromURI(sURI), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Return "F"
+            Dim sResource As String = BuildURI(GetPostofficeFromURI(sURI), GetMailboxFromURI(sURI), GetResourceFromURI(sURI)).TrimEnd("/"c)
+            While sResource.Contains("/")
+                Dim sGranted As String = HostStore.GetValue("Shares.ini", sResource, CurrentPostoffice & "/" & CurrentUser, "")
+                If sGranted <> "" Then Return sGranted
+                sResource = sResource.Substring(0, sResource.LastIndexOf("/"c))
+            End While
+            Return ""
+        End Function
         ''' <summary>True when the current user's folder is shared with anyone.</summary>
         Public Function ShareExists(ByVal sFolder As String) As Boolean
             Return HostStore.GetSection("Shares.ini", BuildURI(CurrentPostoffice, CurrentUser, sFolder).TrimEnd("/"c)) IsNot Nothing

@@ -47,6 +47,13 @@ Namespace CylaTia.Messages
             Return Path.Combine(sFolderPath, sID)
         End Function
 
+        ''' <summary>Forgets the loaded message and its fields.</summary>
+        Public Sub Reset()
+            mMessage = Nothing
+            mHeaderText = ""
+            Subject = "" : Body = "" : FromRecipients = "" : FromRecipientsAlias = "" : FromRecipientsEmail = ""
+            ToRecipients = "" : CCRecipients = "" : BCCRecipients = "" : ReplyTo = "" : CharSet = "" : HeaderContentType = "" : ContentClass = "" : FlagStatus = "0" : Received = ""
+        End Sub
         Public Function GetPostofficeRootPath() As String
             Return HostStore.PostofficeRoot(Postoffice)
         End Function
@@ -334,6 +341,12 @@ Namespace CylaTia.Messages
             Return oSet
         End Function
 
+        ''' <summary>The attachments as a JSON array for the page's script: name, type, size and sequence of each.</summary>
+        Public Function GetAttachmentsJSList(ByVal sVirtualDirectory As Object, ByVal oRequest As HttpRequest) As String
+            Dim oRows = GetAttachments(False, False).Tables(0).Rows.Cast(Of DataRow)()
+            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(oRows.Select(Function(r) New Dictionary(Of String, Object) From {
+                {"name", r("ContentDepositionFileName")}, {"type", r("ContentType")}, {"size", r("ContentSize")}, {"sequence", r("ContentCount")}}).ToList())
+        End Function
     End Class
 
     Partial Public Class MailMessages

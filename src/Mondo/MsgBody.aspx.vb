@@ -169,7 +169,7 @@ Public Class MsgBody
 
         Dim sURI As String = ParseRequestArgument("URI", 4, "")
         If (sURI <> "") Then
-            RelativeFolderPath = Security.GetResourceFromURI(sURI)
+            RelativeFolderPath = CylaTia.Administration.Security.GetResourceFromURI(sURI)
             gURI = "URI=" & Server.UrlEncode(sURI) & "&"
         Else
             RelativeFolderPath = ParseRequestArgument("Folder", 7, "\Inbox")

@@ -12,7 +12,7 @@ Partial Public Class PrintPreview
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscToken As Global.uscLanguageToken
+    Protected WithEvents uscToken As Global.CylaTia.Clients.WebMail.Mondo.uscLanguageToken
 
     '''<summary>
     '''UscStyleHeader1 control.
@@ -21,7 +21,7 @@ Partial Public Class PrintPreview
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents UscStyleHeader1 As Global.uscStyleHeader
+    Protected WithEvents UscStyleHeader1 As Global.CylaTia.Clients.WebMail.Mondo.uscStyleHeader
 
     '''<summary>
     '''frmPrint control.
@@ -48,6 +48,6 @@ Partial Public Class PrintPreview
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscAccess As Global.uscAccess
+    Protected WithEvents uscAccess As Global.CylaTia.Clients.WebMail.Mondo.uscAccess
 End Class
 End Namespace

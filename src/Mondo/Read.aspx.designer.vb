@@ -11,7 +11,7 @@ Partial Public Class Read
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscToken As Global.uscLanguageToken
+    Protected WithEvents uscToken As Global.CylaTia.Clients.WebMail.Mondo.uscLanguageToken
     
     '''<summary>
     '''liWindowTitle control.
@@ -29,7 +29,7 @@ Partial Public Class Read
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents UscStyleHeader1 As Global.uscStyleHeader
+    Protected WithEvents UscStyleHeader1 As Global.CylaTia.Clients.WebMail.Mondo.uscStyleHeader
     
     '''<summary>
     '''ScriptsInclude control.
@@ -38,7 +38,7 @@ Partial Public Class Read
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ScriptsInclude As Global.ScriptsInclude
+    Protected WithEvents ScriptsInclude As Global.CylaTia.Clients.WebMail.Mondo.ScriptsInclude
     
     '''<summary>
     '''PreviewForm control.
@@ -74,6 +74,6 @@ Partial Public Class Read
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscAccess As Global.uscAccess
+    Protected WithEvents uscAccess As Global.CylaTia.Clients.WebMail.Mondo.uscAccess
 End Class
 End Namespace

@@ -1,0 +1,1 @@
+<%@ Control AutoEventWireup="false" Inherits="CylaTia.Clients.WebMail.Mondo.uscAccess" %>
