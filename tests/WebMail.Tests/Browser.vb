@@ -52,11 +52,13 @@ Public Class Browser
     Public Const Handler As String = Sys & "Request.aspx"
     Public Shared ReadOnly StoreRoot As String = Environment.GetEnvironmentVariable("WEBMAIL_STORE")
     Public ValidationToken As String = ""
+    Public SessionID As String = ""
 
     ''' <summary>Signs in through the request handler's LOGIN command and keeps the validation token it answers.</summary>
     Public Function Login(ByVal sUser As String, ByVal sPassword As String) As String
         Dim sAnswer = Text(Post(Handler, New Dictionary(Of String, String) From {{"Cmd", "LOGIN"}, {"Username", sUser}, {"Password", sPassword}}))
         ValidationToken = Element(sAnswer, "ME_VALIDATIONTOKEN")
+        SessionID = Element(sAnswer, "ME_SID")
         Return sAnswer
     End Function
 
@@ -73,6 +75,23 @@ Public Class Browser
     Public Shared Function Element(ByVal sXml As String, ByVal sName As String) As String
         Dim oMatch As Match = Regex.Match(sXml, "<" & sName & "(?: [^>]*)?>(?:<!\[CDATA\[)?(.*?)(?:\]\]>)?</" & sName & ">", RegexOptions.Singleline)
         Return If(oMatch.Success, oMatch.Groups(1).Value, Nothing)
+    End Function
+
+    ''' <summary>Puts a message file into a mailbox folder of the running server's store, as mail delivery would.</summary>
+    Public Shared Sub PutMessage(ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String, ByVal sSubject As String, Optional ByVal sBody As String = "Hello", Optional ByVal sDate As String = "Mon, 14 Dec 2026 09:30:00 +0000")
+        Dim sPath = IO.Path.Combine(StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, sFolder)
+        IO.Directory.CreateDirectory(sPath)
+        IO.File.WriteAllText(IO.Path.Combine(sPath, sID), "From: Bob Builder <bob@example.com>" & vbCrLf & "To: alice@example.com" & vbCrLf & "Cc: carol@elsewhere.example" & vbCrLf &
+            "Subject: " & sSubject & vbCrLf & "Date: " & sDate & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & vbCrLf & sBody & vbCrLf)
+    End Sub
+
+    Public Shared Function FolderHas(ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String) As Boolean
+        Return IO.File.Exists(IO.Path.Combine(StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, sFolder, sID))
+    End Function
+
+    ''' <summary>Opens a page with the ME_SID and ME_VALIDATIONTOKEN that LOGIN answered.</summary>
+    Public Function OpenPage(ByVal sPage As String, ByVal sQuery As String) As String
+        Return Text([Get](Sys & sPage & "?" & sQuery & "&ME_SID=" & SessionID & "&ME_VALIDATIONTOKEN=" & ValidationToken))
     End Function
 
     Public Function Cookie(ByVal sName As String) As Cookie
