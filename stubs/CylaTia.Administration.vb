@@ -376,8 +376,10 @@ Namespace CylaTia.Administration
             End Get
         End Property
         Public Property Host As String
-        Public Shared Function MailboxHasAddress(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As Boolean
-            Throw New NotImplementedException("Mailbox.MailboxHasAddress")
+        ''' <summary>True when the address is the mailbox's own (mailbox@postoffice) or its DefaultAddress option.</summary>
+        Public Shared Function MailboxHasAddress(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sAddress As String) As Boolean
+            Dim sEmail As String = If(sAddress, "").Trim().Trim("<"c, ">"c)
+            Return String.Equals(sEmail, sMailbox & "@" & sPostoffice, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(sEmail, GetDefaultSender(sPostoffice, sMailbox, 0), StringComparison.OrdinalIgnoreCase)
         End Function
         ''' <summary>
         ''' Finds the folder's messages that meet the criterion (older than dAge, subject or sender
@@ -730,10 +732,14 @@ Namespace CylaTia.Administration
 
     Public Class StoreLibrary
         Public Shared Function getGUID() As String
-            Throw New NotImplementedException("StoreLibrary.getGUID")
+            Return Guid.NewGuid().ToString("N").ToUpperInvariant()
         End Function
-        Public Shared Function GetValidItemFileName(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException("StoreLibrary.GetValidItemFileName")
+        ''' <summary>The id as a file name of the store: only letters, digits, "-", "_" and "."; with the extension added when missing; "" when nothing is left.</summary>
+        Public Shared Function GetValidItemFileName(ByVal sID As Object, ByVal sExtension As String) As String
+            Dim sName As String = Text.RegularExpressions.Regex.Replace(CStr(If(sID, "")), "[^A-Za-z0-9_.\-]", "").Trim("."c)
+            If sName = "" Then Return ""
+            If Not sName.EndsWith(sExtension, StringComparison.OrdinalIgnoreCase) Then sName &= sExtension
+            Return sName
         End Function
     End Class
 

@@ -11,27 +11,16 @@ Namespace CylaTia.Messages
     Partial Public Class MailMessage
         Public Sub New()
         End Sub
-        Public Function AddAttachment(ByVal a0 As Byte(), ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String) As Boolean
-            Throw New NotImplementedException("MailMessage.AddAttachment")
-        End Function
         Public Sub AddHeaderForDelivery(ByVal a0 As String, ByVal a1 As String)
             Throw New NotImplementedException("MailMessage.AddHeaderForDelivery")
         End Sub
-        Public Sub AddHeaders(ByVal a0 As Dictionary(Of String, String))
-            Throw New NotImplementedException("MailMessage.AddHeaders")
-        End Sub
         Public Property ApplicationPath As Object
-        Public Property ClientIP As String
         Public Function Compose_AddAttachment(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String) As Integer
             Throw New NotImplementedException("MailMessage.Compose_AddAttachment")
         End Function
         Public Sub Compose_AddMessagePart(ByVal a0 As Integer, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String, ByVal a5 As String, ByVal a6 As String, ByVal a7 As String)
             Throw New NotImplementedException("MailMessage.Compose_AddMessagePart")
         End Sub
-        Public Function Compose_SaveMessageDetails(ByVal a0 As Boolean, ByVal a1 As Boolean, Optional ByVal a2 As Integer = Nothing) As Integer
-            Throw New NotImplementedException("MailMessage.Compose_SaveMessageDetails")
-        End Function
-        Public Property ComposeMode As Boolean
         Public Property ContentType As String
         Public Function ConvertIMGCIDToGetContent(ByVal a0 As Object) As String
             Throw New NotImplementedException("MailMessage.ConvertIMGCIDToGetContent")
@@ -44,9 +33,6 @@ Namespace CylaTia.Messages
         Public Sub FindReferencedYouTubeVideos(ByVal a0 As String)
             Throw New NotImplementedException("MailMessage.FindReferencedYouTubeVideos")
         End Sub
-        Public Function FormatRecipientHeader(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As Boolean) As String
-            Throw New NotImplementedException("MailMessage.FormatRecipientHeader")
-        End Function
         Public Function GetFirstVCalendar() As String
             Throw New NotImplementedException("MailMessage.GetFirstVCalendar")
         End Function
@@ -56,17 +42,8 @@ Namespace CylaTia.Messages
         Public Function GetImageList(ByVal a0 As System.Data.DataSet, ByVal a1 As String, ByVal a2 As String) As String
             Throw New NotImplementedException("MailMessage.GetImageList")
         End Function
-        Public ReadOnly Property GetRecipientPolicy As Object
-            Get
-                Throw New NotImplementedException("MailMessage.GetRecipientPolicy")
-            End Get
-        End Property
-        Public Function GetReplyPrefix(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String) As String
-            Throw New NotImplementedException("MailMessage.GetReplyPrefix")
-        End Function
         Public Property gGetContentPagePath As String
         Public Property HeaderContentTypeMethod As String
-        Public Property Priority As Object
         Public ReadOnly Property ReferencedYouTubeVideoIds As Object
             Get
                 Throw New NotImplementedException("MailMessage.ReferencedYouTubeVideoIds")
@@ -75,32 +52,15 @@ Namespace CylaTia.Messages
         Public Function ResolveAddressList(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Boolean, ByVal a4 As Integer, ByVal a5 As Boolean) As Boolean
             Throw New NotImplementedException("MailMessage.ResolveAddressList")
         End Function
-        Public Property ResolvedRecipients As String
-        Public Function ResolveRecipients(ByVal a0 As Boolean) As Boolean
-            Throw New NotImplementedException("MailMessage.ResolveRecipients")
-        End Function
         Public Sub Save(ByVal a0 As Boolean, ByVal a1 As Integer)
             Throw New NotImplementedException("MailMessage.Save")
         End Sub
-        Public Property SaveToSentItems As Integer
-        Public Function SendMessage(ByVal a0 As Boolean) As Long
-            Throw New NotImplementedException("MailMessage.SendMessage")
-        End Function
         Public Sub SetBodyHTML(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As String)
             Throw New NotImplementedException("MailMessage.SetBodyHTML")
         End Sub
         Public Sub SetSubject(ByVal a0 As String, ByVal a1 As String)
             Throw New NotImplementedException("MailMessage.SetSubject")
         End Sub
-        Public Function StripAddressList(ByVal a0 As String) As String
-            Throw New NotImplementedException("MailMessage.StripAddressList")
-        End Function
-        Public Property TimezoneOffset As Object
-        Public ReadOnly Property UnResolvedRecipients As Object
-            Get
-                Throw New NotImplementedException("MailMessage.UnResolvedRecipients")
-            End Get
-        End Property
         Public Sub Whitelist(ByVal a0 As Integer, ByVal a1 As Integer)
             Throw New NotImplementedException("MailMessage.Whitelist")
         End Sub

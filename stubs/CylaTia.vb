@@ -20,8 +20,8 @@ Namespace CylaTia
         Public Shared Function GetMailConfigDirectory(ByVal a0 As String) As Object
             Throw New NotImplementedException("Common.GetMailConfigDirectory")
         End Function
-        Public Shared Sub MakeDir(ByVal a0 As Object)
-            Throw New NotImplementedException("Common.MakeDir")
+        Public Shared Sub MakeDir(ByVal sPath As Object)
+            IO.Directory.CreateDirectory(CStr(sPath))
         End Sub
         Public Shared Function MakeUTF8ResponseString(ByVal a0 As Object, ByVal a1 As Object) As Object
             Throw New NotImplementedException("Common.MakeUTF8ResponseString")

@@ -210,3 +210,23 @@ Namespace CylaTia.HostStandIn
     End Class
 
 End Namespace
+
+Namespace CylaTia.HostStandIn
+
+    ''' <summary>Mail delivery: into the Inbox of a mailbox of the store, else into the store's outgoing queue; nothing leaves the machine.</summary>
+    Friend NotInheritable Class Delivery
+        Public Shared Sub Deliver(ByVal sMessageFile As String, ByVal sAddress As String)
+            Dim sMailbox As String = "", sPostoffice As String = ""
+            HostStore.SplitAddress(sAddress, sMailbox, sPostoffice)
+            Dim sTarget As String = HostStore.StorePath("Queue", "Outgoing")
+            If sPostoffice <> "" AndAlso sMailbox <> "" AndAlso IO.Directory.Exists(HostStore.MailboxRoot(sPostoffice, sMailbox)) Then
+                sTarget = MessageStore.FolderPath(sPostoffice, sMailbox, "\Inbox")
+            End If
+            IO.Directory.CreateDirectory(sTarget)
+            Dim sID As String = CylaTia.Messages.MailMessage.GetUniqueMessageID()
+            File.Copy(sMessageFile, Path.Combine(sTarget, sID))
+            If sTarget.StartsWith(HostStore.StorePath("Queue")) Then File.WriteAllText(Path.Combine(sTarget, sID & ".rcpt"), sAddress)
+        End Sub
+    End Class
+
+End Namespace

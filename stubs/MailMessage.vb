@@ -90,7 +90,7 @@ Namespace CylaTia.Messages
             ToRecipients = AddressText(mMessage.To)
             CCRecipients = AddressText(mMessage.Cc)
             BCCRecipients = AddressText(mMessage.Bcc)
-            ReplyTo = AddressText(mMessage.ReplyTo)
+            ReplyTo = If(mMessage.ReplyTo.Count > 0, AddressText(mMessage.ReplyTo), FromRecipients)
             HeaderContentType = mMessage.Body.ContentType.MimeType
             ContentClass = If(mMessage.Headers("Content-Class"), "")
             Dim oPart = TryCast(If(mMessage.HtmlBody IsNot Nothing, CType(mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault(Function(p) p.IsHtml), MimeEntity), mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault()), TextPart)
@@ -103,12 +103,16 @@ Namespace CylaTia.Messages
 
         ''' <summary>
         ''' Loads MessageID from the folder: headers, addresses and body (HTML when
-        ''' HTMLFormattingEnabled and the message has it, else text). With bBlockImages the
-        ''' remote images of an HTML body are left out. MarkAsRead marks the message read.
+        ''' HTMLFormattingEnabled and the message has it, else text); without bBody a body the
+        ''' object already holds is kept. With bBlockImages the remote images of an HTML body are
+        ''' left out. MarkAsRead marks the message read.
         ''' </summary>
         Public Function GetMessage(ByVal bHeaders As Boolean, ByVal bBody As Boolean, ByVal bAttachments As Boolean, ByVal bRecipients As Boolean, ByVal bReplyTo As Boolean, ByVal bHeaderFields As Boolean, ByVal bBlockImages As Boolean, Optional ByVal sCharset As String = Nothing) As Boolean
+            Dim sKeptBody As String = If(bBody, "", Body)
             If Not Load() Then Return False
-            If HTMLFormattingEnabled AndAlso mMessage.HtmlBody IsNot Nothing Then
+            If Not String.IsNullOrEmpty(sKeptBody) Then
+                Body = sKeptBody
+            ElseIf HTMLFormattingEnabled AndAlso mMessage.HtmlBody IsNot Nothing Then
                 Body = mMessage.HtmlBody
                 If bBlockImages Then Body = Regex.Replace(Body, "(<img\b[^>]*?\bsrc\s*=\s*[""']?)https?://[^""'\s>]*", "$1", RegexOptions.IgnoreCase)
             ElseIf mMessage.TextBody IsNot Nothing Then
@@ -347,6 +351,182 @@ Namespace CylaTia.Messages
             Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(oRows.Select(Function(r) New Dictionary(Of String, Object) From {
                 {"name", r("ContentDepositionFileName")}, {"type", r("ContentType")}, {"size", r("ContentSize")}, {"sequence", r("ContentCount")}}).ToList())
         End Function
+
+        ' ---- composing and sending ----
+
+        Public ComposeMode As Boolean
+        Public SaveToSentItems As Integer
+        Public Priority As Object
+        Public TimezoneOffset As Object
+        Public ClientIP As String = ""
+        Public ResolvedRecipients As String = ""
+        Private mUnresolved As New List(Of String)
+        Private ReadOnly mNewAttachments As New List(Of MimePart)
+
+        Private Shared Function ParseAddresses(ByVal sAddresses As String) As InternetAddressList
+            Dim oList As New InternetAddressList
+            For Each sPart As String In Regex.Split(If(sAddresses, ""), "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)")
+                Dim oAddress As InternetAddress = Nothing
+                If sPart.Trim() <> "" AndAlso InternetAddress.TryParse(sPart.Trim(), oAddress) Then oList.Add(oAddress)
+            Next
+            Return oList
+        End Function
+
+        ''' <summary>
+        ''' The address list (";" or "," separated) in header form: "Name" &lt;address&gt;, address ...;
+        ''' a part that is no address stays as it is, for ResolveRecipients to report.
+        ''' </summary>
+        Public Function FormatRecipientHeader(ByVal sAddresses As String, ByVal bQuote As Boolean, ByVal bUnique As Boolean) As String
+            Dim aParts As New List(Of String)
+            For Each sPart As String In Regex.Split(If(sAddresses, ""), "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Trim()).Where(Function(s) s <> "")
+                Dim oAddress As MailboxAddress = Nothing
+                Dim sText As String = sPart
+                If MailboxAddress.TryParse(sPart, oAddress) Then sText = If(String.IsNullOrEmpty(oAddress.Name), oAddress.Address, """" & oAddress.Name & """ <" & oAddress.Address & ">")
+                If Not (bUnique AndAlso aParts.Contains(sText, StringComparer.OrdinalIgnoreCase)) Then aParts.Add(sText)
+            Next
+            Return String.Join(", ", aParts)
+        End Function
+
+        ''' <summary>The bare addresses of an address list, ";" separated.</summary>
+        Public Function StripAddressList(ByVal sAddresses As String) As String
+            Return String.Join(";", ParseAddresses(sAddresses).Mailboxes.Select(Function(m) m.Address))
+        End Function
+
+        ''' <summary>
+        ''' Checks the To, Cc and Bcc addresses: ResolvedRecipients holds the valid ones as
+        ''' [SMTP:address];..., UnResolvedRecipients the parts that are no address. True when there is
+        ''' at least one and none is unresolved.
+        ''' </summary>
+        Public Function ResolveRecipients(ByVal bExpand As Boolean) As Boolean
+            mUnresolved = New List(Of String)
+            Dim aResolved As New List(Of String)
+            For Each sPart As String In Regex.Split(ToRecipients & ";" & CCRecipients & ";" & BCCRecipients, "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Trim()).Where(Function(s) s <> "")
+                Dim oAddress As MailboxAddress = Nothing
+                If MailboxAddress.TryParse(sPart, oAddress) AndAlso oAddress.Address.Contains("@") Then aResolved.Add("[SMTP:" & oAddress.Address & "]") Else mUnresolved.Add(sPart)
+            Next
+            ResolvedRecipients = String.Join(";", aResolved.Distinct(StringComparer.OrdinalIgnoreCase))
+            Return aResolved.Count > 0 AndAlso mUnresolved.Count = 0
+        End Function
+
+        Public ReadOnly Property UnResolvedRecipients As String
+            Get
+                Return String.Join(";", mUnresolved)
+            End Get
+        End Property
+
+        ''' <summary>The rule a recipient must meet: a full e-mail address.</summary>
+        Public ReadOnly Property GetRecipientPolicy As String
+            Get
+                Return "name@domain"
+            End Get
+        End Property
+
+        ''' <summary>The line that introduces the quoted original in a reply, as HTML or text.</summary>
+        Public Function GetReplyPrefix(ByVal sBodyType As String, ByVal sFrom As String, ByVal sTo As String, ByVal sCc As String, ByVal sDate As String) As String
+            Dim sText As String = "-----Original Message-----" & vbCrLf & "From: " & sFrom & vbCrLf & "Sent: " & sDate & vbCrLf & "To: " & sTo & vbCrLf
+            If Not String.IsNullOrEmpty(sCc) Then sText &= "Cc: " & sCc & vbCrLf
+            sText &= "Subject: " & Subject & vbCrLf & vbCrLf
+            If String.Equals(sBodyType, "HTML", StringComparison.OrdinalIgnoreCase) Then Return ARPDev.modStrings.HTMLFormatText(sText)
+            Return sText
+        End Function
+
+        ''' <summary>Adds an attachment (an inline one when it has a content id) to the message the next save writes.</summary>
+        Public Function AddAttachment(ByVal aData As Byte(), ByVal sFileName As String, ByVal sDescription As String, ByVal sMimeType As String, ByVal sContentID As String) As Boolean
+            Dim oPart As New MimePart(If(String.IsNullOrEmpty(sMimeType), "application/octet-stream", sMimeType)) With {
+                .Content = New MimeContent(New MemoryStream(aData)), .ContentTransferEncoding = ContentEncoding.Base64}
+            If Not String.IsNullOrEmpty(sFileName) Then oPart.FileName = sFileName
+            If Not String.IsNullOrEmpty(sContentID) Then
+                oPart.ContentId = sContentID
+                oPart.ContentDisposition = New ContentDisposition(ContentDisposition.Inline)
+            Else
+                oPart.ContentDisposition = New ContentDisposition(ContentDisposition.Attachment) With {.FileName = sFileName}
+            End If
+            mNewAttachments.Add(oPart)
+            Return True
+        End Function
+
+        Public Sub AddHeaders(ByVal oHeaders As Dictionary(Of String, String))
+            If mMessage Is Nothing AndAlso Not Load() Then Return
+            For Each oHeader In oHeaders
+                mMessage.Headers.Replace(oHeader.Key, oHeader.Value)
+            Next
+            mMessage.WriteTo(FileOf(FolderPath, MessageID))
+        End Sub
+
+        ''' <summary>
+        ''' Writes the message as composed (From, To, Cc, Bcc, Reply-To, Subject and the body as HTML
+        ''' or text) to MessageID in the folder, keeping the attachments the stored message already
+        ''' has and adding the new ones: 1 when written, else 0.
+        ''' </summary>
+        Public Function Compose_SaveMessageDetails(ByVal bSave As Boolean, ByVal bHTML As Boolean, Optional ByVal iMode As Integer = 0) As Integer
+            If String.IsNullOrEmpty(MessageID) OrElse Not System.IO.Directory.Exists(FolderPath) Then Return 0
+            Dim sFile As String = FileOf(FolderPath, MessageID)
+            Dim oOld As MimeMessage = If(File.Exists(sFile), MimeMessage.Load(sFile), Nothing)
+            Dim oMessage As New MimeMessage
+            If oOld IsNot Nothing Then
+                For Each oHeader As Header In oOld.Headers.Where(Function(h) h.Field.StartsWith("X-", StringComparison.OrdinalIgnoreCase) OrElse h.Field = "Disposition-Notification-To")
+                    oMessage.Headers.Add(oHeader.Field, oHeader.Value)
+                Next
+            End If
+            oMessage.From.AddRange(ParseAddresses(FromRecipients))
+            If oMessage.From.Count = 1 AndAlso Not String.IsNullOrEmpty(FromRecipientsAlias) Then CType(oMessage.From(0), MailboxAddress).Name = FromRecipientsAlias
+            oMessage.To.AddRange(ParseAddresses(ToRecipients))
+            If Not oMessage.To.Mailboxes.Any() AndAlso Not String.IsNullOrEmpty(ToRecipients) Then
+                oMessage.To.Clear()
+                oMessage.Headers.Replace("X-Mobile-Recipients", ToRecipients)
+            End If
+            If Not String.IsNullOrEmpty(ContentClass) Then oMessage.Headers.Replace("Content-Class", ContentClass)
+            oMessage.Cc.AddRange(ParseAddresses(CCRecipients))
+            oMessage.Bcc.AddRange(ParseAddresses(BCCRecipients))
+            oMessage.ReplyTo.AddRange(ParseAddresses(ReplyTo))
+            oMessage.Subject = If(Subject, "")
+            oMessage.Date = DateTimeOffset.Now
+            If CStr(If(Priority, "")) = "1" Then oMessage.Importance = MessageImportance.High
+            If CStr(If(Priority, "")) = "5" Then oMessage.Importance = MessageImportance.Low
+            Dim oBuilder As New BodyBuilder
+            If bHTML Then oBuilder.HtmlBody = If(Body, "") Else oBuilder.TextBody = If(Body, "")
+            If oOld IsNot Nothing Then
+                For Each oPart As MimeEntity In oOld.Attachments
+                    oBuilder.Attachments.Add(oPart)
+                Next
+            End If
+            For Each oPart As MimePart In mNewAttachments
+                If oPart.ContentId IsNot Nothing Then oBuilder.LinkedResources.Add(oPart) Else oBuilder.Attachments.Add(oPart)
+            Next
+            mNewAttachments.Clear()
+            oMessage.Body = oBuilder.ToMessageBody()
+            oMessage.WriteTo(sFile)
+            mMessage = oMessage
+            Return 1
+        End Function
+
+        ''' <summary>
+        ''' Delivers the stored message to its resolved recipients: into the Inbox of a mailbox of the
+        ''' store, else into the store's outgoing queue (Queue\Outgoing). With SaveToSentItems the
+        ''' message then moves from its folder to Sent Items (unless the mailbox's
+        ''' WebMail-SaveToSentItems option is 0, when it is removed): 1 when delivered, else 0.
+        ''' </summary>
+        Public Function SendMessage(ByVal bDefaultIdentity As Boolean) As Long
+            Dim sFile As String = FileOf(FolderPath, MessageID)
+            If Not File.Exists(sFile) Then Return 0
+            If String.IsNullOrEmpty(ResolvedRecipients) AndAlso Not ResolveRecipients(True) Then Return 0
+            For Each oMatch As Match In Regex.Matches(ResolvedRecipients, "\[SMTP:([^\]]+)\]")
+                Delivery.Deliver(sFile, oMatch.Groups(1).Value)
+            Next
+            Dim bKeep As Boolean = SaveToSentItems <> 0 AndAlso CylaTia.Administration.SystemOption.GetSystemOption(2, Postoffice & "/" & UserName, "WebMail-SaveToSentItems", "1") <> "0"
+            Dim sSent As String = MessageStore.FolderPath(Postoffice, UserName, "\Sent Items")
+            If bKeep AndAlso Not String.Equals(Path.GetFullPath(FolderPath), Path.GetFullPath(sSent), StringComparison.OrdinalIgnoreCase) Then
+                System.IO.Directory.CreateDirectory(sSent)
+                MoveMessage("\Sent Items")
+            ElseIf Not bKeep Then
+                DeleteMessage(False, False)
+            End If
+            Return 1
+        End Function
+
+    End Class
+
+    Partial Public Class MailMessages
     End Class
 
     Partial Public Class MailMessages

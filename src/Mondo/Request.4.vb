@@ -185,7 +185,7 @@ Partial Public Class Request
                     SelectedUser.Mailbox = MyValue("Mailbox", Nothing, SessionValidation.ArgumentShape.Text)
 
                     If oSecurity.ValidSession(sSessionKey, SelectedUser.Postoffice, SelectedUser.Mailbox) Then
-                        ResultCode = LoadMail(oMessage, QuickReply)
+                        ResultCode = SaveDraft(oMessage, QuickReply)
                     End If
                 End If
 
@@ -211,7 +211,7 @@ Partial Public Class Request
             Else
                 bIsHTML = MyValue("HTMLFormat", Nothing, SessionValidation.ArgumentShape.Text) = "1"
             End If
-            ResultCode = LoadMail(oMessage, QuickReply)
+            ResultCode = SaveDraft(oMessage, QuickReply)
 
             If ResultCode And Options.CanSend(Session("POSTOFFICE"), Session("AUTH_USERNAME")) Then
                 ' Set the HTML formatting flag for the message

@@ -293,7 +293,7 @@ Partial Class Request
                 Case "EDIT-POP-ACCOUNT"
                     EditMobility()
                 Case "SEND-RECEIPT"
-                    Me.SendReadReceipt()
+                    Me.SendReceipt()
                 Case "MESSAGE-GETSOURCE"
                     GetMessageSource()
                 Case "CONTACT-GETSOURCE"

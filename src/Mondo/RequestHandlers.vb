@@ -64,8 +64,16 @@ Namespace Mondo
             Throw New NotImplementedException("Request.QuotaCheck")
         End Function
 
+        ''' <summary>SEND-RECEIPT: sends the read receipt the message ID asks for and answers whether it went.</summary>
+        Private Sub SendReceipt()
+            Dim iResult As Integer = SendReadReceipt()
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>" & If(iResult = 1, 1, 0) & "</RETURNVALUE>" & vbCrLf)
+            Response.Write("</BASEELEMENT>")
+        End Sub
+        ''' <summary>A posted header value on one line: its line breaks become spaces.</summary>
         Private Function StripHeaderItemValue(ByVal sValue As String) As String
-            Throw New NotImplementedException("Request.StripHeaderItemValue")
+            Return Regex.Replace(If(sValue, ""), "[\r\n]+", " ").Trim()
         End Function
 
         Private Sub WriteFileElement(ByVal oRow As DataRow, ByVal sCulture As String)
@@ -76,9 +84,7 @@ Namespace Mondo
             Throw New NotImplementedException("Request.SaveTaskItem")
         End Sub
 
-        Private Function LoadMail(ByRef oMessage As CylaTia.Messages.MailMessage, ByVal bQuickReply As Boolean) As Integer
-            Throw New NotImplementedException("Request.LoadMail")
-        End Function
+
 
         ''' <summary>
         ''' Answers the message ID of the folder in the schema's element: its subject, addresses,
@@ -132,9 +138,10 @@ Namespace Mondo
             Throw New NotImplementedException("Request.WriteAttachedAppointment")
         End Sub
 
+        ''' <summary>The format the mailbox writes messages in (its MsgFormat option, HTML unless set).</summary>
         Private ReadOnly Property ViewMode As String
             Get
-                Throw New NotImplementedException("Request.ViewMode")
+                Return GetClientCompatibilityItem()
             End Get
         End Property
 
@@ -194,7 +201,7 @@ Namespace Mondo
         End Function
 
         Private Function GetClientCompatibilityItem() As String
-            Throw New NotImplementedException("Request.GetClientCompatibilityItem")
+            Return Options.GetSingleUserOptionValue(gPostoffice, gUserName, "MsgFormat", "HTML")
         End Function
 
         Private Sub GetAppointmentSource(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String)
@@ -221,8 +228,10 @@ Namespace Mondo
             Throw New NotImplementedException("Request.CleanEmail")
         End Function
 
+        ''' <summary>True when the sender address is one of the mailbox's own.</summary>
         Private Function CanUseIdentity(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFrom As String) As Boolean
-            Throw New NotImplementedException("Request.CanUseIdentity")
+            Dim oMessage As New CylaTia.Messages.MailMessage
+            Return Mailbox.MailboxHasAddress(sPostoffice, sMailbox, oMessage.StripAddressList(sFrom))
         End Function
 
         Private Sub AcceptAttachedAppointment()
