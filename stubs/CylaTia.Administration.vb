@@ -40,8 +40,35 @@ Namespace CylaTia.Administration
     End Class
 
     Public Class Attachments
-        Public Shared Sub AddUploadedAttachments(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As Object, ByVal a3 As System.Web.HttpRequest, ByVal a4 As System.Web.HttpResponse, ByVal a5 As String)
-            Throw New NotImplementedException("Attachments.AddUploadedAttachments")
+        ''' <summary>Adds the files posted with the request to the draft as attachments and answers their names.</summary>
+        Public Shared Sub AddUploadedAttachments(ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sMessageID As Object, ByVal oRequest As System.Web.HttpRequest, ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
+            Dim sFile As String = Path.Combine(MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "\Drafts"), CStr(If(sMessageID, "")))
+            Dim aNames As New List(Of String)
+            If Not String.IsNullOrEmpty(CStr(sMessageID)) AndAlso File.Exists(sFile) AndAlso oRequest.Files.Count > 0 Then
+                Dim oMessage As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(sFile)
+                Dim oMixed As MimeKit.Multipart = TryCast(oMessage.Body, MimeKit.Multipart)
+                If oMixed Is Nothing OrElse oMixed.ContentType.MediaSubtype.ToLowerInvariant() <> "mixed" Then
+                    oMixed = New MimeKit.Multipart("mixed") From {oMessage.Body}
+                    oMessage.Body = oMixed
+                End If
+                For i As Integer = 0 To oRequest.Files.Count - 1
+                    Dim oFile As System.Web.HttpPostedFile = oRequest.Files(i)
+                    Dim sName As String = Path.GetFileName(oFile.FileName)
+                    Dim oData As New MemoryStream
+                    oFile.InputStream.CopyTo(oData)
+                    oData.Position = 0
+                    oMixed.Add(New MimeKit.MimePart(If(String.IsNullOrEmpty(oFile.ContentType), "application/octet-stream", oFile.ContentType)) With {
+                        .Content = New MimeKit.MimeContent(oData), .ContentDisposition = New MimeKit.ContentDisposition(MimeKit.ContentDisposition.Attachment),
+                        .ContentTransferEncoding = MimeKit.ContentEncoding.Base64, .FileName = sName})
+                    aNames.Add(sName)
+                Next
+                oMessage.WriteTo(sFile)
+            End If
+            oResponse.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""ATTACH-FILES""><RETURNVALUE>" & If(aNames.Count > 0, 1, 0) & "</RETURNVALUE>")
+            For Each sName As String In aNames
+                oResponse.Write("<ATTACHMENT><![CDATA[" & sName & "]]></ATTACHMENT>")
+            Next
+            oResponse.Write("</BASEELEMENT>")
         End Sub
         ''' <summary>Removes the attachments of those names from the stored message and answers how many it removed.</summary>
         Public Shared Sub RemoveAttachment(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, ByVal sMessageID As String, ByVal aNames As String(), ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)

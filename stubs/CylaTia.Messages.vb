@@ -80,25 +80,10 @@ Namespace CylaTia.Messages
         End Function
     End Class
 
-    Public Class Message
-        Public Class Attachment
+    Partial Public Class Message
+        Partial Public Class Attachment
             Public Sub New()
             End Sub
-            Public Property AttachmentFileName As String
-            Public Property ContentID As String
-            Public Property ContentLocation As String
-            Public Function GetAttachmentAsBytes(ByVal a0 As String) As Byte()
-                Throw New NotImplementedException("Attachment.GetAttachmentAsBytes")
-            End Function
-            Public Function GetAttachmentAsString() As String
-                Throw New NotImplementedException("Attachment.GetAttachmentAsString")
-            End Function
-            Public Property MessageID As String
-            Public Property Postoffice As String
-            Public Property PostofficeRootPath As String
-            Public Property RelativeFolderPath As String
-            Public Property SequenceID As String
-            Public Property UserName As String
         End Class
         Public Enum FlagStatus
             ReadSeen = 0

@@ -618,3 +618,49 @@ Namespace CylaTia.Messages
     End Class
 
 End Namespace
+
+Namespace CylaTia.Messages
+
+    Partial Public Class Message
+        ''' <summary>One attachment of a stored message, found by its file name, content id or sequence (from 1).</summary>
+        Partial Public Class Attachment
+            Public Postoffice As String = ""
+            Public UserName As String = ""
+            Public MessageID As String = ""
+            Public RelativeFolderPath As String = ""
+            Public PostofficeRootPath As String = ""
+            Public AttachmentFileName As String = ""
+            Public ContentID As String = ""
+            Public ContentLocation As String = ""
+            Public SequenceID As String = ""
+
+            Private Function Find() As MimePart
+                Dim sFile As String = Path.Combine(MessageStore.FolderPath(Postoffice, UserName, RelativeFolderPath), MessageID)
+                If String.IsNullOrEmpty(MessageID) OrElse Not File.Exists(sFile) Then Return Nothing
+                Dim aParts = MimeMessage.Load(sFile).BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse p.ContentId IsNot Nothing).ToList()
+                If Not String.IsNullOrEmpty(AttachmentFileName) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase))
+                If Not String.IsNullOrEmpty(ContentID) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.ContentId, ContentID.Trim("<"c, ">"c), StringComparison.OrdinalIgnoreCase))
+                Dim iSequence As Integer = CInt(Val(SequenceID))
+                If iSequence > 0 AndAlso iSequence <= aParts.Count Then Return aParts(iSequence - 1)
+                Return Nothing
+            End Function
+
+            Public Function GetAttachmentAsBytes(Optional ByVal sUnused As String = "") As Byte()
+                Dim oPart As MimePart = Find()
+                If oPart Is Nothing Then Return New Byte() {}
+                Using oData As New MemoryStream
+                    oPart.Content.DecodeTo(oData)
+                    Return oData.ToArray()
+                End Using
+            End Function
+
+            Public Function GetAttachmentAsString() As String
+                Dim oPart As MimePart = Find()
+                If oPart Is Nothing Then Return ""
+                If TypeOf oPart Is TextPart Then Return CType(oPart, TextPart).Text
+                Return System.Text.Encoding.UTF8.GetString(GetAttachmentAsBytes())
+            End Function
+        End Class
+    End Class
+
+End Namespace

@@ -150,8 +150,28 @@ Namespace Mondo
             Return Regex.Replace(If(sName, ""), "[""<>\\\p{Cc}]", "").Trim()
         End Function
 
+        ''' <summary>
+        ''' STORE-ATTACHMENT: keeps the attachment named Attachment of message MessageID in Folder as a
+        ''' file of My Files, in the folder Path (the top by default), and answers where.
+        ''' </summary>
         Private Sub StoreAttachment()
-            Throw New NotImplementedException("Request.StoreAttachment")
+            Dim oAttachment As New CylaTia.Messages.Message.Attachment With {
+                .Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                .MessageID = MyValue("MessageID", "", SessionValidation.ArgumentShape.ID),
+                .RelativeFolderPath = MyValue("Folder", "", SessionValidation.ArgumentShape.ObjectPath),
+                .AttachmentFileName = MyValue("Attachment", "", SessionValidation.ArgumentShape.ItemNameOnly)}
+            Dim sPath As String = MyValue("Path", "", SessionValidation.ArgumentShape.FolderPath).Replace("/", "\")
+            Dim aData As Byte() = oAttachment.GetAttachmentAsBytes("")
+            Dim bStored As Boolean = oAttachment.AttachmentFileName <> "" AndAlso aData.Length > 0 AndAlso Not WebPath.IllegalParentPath(sPath)
+            If bStored Then
+                Dim sFolder As String = Common.GetPostofficeRoot(SelectedUser.Postoffice) & "\FILEROOT\" & SelectedUser.Mailbox & sPath
+                IO.Directory.CreateDirectory(sFolder)
+                IO.File.WriteAllBytes(sFolder & "\" & oAttachment.AttachmentFileName, aData)
+            End If
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>" & If(bStored, 1, 0) & "</RETURNVALUE>")
+            Response.Write("<PATH>" & CDATA(sPath & "\" & oAttachment.AttachmentFileName) & "</PATH>")
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         Private Sub SetAppointmentRecurrence(ByVal sItemID As String, ByVal oStoreItem As StoreItem, ByVal dStart As Date, ByVal dGMTOffset As Double, ByVal iAllDayEvent As Integer)
