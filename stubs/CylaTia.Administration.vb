@@ -3,41 +3,6 @@
 Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Administration
-    Public Class AddressMap
-        Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Property Account As String
-        Public Property DestinationAddress As String
-        Public Sub FindClose()
-            Throw New NotImplementedException("AddressMap.FindClose")
-        End Sub
-        Public ReadOnly Property FindFirstAddressMap As Object
-            Get
-                Throw New NotImplementedException("AddressMap.FindFirstAddressMap")
-            End Get
-        End Property
-        Public ReadOnly Property FindNextAddressMap As Object
-            Get
-                Throw New NotImplementedException("AddressMap.FindNextAddressMap")
-            End Get
-        End Property
-        Public Function GetAddressMap() As Object
-            Throw New NotImplementedException("AddressMap.GetAddressMap")
-        End Function
-        Public Property Host As String
-        Public Shared Function ResolveMailboxFromEmailAddress(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException("AddressMap.ResolveMailboxFromEmailAddress")
-        End Function
-        Public Property Scope As String
-        Public Sub SetHost()
-            Throw New NotImplementedException("AddressMap.SetHost")
-        End Sub
-        Public Property SourceAddress As String
-        Public Property Status As Object
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
 
     Public Class Attachments
         ''' <summary>Adds the files posted with the request to the draft as attachments and answers their names.</summary>
@@ -660,7 +625,7 @@ Namespace CylaTia.Administration
     End Class
 
     Public Enum ResultCode
-        SUCCESS = 0
+        SUCCESS = 1
     End Enum
 
     Partial Public Class Security
@@ -828,7 +793,7 @@ Namespace CylaTia.Administration
     End Class
 
     Public Enum SystemOptionStatus
-        Any = 0
+        Any = -1
     End Enum
 
     Public Class Task

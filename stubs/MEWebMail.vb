@@ -4,8 +4,10 @@ Imports CylaTia.HostStandIn
 
 Namespace MEWebMail
     Partial Public Class Features
-        Public Shared Function GetLangFullName(ByVal a0 As System.Collections.SortedList, ByVal a1 As String) As String
-            Throw New NotImplementedException("Features.GetLangFullName")
+        ''' <summary>The language's name from the language list, else the code itself.</summary>
+        Public Shared Function GetLangFullName(ByVal oLanguages As SortedList, ByVal sLanguage As String) As String
+            If oLanguages IsNot Nothing AndAlso sLanguage IsNot Nothing AndAlso oLanguages.ContainsKey(sLanguage) Then Return CStr(oLanguages(sLanguage))
+            Return sLanguage
         End Function
         Public Shared Function HasAccessToService(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Boolean) As Boolean
             Throw New NotImplementedException("Features.HasAccessToService")

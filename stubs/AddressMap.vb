@@ -1,0 +1,88 @@
+' Stand-in for the host's address map (CylaTia.Administration.AddressMap): which addresses
+' deliver to which mailboxes, kept in the store's AddressMap.ini, a numbered section per entry
+' with Account, Source ([SMTP:address]), Destination ([SF:postoffice/mailbox]), Scope and Status.
+Imports CylaTia.HostStandIn
+
+Namespace CylaTia.Administration
+
+    Public Class AddressMap
+        Implements IDisposable
+
+        Public Account As String = ""
+        Public SourceAddress As String = ""
+        Public DestinationAddress As String = ""
+        Public Scope As String = ""
+        Public Status As Object = -1
+        Public Host As String = ""
+        Private mFound As List(Of Dictionary(Of String, String))
+        Private mIndex As Integer
+
+        ''' <summary>The server the entries are read from; the stand-in has only its own store.</summary>
+        Public Sub SetHost()
+            Host = ""
+        End Sub
+
+        Private Shared Function Field(ByVal oEntry As Dictionary(Of String, String), ByVal sName As String) As String
+            Dim sValue As String = Nothing
+            Return If(oEntry.TryGetValue(sName, sValue), sValue, "")
+        End Function
+
+        ''' <summary>The entries that match the set fields; an empty field, or a Status of -1, matches any.</summary>
+        Private Function Matches() As List(Of Dictionary(Of String, String))
+            Return HostStore.ReadIni("AddressMap.ini").Values.Where(Function(e)
+                                                                        Return (Account = "" OrElse String.Equals(Field(e, "Account"), Account, StringComparison.OrdinalIgnoreCase)) _
+                                                                            AndAlso (SourceAddress = "" OrElse String.Equals(Field(e, "Source"), SourceAddress, StringComparison.OrdinalIgnoreCase)) _
+                                                                            AndAlso (DestinationAddress = "" OrElse String.Equals(Field(e, "Destination"), DestinationAddress, StringComparison.OrdinalIgnoreCase)) _
+                                                                            AndAlso (Scope = "" OrElse Field(e, "Scope") = Scope) _
+                                                                            AndAlso (CInt(Status) = -1 OrElse Field(e, "Status") = CStr(Status))
+                                                                    End Function).ToList()
+        End Function
+
+        Private Function Current() As Integer
+            If mFound Is Nothing OrElse mIndex >= mFound.Count Then Return 0
+            Dim oEntry = mFound(mIndex)
+            Account = Field(oEntry, "Account")
+            SourceAddress = Field(oEntry, "Source")
+            DestinationAddress = Field(oEntry, "Destination")
+            Scope = Field(oEntry, "Scope")
+            Status = CInt(Val(Field(oEntry, "Status")))
+            Return 1
+        End Function
+
+        ''' <summary>Starts a search with the set fields and loads the first entry found: 1, or 0 when there is none.</summary>
+        Public ReadOnly Property FindFirstAddressMap As Integer
+            Get
+                mFound = Matches()
+                mIndex = 0
+                Return Current()
+            End Get
+        End Property
+
+        Public ReadOnly Property FindNextAddressMap As Integer
+            Get
+                mIndex += 1
+                Return Current()
+            End Get
+        End Property
+
+        Public Sub FindClose()
+            mFound = Nothing
+        End Sub
+
+        ''' <summary>1 when an entry with these fields exists, else 0.</summary>
+        Public Function GetAddressMap() As Integer
+            Return If(Matches().Count > 0, 1, 0)
+        End Function
+
+        ''' <summary>The mailbox the address delivers to in the postoffice, or "".</summary>
+        Public Shared Function ResolveMailboxFromEmailAddress(ByVal sAddress As String, ByVal sPostoffice As String) As String
+            Dim oMap As New AddressMap With {.Account = sPostoffice, .SourceAddress = "[SMTP:" & If(sAddress, "").Trim() & "]"}
+            If oMap.FindFirstAddressMap <> 1 Then Return ""
+            Return Security.GetMailboxFromURI(oMap.DestinationAddress.Trim("["c, "]"c))
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+End Namespace
