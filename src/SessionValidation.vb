@@ -23,7 +23,6 @@ Public Class SessionValidation
         ItemID = 1
         ID = 1
         MessageID = 1
-        Identifier = 1
         AppointmentID = 1
         Number = 2
         [Integer] = 2
@@ -43,6 +42,7 @@ Public Class SessionValidation
         Language = 6
         Path = 7
         Folder = 7
+        Identifier = 7
         FolderPath = 7
         FolderName = 7
         MailboxRelativePath = 7

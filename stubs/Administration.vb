@@ -152,6 +152,11 @@ Namespace CylaTia.Administration
         Public Function GetProductVersion(ByVal sServer As String) As Long
             Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Registration", "Product Version", 0, sServer)
         End Function
+
+        ''' <summary>True for one plain address of the form name@domain.</summary>
+        Public Function IsValidEmail(ByVal sAddress As String) As Boolean
+            Return Text.RegularExpressions.Regex.IsMatch(If(sAddress, "").Trim(), "^[^@\s<>""(),;:]+@[^@\s<>""(),;:]+\.[^@\s<>""(),;:]+$")
+        End Function
     End Module
 
     Public Module modLibrary
@@ -166,6 +171,20 @@ Namespace CylaTia.Administration
         Public Sub Control_SetFocus(ByVal oPage As Page, ByVal oControl As Control)
             oPage.ClientScript.RegisterStartupScript(GetType(StoreUtilities), "SetFocus", "document.getElementById('" & oControl.ClientID & "').focus();", True)
         End Sub
+
+        ''' <summary>A time in the form of a mail Date header.</summary>
+        Public Function Date_FormatMailTime(ByVal dTime As Date) As String
+            Return MimeKit.Utils.DateUtils.FormatDate(New DateTimeOffset(dTime))
+        End Function
+
+        ''' <summary>The text between the first sStart and the sEnd after it, or "" when either is missing.</summary>
+        Public Shared Function GetSubString(ByVal sText As String, ByVal sStart As String, ByVal sEnd As String) As String
+            Dim iStart As Integer = InStr(1, sText, sStart, CompareMethod.Text)
+            If iStart = 0 Then Return ""
+            iStart += Len(sStart)
+            Dim iEnd As Integer = InStr(iStart, sText, sEnd, CompareMethod.Text)
+            Return If(iEnd = 0, "", Mid(sText, iStart, iEnd - iStart))
+        End Function
 
         ''' <summary>The postoffice named by a host name, or "" when the store has none.</summary>
         Public Shared Function GetAccountFromHostName(ByVal sHostName As String) As String

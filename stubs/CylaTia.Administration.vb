@@ -97,7 +97,7 @@ Namespace CylaTia.Administration
     Partial Public Class DeviceCapabilities
     End Class
 
-    Public Class Directory
+    Partial Public Class Directory
         Public Sub New()
         End Sub
         Public Property Account As String
@@ -139,9 +139,6 @@ Namespace CylaTia.Administration
         Public Sub FilterTable(ByVal a0 As System.Data.DataTable, ByVal a1 As Object)
             Throw New NotImplementedException("Directory.FilterTable")
         End Sub
-        Public Function ListDirectory(ByVal a0 As Object) As System.Data.DataView
-            Throw New NotImplementedException("Directory.ListDirectory")
-        End Function
         Public Property MailAddress As String
         Public Property RecordsPerPage As Integer
         Public ReadOnly Property RemoveDirectory As Integer
@@ -493,9 +490,6 @@ Namespace CylaTia.Administration
         Public Function GetSMTPAddress(ByVal a0 As Object) As Object
             Throw New NotImplementedException("modConfig.GetSMTPAddress")
         End Function
-        Public Function IsValidEmail(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException("modConfig.IsValidEmail")
-        End Function
     End Module
 
     Partial Public Module modLibrary
@@ -739,14 +733,8 @@ Namespace CylaTia.Administration
         Public Sub CloseDialog(ByVal a0 As System.Web.HttpResponse)
             Throw New NotImplementedException("StoreUtilities.CloseDialog")
         End Sub
-        Public Function Date_FormatMailTime(ByVal a0 As Date) As Object
-            Throw New NotImplementedException("StoreUtilities.Date_FormatMailTime")
-        End Function
         Public Function FileExists(ByVal sPath As String) As Boolean
             Return File.Exists(sPath)
-        End Function
-        Public Shared Function GetSubString(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException("StoreUtilities.GetSubString")
         End Function
         Public Shared Function ValidMailEmailAddress(ByVal a0 As String) As Object
             Throw New NotImplementedException("StoreUtilities.ValidMailEmailAddress")

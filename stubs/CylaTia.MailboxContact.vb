@@ -255,7 +255,7 @@ Namespace CylaTia.MailboxContact
         End Property
     End Class
 
-    Public Class Contacts
+    Partial Public Class Contacts
         Public Sub New()
         End Sub
         ''' <summary>Contact groups are on unless the global "Contact Groups" option is 0.</summary>
@@ -268,14 +268,6 @@ Namespace CylaTia.MailboxContact
             Throw New NotImplementedException("Contacts.GetPhotoData")
         End Function
         Public Property GroupMode As Object
-        Public ReadOnly Property IndexResult As Object
-            Get
-                Throw New NotImplementedException("Contacts.IndexResult")
-            End Get
-        End Property
-        Public Function ListContacts(ByVal a0 As Boolean) As System.Data.DataView
-            Throw New NotImplementedException("Contacts.ListContacts")
-        End Function
         Public Property Password As String
         Public Property Postoffice As String
         Public Property PostofficeRootPath As String

@@ -25,9 +25,6 @@ Namespace CylaTia.Messages
         Public Function ConvertIMGCIDToGetContent(ByVal a0 As Object) As String
             Throw New NotImplementedException("MailMessage.ConvertIMGCIDToGetContent")
         End Function
-        Public Sub CopyForwardFile(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String)
-            Throw New NotImplementedException("MailMessage.CopyForwardFile")
-        End Sub
         Public Property CurrentBase As String
         Public Property CurrentLanguage As String
         Public Sub FindReferencedYouTubeVideos(ByVal a0 As String)

@@ -58,6 +58,13 @@ Namespace CylaTia.Messages
             Return HostStore.PostofficeRoot(Postoffice)
         End Function
 
+        ''' <summary>Copies a message file (paths may use "\") to be the draft of a forward, in the named folder.</summary>
+        Public Sub CopyForwardFile(ByVal sSource As String, ByVal sTarget As String, ByVal sFolder As String)
+            Dim sTo As String = sTarget.Replace("\"c, Path.DirectorySeparatorChar)
+            Directory.CreateDirectory(Path.GetDirectoryName(sTo))
+            File.Copy(sSource.Replace("\"c, Path.DirectorySeparatorChar), sTo, True)
+        End Sub
+
         ''' <summary>A new message id, unique in any folder.</summary>
         Public Shared Function GetUniqueMessageID() As String
             Return Date.UtcNow.ToString("yyyyMMddHHmmssfff") & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant() & ".MAI"
@@ -183,18 +190,20 @@ Namespace CylaTia.Messages
             End Get
         End Property
 
+        ''' <summary>For a reply to all: the To addresses other than the mailbox's own and the sender's.</summary>
         Public ReadOnly Property ReplyToEmail As String
             Get
                 If mMessage Is Nothing Then Return ""
-                Return If(mMessage.ReplyTo.Count > 0, EmailText(mMessage.ReplyTo), EmailText(mMessage.From))
+                Dim aSkip As String() = {Recipient, ReplyTo, FromRecipientsEmail}
+                Return String.Join(";", mMessage.To.Mailboxes.Select(Function(m) m.Address).Where(Function(a) Not aSkip.Contains(a, StringComparer.OrdinalIgnoreCase)))
             End Get
         End Property
 
-        ''' <summary>For a reply to all: the To and Cc addresses other than the mailbox's own.</summary>
+        ''' <summary>For a reply to all: the Cc addresses other than the mailbox's own.</summary>
         Public ReadOnly Property ReplyToCCEmail As String
             Get
                 If mMessage Is Nothing Then Return ""
-                Return String.Join(";", mMessage.To.Mailboxes.Concat(mMessage.Cc.Mailboxes).Select(Function(m) m.Address).Where(Function(a) Not String.Equals(a, Recipient, StringComparison.OrdinalIgnoreCase)))
+                Return String.Join(";", mMessage.Cc.Mailboxes.Select(Function(m) m.Address).Where(Function(a) Not String.Equals(a, Recipient, StringComparison.OrdinalIgnoreCase)))
             End Get
         End Property
         Public ReadOnly Property Recipient As String

@@ -923,6 +923,7 @@ Public Class Compose
                     oMessage.UserName = gSelectedMailbox
                     oMessage.Password = gSelectedPassord
                     oMessage.RelativeFolderPath = gSelectedRelativeFolderPath
+                    oMessage.MessageID = MessageID
                     oMessage.FromRecipients = SessionValidation.ParseArgument(Request.Form.Item("ddlMsgFrom"), SessionValidation.ArgumentShape.Any, "", True)
                     oMessage.CCRecipients = SessionValidation.ParseArgument(Request.Form.Item("txtMsgCc"), SessionValidation.ArgumentShape.Any, "", True)
                     oMessage.ToRecipients = SessionValidation.ParseArgument(Request.Form.Item("txtMsgTo"), SessionValidation.ArgumentShape.Any, "", True)

@@ -412,7 +412,7 @@ Namespace Mondo
 
                             Try
                                 IO.Directory.CreateDirectory(FolderPath)
-                                Dim filePath = FolderPath & "/" & FileName
+                                Dim filePath = IO.Path.Combine(FolderPath.Split("\"c)) & "/" & FileName
 
                                 Dim image As Drawing.Image = Drawing.Image.FromStream(vFile.InputStream)
 

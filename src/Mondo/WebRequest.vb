@@ -193,8 +193,9 @@ Namespace Mondo
             Return ARPDev.modTime.TryParseDate(dResult, sDate, oCulture)
         End Function
 
+        ''' <summary>A list that holds [MOBILE:number] entries, ";" or "," separated, as those entries joined by ",".</summary>
         Public Shared Function FormatMobileRecipientList(ByVal sRecipients As String) As String
-            Throw New NotImplementedException("WebRequest.FormatMobileRecipientList")
+            Return String.Join(",", Text.RegularExpressions.Regex.Matches(sRecipients, "\[MOBILE:[^\]]*\]", Text.RegularExpressions.RegexOptions.IgnoreCase).Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value))
         End Function
 
         Public Shared Function GetAppointmentAsVCal(ByVal oProps As VCalendarProps, ByVal oStoreItem As StoreItem, ByVal bUnicode As Boolean) As String

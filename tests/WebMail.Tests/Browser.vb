@@ -30,10 +30,10 @@ Public Class Browser
         Return oResponse.Content.ReadAsStringAsync().Result
     End Function
 
-    ''' <summary>Posts the form of the page at sPath with its hidden fields and the given values.</summary>
-    Public Function Submit(ByVal sPath As String, ByVal oValues As Dictionary(Of String, String)) As HttpResponseMessage
+    ''' <summary>Posts the form of the page at sPath (or of sPage, its text already read) with its hidden fields and the given values.</summary>
+    Public Function Submit(ByVal sPath As String, ByVal oValues As Dictionary(Of String, String), Optional ByVal sPage As String = Nothing) As HttpResponseMessage
         Dim oFields As New Dictionary(Of String, String)
-        For Each oMatch As Match In Regex.Matches(Text([Get](sPath)), "<input type=""hidden"" name=""(__[A-Z]+)"" id=""\1"" value=""([^""]*)""")
+        For Each oMatch As Match In Regex.Matches(If(sPage, Text([Get](sPath))), "<input type=""hidden"" name=""(__[A-Z]+)"" id=""\1"" value=""([^""]*)""")
             oFields(oMatch.Groups(1).Value) = oMatch.Groups(2).Value
         Next
         For Each oValue In oValues
@@ -69,6 +69,21 @@ Public Class Browser
             oFields(aArgs(i)) = aArgs(i + 1)
         Next
         Return Text(Post(Handler, oFields))
+    End Function
+
+    ''' <summary>Posts a command with one file as a multipart form, as the client's upload does.</summary>
+    Public Function Upload(ByVal sCmd As String, ByVal sFileName As String, ByVal aData As Byte(), ByVal sType As String, ParamArray aArgs() As String) As String
+        Using oForm As New MultipartFormDataContent
+            oForm.Add(New StringContent(sCmd), "Cmd")
+            oForm.Add(New StringContent(ValidationToken), "ME_VALIDATIONTOKEN")
+            For i As Integer = 0 To aArgs.Length - 2 Step 2
+                oForm.Add(New StringContent(aArgs(i + 1)), aArgs(i))
+            Next
+            Dim oFile As New ByteArrayContent(aData)
+            oFile.Headers.ContentType = New Headers.MediaTypeHeaderValue(sType)
+            oForm.Add(oFile, "file", sFileName)
+            Return Text(mClient.PostAsync(BaseUrl & Handler, oForm).Result)
+        End Using
     End Function
 
     ''' <summary>The text of the first element of that name, CDATA unwrapped; Nothing when there is none.</summary>
