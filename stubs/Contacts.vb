@@ -7,15 +7,74 @@ Imports CylaTia.Store
 
 Namespace CylaTia.MailboxContact
 
+    ''' <summary>
+    ''' A contact's fields as the client posts them (Email, FullName, FirstName ...): a field the
+    ''' request does not hold stays Nothing.
+    ''' </summary>
+    Public Class ContactProperties
+        Public sEmail, sEmailWork, sEmailOther, sTitle, sFullName, sFirstName, sMiddleName, sLastName, sNickName As String
+        Public sPhoneW, sPhoneM, sPhoneH, sPhoneF, sPhoneP, sDepartment, sJobTitle, sBusiness, sPhotoFileName, sNote As String
+        Public sStreetAddress, sPostalCode, sLocality, sProvince, sCountry As String
+        Public sHomeStreetAddress, sHomePostalCode, sHomeLocality, sHomeProvince, sHomeCountry As String
+        Public sOtherStreetAddress, sOtherPostalCode, sOtherLocality, sOtherProvince, sOtherCountry As String
+        Public sIM, sAssistant, sHomePage, sBirthday, sPublish As String
+
+        ''' <summary>Each field and the item property it is kept in.</summary>
+        Friend Shared ReadOnly Fields As New Dictionary(Of String, String) From {
+            {"Email", "PR_EMAIL_ADDRESS"}, {"EmailWork", "PR_BNP_Email2Address"}, {"EmailOther", "PR_BNP_Email3Address"},
+            {"Title", "PR_DISPLAY_NAME_PREFIX"}, {"FullName", "PR_DISPLAY_NAME"}, {"FirstName", "PR_GIVEN_NAME"}, {"MiddleName", "PR_MIDDLE_NAME"},
+            {"LastName", "PR_SURNAME"}, {"NickName", "PR_NICKNAME"}, {"PhoneW", "PR_OFFICE_TELEPHONE_NUMBER"}, {"PhoneM", "PR_CELLULAR_TELEPHONE_NUMBER"},
+            {"PhoneH", "PR_HOME_TELEPHONE_NUMBER"}, {"PhoneF", "PR_BUSINESS_FAX_NUMBER"}, {"PhoneP", "PR_PAGER_TELEPHONE_NUMBER"},
+            {"Department", "PR_DEPARTMENT_NAME"}, {"JobTitle", "PR_TITLE"}, {"Business", "PR_COMPANY_NAME"}, {"Note", "PR_NOTE"},
+            {"StreetAddress", "PR_STREET_ADDRESS"}, {"PostalCode", "PR_POSTAL_CODE"}, {"Locality", "PR_LOCALITY"}, {"Province", "PR_STATE_OR_PROVINCE"}, {"Country", "PR_COUNTRY"},
+            {"HomeStreetAddress", "PR_HOME_STREET_ADDRESS"}, {"HomePostalCode", "PR_HOME_POSTAL_CODE"}, {"HomeLocality", "PR_HOME_LOCALITY"}, {"HomeProvince", "PR_HOME_STATE_OR_PROVINCE"}, {"HomeCountry", "PR_HOME_COUNTRY"},
+            {"OtherStreetAddress", "PR_OTHER_STREET_ADDRESS"}, {"OtherPostalCode", "PR_OTHER_POSTAL_CODE"}, {"OtherLocality", "PR_OTHER_LOCALITY"}, {"OtherProvince", "PR_OTHER_STATE_OR_PROVINCE"}, {"OtherCountry", "PR_OTHER_COUNTRY"},
+            {"IM", "PR_MSMESSENGER"}, {"Assistant", "PR_ASSISTANT"}, {"HomePage", "PR_BUSINESS_HOME_PAGE"}, {"Birthday", "PR_BIRTHDAY"}, {"PhotoFileName", "PR_ATTACHMENT_CONTACTPHOTO"}}
+
+        Public Sub SetFromCollection(ByVal oValues As Specialized.NameValueCollection)
+            For Each sField As String In Fields.Keys.Concat({"Publish"})
+                If oValues(sField) IsNot Nothing Then GetType(ContactProperties).GetField("s" & sField).SetValue(Me, oValues(sField))
+            Next
+        End Sub
+
+        Friend Function Value(ByVal sField As String) As String
+            Return CStr(GetType(ContactProperties).GetField("s" & sField).GetValue(Me))
+        End Function
+    End Class
+
     Partial Public Class Contacts
         ''' <summary>The list's columns and the item property each is read from.</summary>
         Friend Shared ReadOnly Columns As New Dictionary(Of String, String) From {
             {"Email", "PR_EMAIL_ADDRESS"}, {"FullName", "PR_DISPLAY_NAME"}, {"Nickname", "PR_NICKNAME"},
-            {"PhoneM", "PR_MOBILE_TELEPHONE_NUMBER"}, {"PhoneW", "PR_BUSINESS_TELEPHONE_NUMBER"}, {"PhoneH", "PR_HOME_TELEPHONE_NUMBER"},
-            {"Categories", "PR_CATEGORIES"}, {"HasPicture", "PR_HAS_PICTURE"}, {"ObjectType", "PR_OBJECT_TYPE"}, {"ModifiedDate", "ME_MODIFIED_DATE"}}
+            {"PhoneM", "PR_CELLULAR_TELEPHONE_NUMBER"}, {"PhoneW", "PR_OFFICE_TELEPHONE_NUMBER"}, {"PhoneH", "PR_HOME_TELEPHONE_NUMBER"},
+            {"Categories", "PR_CATEGORIES"}, {"ObjectType", "PR_OBJECT_TYPE"}, {"ModifiedDate", "ME_MODIFIED_DATE"}}
 
         ''' <summary>1 when the last list read its folder, 0 (IndexFailure) when it could not.</summary>
         Public Property IndexResult As Integer
+
+        ''' <summary>
+        ''' Writes the fields the request held into the item: the note MIME-encoded, the photo as
+        ''' the data of the uploaded picture it names.
+        ''' </summary>
+        Public Shared Sub SetContactProperties(ByVal oItem As StoreItem, ByVal sID As String, ByVal oCp As ContactProperties, Optional ByVal sAccount As Object = Nothing, Optional ByVal sMailbox As Object = Nothing)
+            For Each oField In ContactProperties.Fields
+                Dim sValue As String = oCp.Value(oField.Key)
+                If sValue Is Nothing Then Continue For
+                If oField.Key = "Note" Then sValue = ARPDev.TransferEncoding.EncodeMIMEHeader(sValue, "UTF-8", False, False)
+                If oField.Key = "PhotoFileName" Then sValue = GetPhotoData(If(sAccount, oItem.Postoffice), If(sMailbox, oItem.Mailbox), sValue, True)
+                oItem.SetProperty(sID, oField.Value, sValue, -1)
+            Next
+            If oCp.sFullName IsNot Nothing Then oItem.SetProperty(sID, "PR_SUBJECT", oCp.sFullName, -1)
+        End Sub
+
+        ''' <summary>The picture uploaded to the mailbox's My Files under that name, base64; with bRemove the upload is then removed.</summary>
+        Public Shared Function GetPhotoData(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFileName As Object, ByVal bRemove As Boolean) As String
+            Dim sFile As String = HostStore.StorePath("Postoffices", CStr(sPostoffice), "FILEROOT", CStr(sMailbox), CStr(sFileName))
+            If CStr(sFileName).Contains("..") OrElse Not File.Exists(sFile) Then Return ""
+            Dim sData As String = Convert.ToBase64String(File.ReadAllBytes(sFile))
+            If bRemove Then File.Delete(sFile)
+            Return sData
+        End Function
 
         ''' <summary>An empty table with the list's columns.</summary>
         Friend Shared Function NewTable() As DataTable
@@ -24,6 +83,7 @@ Namespace CylaTia.MailboxContact
             For Each sColumn As String In Columns.Keys
                 oTable.Columns.Add(sColumn, GetType(String))
             Next
+            oTable.Columns.Add("HasPicture", GetType(String))
             oTable.Columns.Add("FullName_Unicode", GetType(String))
             oTable.Columns.Add("Nickname_Unicode", GetType(String))
             Return oTable
@@ -31,14 +91,16 @@ Namespace CylaTia.MailboxContact
 
         ''' <summary>
         ''' The contacts of the folder whose FilterParameters columns (Email and FullName when
-        ''' bSearchEmailAndFullName) contain the Filter text; all of them for an empty Filter.
+        ''' bSearchEmailAndFullName or none are named) contain the Filter text; all of them for an
+        ''' empty Filter.
         ''' </summary>
         Public Function ListContacts(ByVal bSearchEmailAndFullName As Boolean) As DataView
             Dim oStore As New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
             Dim oTable As DataTable = NewTable()
             IndexResult = oStore.OpenFolder(1)
             If IndexResult = 0 Then Return New DataView(oTable)
-            Dim aSearch As String() = If(bSearchEmailAndFullName, {"Email", "FullName"}, If(FilterParameters, "").Split(","c).Select(Function(s) s.Trim()).Where(Function(s) Columns.ContainsKey(s)).ToArray())
+            Dim aSearch As String() = If(FilterParameters, "").Split(","c).Select(Function(s) s.Trim()).Where(Function(s) Columns.ContainsKey(s)).ToArray()
+            If bSearchEmailAndFullName OrElse aSearch.Length = 0 Then aSearch = {"Email", "FullName"}
             For Each oItem In oStore.Items()
                 Dim oRow As DataRow = oTable.NewRow()
                 oRow("MessageID") = oItem.Key
@@ -47,6 +109,7 @@ Namespace CylaTia.MailboxContact
                     oRow(oColumn.Key) = If(oItem.Value.TryGetValue(oColumn.Value, sValue), ARPDev.TransferEncoding.DecodeMIMEHeader(sValue, "UTF-8", False, False), "")
                 Next
                 If CStr(oRow("ObjectType")) = "" Then oRow("ObjectType") = "CONTACT"
+                oRow("HasPicture") = If(oItem.Value.ContainsKey("PR_ATTACHMENT_CONTACTPHOTO") AndAlso oItem.Value("PR_ATTACHMENT_CONTACTPHOTO") <> "", "1", "0")
                 oRow("FullName_Unicode") = oRow("FullName")
                 oRow("Nickname_Unicode") = oRow("Nickname")
                 If String.IsNullOrEmpty(Filter) OrElse aSearch.Any(Function(c) CStr(oRow(c)).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0) Then oTable.Rows.Add(oRow)
@@ -60,6 +123,13 @@ End Namespace
 Namespace CylaTia.Administration
 
     Partial Public Class Directory
+        ''' <summary>Removes the rows whose Email and FullName both lack the filter text; an empty filter keeps all.</summary>
+        Public Sub FilterTable(ByVal oTable As DataTable, ByVal sFilter As Object)
+            If String.IsNullOrEmpty(CStr(sFilter)) Then Return
+            For Each oRow As DataRow In oTable.Rows.Cast(Of DataRow)().ToList()
+                If Not {"Email", "FullName"}.Any(Function(c) CStr(If(IsDBNull(oRow(c)), "", oRow(c))).IndexOf(CStr(sFilter), StringComparison.OrdinalIgnoreCase) >= 0) Then oTable.Rows.Remove(oRow)
+            Next
+        End Sub
         ''' <summary>The mailboxes of the Account postoffice, as contact rows (Email, FullName ...).</summary>
         Public Function ListDirectory(ByVal oSource As Object) As DataView
             Dim oTable As DataTable = CylaTia.MailboxContact.Contacts.NewTable()
@@ -80,6 +150,130 @@ Namespace CylaTia.Administration
                 If String.IsNullOrEmpty(Filter) OrElse CStr(oRow("Email")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse CStr(oRow("FullName")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oRow)
             Next
             Return New DataView(oTable)
+        End Function
+    End Class
+
+End Namespace
+
+Namespace CylaTia.MailboxContact
+
+    ''' <summary>
+    ''' A contact group: an item of the contacts folder with PR_OBJECT_TYPE GROUP, its name in
+    ''' PR_DISPLAY_NAME and its members' contact IDs in PR_GROUP_MEMBERS (";" separated).
+    ''' </summary>
+    Public Class ContactGroup
+        Public Property Postoffice As String
+        Public Property UserName As String
+        Public Property RelativeFolderPath As String
+        Public Property ListID As String
+        Public ReadOnly Property GroupName As String
+        Public ReadOnly Property ModifiedDate As String
+        Private mMembers As String() = {}
+
+        Friend Function Store() As StoreItem
+            Return New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
+        End Function
+
+        ''' <summary>Reads the group ListID: its name, date and members (none when there is no such group).</summary>
+        Public Sub Fetch()
+            Dim oStore = Store()
+            Dim bFound As Boolean = oStore.OpenFolder(1) = 1 AndAlso oStore.SelectItem(ListID) = 1 AndAlso oStore.GetProperty(ListID, "PR_OBJECT_TYPE") = "GROUP"
+            _GroupName = If(bFound, oStore.GetProperty(ListID, "PR_DISPLAY_NAME"), "")
+            _ModifiedDate = If(bFound, oStore.GetProperty(ListID, "ME_MODIFIED_DATE"), "")
+            mMembers = If(bFound, oStore.GetProperty(ListID, "PR_GROUP_MEMBERS").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries), {})
+        End Sub
+
+        ''' <summary>Sets the members to the contact IDs listed (";" or "," separated); bSave writes the group.</summary>
+        Public Sub SetMembers(ByVal sMembers As String, ByVal bSave As Boolean)
+            mMembers = If(sMembers, "").Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).Where(Function(s) s <> "").Distinct().ToArray()
+            If Not bSave Then Return
+            Dim oStore = Store()
+            If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItem(ListID) = 0 Then Return
+            oStore.SetProperty(ListID, "PR_GROUP_MEMBERS", String.Join(";", mMembers), -1)
+            oStore.Save(1)
+            _ModifiedDate = oStore.GetProperty(ListID, "ME_MODIFIED_DATE")
+        End Sub
+
+        ''' <summary>The members that are contacts of the folder, a row each with their fields.</summary>
+        Public Function ListMembers(Optional ByVal sFilter As Object = Nothing, Optional ByVal iThumbnails As Long = 0) As DataView
+            Dim oTable As New DataTable("Members")
+            Dim aColumns = {({"ContactID", "ME_ITEM_ID"}), ({"Email", "PR_EMAIL_ADDRESS"}), ({"LastName", "PR_SURNAME"}), ({"FirstName", "PR_GIVEN_NAME"}), ({"MiddleName", "PR_MIDDLE_NAME"}),
+                            ({"FullName", "PR_DISPLAY_NAME"}), ({"Nickname", "PR_NICKNAME"}), ({"Title", "PR_DISPLAY_NAME_PREFIX"}), ({"PhoneW", "PR_OFFICE_TELEPHONE_NUMBER"}),
+                            ({"PhoneH", "PR_HOME_TELEPHONE_NUMBER"}), ({"PhoneM", "PR_CELLULAR_TELEPHONE_NUMBER"}), ({"Business", "PR_COMPANY_NAME"}), ({"Department", "PR_DEPARTMENT_NAME"})}
+            For Each aColumn In aColumns
+                oTable.Columns.Add(aColumn(0), GetType(String))
+            Next
+            Dim oStore = Store()
+            If oStore.OpenFolder(1) = 0 Then Return Nothing
+            For Each sMember As String In mMembers
+                If oStore.SelectItem(sMember) = 0 Then Continue For
+                Dim oRow As DataRow = oTable.NewRow()
+                For Each aColumn In aColumns
+                    oRow(aColumn(0)) = oStore.GetProperty(sMember, aColumn(1))
+                Next
+                oRow("ContactID") = sMember
+                oTable.Rows.Add(oRow)
+            Next
+            Return New DataView(oTable)
+        End Function
+    End Class
+
+    ''' <summary>The contact groups of a contacts folder.</summary>
+    Public Class ContactGroups
+        Public Property Postoffice As Object
+        Public Property UserName As Object
+        Public Property RelativeFolderPath As String
+        ''' <summary>0 after a group was made; 1 when the folder could not be opened.</summary>
+        Public ReadOnly Property ErrorCode As Integer
+
+        Private Function Store() As StoreItem
+            Return New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), .RelativeFolderPath = RelativeFolderPath}.Store()
+        End Function
+
+        ''' <summary>The groups (ID, Name) whose name contains the filter.</summary>
+        Public Function ListGroups(ByVal sFilter As String) As DataView
+            Dim oTable As New DataTable("Groups")
+            oTable.Columns.Add("ID", GetType(String))
+            oTable.Columns.Add("Name", GetType(String))
+            For Each oItem In Store().Items().Where(Function(i) i.Value.ContainsKey("PR_OBJECT_TYPE") AndAlso i.Value("PR_OBJECT_TYPE") = "GROUP")
+                Dim sName As String = ARPDev.TransferEncoding.DecodeMIMEHeader(If(oItem.Value.ContainsKey("PR_DISPLAY_NAME"), oItem.Value("PR_DISPLAY_NAME"), ""), "UTF-8")
+                If String.IsNullOrEmpty(sFilter) OrElse sName.IndexOf(sFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oItem.Key, sName)
+            Next
+            Return New DataView(oTable)
+        End Function
+
+        ''' <summary>Makes a group of that name with no members; Nothing when the folder cannot be opened.</summary>
+        Public Function AddGroup(ByVal sName As String) As ContactGroup
+            Dim oStore = Store()
+            _ErrorCode = 1
+            If oStore.OpenFolder(1) = 0 Then Return Nothing
+            Dim sID As String = oStore.GenerateUID()
+            oStore.CreateItem(sID)
+            oStore.SetProperty(sID, "ME_ITEM_ID", sID, -1)
+            oStore.SetProperty(sID, "PR_OBJECT_TYPE", "GROUP", -1)
+            oStore.SetProperty(sID, "PR_DISPLAY_NAME", sName, -1)
+            oStore.Save(1)
+            _ErrorCode = 0
+            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
+            oGroup.Fetch()
+            Return oGroup
+        End Function
+
+        ''' <summary>Renames the group and sets its members: True when the group was there.</summary>
+        Public Function UpdateGroup(ByVal sID As String, ByVal sName As String, ByVal sMembers As String) As Boolean
+            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
+            Dim oStore = oGroup.Store()
+            If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItem(sID) = 0 OrElse oStore.GetProperty(sID, "PR_OBJECT_TYPE") <> "GROUP" Then Return False
+            If sName IsNot Nothing Then oStore.SetProperty(sID, "PR_DISPLAY_NAME", sName, -1)
+            oStore.Save(1)
+            If sMembers IsNot Nothing Then oGroup.SetMembers(sMembers, True)
+            Return True
+        End Function
+
+        Public Function RemoveGroup(ByVal sID As String) As Boolean
+            Dim oStore = Store()
+            If oStore.OpenFolder(1) = 0 OrElse oStore.GetProperty(sID, "PR_OBJECT_TYPE") <> "GROUP" OrElse oStore.DeleteItem(sID) = 0 Then Return False
+            Return oStore.Save(1) = 1
         End Function
     End Class
 

@@ -136,9 +136,6 @@ Namespace CylaTia.Administration
         Public Property EntryType As Integer
         Public Property Filter As String
         Public Property FilterParameters As String
-        Public Sub FilterTable(ByVal a0 As System.Data.DataTable, ByVal a1 As Object)
-            Throw New NotImplementedException("Directory.FilterTable")
-        End Sub
         Public Property MailAddress As String
         Public Property RecordsPerPage As Integer
         Public ReadOnly Property RemoveDirectory As Integer

@@ -15,9 +15,6 @@ Namespace CylaTia.Clients.Web
             End Get
         End Property
         Public Property Mailbox As String
-        Public Sub ParseResource(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String)
-            Throw New NotImplementedException("ItemPathDetailsBase.ParseResource")
-        End Sub
         Public Property Postoffice As String
         Public Property RelativePath As String
     End Class

@@ -72,9 +72,6 @@ Namespace CylaTia.Messages
         Public Shared Function WebPrep_ReceivedDate(ByVal a0 As Object, ByVal a1 As String, ByVal a2 As Object) As Object
             Throw New NotImplementedException("MailMessages.WebPrep_ReceivedDate")
         End Function
-        Public Function WebPrep_String(ByVal a0 As String) As String
-            Throw New NotImplementedException("MailMessages.WebPrep_String")
-        End Function
     End Class
 
     Partial Public Class Message

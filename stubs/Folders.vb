@@ -64,6 +64,20 @@ End Namespace
 
 Namespace CylaTia.Clients.Web
     Partial Public Class ItemPathDetailsBase
+        ''' <summary>
+        ''' Reads a folder given as a path of the mailbox ("\Contacts") or as a URI of another
+        ''' mailbox's folder ("SF:postoffice/mailbox/folder"); an empty one is sDefaultFolder.
+        ''' </summary>
+        Public Sub ParseResource(ByVal sURI As String, ByVal sMailbox As String, ByVal sPostoffice As String, ByVal sDefaultFolder As String)
+            Postoffice = sPostoffice
+            Mailbox = sMailbox
+            RelativePath = If(String.IsNullOrEmpty(sURI), sDefaultFolder, sURI.Replace("/", "\"))
+            If If(sURI, "").Contains(":") Then
+                Postoffice = CylaTia.Administration.Security.GetPostofficeFromURI(sURI)
+                Mailbox = CylaTia.Administration.Security.GetMailboxFromURI(sURI)
+                RelativePath = "\" & CylaTia.Administration.Security.GetResourceFromURI(sURI).Replace("/", "\")
+            End If
+        End Sub
         ''' <summary>The path without parent ("..") parts, and with bNoSeparators without any folder separators either.</summary>
         Public Shared Function SecurePath(ByVal sPath As String, ByVal bNoParents As Boolean, ByVal bNoSeparators As Boolean) As String
             Dim sResult As String = If(sPath, "")
@@ -175,8 +189,9 @@ Namespace CylaTia.Administration
             Return sGranted <> "" AndAlso (sGranted.Contains("F") OrElse If(sRights, "").All(Function(c) sGranted.Contains(c)))
         End Function
 
-        ''' <summary>The current user's rights on the resource: "F" on their own mailbox, else the rights a share grants, else "".</summary>
+        ''' <summary>The current user's rights on the resource: "F" on their own mailbox (which no URI names), else the rights a share grants, else "".</summary>
         Public Function GetUserAccess(ByVal sURI As String) As String
+            If String.IsNullOrEmpty(sURI) Then Return "F"
             If String.Equals(GetMailboxFromURI(sURI), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(GetPostofficeFromURI(sURI), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Return "F"
             Dim sResource As String = BuildURI(GetPostofficeFromURI(sURI), GetMailboxFromURI(sURI), GetResourceFromURI(sURI)).TrimEnd("/"c)
             While sResource.Contains("/")

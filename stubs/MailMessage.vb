@@ -594,6 +594,11 @@ Namespace CylaTia.Messages
         End Function
 
         ''' <summary>A size in bytes as shown: bytes, KB or MB.</summary>
+        ''' <summary>A value for XML text or an attribute: the markup characters escaped.</summary>
+        Public Function WebPrep_String(ByVal sValue As String) As String
+            Return Security.SecurityElement.Escape(If(sValue, ""))
+        End Function
+
         Public Shared Function WebPrep_Size(ByVal sBytes As String) As String
             Dim dBytes As Double = Val(sBytes)
             If dBytes < 1024 Then Return CLng(dBytes) & " B"

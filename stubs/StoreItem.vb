@@ -94,6 +94,7 @@ Namespace CylaTia.Store
                 If CreateItem(sID) = 0 Then Return
                 oItem = ItemOf(sID)
             End If
+            If Not String.IsNullOrEmpty(sID) Then mCurrent = sID
             oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", CStr(oValue))
         End Sub
 

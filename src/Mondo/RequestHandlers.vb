@@ -46,8 +46,9 @@ Namespace Mondo
             Response.Write("<GMT_OFFSET>" & lOffset & "</GMT_OFFSET>")
         End Sub
 
-        Private Function HasColumn(ByVal sColumns As Object, ByVal sColumn As String) As Boolean
-            Throw New NotImplementedException("Request.HasColumn")
+        ''' <summary>True when the column list (Nothing when none was given) names the column.</summary>
+        Private Function HasColumn(ByVal sColumns As String(), ByVal sColumn As String) As Boolean
+            Return sColumns IsNot Nothing AndAlso sColumns.Any(Function(s) String.Equals(s.Trim(), sColumn, StringComparison.OrdinalIgnoreCase))
         End Function
 
         ''' <summary>Writes the client's timing settings as SYSOPTION elements.</summary>
@@ -124,10 +125,6 @@ Namespace Mondo
 
         Private Sub AddItem(ByVal sSchema As String)
             Throw New NotImplementedException("Request.AddItem")
-        End Sub
-
-        Private Sub WriteDirectorySourceListElement()
-            Throw New NotImplementedException("Request.WriteDirectorySourceListElement")
         End Sub
 
         Private Sub WriteAttendeeStatus(ByVal sID As String)
@@ -236,12 +233,52 @@ Namespace Mondo
             Throw New NotImplementedException("Request.DoubleUpSemiColons")
         End Function
 
+        ''' <summary>The contact ID of the folder (\Contacts by default), its fields by WebRequest.ContactFields; Nothing when it is not there.</summary>
+        Private Function ReadContact(ByVal sID As String) As Dictionary(Of String, String)
+            Dim oItem As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox, .Folder = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .MessageClass = 1}
+            If oItem.OpenFolder(1) = 0 OrElse oItem.SelectItem(sID) = 0 Then Return Nothing
+            Return WebRequest.ContactFields.ToDictionary(Function(f) f.Key, Function(f) ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, f.Value), "UTF-8"))
+        End Function
+
+        ''' <summary>CONTACT-GETSOURCE: the contact ID as a vCard (3.0).</summary>
         Private Sub ContactGetSource(ByVal sCmd As String)
-            Throw New NotImplementedException("Request.ContactGetSource")
+            Dim sID As String = MyValue("ID", "", SessionValidation.ArgumentShape.ItemID)
+            Dim oContact = ReadContact(sID)
+            Response.Write(WebRequest.BaseElement.Header(sCmd, "SOURCE", "") & vbCrLf)
+            If oContact Is Nothing Then
+                Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
+                Return
+            End If
+            Dim V = Function(sField As String) Regex.Replace(oContact(sField), "([\\;,])", "\$1").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
+            Dim oCard As New Text.StringBuilder("BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf)
+            oCard.Append("UID:" & sID & vbCrLf & "FN:" & V("FULLNAME") & vbCrLf)
+            oCard.Append("N:" & String.Join(";", V("LASTNAME"), V("FIRSTNAME"), V("MIDDLENAME"), V("TITLE"), "") & vbCrLf)
+            For Each oLine In {({"NICKNAME", "NICKNAME"}), ({"EMAIL;TYPE=INTERNET", "EMAIL"}), ({"EMAIL;TYPE=INTERNET,WORK", "EMAILWORK"}), ({"EMAIL;TYPE=INTERNET,OTHER", "EMAILOTHER"}),
+                               ({"TEL;TYPE=WORK", "PHONEW"}), ({"TEL;TYPE=CELL", "PHONEM"}), ({"TEL;TYPE=HOME", "PHONEH"}), ({"TEL;TYPE=FAX", "PHONEF"}), ({"TEL;TYPE=PAGER", "PHONEP"}),
+                               ({"TITLE", "JOBTITLE"}), ({"URL", "HOMEPAGE"}), ({"BDAY", "BIRTHDAY"}), ({"NOTE", "NOTE"})}
+                If oContact(oLine(1)) <> "" Then oCard.Append(oLine(0) & ":" & V(oLine(1)) & vbCrLf)
+            Next
+            If oContact("BUSINESS") & oContact("DEPARTMENT") <> "" Then oCard.Append("ORG:" & V("BUSINESS") & ";" & V("DEPARTMENT") & vbCrLf)
+            For Each sKind As String In {"", "HOME", "OTHER"}
+                Dim aParts = {"STREETADDRESS", "LOCALITY", "PROVINCE", "POSTALCODE", "COUNTRY"}.Select(Function(p) V(sKind & p)).ToArray()
+                If String.Concat(aParts) <> "" Then oCard.Append("ADR;TYPE=" & If(sKind = "", "WORK", sKind) & ":;;" & String.Join(";", aParts) & vbCrLf)
+            Next
+            oCard.Append("END:VCARD" & vbCrLf)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf & "<SOURCE>" & CDATA(oCard.ToString()) & "</SOURCE>" & vbCrLf & "</BASEELEMENT>")
         End Sub
 
+        ''' <summary>CONTACT-GETLISTASCSV: the contacts of the folder as a CSV download, a column per field.</summary>
         Private Sub ContactGetListAsCSV(ByVal sCmd As String)
-            Throw New NotImplementedException("Request.ContactGetListAsCSV")
+            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .Filter = ""}
+            Dim Q = Function(s As String) """" & s.Replace("""", """""") & """"
+            Dim oCsv As New Text.StringBuilder(String.Join(",", WebRequest.ContactFields.Keys.Select(Q)) & vbCrLf)
+            For Each oRow As DataRowView In oContacts.ListContacts(False)
+                Dim oContact = ReadContact(CStr(oRow("MessageID")))
+                If oContact IsNot Nothing AndAlso CStr(oRow("ObjectType")) = "CONTACT" Then oCsv.Append(String.Join(",", oContact.Values.Select(Q)) & vbCrLf)
+            Next
+            Response.ContentType = "text/csv"
+            Response.AddHeader("Content-Disposition", "attachment; filename=contacts.csv")
+            Response.Write(oCsv.ToString())
         End Sub
 
         Private Function CleanEmail(ByVal sEmail As String) As String

@@ -101,7 +101,7 @@ Namespace Mondo
         Public Sub GetDirectorySourceList()
             Response.Write(WebRequest.BaseElement.Header(Cmd, "DIRECTORY-SOURCES", "") & vbCrLf)
             Response.Write("<RETURNVALUE>" & WebRequest.RequestResult.Success & "</RETURNVALUE>" & vbCrLf)
-            WriteDirectorySourceListElement()
+            LoadData()
             Response.Write("</BASEELEMENT>")
         End Sub
 

@@ -29,8 +29,8 @@ Namespace Mondo
         End Enum
 
         Public Enum FileTypes
-            [System] = 0
-            [Global] = 1
+            [System] = 1
+            [Global] = 2
         End Enum
 
         Public Enum WebMailErrorCodes
@@ -77,11 +77,20 @@ Namespace Mondo
         End Class
 
         Public Class WebFolderItemPath
-            Inherits CylaTia.Clients.Web.ItemPathDetailsBase
+            Public Postoffice As String
+            Public Mailbox As String
+            Public RelativePath As String
 
             Public Sub New(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sRelativePath As String)
-                MyBase.New(CStr(sPostoffice), CStr(sMailbox), sRelativePath)
+                Postoffice = CStr(sPostoffice)
+                Mailbox = CStr(sMailbox)
+                RelativePath = sRelativePath
             End Sub
+
+            ''' <summary>The folder of a parsed resource path (GetFolder's answer).</summary>
+            Public Shared Widening Operator CType(ByVal oPath As CylaTia.Clients.Web.ItemPathDetailsBase) As WebFolderItemPath
+                Return New WebFolderItemPath(oPath.Postoffice, oPath.Mailbox, oPath.RelativePath)
+            End Operator
         End Class
 
         ''' <summary>An appointment's vCalendar properties as the handler reads and writes them.</summary>
@@ -248,13 +257,54 @@ Namespace Mondo
             Throw New NotImplementedException("WebRequest.ListConnections")
         End Sub
 
-        Public Sub ConfigureContext(ByVal oContext As HttpContext, ByVal bUseSession As Boolean)
-            Throw New NotImplementedException("WebRequest.ConfigureContext")
+        ''' <summary>Takes the request's context; bFull answers a contact with all its fields, else its summary.</summary>
+        Public Sub ConfigureContext(ByVal oContext As HttpContext, ByVal bFull As Boolean)
+            Request = oContext.Request
+            Response = oContext.Response
+            mFullContact = bFull
+        End Sub
+        Private mFullContact As Boolean = True
+
+        ''' <summary>A contact's fields: the element each is answered in and the item property it is kept in.</summary>
+        Public Shared ReadOnly ContactFields As New Dictionary(Of String, String) From {
+            {"EMAIL", "PR_EMAIL_ADDRESS"}, {"FULLNAME", "PR_DISPLAY_NAME"}, {"FIRSTNAME", "PR_GIVEN_NAME"}, {"MIDDLENAME", "PR_MIDDLE_NAME"},
+            {"LASTNAME", "PR_SURNAME"}, {"NICKNAME", "PR_NICKNAME"}, {"TITLE", "PR_DISPLAY_NAME_PREFIX"}, {"PHONEW", "PR_OFFICE_TELEPHONE_NUMBER"},
+            {"PHONEH", "PR_HOME_TELEPHONE_NUMBER"}, {"PHONEM", "PR_CELLULAR_TELEPHONE_NUMBER"}, {"BUSINESS", "PR_COMPANY_NAME"}, {"DEPARTMENT", "PR_DEPARTMENT_NAME"},
+            {"EMAILWORK", "PR_BNP_Email2Address"}, {"EMAILOTHER", "PR_BNP_Email3Address"}, {"JOBTITLE", "PR_TITLE"}, {"PHONEF", "PR_BUSINESS_FAX_NUMBER"},
+            {"PHONEP", "PR_PAGER_TELEPHONE_NUMBER"}, {"STREETADDRESS", "PR_STREET_ADDRESS"}, {"POSTALCODE", "PR_POSTAL_CODE"}, {"LOCALITY", "PR_LOCALITY"},
+            {"PROVINCE", "PR_STATE_OR_PROVINCE"}, {"COUNTRY", "PR_COUNTRY"}, {"HOMESTREETADDRESS", "PR_HOME_STREET_ADDRESS"}, {"HOMEPOSTALCODE", "PR_HOME_POSTAL_CODE"},
+            {"HOMELOCALITY", "PR_HOME_LOCALITY"}, {"HOMEPROVINCE", "PR_HOME_STATE_OR_PROVINCE"}, {"HOMECOUNTRY", "PR_HOME_COUNTRY"},
+            {"OTHERSTREETADDRESS", "PR_OTHER_STREET_ADDRESS"}, {"OTHERPOSTALCODE", "PR_OTHER_POSTAL_CODE"}, {"OTHERLOCALITY", "PR_OTHER_LOCALITY"},
+            {"OTHERPROVINCE", "PR_OTHER_STATE_OR_PROVINCE"}, {"OTHERCOUNTRY", "PR_OTHER_COUNTRY"}, {"IM", "PR_MSMESSENGER"}, {"ASSISTANT", "PR_ASSISTANT"},
+            {"HOMEPAGE", "PR_BUSINESS_HOME_PAGE"}, {"BIRTHDAY", "PR_BIRTHDAY"}, {"NOTE", "PR_NOTE"}}
+
+        ''' <summary>The number of ContactFields a contact's summary answers.</summary>
+        Public Const ContactSummaryFields As Integer = 12
+
+        ''' <summary>
+        ''' Answers the contact sID of the folder (\Contacts when none; another mailbox's folder
+        ''' when sURI names one the user may read): its fields, all of them or the summary.
+        ''' </summary>
+        Public Sub GetContact(ByVal sCmd As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sID As String, ByVal sFolder As String, ByVal sURI As String, ByVal oSession As HttpSessionState)
+            Dim oPath As New CylaTia.Clients.Web.ItemPathDetailsBase
+            oPath.ParseResource(If(String.IsNullOrEmpty(sURI), sFolder, sURI), sMailbox, sPostoffice, "\Contacts")
+            Dim oSecurity As New Security With {.CurrentPostoffice = CStr(oSession("AUTH_ACCOUNT")), .CurrentUser = CStr(oSession("AUTH_USERNAME"))}
+            Dim oItem As New StoreItem With {.Postoffice = oPath.Postoffice, .Mailbox = oPath.Mailbox, .Folder = oPath.RelativePath, .MessageClass = 1}
+            Response.Write(BaseElement.Header(sCmd, "CONTACT", "") & vbCrLf)
+            If Not oSecurity.HasAccess(sURI, "R") OrElse oItem.OpenFolder(1) = 0 OrElse oItem.SelectItem(sID) = 0 Then
+                Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
+                Return
+            End If
+            Response.Write("<RETURNVALUE>1</RETURNVALUE><ELEMENT ID=""" & System.Security.SecurityElement.Escape(sID) & """>" & vbCrLf)
+            For Each oField In ContactFields.Take(If(mFullContact, ContactFields.Count, ContactSummaryFields))
+                Response.Write("<" & oField.Key & ">" & CDATA(ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, oField.Value), "UTF-8")) & "</" & oField.Key & ">" & vbCrLf)
+            Next
+            Response.Write("<HASPICTURE>" & If(oItem.GetProperty(sID, "PR_ATTACHMENT_CONTACTPHOTO") = "", 0, 1) & "</HASPICTURE>")
+            Response.Write("<MODIFIEDDATE>" & CDATA(oItem.GetProperty(sID, "ME_MODIFIED_DATE")) & "</MODIFIEDDATE></ELEMENT></BASEELEMENT>")
+            oItem.CloseFolder()
         End Sub
 
-        Public Sub GetContact(ByVal sID As String, ByVal sFolder As Object, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As Object, ByVal sFormat As Object, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException("WebRequest.GetContact")
-        End Sub
+
 
         ''' <summary>Answers the command with the selected mailbox's usage, counted again from the store.</summary>
         Public Sub CalculateQuota()
@@ -280,8 +330,19 @@ Namespace Mondo
             End Using
         End Sub
 
+        ''' <summary>
+        ''' Answers, for each address of the Addresses argument (";" or "," separated), whether it
+        ''' is a valid address and whether the directory or the user's contacts know it.
+        ''' </summary>
         Public Sub CheckAddressList()
-            Throw New NotImplementedException("WebRequest.CheckAddressList")
+            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = "\Contacts", .Filter = ""}
+            Dim oDirectory As New Directory With {.Account = SelectedUser.Postoffice, .Filter = ""}
+            Dim aKnown = oContacts.ListContacts(False).ToTable().Rows.Cast(Of DataRow)().Concat(oDirectory.ListDirectory("CYLATIA").ToTable().Rows.Cast(Of DataRow)()).Select(Function(r) CStr(r("Email"))).ToList()
+            Response.Write(BaseElement.Header(Request("Cmd"), "ADDRESSLIST", "") & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>")
+            For Each sAddress As String In If(Request("Addresses"), "").Split(";"c, ","c).Select(Function(s) s.Trim()).Where(Function(s) s <> "")
+                Response.Write("<ADDRESS VALID=""" & If(modConfig.IsValidEmail(sAddress), 1, 0) & """ KNOWN=""" & If(aKnown.Contains(sAddress, StringComparer.OrdinalIgnoreCase), 1, 0) & """>" & CDATA(sAddress) & "</ADDRESS>")
+            Next
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         ''' <summary>

@@ -78,7 +78,7 @@ Public Class MessageTests
             Dim iUnread = CInt(Browser.Element(oBrowser.Command("REFRESH-FOLDER", "Folder", "\Kept"), "UNREAD_COUNT"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("SET-PROPERTY", "URI", "SF:example.com/alice/Kept", "ID", "mv.MAI", "Prop", "Read", "Val", "1"), "RESULT"))
             Assert.Equal(iUnread - 1, CInt(Browser.Element(oBrowser.Command("REFRESH-FOLDER", "Folder", "\Kept"), "UNREAD_COUNT")))
-            Assert.Equal("2", Browser.Element(oBrowser.Command("SET-PROPERTY", "ID", "mv.MAI", "Prop", "Read", "Val", "1"), "RETURNVALUE"))
+            Assert.Equal("2", Browser.Element(oBrowser.Command("SET-PROPERTY", "URI", "SF:example.com/bob/Inbox", "ID", "mv.MAI", "Prop", "Read", "Val", "1"), "RETURNVALUE"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("REPORT-SPAM", "Folder", "\Inbox", "ObjectID", "spam.MAI"), "RESULT"))
             Assert.True(Browser.FolderHas("alice", "Junk E-Mail", "spam.MAI"))
             oBrowser.Command("SET-MBX-OPTION", "Prop", "WebMail-UseDeletedItemsFolder", "Val", "1")
