@@ -166,42 +166,5 @@ Namespace CylaTia.Appointments
         End Function
     End Class
 
-    Public Class TaskItems
-        Public Sub New()
-        End Sub
-        Public Sub GetTaskItemProps(ByVal a0 As CylaTia.Appointments.TaskItems.TaskItemProps, ByVal a1 As CylaTia.Store.StoreItem, ByVal a2 As Long)
-            Throw New NotImplementedException("TaskItems.GetTaskItemProps")
-        End Sub
-        Public Class TaskItemProps
-            Public Sub New()
-            End Sub
-            Public ReadOnly Property Body As Object
-                Get
-                    Throw New NotImplementedException("TaskItemProps.Body")
-                End Get
-            End Property
-            Public ReadOnly Property DueDate As Date
-                Get
-                    Throw New NotImplementedException("TaskItemProps.DueDate")
-                End Get
-            End Property
-            Public Property ID As String
-            Public ReadOnly Property ReminderMinutesBeforeStart As Object
-                Get
-                    Throw New NotImplementedException("TaskItemProps.ReminderMinutesBeforeStart")
-                End Get
-            End Property
-            Public ReadOnly Property ReminderSet As Boolean
-                Get
-                    Throw New NotImplementedException("TaskItemProps.ReminderSet")
-                End Get
-            End Property
-            Public ReadOnly Property StartDate As Date
-                Get
-                    Throw New NotImplementedException("TaskItemProps.StartDate")
-                End Get
-            End Property
-        End Class
-    End Class
 
 End Namespace

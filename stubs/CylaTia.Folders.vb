@@ -9,9 +9,6 @@ Namespace CylaTia.Folders
         Public Shared Function GetContainerClassFromRelativeFolderPath(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As Object) As String
             Throw New NotImplementedException("MailFolder.GetContainerClassFromRelativeFolderPath")
         End Function
-        Public Shared Sub UpdateIndexCache(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String, ByVal a5 As String, ByVal a6 As String, ByVal a7 As String)
-            Throw New NotImplementedException("MailFolder.UpdateIndexCache")
-        End Sub
     End Class
 
 End Namespace

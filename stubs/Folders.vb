@@ -7,6 +7,14 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Folders
     Partial Public Class MailFolder
+        ''' <summary>
+        ''' The stand-in keeps no folder index (folders are read from disk): the change is told to the
+        ''' mailbox's connected clients through the host's log, as notifications are.
+        ''' </summary>
+        Public Shared Sub UpdateIndexCache(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String, ByVal sAction As String, ByVal sItem As String, ByVal sNewItem As String, ByVal sClient As String)
+            HostLog.Write("NOTIFY", String.Join(" ", sClient, sAction, sPostoffice & "/" & sMailbox, """" & sFolder & """", sItem, sNewItem).Trim())
+        End Sub
+
         Public PostofficeRootPath As Object
 
         ''' <summary>A resource and a folder joined with one "/", e.g. "SF:po/mb" and "\Calendar" give "SF:po/mb/Calendar".</summary>

@@ -221,11 +221,11 @@ Namespace Mondo
 
                         Else
                             ' Return appointment data
-                            Me.Appointment(ai, s, GMT_Offset)
+                            PrintRecurrenceFromObject(ai, s, GMT_Offset)
                         End If
                     Else
                         ' Return appointment data
-                        Me.Appointment(ai, s, GMT_Offset)
+                        PrintRecurrenceFromObject(ai, s, GMT_Offset)
                     End If
 
                     ' Write to xml
@@ -499,7 +499,7 @@ Namespace Mondo
                 Response.Write("<REMINDERMINUTESBEFORESTART>" & Math.Abs(tti.ReminderMinutesBeforeStart) & "</REMINDERMINUTESBEFORESTART>") 'ABS : M12 - reminder minutes before start is being saved as negative
 
 
-                Me.Appointment(tti, s, GMT_Offset)
+                PrintRecurrenceFromObject(tti, s, GMT_Offset)
 
             End If
 

@@ -320,10 +320,10 @@ Partial Class Request
                 Case "DELETE-ITEM"
                     Me.DeleteItem()
                 Case "ADD-ITEM"
-                    Me.AddItem("ITEM")
+                    Me.ComposeNewMessage("ITEM")
                 ' Editing an item goes through the same AddItem call as adding one.
                 Case "EDIT-ITEM"
-                    Me.AddItem("ITEM")
+                    Me.ComposeNewMessage("ITEM")
                 Case "GET-ITEM"
                     GetMessage("ITEM", 0)
 

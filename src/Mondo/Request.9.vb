@@ -270,7 +270,7 @@ Namespace Mondo
                             messageId = messageId.Replace(">", "&gt;")
                             If nIndex >= FirstIndex And nIndex <= LastIndex Then
                                 Response.Write("<ELEMENT ID=""" & messageId & """>")
-                                Me.WriteFileElement(drvMailBox.Row, mailboxCulture)
+                                Me.List_WriteNoteElement(drvMailBox.Row, mailboxCulture)
                                 Response.Write("</ELEMENT>")
                             End If
                             sbSelectedMessages.Append(messageId)
@@ -304,7 +304,7 @@ Namespace Mondo
                                 messageId = messageId.Replace("<", "&lt;")
                                 messageId = messageId.Replace(">", "&gt;")
                                 Response.Write("<ELEMENT ID=""" & messageId & """>")
-                                Me.WriteFileElement(MyDataView.Item(I).Row, mailboxCulture)
+                                Me.List_WriteNoteElement(MyDataView.Item(I).Row, mailboxCulture)
                                 Response.Write("</ELEMENT>")
                                 TotalNbrOfItem = TotalNbrOfItem + 1
                             End If

@@ -77,12 +77,40 @@ Namespace Mondo
             Return Regex.Replace(If(sValue, ""), "[\r\n]+", " ").Trim()
         End Function
 
-        Private Sub WriteFileElement(ByVal oRow As DataRow, ByVal sCulture As String)
-            Throw New NotImplementedException("Request.WriteFileElement")
-        End Sub
-
+        ''' <summary>
+        ''' ADD-TASK (iMode 0, a new item) and EDIT-TASK (1, the item sID): writes the posted task
+        ''' fields (Subject, StartDate, DueDate as yyyy-MM-dd[ HH:mm] in the user's time, Importance,
+        ''' Status, PercComp, TotalWork, ActualWork, Mileage, Sensitivity, Notes, ReminderSet,
+        ''' ReminderMinutesBeforeStart) into the folder's item and answers its UID.
+        ''' </summary>
         Private Sub SaveTaskItem(ByVal sID As String, ByVal sFolder As String, ByVal iMode As Integer)
-            Throw New NotImplementedException("Request.SaveTaskItem")
+            Dim oStore As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox, .Folder = sFolder, .MessageClass = 3}
+            Dim lResult As Long = 0
+            If oStore.OpenFolder(1) <> 0 AndAlso (iMode = 0 OrElse oStore.SelectItem(sID) = 1) Then
+                If iMode = 0 Then
+                    sID = oStore.GenerateUID()
+                    oStore.CreateItem(sID)
+                    oStore.SetProperty(sID, "ME_ITEM_ID", sID, -1)
+                End If
+                For Each aField In {({"Subject", "PR_SUBJECT"}), ({"Importance", "PR_IMPORTANCE"}), ({"Status", "PR_BNP_Status"}), ({"PercComp", "PR_BNP_PercentComplete"}),
+                                    ({"TotalWork", "PR_BNP_TotalWork"}), ({"ActualWork", "PR_BNP_ActualWork"}), ({"Mileage", "PR_BNP_Mileage"}), ({"Sensitivity", "PR_SENSITIVITY"}),
+                                    ({"Notes", "PR_BODY"}), ({"ReminderSet", "PR_BNP_ReminderSet"}), ({"ReminderMinutesBeforeStart", "PR_BNP_ReminderMinutesBeforeStart"})}
+                    Dim sValue As String = CStr(MyValue(aField(0), Nothing, SessionValidation.ArgumentShape.Unrestricted))
+                    If sValue IsNot Nothing Then oStore.SetProperty(sID, aField(1), sValue, -1)
+                Next
+                For Each aField In {({"StartDate", "PR_BNP_StartDate"}), ({"DueDate", "PR_BNP_DueDate"})}
+                    Dim dValue As Date
+                    If Date.TryParse(CStr(MyValue(aField(0), "", SessionValidation.ArgumentShape.Unrestricted)), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dValue) Then
+                        oStore.SetProperty(sID, aField(1), dValue.AddMinutes(CDbl(Val(Session("offset")))).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), -1)
+                    End If
+                Next
+                lResult = oStore.Save(1)
+            End If
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
+            Response.Write("<RETURNVALUE>" & lResult & "</RETURNVALUE>" & vbCrLf)
+            If lResult = 1 Then Response.Write("<UID>" & System.Security.SecurityElement.Escape(sID) & "</UID>" & vbCrLf & "<MODIFIEDDATE>" & oStore.GetProperty(sID, "ME_MODIFIED_DATE") & "</MODIFIEDDATE>" & vbCrLf)
+            Response.Write("</BASEELEMENT>")
+            oStore.CloseFolder()
         End Sub
 
 
@@ -122,10 +150,6 @@ Namespace Mondo
         Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
             Throw New NotImplementedException("Request.GetListItem")
         End Function
-
-        Private Sub AddItem(ByVal sSchema As String)
-            Throw New NotImplementedException("Request.AddItem")
-        End Sub
 
         Private Sub WriteAttendeeStatus(ByVal sID As String)
             Throw New NotImplementedException("Request.WriteAttendeeStatus")
@@ -175,21 +199,50 @@ Namespace Mondo
             Throw New NotImplementedException("Request.SetAppointmentRecurrence")
         End Sub
 
-        Private Sub RenameFile()
-            Throw New NotImplementedException("Request.RenameFile")
-        End Sub
-
-        Private Sub MoveFiles()
-            Throw New NotImplementedException("Request.MoveFiles")
-        End Sub
-
-        Private Function NormalizePath(ByVal sPath As String, ByVal cSeparator As Char) As String
-            Throw New NotImplementedException("Request.NormalizePath")
+        ''' <summary>The folder (a "/" or "\" path under the user's My Files) and, when it is inside it, the file of that name; "" when the name leaves it.</summary>
+        Private Function FileRootPath(ByVal sFolder As String, ByVal sName As String) As String
+            Dim sRoot As String = IO.Path.GetFullPath(IO.Path.Combine(Common.GetPostofficeRoot(gPostoffice), "FILEROOT", gUserName))
+            Dim sPath As String = IO.Path.GetFullPath(IO.Path.Combine({sRoot}.Concat(If(sFolder, "").Split({"/"c, "\"c}, StringSplitOptions.RemoveEmptyEntries)).Concat({ItemPathDetailsBase.SecurePath(sName, True, True)}).ToArray()))
+            Return If(sPath.StartsWith(sRoot, StringComparison.Ordinal), sPath, "")
         End Function
 
-        Private Sub ListTaskItems()
-            Throw New NotImplementedException("Request.ListTaskItems")
+        ''' <summary>RENAME-FILE: renames the file ID of Folder in My Files to Name.</summary>
+        Private Sub RenameFile()
+            Dim sFolder As String = MyValue("Folder", "", SessionValidation.ArgumentShape.FolderPath)
+            Dim sFrom As String = FileRootPath(sFolder, MyValue("ID", "", SessionValidation.ArgumentShape.ItemNameOnly))
+            Dim sTo As String = FileRootPath(sFolder, MyValue("Name", "", SessionValidation.ArgumentShape.ItemNameOnly))
+            Dim bDone As Boolean = sFrom <> "" AndAlso sTo <> "" AndAlso IO.File.Exists(sFrom) AndAlso Not IO.File.Exists(sTo) AndAlso Not IO.Directory.Exists(sTo)
+            If bDone Then
+                IO.File.Move(sFrom, sTo)
+                CylaTia.Folders.MailFolder.UpdateIndexCache(gPostoffice, gUserName, gPassword, "$FILEROOT" & sFolder, "ITEM-REN", IO.Path.GetFileName(sFrom), IO.Path.GetFileName(sTo), "WEBMAIL")
+            End If
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
+            Response.Write("<RETURNVALUE>" & If(bDone, 1, 0) & "</RETURNVALUE></BASEELEMENT>")
         End Sub
+
+        ''' <summary>MOVE-FILES: moves the files ID (comma separated) of Folder in My Files to TargetFolder.</summary>
+        Private Sub MoveFiles()
+            Dim sFolder As String = MyValue("Folder", "", SessionValidation.ArgumentShape.FolderPath)
+            Dim sTarget As String = MyValue("TargetFolder", "", SessionValidation.ArgumentShape.FolderPath)
+            Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
+            For Each sFile As String In CStr(MyValue("ID", "", SessionValidation.ArgumentShape.Unrestricted)).Split(","c).Where(Function(s) s <> "")
+                Dim sFrom As String = FileRootPath(sFolder, sFile)
+                Dim sTo As String = FileRootPath(sTarget, sFile)
+                Dim bDone As Boolean = sFrom <> "" AndAlso sTo <> "" AndAlso IO.File.Exists(sFrom) AndAlso IO.Directory.Exists(IO.Path.GetDirectoryName(sTo)) AndAlso Not IO.File.Exists(sTo)
+                If bDone Then
+                    IO.File.Move(sFrom, sTo)
+                    CylaTia.Folders.MailFolder.UpdateIndexCache(gPostoffice, gUserName, gPassword, "$FILEROOT" & sFolder, "ITEM-DEL", IO.Path.GetFileName(sFrom), "", "WEBMAIL")
+                    CylaTia.Folders.MailFolder.UpdateIndexCache(gPostoffice, gUserName, gPassword, "$FILEROOT" & sTarget, "ITEM-ADD", IO.Path.GetFileName(sTo), "", "WEBMAIL")
+                End If
+                Response.Write("<FILE ID=""" & System.Security.SecurityElement.Escape(sFile) & """><RETURNVALUE>" & If(bDone, 1, 0) & "</RETURNVALUE></FILE>")
+            Next
+            Response.Write("</BASEELEMENT>")
+        End Sub
+
+        ''' <summary>The path with "/" and "\" both as the one separator.</summary>
+        Private Function NormalizePath(ByVal sPath As String, ByVal cSeparator As Char) As String
+            Return If(sPath, "").Replace("/"c, cSeparator).Replace("\"c, cSeparator)
+        End Function
 
         Private Function GetNameFromEmailAddress(ByVal sEmail As String) As String
             Throw New NotImplementedException("Request.GetNameFromEmailAddress")
@@ -207,10 +260,6 @@ Namespace Mondo
             Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
             Response.Write("<SOURCE>" & CDATA(IO.File.ReadAllText(sFile)) & "</SOURCE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
-        End Sub
-
-        Private Sub GetFile(ByVal sID As String)
-            Throw New NotImplementedException("Request.GetFile")
         End Sub
 
         Private Function GetDateAndDayOfWeekFromUniqueId(ByVal sOccurrenceId As String, ByRef dException As Date, ByRef lDayOfWeekMask As Long) As Boolean
@@ -302,14 +351,6 @@ Namespace Mondo
         Private Sub DeclineAttachedAppointment()
             Throw New NotImplementedException("Request.DeclineAttachedAppointment")
         End Sub
-
-        Private Function Appointment(ByVal oProps As CylaTia.Appointments.AppointmentItem.AppointmentItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
-            Throw New NotImplementedException("Request.Appointment")
-        End Function
-
-        Private Function Appointment(ByVal oProps As CylaTia.Appointments.TaskItems.TaskItemProps, ByVal oStoreItem As StoreItem, ByVal lGMTOffset As Long) As Integer
-            Throw New NotImplementedException("Request.Appointment")
-        End Function
 
         Private Function GetItemCount(ByVal sSchema As String) As Integer
             Throw New NotImplementedException("Request.GetItemCount")

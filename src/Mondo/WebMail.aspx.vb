@@ -94,7 +94,7 @@ Partial Public Class Request
     End Sub
     Public Sub ListTasks()
         If Licensing.IsFeatureLicensed(1) Then
-            ListTaskItems()
+            List_Notes("TASKS")
         Else
             Redirect()
         End If
@@ -125,7 +125,7 @@ Partial Public Class Request
     End Sub
     Public Sub GetFileDetails()
         If Licensing.IsFeatureLicensed(201) Then
-            GetFile(CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
+            ProcessValidateFile(CStr(MyValue("ID", Nothing, SessionValidation.ArgumentShape.Identifier)))
         Else
             Redirect()
         End If
