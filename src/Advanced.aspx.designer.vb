@@ -38,7 +38,7 @@ Partial Public Class Advanced
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ScriptsInclude As Global.CylaTia.Clients.WebMail.ScriptsInclude
+    Protected WithEvents ScriptsInclude As Global.CylaTia.Clients.WebMail.Mondo.ScriptsInclude
 
     '''<summary>
     '''SpamFilteringFrameHeader control.

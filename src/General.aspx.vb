@@ -90,6 +90,24 @@ Public Class General
         End Using
     End Sub
 
+    ''' <summary>The specific cultures, by display name, with their names.</summary>
+    Private Function GetCultureList() As SortedDictionary(Of String, String)
+        Dim oList As New SortedDictionary(Of String, String)
+        For Each oCulture In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.SpecificCultures)
+            oList(oCulture.DisplayName) = oCulture.Name
+        Next
+        Return oList
+    End Function
+
+    ''' <summary>The system's time zones, by display name, with their IDs; those whose name holds the filter when one is given.</summary>
+    Private Function GetTimeZoneList(ByVal oFilter As Object) As Dictionary(Of String, String)
+        Dim oList As New Dictionary(Of String, String)
+        For Each oZone In TimeZoneInfo.GetSystemTimeZones().OrderBy(Function(z) z.BaseUtcOffset).ThenBy(Function(z) z.DisplayName)
+            If oFilter Is Nothing OrElse oZone.DisplayName.IndexOf(CStr(oFilter), StringComparison.OrdinalIgnoreCase) >= 0 Then oList(oZone.DisplayName) = oZone.Id
+        Next
+        Return oList
+    End Function
+
     Private Sub LoadTimeZoneList()
         Dim oTimeZoneList As Dictionary(Of String, String) = GetTimeZoneList(Nothing)
         For Each oItem In oTimeZoneList

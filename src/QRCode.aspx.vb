@@ -11,6 +11,8 @@ Public Class QRCode
         Dim qrResult As Gma.QrCodeNet.Encoding.QrCode = encoder.Encode(sValue)
 
         Dim newBmp As Bitmap = New Bitmap(qrResult.Matrix.Width, qrResult.Matrix.Height)
+        ' A new bitmap has the screen's 96 dpi on Windows; Mono's libgdiplus leaves 0, which ResizeGraphic cannot copy.
+        newBmp.SetResolution(96, 96)
 
         For X As Integer = 0 To qrResult.Matrix.Width - 1
             For Y As Integer = 0 To qrResult.Matrix.Height - 1

@@ -86,3 +86,31 @@ Namespace CylaTia.Administration
     End Class
 
 End Namespace
+
+Namespace CylaTia.Administration
+
+    Partial Public Class Domain
+        ''' <summary>
+        ''' Finds the first mail domain of the account (AccountName) that matches DomainName (any
+        ''' when empty): the domains of the account's [SMTP:...] address map entries. 1 when found,
+        ''' with DomainName set to it, else 0.
+        ''' </summary>
+        Public Function FindFirstDomain() As Integer
+            Dim oDomains = HostStore.ReadIni("AddressMap.ini").Values.Where(Function(e) e.ContainsKey("Account") AndAlso String.Equals(e("Account"), AccountName, StringComparison.OrdinalIgnoreCase) AndAlso e.ContainsKey("Source")) _
+                .Select(Function(e) Text.RegularExpressions.Regex.Match(e("Source"), "^\[SMTP:[^@\]]*@([^\]]+)\]$").Groups(1).Value).Where(Function(d) d <> "").Distinct(StringComparer.OrdinalIgnoreCase)
+            Dim sFound As String = oDomains.FirstOrDefault(Function(d) String.IsNullOrEmpty(DomainName) OrElse String.Equals(d, DomainName, StringComparison.OrdinalIgnoreCase))
+            If sFound Is Nothing Then Return 0
+            DomainName = sFound
+            Return 1
+        End Function
+
+        ''' <summary>1 when DomainName is a mail domain of the account, else 0.</summary>
+        Public ReadOnly Property GetDomain As Integer
+            Get
+                If String.IsNullOrEmpty(DomainName) Then Return 0
+                Return FindFirstDomain()
+            End Get
+        End Property
+    End Class
+
+End Namespace

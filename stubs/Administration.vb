@@ -153,6 +153,10 @@ Namespace CylaTia.Administration
             Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Registration", "Product Version", 0, sServer)
         End Function
 
+        Public Function GetMailConfigDirectory(ByVal sServer As String) As String
+            Return CylaTia.Common.GetMailConfigDirectory(sServer)
+        End Function
+
         ''' <summary>True for one plain address of the form name@domain.</summary>
         Public Function IsValidEmail(ByVal sAddress As String) As Boolean
             Return Text.RegularExpressions.Regex.IsMatch(If(sAddress, "").Trim(), "^[^@\s<>""(),;:]+@[^@\s<>""(),;:]+\.[^@\s<>""(),;:]+$")
@@ -171,6 +175,11 @@ Namespace CylaTia.Administration
         Public Sub Control_SetFocus(ByVal oPage As Page, ByVal oControl As Control)
             oPage.ClientScript.RegisterStartupScript(GetType(StoreUtilities), "SetFocus", "document.getElementById('" & oControl.ClientID & "').focus();", True)
         End Sub
+
+        ''' <summary>True for one plain address of the form name@domain.</summary>
+        Public Shared Function ValidMailEmailAddress(ByVal sAddress As String) As Boolean
+            Return modConfig.IsValidEmail(sAddress)
+        End Function
 
         ''' <summary>A time in the form of a mail Date header.</summary>
         Public Function Date_FormatMailTime(ByVal dTime As Date) As String
@@ -265,6 +274,26 @@ Namespace CylaTia.Administration
             Dim sValue As String = Options.GetOptionString(sName, sPostoffice, sMailbox, "")
             Return If(String.IsNullOrEmpty(sValue), sDefault, sValue)
         End Function
+
+        ''' <summary>The settings the host knows, by name, with their default values.</summary>
+        Public Shared Sub GetSettingList(ByRef oList As Dictionary(Of String, String))
+            oList = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+                {"poMigrationCalDAVURL", ""}, {"poMigrationCardDAVURL", ""}, {"poMigrationIMAPServer", ""}, {"poMigrationIMAPPort", "143"}, {"poMigrationIMAPSSL", "0"}}
+        End Sub
+
+        ''' <summary>The setting of that name in the list, to read its value for a postoffice or mailbox.</summary>
+        Public Shared Function GetControl(ByVal sName As String, ByVal oList As Dictionary(Of String, String)) As SettingControl
+            Return New SettingControl With {.Name = sName, .DefaultValue = If(oList IsNot Nothing AndAlso oList.ContainsKey(sName), oList(sName), "")}
+        End Function
+
+        Public Class SettingControl
+            Public Name As String
+            Public DefaultValue As String
+
+            Public Function GetSettingValue(ByVal oKeys As Dictionary(Of String, String)) As String
+                Return GetControlValue(Name, DefaultValue, oKeys)
+            End Function
+        End Class
 
         Public Shared Function RenderSetting(ByVal sName As String, ByVal bShowLabel As Boolean, ByVal sLang As String, ByVal arrParams As System.Collections.Specialized.NameValueCollection) As String
             Throw New NotImplementedException("Settings.RenderSetting")

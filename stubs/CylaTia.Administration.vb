@@ -65,35 +65,6 @@ Namespace CylaTia.Administration
     Partial Public Class AuthToken
     End Class
 
-    Public Class Criteria
-        Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Sub AddCriteria()
-            Throw New NotImplementedException("Criteria.AddCriteria")
-        End Sub
-        Public Property CriteriaID As String
-        Public Property CriteriaType As String
-        Public Property Description As String
-        Public Property Frequency As Integer
-        Public Sub GetCriteria()
-            Throw New NotImplementedException("Criteria.GetCriteria")
-        End Sub
-        Public Property Mailbox As String
-        Public Property Postoffice As String
-        Public Property RuleID As String
-        Public Property Status As Long
-        Public Property Values As String
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
-
-    Public Class DefaultIdentity
-        Public Function GetEmail() As String
-            Throw New NotImplementedException("DefaultIdentity.GetEmail")
-        End Function
-    End Class
-
     Partial Public Class DeviceCapabilities
     End Class
 
@@ -145,7 +116,7 @@ Namespace CylaTia.Administration
         End Property
     End Class
 
-    Public Class Domain
+    Partial Public Class Domain
         Implements IDisposable
         Public Sub New()
         End Sub
@@ -155,14 +126,6 @@ Namespace CylaTia.Administration
         Public Property DomainName As String
         Public Property DomainRedirectionHosts As String
         Public Property DomainRedirectionStatus As Integer
-        Public Function FindFirstDomain() As Object
-            Throw New NotImplementedException("Domain.FindFirstDomain")
-        End Function
-        Public ReadOnly Property GetDomain As Object
-            Get
-                Throw New NotImplementedException("Domain.GetDomain")
-            End Get
-        End Property
         Public Property Host As String
         Public Property PollForMessages As Integer
         Public Property Status As Integer
@@ -183,123 +146,6 @@ Namespace CylaTia.Administration
         End Function
         Public Property MailboxName As String
         Public Property Postoffice As String
-    End Class
-
-    Public Class Filter
-        Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Property ActionID As String
-        Public ReadOnly Property AddFilter As Integer
-            Get
-                Throw New NotImplementedException("Filter.AddFilter")
-            End Get
-        End Property
-        Public Property CriteriaID As String
-        Public Property DefaultOperator As Integer
-        Public Property Description As String
-        Public Property FilterEntryID As String
-        Public Sub FindClose()
-            Throw New NotImplementedException("Filter.FindClose")
-        End Sub
-        Public ReadOnly Property FindFirstFilter As Object
-            Get
-                Throw New NotImplementedException("Filter.FindFirstFilter")
-            End Get
-        End Property
-        Public ReadOnly Property FindNextFilter As Object
-            Get
-                Throw New NotImplementedException("Filter.FindNextFilter")
-            End Get
-        End Property
-        Public Property Mailbox As String
-        Public Property Note As String
-        Public Property Postoffice As String
-        Public ReadOnly Property RemoveFilter As Integer
-            Get
-                Throw New NotImplementedException("Filter.RemoveFilter")
-            End Get
-        End Property
-        Public Property Status As Integer
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
-
-    Public Class IdentitiesManager
-        Public Sub New()
-        End Sub
-        Public Sub New(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException("IdentitiesManager.New")
-        End Sub
-        Public Function DeSerializeIdentitiesData(ByVal a0 As CylaTia.Administration.IdentityCollection) As Object
-            Throw New NotImplementedException("IdentitiesManager.DeSerializeIdentitiesData")
-        End Function
-        Public Function DeSerializeSignaturesData(ByVal a0 As CylaTia.Administration.SignatureCollection) As Object
-            Throw New NotImplementedException("IdentitiesManager.DeSerializeSignaturesData")
-        End Function
-        Public Function SerializeIdentitiesData(ByVal a0 As CylaTia.Administration.IdentityCollection) As Object
-            Throw New NotImplementedException("IdentitiesManager.SerializeIdentitiesData")
-        End Function
-        Public Function SerializeSignaturesData(ByVal a0 As CylaTia.Administration.SignatureCollection) As Object
-            Throw New NotImplementedException("IdentitiesManager.SerializeSignaturesData")
-        End Function
-    End Class
-
-    Public Class Identity
-        Public Property DisplayName As String
-        Public Property EmailAddress As String
-        Public Function GetEmail() As Object
-            Throw New NotImplementedException("Identity.GetEmail")
-        End Function
-        Public ReadOnly Property GetReplyToAddress As Object
-            Get
-                Throw New NotImplementedException("Identity.GetReplyToAddress")
-            End Get
-        End Property
-        Public ReadOnly Property GetSignatureID As String
-            Get
-                Throw New NotImplementedException("Identity.GetSignatureID")
-            End Get
-        End Property
-        Public Function ID() As String
-            Throw New NotImplementedException("Identity.ID")
-        End Function
-        Public Property Mailbox As String
-        Public Property Postoffice As String
-        Public Property ReplyToAddress As String
-        Public Sub SetDisplayName(ByVal a0 As String)
-            Throw New NotImplementedException("Identity.SetDisplayName")
-        End Sub
-        Public Property SignatureID As String
-        Public Function Update(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String) As Object
-            Throw New NotImplementedException("Identity.Update")
-        End Function
-    End Class
-
-    Public Class IdentityCollection
-        Public Function AddIdentity(ByVal a0 As CylaTia.Administration.Identity) As Object
-            Throw New NotImplementedException("IdentityCollection.AddIdentity")
-        End Function
-        Public Function DeleteIdentity(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException("IdentityCollection.DeleteIdentity")
-        End Function
-        Public Function GetIdentityByID(ByVal a0 As String) As Object
-            Throw New NotImplementedException("IdentityCollection.GetIdentityByID")
-        End Function
-        Public Function GetIdentityByName(ByVal a0 As String) As Object
-            Throw New NotImplementedException("IdentityCollection.GetIdentityByName")
-        End Function
-        Public Function GetMissingAddressMapIdentities() As IEnumerable(Of CylaTia.Administration.Identity)
-            Throw New NotImplementedException("IdentityCollection.GetMissingAddressMapIdentities")
-        End Function
-        Public ReadOnly Property Identities As Dictionary(Of String, CylaTia.Administration.Identity)
-            Get
-                Throw New NotImplementedException("IdentityCollection.Identities")
-            End Get
-        End Property
-        Public Function IdentityExists(ByVal a0 As String) As Object
-            Throw New NotImplementedException("IdentityCollection.IdentityExists")
-        End Function
     End Class
 
     Public Class InteropTimeZoneInfo
@@ -431,59 +277,10 @@ Namespace CylaTia.Administration
         End Enum
     End Class
 
-    Public Class MailboxBlacklist
-        Public Sub New()
-        End Sub
-        Public Property Account As Object
-        Public Function Add() As Long
-            Throw New NotImplementedException("MailboxBlacklist.Add")
-        End Function
-        Public Function Delete() As Long
-            Throw New NotImplementedException("MailboxBlacklist.Delete")
-        End Function
-        Public Function Edit(ByVal a0 As Object) As Long
-            Throw New NotImplementedException("MailboxBlacklist.Edit")
-        End Function
-        Public Function ListItems() As System.Data.DataTable
-            Throw New NotImplementedException("MailboxBlacklist.ListItems")
-        End Function
-        Public Property Mode As Integer
-        Public Property User As Object
-        Public Property Value As Object
-    End Class
-
-    Public Class MailboxWhitelist
-        Public Sub New()
-        End Sub
-        Public Property Account As Object
-        Public Function Add() As Long
-            Throw New NotImplementedException("MailboxWhitelist.Add")
-        End Function
-        Public Function Delete() As Long
-            Throw New NotImplementedException("MailboxWhitelist.Delete")
-        End Function
-        Public Function Edit(ByVal a0 As Object) As Long
-            Throw New NotImplementedException("MailboxWhitelist.Edit")
-        End Function
-        Public Function ListItems() As System.Data.DataTable
-            Throw New NotImplementedException("MailboxWhitelist.ListItems")
-        End Function
-        Public Property Mode As Integer
-        Public Property User As Object
-        Public Property Value As Object
-    End Class
-
-    Public Class ManagedIdentity
-        Inherits Identity
-    End Class
-
     Partial Public Module modAudit
     End Module
 
     Partial Public Module modConfig
-        Public Function GetMailConfigDirectory(ByVal a0 As String) As Object
-            Throw New NotImplementedException("modConfig.GetMailConfigDirectory")
-        End Function
         Public Function GetSMTPAddress(ByVal a0 As Object) As Object
             Throw New NotImplementedException("modConfig.GetSMTPAddress")
         End Function
@@ -545,51 +342,6 @@ Namespace CylaTia.Administration
         Public Class PasswordPolicyViolations
             Inherits List(Of PasswordPolicyReason)
         End Class
-    End Class
-
-    Public Class POPRetriever
-        Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Function AddPOPRetreiver() As Object
-            Throw New NotImplementedException("POPRetriever.AddPOPRetreiver")
-        End Function
-        Public Property APOP As Integer
-        Public Property CheckEvery As Integer
-        Public Property DownloadNewOnly As Integer
-        Public Function EditPOPRetreiver(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Integer, ByVal a4 As Object, ByVal a5 As Object, ByVal a6 As Object, ByVal a7 As String, ByVal a8 As String, ByVal a9 As Object, ByVal a10 As Integer, ByVal a11 As Integer) As Object
-            Throw New NotImplementedException("POPRetriever.EditPOPRetreiver")
-        End Function
-        Public Sub FindClose()
-            Throw New NotImplementedException("POPRetriever.FindClose")
-        End Sub
-        Public Function FindFirstPOPRetreiver() As Object
-            Throw New NotImplementedException("POPRetriever.FindFirstPOPRetreiver")
-        End Function
-        Public Function FindNextPOPRetreiver() As Object
-            Throw New NotImplementedException("POPRetriever.FindNextPOPRetreiver")
-        End Function
-        Public ReadOnly Property GetPOPRetreiver As Object
-            Get
-                Throw New NotImplementedException("POPRetriever.GetPOPRetreiver")
-            End Get
-        End Property
-        Public Property LastUsed As Integer
-        Public Property LeaveOnServer As Integer
-        Public Property LocalMailbox As String
-        Public Property LocalPostoffice As String
-        Public Property MailServer As String
-        Public Property Password As String
-        Public Property Port As Integer
-        Public ReadOnly Property RemovePOPRetreiver As Object
-            Get
-                Throw New NotImplementedException("POPRetriever.RemovePOPRetreiver")
-            End Get
-        End Property
-        Public Property Status As Integer
-        Public Property UserName As String
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     Public Class Postoffice
@@ -663,54 +415,6 @@ Namespace CylaTia.Administration
     End Class
 
     Partial Public Class Settings
-        Public Shared Function GetControl(ByVal a0 As String, ByVal a1 As Dictionary(Of String, String)) As Object
-            Throw New NotImplementedException("Settings.GetControl")
-        End Function
-        Public Shared Sub GetSettingList(ByVal a0 As Dictionary(Of String, String))
-            Throw New NotImplementedException("Settings.GetSettingList")
-        End Sub
-    End Class
-
-    Public Class Signature
-        Public ReadOnly Property DisplayName As String
-            Get
-                Throw New NotImplementedException("Signature.DisplayName")
-            End Get
-        End Property
-        Public Function GetText(ByVal a0 As Boolean) As String
-            Throw New NotImplementedException("Signature.GetText")
-        End Function
-        Public ReadOnly Property ID As Object
-            Get
-                Throw New NotImplementedException("Signature.ID")
-            End Get
-        End Property
-        Public Sub SetDisplayName(ByVal a0 As String)
-            Throw New NotImplementedException("Signature.SetDisplayName")
-        End Sub
-        Public Function SetText(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException("Signature.SetText")
-        End Function
-    End Class
-
-    Public Class SignatureCollection
-        Public Function AddSignature(ByVal a0 As String, ByVal a1 As String, ByVal a2 As CylaTia.Administration.Signature, ByVal a3 As String, ByVal a4 As Boolean) As Object
-            Throw New NotImplementedException("SignatureCollection.AddSignature")
-        End Function
-        Public Function DeleteSignature(ByVal a0 As String, ByVal a1 As Boolean) As Object
-            Throw New NotImplementedException("SignatureCollection.DeleteSignature")
-        End Function
-        Public Function GetSignatureByID(ByVal a0 As String) As CylaTia.Administration.Signature
-            Throw New NotImplementedException("SignatureCollection.GetSignatureByID")
-        End Function
-        Public Function GetSignatureByName(ByVal a0 As String) As CylaTia.Administration.Signature
-            Throw New NotImplementedException("SignatureCollection.GetSignatureByName")
-        End Function
-        Public ReadOnly Property Signatures As Dictionary(Of String, CylaTia.Administration.Signature)
-            Get
-                Throw New NotImplementedException("SignatureCollection.Signatures")
-            End Get
-        End Property
     End Class
 
     Public Class StoreLibrary
@@ -732,9 +436,6 @@ Namespace CylaTia.Administration
         End Sub
         Public Function FileExists(ByVal sPath As String) As Boolean
             Return File.Exists(sPath)
-        End Function
-        Public Shared Function ValidMailEmailAddress(ByVal a0 As String) As Object
-            Throw New NotImplementedException("StoreUtilities.ValidMailEmailAddress")
         End Function
     End Class
 
@@ -780,36 +481,6 @@ Namespace CylaTia.Administration
     Public Enum SystemOptionStatus
         Any = -1
     End Enum
-
-    Public Class Task
-        Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Property ActionID As String
-        Public Sub AddTask()
-            Throw New NotImplementedException("Task.AddTask")
-        End Sub
-        Public Property Description As String
-        Public Sub FindClose()
-            Throw New NotImplementedException("Task.FindClose")
-        End Sub
-        Public Function FindFirstTask() As Object
-            Throw New NotImplementedException("Task.FindFirstTask")
-        End Function
-        Public ReadOnly Property FindNextTask As Object
-            Get
-                Throw New NotImplementedException("Task.FindNextTask")
-            End Get
-        End Property
-        Public Property Mailbox As String
-        Public Property Postoffice As String
-        Public Property Status As Integer
-        Public Property TaskID As String
-        Public Property TaskType As String
-        Public Property Values As String
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-    End Class
 
     Partial Public Class UseMobilePrompt
     End Class

@@ -58,9 +58,6 @@ Namespace CylaTia.Messages
         Public Sub SetSubject(ByVal a0 As String, ByVal a1 As String)
             Throw New NotImplementedException("MailMessage.SetSubject")
         End Sub
-        Public Sub Whitelist(ByVal a0 As Integer, ByVal a1 As Integer)
-            Throw New NotImplementedException("MailMessage.Whitelist")
-        End Sub
     End Class
 
     Partial Public Class MailMessages

@@ -25,9 +25,20 @@ Namespace CylaTia.Web
             If String.IsNullOrEmpty(sAgent) Then sAgent = If(oContext.Request.UserAgent, "")
             Return New String() {"iPhone", "iPad", "Android", "Touch", "Mobile"}.Any(Function(s) sAgent.IndexOf(s, StringComparison.OrdinalIgnoreCase) >= 0)
         End Function
-        Public Shared Function RandomPassword(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException("Utilities.RandomPassword")
+        ''' <summary>A new random password of letters and digits that the password rules accept.</summary>
+        Public Shared Function RandomPassword(ByVal sUsername As String, ByVal sPostoffice As String, ByVal sPrefix As String) As String
+            Const sChars As String = "ABCDEFGHJKLMNPQRSTUVWXYZabcdefghijkmnopqrstuvwxyz23456789"
+            Dim aBytes(11) As Byte
+            Dim sPassword As String
+            Using oRandom = Security.Cryptography.RandomNumberGenerator.Create()
+                Do
+                    oRandom.GetBytes(aBytes)
+                    sPassword = If(sPrefix, "") & New String(aBytes.Select(Function(b) sChars(b Mod sChars.Length)).ToArray())
+                Loop Until sPassword.Any(AddressOf Char.IsDigit) AndAlso sPassword.Any(AddressOf Char.IsLetter) AndAlso CylaTia.Login.IsValidPassword(sPassword)
+            End Using
+            Return sPassword
         End Function
+
         Public Shared Function ServiceIsRunning(ByVal a0 As String, ByVal a1 As Boolean) As Boolean
             Throw New NotImplementedException("Utilities.ServiceIsRunning")
         End Function

@@ -17,9 +17,6 @@ Namespace CylaTia
         Public Shared Function GetConnectorRootDirectory() As Object
             Throw New NotImplementedException("Common.GetConnectorRootDirectory")
         End Function
-        Public Shared Function GetMailConfigDirectory(ByVal a0 As String) As Object
-            Throw New NotImplementedException("Common.GetMailConfigDirectory")
-        End Function
         Public Shared Sub MakeDir(ByVal sPath As Object)
             IO.Directory.CreateDirectory(CStr(sPath))
         End Sub

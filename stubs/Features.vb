@@ -7,6 +7,12 @@ Imports CylaTia.Administration
 Namespace MEWebMail
 
     Public Class Features
+        ''' <summary>Whether the mailbox may use the service: its "Service-<name>" option (mailbox, postoffice, then global) when set, else bDefault.</summary>
+        Public Shared Function HasAccessToService(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sService As String, ByVal bDefault As Boolean) As Boolean
+            Dim sValue As String = CylaTia.Administration.Options.GetOptionString("Service-" & sService, sPostoffice, sMailbox, "")
+            Return If(String.IsNullOrEmpty(sValue), bDefault, sValue <> "0")
+        End Function
+
 
         Private Const SitesKey As String = "SOFTWARE\CylaTia\CylaTia\Services\WebMail\Sites\"
 

@@ -64,6 +64,11 @@ End Namespace
 
 Namespace CylaTia
     Partial Public Class Common
+        ''' <summary>The host's configuration folder (autodiscover answers, device records): the store's MailConfig.</summary>
+        Public Shared Function GetMailConfigDirectory(ByVal sServer As String) As String
+            Return HostStore.StorePath("MailConfig")
+        End Function
+
         Public Shared Function GetPostofficeRoot(ByVal sPostoffice As String) As String
             Return HostStore.PostofficeRoot(sPostoffice)
         End Function

@@ -1,45 +1,56 @@
-' Stand-in for the host library Gma.QrCodeNet.Encoding: the members the web client calls.
-' A member whose job is not finished yet throws NotImplementedException.
-Imports CylaTia.HostStandIn
+' Stand-in for the QR code library Gma.QrCodeNet.Encoding (not served by the package registry):
+' its encoder hands the text on to QRCoder and answers the module matrix.
+Imports QRCoder
 
 Namespace Gma.QrCodeNet.Encoding
-    Public Class BitMatrix
-        Public ReadOnly Property Height As Integer
-            Get
-                Throw New NotImplementedException("BitMatrix.Height")
-            End Get
-        End Property
-        Public Function InternalArray(ByVal a0 As Integer, ByVal a1 As Integer) As Boolean
-            Throw New NotImplementedException("BitMatrix.InternalArray")
-        End Function
-        Public ReadOnly Property Width As Integer
-            Get
-                Throw New NotImplementedException("BitMatrix.Width")
-            End Get
-        End Property
-    End Class
-
     Public Enum ErrorCorrectionLevel
-        M = 0
+        L = 0
+        M = 1
+        Q = 2
+        H = 3
     End Enum
 
-    Public Class QrCode
-        Public ReadOnly Property Matrix As Gma.QrCodeNet.Encoding.BitMatrix
+    ''' <summary>The modules of a code, quiet zone included: True is dark.</summary>
+    Public Class BitMatrix
+        Private ReadOnly mRows As List(Of BitArray)
+
+        Friend Sub New(ByVal oRows As List(Of BitArray))
+            mRows = oRows
+        End Sub
+
+        Public ReadOnly Property Width As Integer
             Get
-                Throw New NotImplementedException("QrCode.Matrix")
+                Return If(mRows.Count = 0, 0, mRows(0).Length)
             End Get
         End Property
+
+        Public ReadOnly Property Height As Integer
+            Get
+                Return mRows.Count
+            End Get
+        End Property
+
+        Public Function InternalArray(ByVal iX As Integer, ByVal iY As Integer) As Boolean
+            Return mRows(iY)(iX)
+        End Function
+    End Class
+
+    Public Class QrCode
+        Public Property Matrix As BitMatrix
     End Class
 
     Public Class QrEncoder
-        Public Sub New()
+        Private ReadOnly mLevel As ErrorCorrectionLevel
+
+        Public Sub New(Optional ByVal eLevel As ErrorCorrectionLevel = ErrorCorrectionLevel.M)
+            mLevel = eLevel
         End Sub
-        Public Sub New(ByVal a0 As Gma.QrCodeNet.Encoding.ErrorCorrectionLevel)
-            Throw New NotImplementedException("QrEncoder.New")
-        End Sub
-        Public Function Encode(ByVal a0 As String) As Gma.QrCodeNet.Encoding.QrCode
-            Throw New NotImplementedException("QrEncoder.Encode")
+
+        Public Function Encode(ByVal sText As String) As QrCode
+            Using oGenerator As New QRCodeGenerator
+                Dim oData As QRCodeData = oGenerator.CreateQrCode(sText, CType([Enum].Parse(GetType(QRCodeGenerator.ECCLevel), mLevel.ToString()), QRCodeGenerator.ECCLevel))
+                Return New QrCode With {.Matrix = New BitMatrix(oData.ModuleMatrix)}
+            End Using
         End Function
     End Class
-
 End Namespace

@@ -9,9 +9,6 @@ Namespace MEWebMail
             If oLanguages IsNot Nothing AndAlso sLanguage IsNot Nothing AndAlso oLanguages.ContainsKey(sLanguage) Then Return CStr(oLanguages(sLanguage))
             Return sLanguage
         End Function
-        Public Shared Function HasAccessToService(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Boolean) As Boolean
-            Throw New NotImplementedException("Features.HasAccessToService")
-        End Function
     End Class
 
 End Namespace

@@ -274,6 +274,18 @@ Namespace CylaTia.Messages
             Return True
         End Function
 
+        ''' <summary>
+        ''' Puts the sender of the message on the mailbox's allow list and, when the message lies
+        ''' in Junk E-Mail, moves it back to the Inbox. The spam action and mode are the host's
+        ''' filtering settings; the stand-in has one way of handling spam.
+        ''' </summary>
+        Public Sub Whitelist(ByVal iSpamAction As Integer, ByVal iMode As Integer)
+            If Not Load() Then Return
+            Dim oList As New CylaTia.Administration.MailboxWhitelist With {.Account = Postoffice, .User = UserName, .Value = FromRecipientsEmail}
+            oList.Add()
+            If String.Equals(If(RelativeFolderPath, "").Trim("\"c, "/"c), "Junk E-Mail", StringComparison.OrdinalIgnoreCase) Then MoveMessage("\Inbox")
+        End Sub
+
         ''' <summary>Moves each message of the comma-separated MessageID to the folder: 1 when all moved, else 0.</summary>
         Public Function MoveMessage(ByVal sTargetFolder As String) As Integer
             Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, sTargetFolder)

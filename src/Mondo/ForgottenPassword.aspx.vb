@@ -246,7 +246,7 @@ Partial Public Class ForgottenPassword
     Private Function RandomPassword(ByVal sUsername As String, ByVal sPostOfficeName As String) As String
         Dim oAuth As String
 
-        oAuth = Utilities.RandomPassword(sUsername, sPostOfficeName, "")
+        oAuth = CylaTia.Web.Utilities.RandomPassword(sUsername, sPostOfficeName, "")
         Return oAuth
     End Function
 
@@ -258,11 +258,11 @@ Partial Public Class ForgottenPassword
 
 
     Private Function AlterPassword(ByVal sUserName As String, ByVal sPassword As String) As Long
-        Dim oLogin As Login
+        Dim oLogin As CylaTia.Login
         Dim lResult As Long
         Dim sPostOfficeName As String = Features.GetSitePostoffice(Request.ServerVariables("HTTP_HOST"))
 
-        oLogin = New Login
+        oLogin = New CylaTia.Login
 
         If sUserName.Contains("@") Then
             oLogin.UserName = sUserName
@@ -297,7 +297,7 @@ Partial Public Class ForgottenPassword
 
     Private Function GetAccount(ByVal sUsername As String) As Integer
         Dim lResult As Long
-        Dim oLogin As Login
+        Dim oLogin As CylaTia.Login
         Dim sPostOfficeName As String = Features.GetSitePostoffice(Request.ServerVariables("HTTP_HOST"))
         Dim strFullyQualifiedName As String = ""
 
@@ -305,7 +305,7 @@ Partial Public Class ForgottenPassword
             Return 0
         End If
 
-        oLogin = New Login
+        oLogin = New CylaTia.Login
 
         If sUsername.Contains("@") Then
             oLogin.UserName = sUsername

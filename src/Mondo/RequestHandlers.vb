@@ -274,8 +274,20 @@ Namespace Mondo
             Throw New NotImplementedException("Request.GetAppointmentSource")
         End Sub
 
+        ''' <summary>
+        ''' EDIT-MBX-FILTER: replaces the filter FilterID by one made, as ADD-MBX-FILTER makes it,
+        ''' from the posted description, rules and action; the answer carries the new FILTERID.
+        ''' A FilterID that names no filter answers RETURNVALUE 0.
+        ''' </summary>
         Private Sub EditMailboxFilter()
-            Throw New NotImplementedException("Request.EditMailboxFilter")
+            Dim sFilterID As String = CStr(MyValue("FilterID", "", SessionValidation.ArgumentShape.Any))
+            Using oFilter As New Administration.Filter With {.FilterEntryID = sFilterID, .CriteriaID = Replace(sFilterID, "FLT", "CRT"), .Mailbox = gUserName, .Postoffice = gPostoffice}
+                If sFilterID = "" OrElse Options.IsDemoAccount(gUserName, gPostoffice) OrElse oFilter.RemoveFilter <> 1 Then
+                    Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & "<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
+                    Return
+                End If
+            End Using
+            CreateFilter()
         End Sub
 
         Private Function DoubleUpSemiColons(ByVal sValue As String) As String

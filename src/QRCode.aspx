@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="CylaTia.Clients.WebMail.QRCode" ContentType="image/jpeg" %>
