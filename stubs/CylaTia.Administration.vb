@@ -134,20 +134,6 @@ Namespace CylaTia.Administration
         End Sub
     End Class
 
-    Public Class EAS
-        Public Sub New()
-        End Sub
-        Public Function DeleteDeviceCache() As Object
-            Throw New NotImplementedException("EAS.DeleteDeviceCache")
-        End Function
-        Public Property DeviceID As String
-        Public Function ListDevices(ByVal a0 As String) As System.Data.DataView
-            Throw New NotImplementedException("EAS.ListDevices")
-        End Function
-        Public Property MailboxName As String
-        Public Property Postoffice As String
-    End Class
-
     Public Class InteropTimeZoneInfo
         Public ReadOnly Property CurrentUtcOffset As Object
             Get
@@ -194,19 +180,6 @@ Namespace CylaTia.Administration
         Public Enum ActionCriteriaOperator
             Include = 0
         End Enum
-        Public Sub FindClose()
-            Throw New NotImplementedException("Mailbox.FindClose")
-        End Sub
-        Public ReadOnly Property FindFirstMailbox As Object
-            Get
-                Throw New NotImplementedException("Mailbox.FindFirstMailbox")
-            End Get
-        End Property
-        Public ReadOnly Property FindNextMailbox As Object
-            Get
-                Throw New NotImplementedException("Mailbox.FindNextMailbox")
-            End Get
-        End Property
         Public Property Host As String
         ''' <summary>True when the address is the mailbox's own (mailbox@postoffice) or its DefaultAddress option.</summary>
         Public Shared Function MailboxHasAddress(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sAddress As String) As Boolean
@@ -372,12 +345,6 @@ Namespace CylaTia.Administration
     End Enum
 
     Partial Public Class Security
-        Public Function AddConnection(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException("Security.AddConnection")
-        End Function
-        Public Function AddShare(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException("Security.AddShare")
-        End Function
         ''' <summary>Archiving is allowed when the registry's "Allow Archiving" option is 1.</summary>
         Public Shared Function AllowArchiving() As Boolean
             Return RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Allow Archiving", 0, "") = 1
@@ -388,30 +355,6 @@ Namespace CylaTia.Administration
                 Return Licensing.AllowSharing()
             End Get
         End Property
-        Public Function GetSessionKey(ByVal a0 As String, ByVal a1 As String) As String
-            Throw New NotImplementedException("Security.GetSessionKey")
-        End Function
-        Public Function GetSharedResourcesAsXML(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException("Security.GetSharedResourcesAsXML")
-        End Function
-        Public Function GetShares(ByVal a0 As String, ByVal a1 As Boolean) As System.Data.DataView
-            Throw New NotImplementedException("Security.GetShares")
-        End Function
-        Public Function ListSharedMailboxesAsXML(ByVal a0 As String) As String
-            Throw New NotImplementedException("Security.ListSharedMailboxesAsXML")
-        End Function
-        Public Sub RemoveAccess(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException("Security.RemoveAccess")
-        End Sub
-        Public Function RemoveConnection(ByVal a0 As String) As Boolean
-            Throw New NotImplementedException("Security.RemoveConnection")
-        End Function
-        Public Sub SetAccess(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String)
-            Throw New NotImplementedException("Security.SetAccess")
-        End Sub
-        Public Function ValidSession(ByVal a0 As String, ByVal a1 As Object, ByVal a2 As Object) As Boolean
-            Throw New NotImplementedException("Security.ValidSession")
-        End Function
     End Class
 
     Partial Public Class Settings
@@ -440,20 +383,6 @@ Namespace CylaTia.Administration
     End Class
 
     Partial Public Class StringPredicate
-    End Class
-
-    Public Class SyncML
-        Public Sub New()
-        End Sub
-        Public Function DeleteCache() As Object
-            Throw New NotImplementedException("SyncML.DeleteCache")
-        End Function
-        Public Property DeviceID As String
-        Public Function ListDevices(ByVal a0 As String) As System.Data.DataView
-            Throw New NotImplementedException("SyncML.ListDevices")
-        End Function
-        Public Property MailboxName As String
-        Public Property Postoffice As String
     End Class
 
     Partial Public Class SystemOption

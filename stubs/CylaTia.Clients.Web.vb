@@ -4,10 +4,9 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Clients.Web
     Partial Public Class ItemPathDetailsBase
-        Public Sub New(Optional ByVal sPostoffice As String = Nothing, Optional ByVal sMailbox As String = Nothing, Optional ByVal sRelativePath As Object = Nothing)
-            Postoffice = sPostoffice
-            Mailbox = sMailbox
-            RelativePath = CStr(sRelativePath)
+        ''' <summary>The resource: a URI of a mailbox's folder, or a folder of the mailbox and postoffice given.</summary>
+        Public Sub New(Optional ByVal sResource As String = Nothing, Optional ByVal sMailbox As String = Nothing, Optional ByVal sPostoffice As String = Nothing)
+            ParseResource(sResource, sMailbox, sPostoffice, "")
         End Sub
         Public ReadOnly Property GetURI As String
             Get

@@ -211,12 +211,26 @@ Namespace Mondo
             Throw New NotImplementedException("WebRequest.GetAppointmentAsVCal")
         End Function
 
-        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As Object, ByVal oResponse As Object, Optional ByVal sApplication As String = "", Optional ByVal sDescription As String = "")
-            Throw New NotImplementedException("WebRequest.GrantAccessToken")
+        ''' <summary>
+        ''' TOKEN-GRANT: when persistent logins are allowed, gives the browser a token that signs
+        ''' the mailbox in again (the AuthenticationToken cookie; see VerifyAccessToken).
+        ''' </summary>
+        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse)
+            Dim bAllowed As Boolean = RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "WebMail-Allow Persistent Logins", 0, "") = 1
+            If bAllowed Then Global.WebSecurityTokenRepository.PersistLogin(HttpContext.Current, sMailbox & "@" & sPostoffice, CStr(sPostoffice), CStr(sMailbox))
+            oResponse.Write(BaseElement.Header(oRequest("Cmd"), "VALUE", "") & "<RETURNVALUE>" & If(bAllowed, 1, 0) & "</RETURNVALUE></BASEELEMENT>")
         End Sub
 
+        ''' <summary>Keeps the token an outside sign-in service (sProvider) issued for the mailbox, with its account ID and lifetime, among the mailbox's options.</summary>
+        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sAuthId As String, ByVal sProvider As String, ByVal sToken As String, ByVal sExpiresIn As String)
+            Dim sExpires As String = If(IsNumeric(sExpiresIn), Date.UtcNow.AddSeconds(CDbl(sExpiresIn)).ToString("o"), "")
+            SystemOption.SetSystemOption(2, sPostoffice & "/" & sMailbox, "AccessToken-" & sProvider, String.Join("|", sAuthId, sToken, sExpires))
+        End Sub
+
+        ''' <summary>TOKEN-REVOKE: forgets the browser's persistent-login token and clears its cookie.</summary>
         Public Shared Sub RemoveAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal oRequest As HttpRequest, ByVal oResponse As HttpResponse, ByVal oSession As HttpSessionState)
-            Throw New NotImplementedException("WebRequest.RemoveAccessToken")
+            Global.WebSecurityTokenRepository.ClearPeristentLogin(HttpContext.Current, True)
+            oResponse.Write(BaseElement.Header(oRequest("Cmd"), "VALUE", "") & "<RETURNVALUE>1</RETURNVALUE></BASEELEMENT>")
         End Sub
 
         ''' <summary>
@@ -253,8 +267,20 @@ Namespace Mondo
             oResponse.Write("</BASEELEMENT>")
         End Sub
 
-        Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String, ByVal oLanguageTokens As Object, ByVal bShared As Boolean)
-            Throw New NotImplementedException("WebRequest.ListConnections")
+        ''' <summary>
+        ''' Answers the mailbox's connections to others' shared folders (with bShared only those
+        ''' whose share still grants it access), each with its URI, mailbox, folder and rights; the
+        ''' request ID is echoed as RID.
+        ''' </summary>
+        Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String, ByVal sRequestID As Object, ByVal bShared As Boolean)
+            Dim oSecurity As New Security With {.CurrentPostoffice = CStr(sPostoffice), .CurrentUser = CStr(sMailbox)}
+            oResponse.Write(BaseElement.Header(sCmd, "CONNECTIONS", "RID=""" & System.Security.SecurityElement.Escape(CStr(If(sRequestID, ""))) & """") & "<RETURNVALUE>1</RETURNVALUE>")
+            For Each sURI As String In oSecurity.GetConnections()
+                Dim sAccess As String = oSecurity.GetUserAccess(sURI)
+                If bShared AndAlso sAccess = "" Then Continue For
+                oResponse.Write("<CONNECTION><URI>" & CDATA(sURI) & "</URI><MAILBOX>" & CDATA(Security.GetMailboxFromURI(sURI)) & "</MAILBOX><FOLDER>" & CDATA(Security.GetResourceFromURI(sURI)) & "</FOLDER><ACCESS>" & sAccess & "</ACCESS></CONNECTION>")
+            Next
+            oResponse.Write("</BASEELEMENT>")
         End Sub
 
         ''' <summary>Takes the request's context; bFull answers a contact with all its fields, else its summary.</summary>
