@@ -77,11 +77,19 @@ Namespace ARPDev
     End Module
 
     Public Module modTime
-        Public Function ApplyTimeZoneOffsetToDate(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As Long) As Date
-            Throw New NotImplementedException("modTime.ApplyTimeZoneOffsetToDate")
+        ''' <summary>A UTC time in a time zone (by ID), else moved by the offset in minutes.</summary>
+        Public Function ApplyTimeZoneOffsetToDate(ByVal dDate As Date, ByVal sTimeZone As String, ByVal lOffset As Long) As Date
+            If Not String.IsNullOrEmpty(sTimeZone) Then Return ApplyTimeZoneToDate(dDate, sTimeZone)
+            Return dDate.AddMinutes(lOffset)
         End Function
-        Public Function ApplyTimeZoneToDate(ByVal a0 As Date, ByVal a1 As String) As Date
-            Throw New NotImplementedException("modTime.ApplyTimeZoneToDate")
+
+        ''' <summary>A UTC time as the time zone (by ID) shows it; unchanged for an unknown zone.</summary>
+        Public Function ApplyTimeZoneToDate(ByVal dDate As Date, ByVal sTimeZone As String) As Date
+            Try
+                Return TimeZoneInfo.ConvertTimeFromUtc(Date.SpecifyKind(dDate, DateTimeKind.Unspecified), TimeZoneInfo.FindSystemTimeZoneById(sTimeZone))
+            Catch ex As Exception
+                Return dDate
+            End Try
         End Function
 
         ''' <summary>The culture name for a language code, e.g. "en" gives "en-US"; an unknown code gives "en-US".</summary>
@@ -93,19 +101,33 @@ Namespace ARPDev
             End Try
         End Function
 
-        Public Function GetDateFromString(ByVal a0 As String) As Date
-            Throw New NotImplementedException("modTime.GetDateFromString")
+        ''' <summary>A date the client sends, "yyyy-MM-dd-HH-mm" or "yyyy-MM-dd" (any separators); Nothing when it is none.</summary>
+        Public Function GetDateFromString(ByVal sDate As String) As Date
+            Dim aParts = Text.RegularExpressions.Regex.Matches(If(sDate, ""), "\d+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) CInt(m.Value)).ToList()
+            If aParts.Count < 3 Then Return Nothing
+            Try
+                Return New Date(aParts(0), aParts(1), aParts(2), If(aParts.Count > 3, aParts(3), 0), If(aParts.Count > 4, aParts(4), 0), If(aParts.Count > 5, aParts(5), 0))
+            Catch ex As ArgumentOutOfRangeException
+                Return Nothing
+            End Try
         End Function
-        Public Function GetGMTDateFromString(ByVal a0 As String, ByVal a1 As Long, ByVal a2 As Boolean) As Date
-            Throw New NotImplementedException("modTime.GetGMTDateFromString")
+
+        ''' <summary>A date the client sends, moved by the offset in minutes.</summary>
+        Public Function GetGMTDateFromString(ByVal sDate As String, ByVal lOffset As Long, ByVal bGMT As Boolean) As Date
+            Dim dDate As Date = GetDateFromString(sDate)
+            Return If(dDate = Nothing, dDate, dDate.AddMinutes(lOffset))
         End Function
 
         Public Function TryParseDate(ByRef dResult As Date, ByVal sDate As String, ByVal oCulture As CultureInfo) As Boolean
             Return Date.TryParse(sDate, oCulture, DateTimeStyles.None, dResult)
         End Function
 
-        Public Function VCalDateToVBDate(ByVal a0 As String) As Date
-            Throw New NotImplementedException("modTime.VCalDateToVBDate")
+        ''' <summary>A vCalendar date or date-time ("20261220", "20261220T100000Z").</summary>
+        Public Function VCalDateToVBDate(ByVal sDate As String) As Date
+            Dim sValue As String = If(sDate, "").Trim().TrimEnd("Z"c)
+            Dim dDate As Date
+            If Date.TryParseExact(sValue, {"yyyyMMdd'T'HHmmss", "yyyyMMdd'T'HHmm", "yyyyMMdd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate) Then Return dDate
+            Return Nothing
         End Function
     End Module
 

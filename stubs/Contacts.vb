@@ -180,7 +180,7 @@ Namespace CylaTia.MailboxContact
             Dim bFound As Boolean = oStore.OpenFolder(1) = 1 AndAlso oStore.SelectItem(ListID) = 1 AndAlso oStore.GetProperty(ListID, "PR_OBJECT_TYPE") = "GROUP"
             _GroupName = If(bFound, oStore.GetProperty(ListID, "PR_DISPLAY_NAME"), "")
             _ModifiedDate = If(bFound, oStore.GetProperty(ListID, "ME_MODIFIED_DATE"), "")
-            mMembers = If(bFound, oStore.GetProperty(ListID, "PR_GROUP_MEMBERS").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries), {})
+            mMembers = If(bFound, CStr(If(oStore.GetProperty(ListID, "PR_GROUP_MEMBERS"), "")).Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries), {})
         End Sub
 
         ''' <summary>Sets the members to the contact IDs listed (";" or "," separated); bSave writes the group.</summary>

@@ -134,27 +134,6 @@ Namespace CylaTia.Administration
         End Sub
     End Class
 
-    Public Class InteropTimeZoneInfo
-        Public ReadOnly Property CurrentUtcOffset As Object
-            Get
-                Throw New NotImplementedException("InteropTimeZoneInfo.CurrentUtcOffset")
-            End Get
-        End Property
-        Public ReadOnly Property DisplayName As Object
-            Get
-                Throw New NotImplementedException("InteropTimeZoneInfo.DisplayName")
-            End Get
-        End Property
-        Public Function GetUtcOffset(ByVal a0 As Date, ByVal a1 As DateTimeKind) As Object
-            Throw New NotImplementedException("InteropTimeZoneInfo.GetUtcOffset")
-        End Function
-        Public ReadOnly Property StandardUtcOffset As Object
-            Get
-                Throw New NotImplementedException("InteropTimeZoneInfo.StandardUtcOffset")
-            End Get
-        End Property
-    End Class
-
     Partial Public Class iPhoneConfiguration
     End Class
 
@@ -266,15 +245,6 @@ Namespace CylaTia.Administration
         Public Sub LogException(ByVal ex As Exception, Optional ByVal sSource As String = Nothing, Optional ByVal sDetails As String = Nothing)
             HostLog.Write("EXCEPTION", If(sSource, "") & " " & If(sDetails, "") & " " & ex.ToString())
         End Sub
-    End Module
-
-    Public Module modTimeZone
-        Public Function GetCurrentTimeZone() As CylaTia.Administration.InteropTimeZoneInfo
-            Throw New NotImplementedException("modTimeZone.GetCurrentTimeZone")
-        End Function
-        Public Function GetTimeZonebyID(ByVal a0 As String) As CylaTia.Administration.InteropTimeZoneInfo
-            Throw New NotImplementedException("modTimeZone.GetTimeZonebyID")
-        End Function
     End Module
 
     Partial Public Class Options

@@ -46,9 +46,6 @@ Namespace CylaTia.Messages
                 Throw New NotImplementedException("MailMessage.ReferencedYouTubeVideoIds")
             End Get
         End Property
-        Public Function ResolveAddressList(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Boolean, ByVal a4 As Integer, ByVal a5 As Boolean) As Boolean
-            Throw New NotImplementedException("MailMessage.ResolveAddressList")
-        End Function
         Public Sub Save(ByVal a0 As Boolean, ByVal a1 As Integer)
             Throw New NotImplementedException("MailMessage.Save")
         End Sub

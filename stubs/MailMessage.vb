@@ -429,6 +429,26 @@ Namespace CylaTia.Messages
             Return aResolved.Count > 0 AndAlso mUnresolved.Count = 0
         End Function
 
+        ''' <summary>
+        ''' Splits an address list (";" separated, ";;" standing for a ";" in a quoted name, or ","
+        ''' separated) into the valid addresses, bare and ";" separated, and the parts that are no
+        ''' address: True when every part is an address.
+        ''' </summary>
+        Public Function ResolveAddressList(ByVal sList As String, ByRef sResolved As String, ByRef sUnresolved As String, ByVal bExpand As Boolean, ByVal iMode As Integer, ByVal bUnique As Boolean) As Boolean
+            Dim aGood As New List(Of String), aBad As New List(Of String)
+            For Each sPart As String In Regex.Split(If(sList, ""), "(?<!;);(?!;)|,(?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Replace(";;", ";").Trim()).Where(Function(s) s <> "")
+                Dim oAddress As MailboxAddress = Nothing
+                If MailboxAddress.TryParse(sPart, oAddress) AndAlso oAddress.Address.Contains("@") Then
+                    If Not (bUnique AndAlso aGood.Contains(oAddress.Address, StringComparer.OrdinalIgnoreCase)) Then aGood.Add(oAddress.Address)
+                Else
+                    aBad.Add(sPart)
+                End If
+            Next
+            sResolved = String.Join(";", aGood)
+            sUnresolved = String.Join(";", aBad)
+            Return aBad.Count = 0
+        End Function
+
         Public ReadOnly Property UnResolvedRecipients As String
             Get
                 Return String.Join(";", mUnresolved)

@@ -80,11 +80,11 @@ Namespace CylaTia.Store
             Return 0
         End Function
 
-        ''' <summary>A property of the item (the current one for an empty ID), or "" when it has none.</summary>
-        Public Function GetProperty(ByVal sID As String, ByVal sName As String) As String
+        ''' <summary>A property of the item (the current one for an empty ID), or Nothing when it has none.</summary>
+        Public Function GetProperty(ByVal sID As String, ByVal sName As String) As Object
             Dim oItem = ItemOf(sID)
             Dim sValue As String = Nothing
-            If oItem Is Nothing OrElse Not oItem.TryGetValue(sName, sValue) Then Return ""
+            If oItem Is Nothing OrElse Not oItem.TryGetValue(sName, sValue) Then Return Nothing
             Return sValue
         End Function
 
@@ -95,7 +95,7 @@ Namespace CylaTia.Store
                 oItem = ItemOf(sID)
             End If
             If Not String.IsNullOrEmpty(sID) Then mCurrent = sID
-            oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", CStr(oValue))
+            oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", If(TypeOf oValue Is Date, CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), CStr(oValue)))
         End Sub
 
         Public Function DeleteItem(ByVal sID As String) As Integer

@@ -394,7 +394,7 @@ Partial Public Class Request
 
         ' The returned value is added as minutes to the start when no end time is supplied, both
         ' here and for the iCalendar finish time.
-        Dim gUserOffset As Integer = SaveMessage(oStoreItem, objGMTProps.ItemID)
+        Dim gUserOffset As Integer = GetAppointmentDuration(oStoreItem, objGMTProps.ItemID)
 
         ' The event is all-day when the flag is "1" or "TRUE" in any case. Any other value,
         ' including Nothing, takes the timed branch.
@@ -500,7 +500,7 @@ Partial Public Class Request
 
         ' Recurrence receives the parsed start before the offset is applied, plus the offset and
         ' the all-day flag, so it can make its own adjustment.
-        SetAppointmentRecurrence(objGMTProps.ItemID, oStoreItem, modTime.GetGMTDateFromString(objGMTProps.StartTime, 0, True), objGMTProps.GMTOffset, nAllDayEvent)
+        SetRecurrencePropertiesIfPresentInFormObject(objGMTProps.ItemID, oStoreItem, modTime.GetGMTDateFromString(objGMTProps.StartTime, 0, True), objGMTProps.GMTOffset, nAllDayEvent)
 
         If bCreateiCalendar Then
             If Not String.IsNullOrEmpty(objGMTProps.StartTime) Then

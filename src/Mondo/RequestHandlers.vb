@@ -195,10 +195,6 @@ Namespace Mondo
             Response.Write("</BASEELEMENT>")
         End Sub
 
-        Private Sub SetAppointmentRecurrence(ByVal sItemID As String, ByVal oStoreItem As StoreItem, ByVal dStart As Date, ByVal dGMTOffset As Double, ByVal iAllDayEvent As Integer)
-            Throw New NotImplementedException("Request.SetAppointmentRecurrence")
-        End Sub
-
         ''' <summary>The folder (a "/" or "\" path under the user's My Files) and, when it is inside it, the file of that name; "" when the name leaves it.</summary>
         Private Function FileRootPath(ByVal sFolder As String, ByVal sName As String) As String
             Dim sRoot As String = IO.Path.GetFullPath(IO.Path.Combine(Common.GetPostofficeRoot(gPostoffice), "FILEROOT", gUserName))
@@ -290,8 +286,9 @@ Namespace Mondo
             CreateFilter()
         End Sub
 
+        ''' <summary>The address list with each ";" inside a quoted display name written twice, so that a single ";" only separates addresses.</summary>
         Private Function DoubleUpSemiColons(ByVal sValue As String) As String
-            Throw New NotImplementedException("Request.DoubleUpSemiColons")
+            Return Regex.Replace(If(sValue, ""), """[^""]*""", Function(m) m.Value.Replace(";", ";;"))
         End Function
 
         ''' <summary>The contact ID of the folder (\Contacts by default), its fields by WebRequest.ContactFields; Nothing when it is not there.</summary>
