@@ -60,12 +60,6 @@ Namespace CylaTia.Messages
     Partial Public Class MailMessages
         Public Sub New()
         End Sub
-        Public Function WebPrep_DateTime(ByVal a0 As Object, ByVal a1 As String) As Object
-            Throw New NotImplementedException("MailMessages.WebPrep_DateTime")
-        End Function
-        Public Shared Function WebPrep_ReceivedDate(ByVal a0 As Object, ByVal a1 As String, ByVal a2 As Object) As Object
-            Throw New NotImplementedException("MailMessages.WebPrep_ReceivedDate")
-        End Function
     End Class
 
     Partial Public Class Message

@@ -133,7 +133,7 @@ Namespace CylaTia.Migration
             Const sQuery As String = "<?xml version=""1.0""?><c:calendar-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:caldav""><d:prop><c:calendar-data/></d:prop><c:filter><c:comp-filter name=""VCALENDAR""/></c:filter></c:calendar-query>"
             Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 2, sQuery, "calendar-data",
                 Sub(oStore, sID, sCalendar)
-                    oStore.SetProperty(sID, "APPOINTMENTUID", PropertyValue(sCalendar, "UID"), -1)
+                    oStore.SetProperty(sID, "PR_BNP_AppointmentUID", PropertyValue(sCalendar, "UID"), -1)
                     oStore.SetProperty(sID, "PR_SUBJECT", PropertyValue(sCalendar, "SUMMARY"), -1)
                     oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
                 End Sub)

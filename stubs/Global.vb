@@ -10,14 +10,21 @@ Public Module modLogging
 End Module
 
 Public Module modCalendar
-    Public Function DataStringNeedsEncoding(ByVal a0 As String) As Boolean
-        Throw New NotImplementedException("modCalendar.DataStringNeedsEncoding")
+    ''' <summary>True when the text has characters an iCalendar value must escape or encode.</summary>
+    Public Function DataStringNeedsEncoding(ByVal sText As String) As Boolean
+        Return Text.RegularExpressions.Regex.IsMatch(If(sText, ""), "[\\;,\r\n]|[^\x20-\x7E]")
     End Function
-    Public Function EncodeDataString(ByVal a0 As Object, ByVal a1 As String, ByVal a2 As Boolean) As String
-        Throw New NotImplementedException("modCalendar.EncodeDataString")
+
+    ''' <summary>The text as an iCalendar value: backslash, ";", "," and line breaks escaped.</summary>
+    Public Function EncodeDataString(ByVal sText As Object, ByVal sCharset As String, ByVal bEscape As Boolean) As String
+        Dim sValue As String = CStr(If(sText, ""))
+        If Not bEscape Then Return sValue
+        Return sValue.Replace("\", "\\").Replace(";", "\;").Replace(",", "\,").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
     End Function
-    Public Function GetVCalTimeString(ByVal a0 As Date, ByVal a1 As Boolean, ByVal a2 As String) As Object
-        Throw New NotImplementedException("modCalendar.GetVCalTimeString")
+
+    ''' <summary>A time as an iCalendar date-time, e.g. 20261220T100000 followed by the suffix ("Z" for UTC).</summary>
+    Public Function GetVCalTimeString(ByVal dTime As Date, ByVal bTime As Boolean, ByVal sSuffix As String) As String
+        Return dTime.ToString(If(bTime, "yyyyMMdd'T'HHmmss", "yyyyMMdd"), Globalization.CultureInfo.InvariantCulture) & If(bTime, sSuffix, "")
     End Function
 End Module
 

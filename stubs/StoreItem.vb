@@ -67,9 +67,13 @@ Namespace CylaTia.Store
             Return 1
         End Function
 
-        ''' <summary>1 when an item has that value in that property; the first such becomes the current item.</summary>
+        ''' <summary>The index fields items are found by, and the properties that hold them.</summary>
+        Private Shared ReadOnly FieldProperties As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"APPOINTMENTUID", "PR_BNP_AppointmentUID"}}
+
+        ''' <summary>1 when an item has that value in that field (or property); the first such becomes the current item.</summary>
         Public Function SelectItemByField(ByVal sField As String, ByVal sValue As String) As Integer
             If mItems Is Nothing Then Return 0
+            If FieldProperties.ContainsKey(sField) Then sField = FieldProperties(sField)
             For Each oItem In mItems
                 Dim sFound As String = Nothing
                 If oItem.Value.TryGetValue(sField, sFound) AndAlso String.Equals(sFound, sValue, StringComparison.OrdinalIgnoreCase) Then

@@ -266,8 +266,18 @@ Namespace Mondo
             Return Options.GetSingleUserOptionValue(gPostoffice, gUserName, "MsgFormat", "HTML")
         End Function
 
+        ''' <summary>EXPORT-APPOINTMENT: the appointment's iCalendar text as an .ics download; an answer of RETURNVALUE 0 when it is not there.</summary>
         Private Sub GetAppointmentSource(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String)
-            Throw New NotImplementedException("Request.GetAppointmentSource")
+            Dim oStore As New StoreItem With {.Postoffice = sPostoffice, .Mailbox = sMailbox, .Folder = sFolder, .MessageClass = 2}
+            Dim sCalendar As String = ""
+            If oStore.OpenFolder(1) <> 0 AndAlso oStore.SelectItem(sID) = 1 Then sCalendar = CStr(If(oStore.GetProperty(sID, "PR_BNP_vCalendar"), ""))
+            If sCalendar = "" Then
+                Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & "<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
+                Return
+            End If
+            Response.ContentType = "text/calendar"
+            Response.AddHeader("Content-Disposition", "attachment; filename=" & sID & ".ics")
+            Response.Write(sCalendar)
         End Sub
 
         ''' <summary>
@@ -339,8 +349,11 @@ Namespace Mondo
             Response.Write(oCsv.ToString())
         End Sub
 
+        ''' <summary>The mailbox of the postoffice an attendee entry ("Name" &lt;mailto:address&gt;) delivers to; "" when it is no local address.</summary>
         Private Function CleanEmail(ByVal sEmail As String) As String
-            Throw New NotImplementedException("Request.CleanEmail")
+            Dim oMatch As Match = Regex.Match(If(sEmail, ""), "[^\s<>""':;]+@[^\s<>"";]+")
+            If Not oMatch.Success Then Return ""
+            Return If(ResolveAddress(oMatch.Value), "")
         End Function
 
         ''' <summary>True when the sender address is one of the mailbox's own.</summary>

@@ -207,8 +207,49 @@ Namespace Mondo
             Return String.Join(",", Text.RegularExpressions.Regex.Matches(sRecipients, "\[MOBILE:[^\]]*\]", Text.RegularExpressions.RegexOptions.IgnoreCase).Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value))
         End Function
 
+        ''' <summary>
+        ''' The appointment as iCalendar text: the VEVENT of the properties (times in UTC, or
+        ''' dates for an all-day event), with its organizer, attendees (required and optional),
+        ''' busy status, class, alarm and recurrence rule; the recurrence pattern stored on the item
+        ''' gives the rule when the properties have none.
+        ''' </summary>
         Public Shared Function GetAppointmentAsVCal(ByVal oProps As VCalendarProps, ByVal oStoreItem As StoreItem, ByVal bUnicode As Boolean) As String
-            Throw New NotImplementedException("WebRequest.GetAppointmentAsVCal")
+            Dim E = Function(sText As String) modCalendar.EncodeDataString(If(sText, "").Trim(), "UTF-8", True)
+            Dim oText As New Text.StringBuilder("BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//CylaTia//WebMail//EN" & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.Method) Then oText.Append("METHOD:" & oProps.Method & vbCrLf)
+            oText.Append("BEGIN:VEVENT" & vbCrLf & "UID:" & If(oProps.UID, CStr(oProps.ItemID)) & vbCrLf & "DTSTAMP:" & If(String.IsNullOrEmpty(oProps.sLastModified), modCalendar.GetVCalTimeString(Date.UtcNow, True, "Z"), oProps.sLastModified) & vbCrLf)
+            If oProps.bAllDayEvent Then
+                oText.Append("DTSTART;VALUE=DATE:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, False, "") & vbCrLf & "DTEND;VALUE=DATE:" & modCalendar.GetVCalTimeString(If(oProps.oLocalFinishTime > oProps.oLocalStartTime.Date, oProps.oLocalFinishTime, oProps.oLocalStartTime.AddDays(1)), False, "") & vbCrLf)
+            Else
+                oText.Append("DTSTART:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, True, "Z") & vbCrLf & "DTEND:" & modCalendar.GetVCalTimeString(oProps.oLocalFinishTime, True, "Z") & vbCrLf)
+            End If
+            oText.Append("SUMMARY:" & E(oProps.Summary) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.Location) Then oText.Append("LOCATION:" & E(oProps.Location) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.Description) Then oText.Append("DESCRIPTION:" & E(oProps.Description) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.OrganizerEMail) Then oText.Append("ORGANIZER" & If(String.IsNullOrEmpty(oProps.SenderDisplayName), "", ";CN=""" & oProps.SenderDisplayName.Replace("""", "") & """") & ":mailto:" & oProps.OrganizerEMail & vbCrLf)
+            For Each oAttendee In {({oProps.sAttendees, "REQ-PARTICIPANT"}), ({oProps.sOptionalAttendees, "OPT-PARTICIPANT"})}
+                For Each sAddress As String In Text.RegularExpressions.Regex.Matches(If(oAttendee(0), ""), "[^\s;,<>""]+@[^\s;,<>""]+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value).Distinct(StringComparer.OrdinalIgnoreCase)
+                    oText.Append("ATTENDEE;ROLE=" & oAttendee(1) & ";PARTSTAT=NEEDS-ACTION;RSVP=TRUE:mailto:" & sAddress & vbCrLf)
+                Next
+            Next
+            If Not String.IsNullOrEmpty(oProps.sCDOBusyStatus) Then oText.Append("X-MICROSOFT-CDO-BUSYSTATUS:" & oProps.sCDOBusyStatus & vbCrLf)
+            oText.Append("CLASS:" & If(oProps.sSensitivity = "2" OrElse oProps.sSensitivity = "3", "PRIVATE", "PUBLIC") & vbCrLf)
+            Dim sRule As String = oProps.sRRule
+            If String.IsNullOrEmpty(sRule) AndAlso oStoreItem IsNot Nothing AndAlso CStr(oStoreItem.GetProperty(CStr(oProps.ItemID), "PR_BNP_IsRecurring")) = "True" Then
+                Dim P = Function(sName As String) CStr(If(oStoreItem.GetProperty(CStr(oProps.ItemID), sName), ""))
+                sRule = "FREQ=" & {"DAILY", "WEEKLY", "MONTHLY", "MONTHLY", "YEARLY", "YEARLY", "YEARLY"}(Math.Max(0, Math.Min(6, CInt(Val(P("PR_BNP_RecurrenceType")))))) & ";INTERVAL=" & Math.Max(1, CInt(Val(P("PR_BNP_RecurrenceInterval"))))
+                If Val(P("PR_BNP_Occurrences")) > 0 Then
+                    sRule &= ";COUNT=" & CInt(Val(P("PR_BNP_Occurrences")))
+                ElseIf P("PR_BNP_NoEndDate") <> "True" AndAlso IsDate(P("PR_BNP_PatternEndDate")) Then
+                    sRule &= ";UNTIL=" & modCalendar.GetVCalTimeString(CDate(P("PR_BNP_PatternEndDate")), True, "Z")
+                End If
+            End If
+            If Not String.IsNullOrEmpty(sRule) Then oText.Append("RRULE:" & sRule & vbCrLf)
+            If oProps.ReminderSet = "1" OrElse String.Equals(oProps.ReminderSet, "True", StringComparison.OrdinalIgnoreCase) Then
+                oText.Append("BEGIN:VALARM" & vbCrLf & "ACTION:DISPLAY" & vbCrLf & "TRIGGER:-PT" & CInt(Math.Abs(Val(oProps.sReminderMinutesBeforeStart))) & "M" & vbCrLf & "END:VALARM" & vbCrLf)
+            End If
+            oText.Append("END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf)
+            Return oText.ToString()
         End Function
 
         ''' <summary>
@@ -387,8 +428,28 @@ Namespace Mondo
             Response.Write("</BASEELEMENT>")
         End Sub
 
+        ''' <summary>
+        ''' Answers the appointments of the mailbox's calendar whose reminder is due: set, and now
+        ''' between the reminder time and the end, with their start in the user's time (the offset).
+        ''' </summary>
         Public Sub CheckAppointmentReminder(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal lGMTOffset As Long)
-            Throw New NotImplementedException("WebRequest.CheckAppointmentReminder")
+            Dim oList As New AppointmentItems
+            Dim oTable As New DataTable("Appointments")
+            oList.AddColumnsMessagesTable(oTable)
+            Dim oView As New DataView(oTable)
+            oList.ListAppointmentsEx(oView, sPostoffice, sMailbox, 0, -1, Date.UtcNow, 0, Date.UtcNow, Date.UtcNow)
+            Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = "\Calendar", .MessageClass = 2}
+            oStore.OpenFolder(1)
+            Response.Write(BaseElement.Header(Request("Cmd"), "REMINDERS", "") & "<RETURNVALUE>1</RETURNVALUE>")
+            For Each oRow As DataRowView In oView
+                Dim sID As String = CStr(oRow("MessageID"))
+                If CStr(If(oStore.GetProperty(sID, "PR_BNP_ReminderSet"), "")) <> "1" Then Continue For
+                Dim dStart As Date = CDate(oRow("StartDate"))
+                Dim dDue As Date = dStart.AddMinutes(-Val(oStore.GetProperty(sID, "PR_BNP_ReminderMinutesBeforeStart")))
+                If Date.UtcNow < dDue OrElse Date.UtcNow > CDate(oRow("EndDate")) Then Continue For
+                Response.Write("<REMINDER ID=""" & System.Security.SecurityElement.Escape(sID) & """><SUBJECT>" & CDATA(ARPDev.TransferEncoding.DecodeMIMEHeader(oRow("Subject"), "UTF-8")) & "</SUBJECT><STARTTIME>" & dStart.AddMinutes(-lGMTOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME></REMINDER>")
+            Next
+            Response.Write("</BASEELEMENT>")
         End Sub
 
         ''' <summary>
