@@ -132,6 +132,32 @@ Namespace CylaTia.Appointments
             Return lMonth
         End Function
 
+        ''' <summary>The busy status (0 free, 1 tentative, 2 busy, 3 away) of each occurrence of the calendar of Postoffice and Mailbox over the range.</summary>
+        Private Shared Function Busy(ByVal dStart As Date, ByVal dEnd As Date, ByVal sExceptID As String) As List(Of Tuple(Of Date, Date, Integer))
+            Dim oStore As New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, .Folder = "\Calendar", .MessageClass = 2}
+            oStore.OpenFolder(1)
+            Return New FreeBusy().GetAppointmentOccurrencesForRange(CStr(Postoffice), Mailbox, dStart, dEnd, 0, "\Calendar").Where(Function(o) o.ID <> sExceptID).Select(
+                Function(o) Tuple.Create(o.AppointmentStartDate, o.AppointmentEndDate, If(P(oStore, o.ID, "PR_BNP_BusyStatus") = "", 2, CInt(Val(P(oStore, o.ID, "PR_BNP_BusyStatus")))))).ToList()
+        End Function
+
+        ''' <summary>The calendar's free/busy over the range, a digit per interval (minutes): the highest busy status of what overlaps it.</summary>
+        Public Shared Function GetFreeBusyMask(ByVal dStart As Date, ByVal dEnd As Date, ByVal lInterval As Long, ByVal iFlags As Integer) As String
+            Dim aBusy = Busy(dStart, dEnd, Nothing)
+            Dim oMask As New Text.StringBuilder
+            Dim dSlot As Date = dStart
+            While dSlot < dEnd AndAlso lInterval > 0
+                Dim dSlotEnd As Date = dSlot.AddMinutes(lInterval)
+                oMask.Append(aBusy.Where(Function(b) b.Item1 < dSlotEnd AndAlso b.Item2 > dSlot).Select(Function(b) b.Item3).DefaultIfEmpty(0).Max())
+                dSlot = dSlotEnd
+            End While
+            Return oMask.ToString()
+        End Function
+
+        ''' <summary>1 when something other than the appointment sID keeps the calendar busy (status 2 or 3) in the range, else 0.</summary>
+        Public Shared Function CheckFreeBusy(ByVal dStart As Date, ByVal dEnd As Date, ByVal lInterval As Long, ByVal iFlags As Integer, ByVal sID As String) As Long
+            Return If(Busy(dStart, dEnd, sID).Any(Function(b) b.Item3 >= 2), 1, 0)
+        End Function
+
         ''' <summary>The mailbox's time zone (its TimeZone option); Nothing when it has none.</summary>
         Public Shared Function GetUserTimeZone(ByVal sPostoffice As Object, ByVal sMailbox As Object) As CylaTia.Administration.InteropTimeZoneInfo
             Return CylaTia.Administration.modTimeZone.GetTimeZonebyID(CylaTia.Administration.SystemOption.GetSystemOption(2, sPostoffice & "/" & sMailbox, "TimeZone", ""))
@@ -279,7 +305,7 @@ Namespace CylaTia.Appointments
                 AppointmentItems.GetAppointmentItemProps(oSeries, oStore, 0, Nothing)
                 Dim oLength As TimeSpan = oSeries.AppointmentEndDate - oSeries.AppointmentStartDate
                 For Each dStart As Date In OccurrenceStarts(oStore, sID, dTo)
-                    If dStart + oLength <= dFrom Then Continue For
+                    If dStart + oLength <= dFrom OrElse dStart >= dTo Then Continue For
                     oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = oSeries.Subject, .Location = oSeries.Location, .Body = oSeries.Body, .AllDayEvent = oSeries.AllDayEvent,
                         .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), .AppointmentEndDate = Date.SpecifyKind(dStart + oLength, DateTimeKind.Utc), .InstanceDate = Date.SpecifyKind(dStart, DateTimeKind.Utc),
                         .IsRecurring = oSeries.IsRecurring, .ReminderSet = oSeries.ReminderSet, .ReminderMinutesBeforeStart = oSeries.ReminderMinutesBeforeStart})

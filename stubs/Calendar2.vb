@@ -13,13 +13,15 @@ Namespace CylaTia.Appointments
             Return Regex.Replace(If(sCalendar, ""), "\r?\n[ \t]", "").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         End Function
 
-        ''' <summary>The lines of the property (name, then ";" parameters or ":") in the first VEVENT, else the whole text.</summary>
+        ''' <summary>The lines of the property (name, then ";" parameters or ":") in the first VEVENT, else before it (METHOD ...).</summary>
         Friend Shared Function PropertyLines(ByVal sCalendar As String, ByVal sName As String) As List(Of String)
             Dim aLines = Unfold(sCalendar)
             Dim iStart As Integer = Array.FindIndex(aLines, Function(l) l.Equals("BEGIN:VEVENT", StringComparison.OrdinalIgnoreCase))
             Dim iEnd As Integer = Array.FindIndex(aLines, Math.Max(0, iStart), Function(l) l.Equals("END:VEVENT", StringComparison.OrdinalIgnoreCase))
             If iStart < 0 OrElse iEnd < 0 Then iStart = 0 : iEnd = aLines.Length
-            Return aLines.Skip(iStart).Take(iEnd - iStart).Where(Function(l) Regex.IsMatch(l, "^" & Regex.Escape(sName) & "[;:]", RegexOptions.IgnoreCase)).ToList()
+            Dim IsProperty = Function(l As String) Regex.IsMatch(l, "^" & Regex.Escape(sName) & "[;:]", RegexOptions.IgnoreCase)
+            Dim aFound = aLines.Skip(iStart).Take(iEnd - iStart).Where(IsProperty).ToList()
+            Return If(aFound.Count > 0, aFound, aLines.Take(Math.Max(iStart, 0)).Where(IsProperty).ToList())
         End Function
 
         ''' <summary>The value of a property line: the text after the first ":" outside quotes.</summary>

@@ -14,12 +14,6 @@ Namespace CylaTia.Appointments
     Partial Public Class AppointmentItems
         Public Sub New()
         End Sub
-        Public Shared Function CheckFreeBusy(ByVal a0 As Date, ByVal a1 As Date, ByVal a2 As Long, ByVal a3 As Integer, ByVal a4 As String) As Long
-            Throw New NotImplementedException("AppointmentItems.CheckFreeBusy")
-        End Function
-        Public Shared Function GetFreeBusyMask(ByVal a0 As Date, ByVal a1 As Date, ByVal a2 As Long, ByVal a3 As Integer) As String
-            Throw New NotImplementedException("AppointmentItems.GetFreeBusyMask")
-        End Function
         Public Shared Property Mailbox As String
         Public Shared Property Postoffice As Object
     End Class

@@ -18,9 +18,6 @@ Namespace CylaTia.Messages
         Public Function Compose_AddAttachment(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String) As Integer
             Throw New NotImplementedException("MailMessage.Compose_AddAttachment")
         End Function
-        Public Sub Compose_AddMessagePart(ByVal a0 As Integer, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String, ByVal a5 As String, ByVal a6 As String, ByVal a7 As String)
-            Throw New NotImplementedException("MailMessage.Compose_AddMessagePart")
-        End Sub
         Public Property ContentType As String
         Public Function ConvertIMGCIDToGetContent(ByVal a0 As Object) As String
             Throw New NotImplementedException("MailMessage.ConvertIMGCIDToGetContent")
@@ -30,9 +27,6 @@ Namespace CylaTia.Messages
         Public Sub FindReferencedYouTubeVideos(ByVal a0 As String)
             Throw New NotImplementedException("MailMessage.FindReferencedYouTubeVideos")
         End Sub
-        Public Function GetFirstVCalendar() As String
-            Throw New NotImplementedException("MailMessage.GetFirstVCalendar")
-        End Function
         Public Function GetHTMLBody(ByVal a0 As Boolean, ByVal a1 As Boolean) As String
             Throw New NotImplementedException("MailMessage.GetHTMLBody")
         End Function

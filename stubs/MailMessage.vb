@@ -542,6 +542,36 @@ Namespace CylaTia.Messages
         End Function
 
         ''' <summary>
+        ''' Adds a part to the stored message: the data, given in its transfer encoding, of the
+        ''' content type (with its method parameter for text/calendar) under the file name.
+        ''' </summary>
+        Public Sub Compose_AddMessagePart(ByVal iPosition As Integer, ByVal sContentType As String, ByVal sData As String, ByVal sCharset As String, ByVal sFileName As String, ByVal sContentID As String, ByVal sMethod As String, ByVal sTransferEncoding As String)
+            Dim sFile As String = FileOf(FolderPath, MessageID)
+            If Not File.Exists(sFile) Then Return
+            Dim oMessage As MimeMessage = MimeMessage.Load(sFile)
+            Dim bEncoded As Boolean = String.Equals(sTransferEncoding, "quoted-printable", StringComparison.OrdinalIgnoreCase)
+            Dim oPart As New MimePart(sContentType) With {.Content = New MimeContent(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(If(sData, ""))), If(bEncoded, ContentEncoding.QuotedPrintable, ContentEncoding.Default)), .ContentTransferEncoding = ContentEncoding.QuotedPrintable}
+            oPart.ContentType.Charset = "utf-8"
+            If Not String.IsNullOrEmpty(sMethod) Then oPart.ContentType.Parameters.Add("method", sMethod)
+            If Not String.IsNullOrEmpty(sFileName) Then oPart.ContentType.Name = sFileName
+            Dim oMixed As Multipart = TryCast(oMessage.Body, Multipart)
+            If oMixed Is Nothing OrElse oMixed.ContentType.MediaSubtype.ToLowerInvariant() <> "mixed" Then
+                oMixed = New Multipart("mixed") From {oMessage.Body}
+                oMessage.Body = oMixed
+            End If
+            oMixed.Insert(Math.Max(0, Math.Min(iPosition, oMixed.Count)), oPart)
+            oMessage.WriteTo(sFile)
+            mMessage = oMessage
+        End Sub
+
+        ''' <summary>The text of the message's first text/calendar part; "" when it has none.</summary>
+        Public Function GetFirstVCalendar() As String
+            If Not Load() Then Return ""
+            Dim oPart = mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault(Function(p) p.ContentType.IsMimeType("text", "calendar"))
+            Return If(oPart Is Nothing, "", oPart.Text)
+        End Function
+
+        ''' <summary>
         ''' Delivers the stored message to its resolved recipients: into the Inbox of a mailbox of the
         ''' store, else into the store's outgoing queue (Queue\Outgoing). With SaveToSentItems the
         ''' message then moves from its folder to Sent Items (unless the mailbox's
@@ -683,7 +713,7 @@ Namespace CylaTia.Messages
             Private Function Find() As MimePart
                 Dim sFile As String = Path.Combine(MessageStore.FolderPath(Postoffice, UserName, RelativeFolderPath), MessageID)
                 If String.IsNullOrEmpty(MessageID) OrElse Not File.Exists(sFile) Then Return Nothing
-                Dim aParts = MimeMessage.Load(sFile).BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse p.ContentId IsNot Nothing).ToList()
+                Dim aParts = MimeMessage.Load(sFile).BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse p.ContentId IsNot Nothing OrElse p.FileName IsNot Nothing).ToList()
                 If Not String.IsNullOrEmpty(AttachmentFileName) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase))
                 If Not String.IsNullOrEmpty(ContentID) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.ContentId, ContentID.Trim("<"c, ">"c), StringComparison.OrdinalIgnoreCase))
                 Dim iSequence As Integer = CInt(Val(SequenceID))

@@ -345,7 +345,7 @@ Partial Public Class Request
             Exit Sub
         End If
 
-        WriteAttachedAppointment(MessageID, Folder, Filename)
+        Attachment(MessageID, Folder, Filename)
     End Sub
     Public Sub GetAttendeeResponseStatus()
         Dim ID As String
@@ -355,7 +355,7 @@ Partial Public Class Request
         If Len(ID) > 0 Then
             Response.Write(WebRequest.BaseElement.Header(MyValue("Cmd"), "RESULT", "ITEMID=""" & Server.HtmlEncode(ID) & """"))
 
-            WriteAttendeeStatus(ID)
+            AttendeesDetails(ID)
 
             Response.Write("</BASEELEMENT>")
         End If

@@ -362,11 +362,11 @@ Partial Class Request
                 Case "APPOINTMENT-TENTATIVE"
                     Me.AcceptAppointmentTentatively(True, "")
                 Case "APPOINTMENT-ATTACHED-ACCEPT"
-                    Me.AcceptAttachedAppointment()
+                    Me.AcceptAppointment()
                 Case "APPOINTMENT-ATTACHED-TENTATIVE"
-                    Me.TentativelyAcceptAttachedAppointment()
+                    Me.TentativeAppointment()
                 Case "APPOINTMENT-ATTACHED-DECLINE"
-                    Me.DeclineAttachedAppointment()
+                    Me.DeclineAppointment()
                 Case "APPOINTMENT-UPDATE-ATTENDEE-STATUS"
                     Dim blnAttached As Boolean = False
                     Dim strFilename As String = ""

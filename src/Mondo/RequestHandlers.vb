@@ -147,17 +147,11 @@ Namespace Mondo
             Response.Write("</" & sSchema & ">" & vbCrLf & "</BASEELEMENT>")
         End Sub
 
+        ''' <summary>The iIndex-th (from 1) piece of the text split at the separator; the whole text for a text without it, "" past the end.</summary>
         Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
-            Throw New NotImplementedException("Request.GetListItem")
+            Dim aItems = If(sList, "").Split(New String() {sSeparator}, StringSplitOptions.None)
+            Return If(iIndex >= 1 AndAlso iIndex <= aItems.Length, aItems(iIndex - 1).Trim(), "")
         End Function
-
-        Private Sub WriteAttendeeStatus(ByVal sID As String)
-            Throw New NotImplementedException("Request.WriteAttendeeStatus")
-        End Sub
-
-        Private Sub WriteAttachedAppointment(ByVal sMessageID As String, ByVal sFolder As String, ByVal sFilename As String)
-            Throw New NotImplementedException("Request.WriteAttachedAppointment")
-        End Sub
 
         ''' <summary>The format the mailbox writes messages in (its MsgFormat option, HTML unless set).</summary>
         Private ReadOnly Property ViewMode As String
@@ -240,8 +234,9 @@ Namespace Mondo
             Return If(sPath, "").Replace("/"c, cSeparator).Replace("\"c, cSeparator)
         End Function
 
-        Private Function GetNameFromEmailAddress(ByVal sEmail As String) As String
-            Throw New NotImplementedException("Request.GetNameFromEmailAddress")
+        ''' <summary>The mailbox of the postoffice the address delivers to; "" for an outside address.</summary>
+        Private Function GetNameFromEmailAddress(ByVal sAddress As String) As String
+            Return If(ResolveAddress(sAddress), "")
         End Function
 
         ''' <summary>Answers the message ID of the folder as it is stored: its headers and MIME source.</summary>
@@ -361,18 +356,6 @@ Namespace Mondo
             Dim oMessage As New CylaTia.Messages.MailMessage
             Return Mailbox.MailboxHasAddress(sPostoffice, sMailbox, oMessage.StripAddressList(sFrom))
         End Function
-
-        Private Sub AcceptAttachedAppointment()
-            Throw New NotImplementedException("Request.AcceptAttachedAppointment")
-        End Sub
-
-        Private Sub TentativelyAcceptAttachedAppointment()
-            Throw New NotImplementedException("Request.TentativelyAcceptAttachedAppointment")
-        End Sub
-
-        Private Sub DeclineAttachedAppointment()
-            Throw New NotImplementedException("Request.DeclineAttachedAppointment")
-        End Sub
 
         Private Function GetItemCount(ByVal sSchema As String) As Integer
             Throw New NotImplementedException("Request.GetItemCount")
