@@ -14,7 +14,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscToken As Global.uscLanguageToken
+    Protected WithEvents uscToken As Global.CylaTia.Clients.WebMail.Mondo.uscLanguageToken
 
     '''<summary>
     '''UscStyleHeader1 control.
@@ -23,7 +23,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents UscStyleHeader1 As Global.uscStyleHeader
+    Protected WithEvents UscStyleHeader1 As Global.CylaTia.Clients.WebMail.Mondo.uscStyleHeader
 
     '''<summary>
     '''ScriptsInclude control.
@@ -32,7 +32,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ScriptsInclude As Global.ScriptsInclude
+    Protected WithEvents ScriptsInclude As Global.CylaTia.Clients.WebMail.Mondo.ScriptsInclude
 
     '''<summary>
     '''uscAccess control.
@@ -41,7 +41,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscAccess As Global.uscAccess
+    Protected WithEvents uscAccess As Global.CylaTia.Clients.WebMail.Mondo.uscAccess
 
     '''<summary>
     '''AppointmentDetailsFrameHeader control.
@@ -50,7 +50,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents AppointmentDetailsFrameHeader As Global.uscPageBorder_Start
+    Protected WithEvents AppointmentDetailsFrameHeader As Global.CylaTia.Clients.WebMail.Mondo.uscPageBorder_Start
 
     '''<summary>
     '''uscApptDetails control.
@@ -59,7 +59,7 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents uscApptDetails As Global.AppointmentDetails
+    Protected WithEvents uscApptDetails As Global.CylaTia.Clients.WebMail.AppointmentDetails
 
     '''<summary>
     '''AppointmentDetailsFrameFooter control.
@@ -68,6 +68,6 @@ Partial Public Class ComposeAppointment
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents AppointmentDetailsFrameFooter As Global.uscPageBorder_End
+    Protected WithEvents AppointmentDetailsFrameFooter As Global.CylaTia.Clients.WebMail.Mondo.uscPageBorder_End
 End Class
 End Namespace

@@ -16,6 +16,11 @@ Namespace Mondo
             Return GetVirtualDirectoryName(oRequest, "Mondo", "") & "/Mondo/lang/sys/"
         End Function
 
+        ''' <summary>The web path of the form templates when the WebMail "Forms Web Path" option names one, else "".</summary>
+        Public Function GetFormsWebPath(ByVal oRequest As HttpRequest) As String
+            Return RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Forms Web Path", "", "")
+        End Function
+
         ''' <summary>True when the path climbs out of its folder through a ".." part.</summary>
         Public Shared Function IllegalParentPath(ByVal sPath As String) As Boolean
             Return Text.RegularExpressions.Regex.IsMatch(If(sPath, ""), "(^|[\\/])\.\.([\\/]|$)")

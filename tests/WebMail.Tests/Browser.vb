@@ -71,6 +71,11 @@ Public Class Browser
         Return Text(Post(Handler, oFields))
     End Function
 
+    ''' <summary>Sends a request as this browser and answers its text.</summary>
+    Public Function Send(ByVal oRequest As HttpRequestMessage) As String
+        Return Text(mClient.SendAsync(oRequest).Result)
+    End Function
+
     ''' <summary>Posts a command with one file as a multipart form, as the client's upload does.</summary>
     Public Function Upload(ByVal sCmd As String, ByVal sFileName As String, ByVal aData As Byte(), ByVal sType As String, ParamArray aArgs() As String) As String
         Using oForm As New MultipartFormDataContent

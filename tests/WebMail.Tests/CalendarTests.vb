@@ -1,0 +1,111 @@
+''' <summary>Appointments, meeting requests and free/busy, through the request handler and the appointment page.</summary>
+Public Class CalendarTests
+
+    Private Shared Function SignedIn(Optional ByVal sUser As String = "alice@example.com", Optional ByVal sPassword As String = "Wonderland1") As Browser
+        Dim oBrowser As New Browser
+        oBrowser.Login(sUser, sPassword)
+        Return oBrowser
+    End Function
+
+    Private Shared Function Events(ByVal oBrowser As Browser, ByVal sFrom As String, ByVal sTo As String) As String
+        Dim oRequest As New HttpRequestMessage(HttpMethod.Post, Browser.BaseUrl & Browser.Handler) With {.Content = New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"Cmd", "LIST-EVENTS"}, {"ME_VALIDATIONTOKEN", oBrowser.ValidationToken}, {"start", sFrom}, {"end", sTo}})}
+        oRequest.Headers.Accept.ParseAdd("application/json")
+        Return oBrowser.Send(oRequest)
+    End Function
+
+    Private Shared Function NewestMessage(ByVal sMailbox As String) As String
+        Return IO.Path.GetFileName(IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, "Inbox"), "*.MAI").OrderBy(Function(f) IO.File.GetLastWriteTimeUtc(f)).ThenBy(Function(f) f).Last())
+    End Function
+
+    <Fact>
+    Public Sub AppointmentsAreAddedEditedReadAndDeleted()
+        Using oBrowser = SignedIn()
+            Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-04-10-00", "FinishTime", "2027-01-04-11-00", "Description", "Standup", "Location", "Room 1"), "UID")
+            Dim sAppointment = oBrowser.Command("GET-APPOINTMENT", "ID", sID)
+            Assert.Equal("2027-01-04-10-00", Browser.Element(sAppointment, "STARTTIME"))
+            Assert.Equal("Room 1", Browser.Element(sAppointment, "LOCATION"))
+            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-APPOINTMENT", "ID", sID, "StartTime", "2027-01-04-14-00", "FinishTime", "2027-01-04-15-30", "Description", "Planning", "Location", "Room 2"), "RETURNVALUE"))
+            Assert.Equal("Planning", Browser.Element(oBrowser.Command("GET-APPOINTMENT", "ID", sID), "DESCRIPTION"))
+            Dim sAllDay = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-05", "FinishTime", "2027-01-05", "Description", "Holiday", "AllDayEvent", "1"), "UID")
+            Assert.Equal("1", Browser.Element(oBrowser.Command("GET-APPOINTMENT", "ID", sAllDay), "ALLDAYEVENT"))
+            Dim sSeries = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-11-09-00", "FinishTime", "2027-01-11-09-30", "Description", "Weekly", "IsRecurring", "true",
+                                                           "RecurrenceType", "1", "RecurrenceInterval", "1", "Occurrences", "4", "DayOfWeekMask", "2", "PatternStartDate", "2027-01-11"), "UID")
+            Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-18 09:00"), "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-25 09:00", "StartTime", "2027-01-25 13:00", "FinishTime", "2027-01-25 14:00", "Description", "Weekly moved"), "RETURNVALUE"))
+            Dim sFeed = Events(oBrowser, "2027-01-01", "2027-02-28")
+            Assert.Contains("""2027-01-11T09:00:00""", sFeed)
+            Assert.DoesNotContain("""2027-01-18T09:00:00""", sFeed)
+            Assert.Contains("""2027-01-25T13:00:00""", sFeed)
+            Assert.Contains("""2027-02-01T09:00:00""", sFeed)
+            Assert.DoesNotContain("""2027-02-08T09:00:00""", sFeed)
+            Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sID), "RETURNVALUE"))
+            Assert.Equal("0", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sID), "RETURNVALUE"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentListsExportsAndReminders()
+        Using oBrowser = SignedIn("bob@example.com", "Builder22")
+            Dim dSoon = Date.UtcNow.AddMinutes(10)
+            Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", dSoon.ToString("yyyy-MM-dd-HH-mm"), "FinishTime", dSoon.AddHours(1).ToString("yyyy-MM-dd-HH-mm"), "Description", "Dentist",
+                                                       "ReminderSet", "1", "ReminderMinutesBeforeStart", "15"), "UID")
+            Assert.Contains("<SUBJECT><![CDATA[Dentist]]></SUBJECT>", oBrowser.Command("LIST-APPOINTMENTS"))
+            Assert.Contains("<REMINDER ID=""" & sID & """>", oBrowser.Command("CHECK-APPOINTMENT-REMINDER"))
+            Dim sExport = oBrowser.Command("EXPORT-APPOINTMENT", "ID", sID)
+            Assert.StartsWith("BEGIN:VCALENDAR", sExport)
+            Assert.Contains("SUMMARY:Dentist", sExport)
+            Assert.Contains("TRIGGER:-PT15M", sExport)
+            Assert.Contains("UID:" & sID, oBrowser.Command("GET-CALENDAR"))
+            Assert.Contains("""title"":""Dentist""", Events(oBrowser, dSoon.ToString("yyyy-MM-dd"), dSoon.AddDays(2).ToString("yyyy-MM-dd")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MeetingRequestsAreAnsweredAndCancelled()
+        Dim sMeeting As String
+        Using oAlice = SignedIn()
+            sMeeting = Browser.Element(oAlice.Command("ADD-APPOINTMENT", "StartTime", "2027-02-03-15-00", "FinishTime", "2027-02-03-16-00", "Description", "Review", "Attendees", "bob@example.com", "SendEmail", "1"), "UID")
+        End Using
+        Using oBob = SignedIn("bob@example.com", "Builder22")
+            Dim sInvitation = NewestMessage("bob")
+            Dim sAttached = oBob.Command("GET-ATTACHED-APPOINTMENT", "MessageID", sInvitation, "Folder", "\Inbox", "Filename", "appointment.vcs")
+            Assert.Equal("REQUEST", Browser.Element(sAttached, "METHOD"))
+            Assert.Equal("Review", Browser.Element(sAttached, "SUBJECT"))
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-ACCEPT", "ID", sInvitation, "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.Contains("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
+        End Using
+        Using oAlice = SignedIn()
+            Assert.Equal("1", Browser.Element(oAlice.Command("APPOINTMENT-UPDATE-ATTENDEE-STATUS", "ID", NewestMessage("alice"), "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.Matches("<ATTENDEE ID=""bob@example.com""><PARTSTAT>ACCEPTED</PARTSTAT>", oAlice.Command("GET-ATTENDEES-RESPONSE-STATUS", "ID", sMeeting))
+            Assert.Equal("1", Browser.Element(oAlice.Command("DELETE-APPOINTMENT", "ID", sMeeting), "RETURNVALUE"))
+        End Using
+        Using oBob = SignedIn("bob@example.com", "Builder22")
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-CANCEL", "ID", NewestMessage("bob"), "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.DoesNotContain("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FreeBusyAnswersFromTheCalendar()
+        Using oBrowser = SignedIn()
+            oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-03-01-10-00", "FinishTime", "2027-03-01-12-00", "Description", "Busy morning")
+            Assert.Equal("00220000", Browser.Element(oBrowser.Command("GET-FREEBUSY", "StartDate", "2027-03-01-08-00", "EndDate", "2027-03-01-16-00", "Interval", "60", "Attendees", "alice@example.com"), "FREEBUSY"))
+            Dim sCheck = oBrowser.Command("CHECK-FREEBUSY", "ID", "1", "StartDate", "2027-03-01-11-00", "EndDate", "2027-03-01-11-30", "Attendees", "alice@example.com;bob@example.com")
+            Assert.Matches("(?s)alice@example.com.*<STATUS>1</STATUS>.*bob@example.com.*<STATUS>0</STATUS>", sCheck)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentPageOpensForNewOwnAndSharedCalendars()
+        Using oBrowser = SignedIn()
+            Dim sNew = oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Add&Date=2027-04-01")
+            Assert.Contains("<title>New appointment</title>", sNew)
+            Assert.Contains("<option value=""alice@example.com"">", sNew)
+            Assert.Contains("access: 'F'", sNew)
+            Assert.Contains("id: 'A1B2'", oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Read&ID=A1B2"))
+            Assert.Contains("access: ''", oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Read&ResourceID=SF:example.com/bob/Calendar"))
+        End Using
+    End Sub
+
+End Class
