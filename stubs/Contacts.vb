@@ -197,9 +197,8 @@ Namespace CylaTia.MailboxContact
         ''' <summary>The members that are contacts of the folder, a row each with their fields.</summary>
         Public Function ListMembers(Optional ByVal sFilter As Object = Nothing, Optional ByVal iThumbnails As Long = 0) As DataView
             Dim oTable As New DataTable("Members")
-            Dim aColumns = {({"ContactID", "ME_ITEM_ID"}), ({"Email", "PR_EMAIL_ADDRESS"}), ({"LastName", "PR_SURNAME"}), ({"FirstName", "PR_GIVEN_NAME"}), ({"MiddleName", "PR_MIDDLE_NAME"}),
-                            ({"FullName", "PR_DISPLAY_NAME"}), ({"Nickname", "PR_NICKNAME"}), ({"Title", "PR_DISPLAY_NAME_PREFIX"}), ({"PhoneW", "PR_OFFICE_TELEPHONE_NUMBER"}),
-                            ({"PhoneH", "PR_HOME_TELEPHONE_NUMBER"}), ({"PhoneM", "PR_CELLULAR_TELEPHONE_NUMBER"}), ({"Business", "PR_COMPANY_NAME"}), ({"Department", "PR_DEPARTMENT_NAME"})}
+            Dim aColumns = {({"ContactID", "ME_ITEM_ID"})}.Concat({"Email", "LastName", "FirstName", "MiddleName", "FullName", "NickName", "Title", "PhoneW", "PhoneH", "PhoneM", "Business", "Department"}.Select(
+                Function(c) {c, ContactProperties.Fields(c)})).ToArray()
             For Each aColumn In aColumns
                 oTable.Columns.Add(aColumn(0), GetType(String))
             Next
@@ -209,7 +208,7 @@ Namespace CylaTia.MailboxContact
                 If oStore.SelectItem(sMember) = 0 Then Continue For
                 Dim oRow As DataRow = oTable.NewRow()
                 For Each aColumn In aColumns
-                    oRow(aColumn(0)) = oStore.GetProperty(sMember, aColumn(1))
+                    oRow(aColumn(0)) = If(oStore.GetProperty(sMember, aColumn(1)), "")
                 Next
                 oRow("ContactID") = sMember
                 oTable.Rows.Add(oRow)

@@ -1,19 +1,13 @@
 ''' <summary>Contacts, contact groups and the address book, through the request handler.</summary>
 Public Class ContactTests
 
-    Private Shared Function SignedIn() As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login("alice@example.com", "Wonderland1")
-        Return oBrowser
-    End Function
-
     Private Shared Function AddContact(ByVal oBrowser As Browser, ParamArray aFields() As String) As String
         Return Browser.Element(oBrowser.Command("ADD-CONTACT", aFields), "UID")
     End Function
 
     <Fact>
     Public Sub ContactsAreAddedReadEditedAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sID = AddContact(oBrowser, "Email", "gina@far.example", "FirstName", "Gina", "LastName", "Grey", "PhoneM", "0700", "Note", "Met in Oslo")
             Assert.Contains("<ELEMENT ID=""" & sID & """", oBrowser.Command("LIST-CONTACTS", "Filter", "gina@"))
             Dim sContact = oBrowser.Command("GET-CONTACT", "ID", sID)
@@ -32,7 +26,7 @@ Public Class ContactTests
 
     <Fact>
     Public Sub ContactListsAddressBookAndAddressChecks()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             For Each sName In {"Zed", "Amy", "Kim"}
                 AddContact(oBrowser, "Email", sName.ToLower() & "@list.example", "FullName", sName & " Lister")
             Next
@@ -54,7 +48,7 @@ Public Class ContactTests
 
     <Fact>
     Public Sub ContactSourceCsvAndPicture()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim aPicture = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC")
             Assert.Contains("OnSubmitComplete(1,'hal.jpg'", oBrowser.Upload("UPLOAD-FILE", "hal.png", aPicture, "image/png", "FileName", "hal.jpg"))
             Dim sID = AddContact(oBrowser, "Email", "hal@far.example", "FullName", "Hal; Jr", "PhoneW", "0100", "Business", "Acme", "PhotoFileName", "hal.jpg")
@@ -72,12 +66,14 @@ Public Class ContactTests
 
     <Fact>
     Public Sub ContactGroupsKeepTheirMembers()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sIvy = AddContact(oBrowser, "Email", "ivy@far.example", "FirstName", "Ivy", "LastName", "Ink")
             Dim sJon = AddContact(oBrowser, "Email", "jon@far.example", "FirstName", "Jon", "LastName", "Jay")
             Dim sGroup = Browser.Element(oBrowser.Command("ADD-CONTACTGROUP", "GroupName", "Team", "Members", sIvy), "UID")
             Assert.Contains("<GROUP ID=""" & sGroup & """><NAME><![CDATA[Team]]>", oBrowser.Command("LIST-CONTACTGROUPS"))
-            Assert.Contains("<MEMBER ID=""" & sIvy & """><EMAIL><![CDATA[ivy@far.example]]>", oBrowser.Command("GET-CONTACTGROUP", "ID", sGroup))
+            Dim sMembers = oBrowser.Command("GET-CONTACTGROUP", "ID", sGroup)
+            Assert.Contains("<MEMBER ID=""" & sIvy & """><EMAIL><![CDATA[ivy@far.example]]>", sMembers)
+            Assert.Contains("<FIRSTNAME><![CDATA[Ivy]]></FIRSTNAME>", sMembers)
             Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-CONTACTGROUP", "ID", sGroup, "GroupName", "Crew", "Members", sJon), "RETURNVALUE"))
             Dim sEdited = oBrowser.Command("GET-CONTACTGROUP", "ID", sGroup)
             Assert.Equal("Crew", Browser.Element(sEdited, "NAME"))
