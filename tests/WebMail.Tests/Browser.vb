@@ -54,6 +54,13 @@ Public Class Browser
     Public ValidationToken As String = ""
     Public SessionID As String = ""
 
+    ''' <summary>A new browser signed in through the request handler (as alice unless told).</summary>
+    Public Shared Function SignedIn(Optional ByVal sUser As String = "alice@example.com", Optional ByVal sPassword As String = "Wonderland1") As Browser
+        Dim oBrowser As New Browser
+        oBrowser.Login(sUser, sPassword)
+        Return oBrowser
+    End Function
+
     ''' <summary>Signs in through the request handler's LOGIN command and keeps the validation token it answers.</summary>
     Public Function Login(ByVal sUser As String, ByVal sPassword As String) As String
         Dim sAnswer = Text(Post(Handler, New Dictionary(Of String, String) From {{"Cmd", "LOGIN"}, {"Username", sUser}, {"Password", sPassword}}))

@@ -1,12 +1,6 @@
 ''' <summary>Appointments, meeting requests and free/busy, through the request handler and the appointment page.</summary>
 Public Class CalendarTests
 
-    Private Shared Function SignedIn(Optional ByVal sUser As String = "alice@example.com", Optional ByVal sPassword As String = "Wonderland1") As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login(sUser, sPassword)
-        Return oBrowser
-    End Function
-
     Private Shared Function Events(ByVal oBrowser As Browser, ByVal sFrom As String, ByVal sTo As String) As String
         Dim oRequest As New HttpRequestMessage(HttpMethod.Post, Browser.BaseUrl & Browser.Handler) With {.Content = New FormUrlEncodedContent(New Dictionary(Of String, String) From {
             {"Cmd", "LIST-EVENTS"}, {"ME_VALIDATIONTOKEN", oBrowser.ValidationToken}, {"start", sFrom}, {"end", sTo}})}
@@ -20,7 +14,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub AppointmentsAreAddedEditedReadAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-04-10-00", "FinishTime", "2027-01-04-11-00", "Description", "Standup", "Location", "Room 1"), "UID")
             Dim sAppointment = oBrowser.Command("GET-APPOINTMENT", "ID", sID)
             Assert.Equal("2027-01-04-10-00", Browser.Element(sAppointment, "STARTTIME"))
@@ -46,7 +40,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub AppointmentListsExportsAndReminders()
-        Using oBrowser = SignedIn("bob@example.com", "Builder22")
+        Using oBrowser = Browser.SignedIn("bob@example.com", "Builder22")
             Dim dSoon = Date.UtcNow.AddMinutes(10)
             Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", dSoon.ToString("yyyy-MM-dd-HH-mm"), "FinishTime", dSoon.AddHours(1).ToString("yyyy-MM-dd-HH-mm"), "Description", "Dentist",
                                                        "ReminderSet", "1", "ReminderMinutesBeforeStart", "15"), "UID")
@@ -64,10 +58,10 @@ Public Class CalendarTests
     <Fact>
     Public Sub MeetingRequestsAreAnsweredAndCancelled()
         Dim sMeeting As String
-        Using oAlice = SignedIn()
+        Using oAlice = Browser.SignedIn()
             sMeeting = Browser.Element(oAlice.Command("ADD-APPOINTMENT", "StartTime", "2027-02-03-15-00", "FinishTime", "2027-02-03-16-00", "Description", "Review", "Attendees", "bob@example.com", "SendEmail", "1"), "UID")
         End Using
-        Using oBob = SignedIn("bob@example.com", "Builder22")
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
             Dim sInvitation = NewestMessage("bob")
             Dim sAttached = oBob.Command("GET-ATTACHED-APPOINTMENT", "MessageID", sInvitation, "Folder", "\Inbox", "Filename", "appointment.vcs")
             Assert.Equal("REQUEST", Browser.Element(sAttached, "METHOD"))
@@ -75,12 +69,12 @@ Public Class CalendarTests
             Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-ACCEPT", "ID", sInvitation, "Folder", "\Inbox"), "RETURNVALUE"))
             Assert.Contains("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
         End Using
-        Using oAlice = SignedIn()
+        Using oAlice = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oAlice.Command("APPOINTMENT-UPDATE-ATTENDEE-STATUS", "ID", NewestMessage("alice"), "Folder", "\Inbox"), "RETURNVALUE"))
             Assert.Matches("<ATTENDEE ID=""bob@example.com""><PARTSTAT>ACCEPTED</PARTSTAT>", oAlice.Command("GET-ATTENDEES-RESPONSE-STATUS", "ID", sMeeting))
             Assert.Equal("1", Browser.Element(oAlice.Command("DELETE-APPOINTMENT", "ID", sMeeting), "RETURNVALUE"))
         End Using
-        Using oBob = SignedIn("bob@example.com", "Builder22")
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
             Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-CANCEL", "ID", NewestMessage("bob"), "Folder", "\Inbox"), "RETURNVALUE"))
             Assert.DoesNotContain("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
         End Using
@@ -88,7 +82,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub FreeBusyAnswersFromTheCalendar()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-03-01-10-00", "FinishTime", "2027-03-01-12-00", "Description", "Busy morning")
             Assert.Equal("00220000", Browser.Element(oBrowser.Command("GET-FREEBUSY", "StartDate", "2027-03-01-08-00", "EndDate", "2027-03-01-16-00", "Interval", "60", "Attendees", "alice@example.com"), "FREEBUSY"))
             Dim sCheck = oBrowser.Command("CHECK-FREEBUSY", "ID", "1", "StartDate", "2027-03-01-11-00", "EndDate", "2027-03-01-11-30", "Attendees", "alice@example.com;bob@example.com")
@@ -98,7 +92,7 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub AppointmentPageOpensForNewOwnAndSharedCalendars()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sNew = oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Add&Date=2027-04-01")
             Assert.Contains("<title>New appointment</title>", sNew)
             Assert.Contains("<option value=""alice@example.com"">", sNew)

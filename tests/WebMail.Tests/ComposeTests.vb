@@ -1,12 +1,6 @@
 ''' <summary>Compose and send, through the request handler and the compose pages.</summary>
 Public Class ComposeTests
 
-    Private Shared Function SignedIn() As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login("alice@example.com", "Wonderland1")
-        Return oBrowser
-    End Function
-
     ''' <summary>The text of the first message file under the store folder (a mailbox folder or the queue) that holds sText; Nothing when none does.</summary>
     Private Shared Function FindMessage(ByVal sText As String, ParamArray aFolder() As String) As String
         Dim sPath = IO.Path.Combine({Browser.StoreRoot}.Concat(aFolder).ToArray())
@@ -20,7 +14,7 @@ Public Class ComposeTests
 
     <Fact>
     Public Sub SendMessageDeliversKeepsACopyAndQueuesOutsideRecipients()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sSubject = "Send " & Guid.NewGuid().ToString("N")
             Assert.Equal("1", Browser.Element(oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "CCRecipients", "carol@elsewhere.example", "Subject", sSubject, "MsgBody", "See you at noon"), "RETURNVALUE"))
             Dim sArrived = FindMessage(sSubject, Mailbox("bob", "Inbox"))
@@ -39,7 +33,7 @@ Public Class ComposeTests
         Browser.PutMessage("alice", "Inbox", "quick.MAI", "Question for Alice", "Are you coming?")
         Dim sFile = IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", "quick.MAI")
         IO.File.WriteAllText(sFile, "Disposition-Notification-To: bob@example.com" & vbCrLf & IO.File.ReadAllText(sFile))
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oBrowser.Command("QUICK-REPLY", "Folder", "\Inbox", "ID", "quick.MAI", "Reply", "Yes, on my way"), "RETURNVALUE"))
             Dim sReply = FindMessage("Yes, on my way", Mailbox("bob", "Inbox"))
             Assert.NotNull(sReply)
@@ -53,7 +47,7 @@ Public Class ComposeTests
 
     <Fact>
     Public Sub SavingADraftAgainUpdatesTheSameDraft()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sFirst = oBrowser.Command("SAVE-DRAFT", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "First draft", "MsgBody", "one")
             Dim sID = Browser.Element(sFirst, "MESSAGEID")
             Assert.Equal("1", Browser.Element(sFirst, "RETURNVALUE"))
@@ -67,7 +61,7 @@ Public Class ComposeTests
 
     <Fact>
     Public Sub AttachmentsOfADraftAreAddedStoredAndRemoved()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sID = Browser.Element(oBrowser.Command("SAVE-DRAFT", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "With file", "MsgBody", "see file"), "MESSAGEID")
             Dim sAttached = oBrowser.Upload("ATTACH-FILES", "plan.txt", Text.Encoding.UTF8.GetBytes("the plan"), "text/plain", "ID", sID)
             Assert.Contains("<ATTACHMENT><![CDATA[plan.txt]]></ATTACHMENT>", sAttached)
@@ -82,7 +76,7 @@ Public Class ComposeTests
     <Fact>
     Public Sub ComposePageRepliesForwardsReopensAndSaves()
         Browser.PutMessage("alice", "Inbox", "orig.MAI", "Quarterly figures", "The numbers are in.")
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Contains("value=""carol@elsewhere.example""", oBrowser.OpenPage("Compose.aspx", "MsgTo=carol@elsewhere.example&MsgSubject=Hi"))
             Dim sReply = oBrowser.OpenPage("Compose.aspx", "Mode=Reply&Folder=/Inbox&ID=orig.MAI")
             Assert.Contains("value=""RE: Quarterly figures""", sReply)
@@ -103,7 +97,7 @@ Public Class ComposeTests
     <Fact>
     Public Sub NewRecipientsAreAddedToContacts()
         Dim sAddress = "r" & Guid.NewGuid().ToString("N").Substring(0, 8) & "@far.example"
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sQuery = "MsgTo=" & Uri.EscapeDataString(sAddress & ";bob@example.com") & "&ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken
             Dim sCompose = Browser.Sys & "Compose.aspx?" & sQuery
             Dim sList = Browser.Text(oBrowser.Submit(sCompose, New Dictionary(Of String, String) From {

@@ -1,19 +1,13 @@
 ''' <summary>Notes, tasks and My Files, through the request handler.</summary>
 Public Class ItemTests
 
-    Private Shared Function SignedIn() As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login("alice@example.com", "Wonderland1")
-        Return oBrowser
-    End Function
-
     Private Shared Function FileRoot(ParamArray aParts() As String) As String
         Return IO.Path.Combine({Browser.StoreRoot, "Postoffices", "example.com", "FILEROOT", "alice"}.Concat(aParts).ToArray())
     End Function
 
     <Fact>
     Public Sub NotesAreAddedEditedAndReadWhileListingIsLicensed()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sID = Browser.Element(oBrowser.Command("ADD-ITEM", "Folder", "\Notes", "Subject", "Groceries", "MsgBody", "milk"), "UID")
             Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-ITEM", "Folder", "\Notes", "ID", sID, "Subject", "Groceries", "MsgBody", "eggs"), "RETURNVALUE"))
             Dim sNote = oBrowser.Command("GET-ITEM", "Folder", "\Notes", "ID", sID)
@@ -26,7 +20,7 @@ Public Class ItemTests
 
     <Fact>
     Public Sub TasksAnswerTheLicenceRefusal()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             For Each sCmd In {"LIST-TASKS", "ADD-TASK", "EDIT-TASK", "GET-TASK", "DELETE-TASK"}
                 Dim sAnswer = oBrowser.Command(sCmd, "ID", "t1", "Subject", "Plan")
                 Assert.Equal("5", Browser.Element(sAnswer, "RETURNVALUE"))
@@ -43,7 +37,7 @@ Public Class ItemTests
         IO.File.WriteAllText(FileRoot("In", "b.txt"), "b")
         Dim sOutside = IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "FILEROOT", "keep.txt")
         IO.File.WriteAllText(sOutside, "keep")
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Contains("<NAME><![CDATA[In]]></NAME>", oBrowser.Command("LIST-FILES-FOLDERS"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("RENAME-FILE", "Folder", "/In", "ID", "a.txt", "Name", "c.txt"), "RETURNVALUE"))
             Assert.Equal("0", Browser.Element(oBrowser.Command("RENAME-FILE", "Folder", "/In", "ID", "c.txt", "Name", "b.txt"), "RETURNVALUE"))

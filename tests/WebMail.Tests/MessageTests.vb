@@ -1,15 +1,9 @@
 ''' <summary>Folders and messages, through the request handler and the reading pages.</summary>
 Public Class MessageTests
 
-    Private Shared Function SignedIn() As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login("alice@example.com", "Wonderland1")
-        Return oBrowser
-    End Function
-
     <Fact>
     Public Sub FoldersAreCreatedRenamedEmptiedAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Reports"), "RETURNVALUE"))
             Assert.Contains("<![CDATA[\Reports]]>", oBrowser.Command("LIST-FOLDERS"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("RENAME-FOLDER", "Path", "\Reports", "Name", "Résumés"), "RETURNVALUE"))
@@ -29,7 +23,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub MessagesAreListedPagedSortedAndSearched()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Listed")
             Browser.PutMessage("alice", "Listed", "a.MAI", "Alpha", , "Mon, 14 Dec 2026 09:00:00 +0000")
             Browser.PutMessage("alice", "Listed", "b.MAI", "Bravo", , "Tue, 15 Dec 2026 09:00:00 +0000")
@@ -52,7 +46,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub OneMessageIsReadWithHeadersAndSource()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Browser.PutMessage("alice", "Inbox", "one.MAI", "Single", "Body text")
             Dim sMessage = oBrowser.Command("GET-MESSAGE", "Folder", "\Inbox", "ID", "one.MAI")
             Assert.Equal("Single", Browser.Element(sMessage, "SUBJECT"))
@@ -66,7 +60,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub MessagesAreMovedCopiedFlaggedReportedAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Browser.PutMessage("alice", "Inbox", "mv.MAI", "Move me")
             Browser.PutMessage("alice", "Inbox", "cp.MAI", "Copy me")
             Browser.PutMessage("alice", "Inbox", "spam.MAI", "Cheap")
@@ -92,7 +86,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub FolderIsArchivedAndMailboxSearched()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Old")
             Browser.PutMessage("alice", "Old", "o1.MAI", "Invoice 17", "unicorn pricing")
             Browser.PutMessage("alice", "Old", "o2.MAI", "Holiday")
@@ -108,7 +102,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub AttachmentsAreListedBehindTheLicenceAndRemoved()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sPath = IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", "att.MAI")
             IO.File.WriteAllText(sPath, "From: bob@example.com" & vbCrLf & "Subject: With file" & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: multipart/mixed; boundary=""b""" & vbCrLf & vbCrLf &
                 "--b" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "See file" & vbCrLf & "--b" & vbCrLf & "Content-Type: text/plain; name=""plan.txt""" & vbCrLf &
@@ -122,7 +116,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub ReadPageShowsTheMessageAndActsOnIt()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Browser.PutMessage("alice", "Inbox", "rd.MAI", "Read me", "Page body")
             Dim sPage = oBrowser.OpenPage("Read.aspx", "ID=rd.MAI&Folder=%5CInbox")
             Assert.Contains("<td id=""From"">Bob Builder &lt;bob@example.com&gt;</td>", sPage)
@@ -140,7 +134,7 @@ Public Class MessageTests
 
     <Fact>
     Public Sub MessageBodyAndPrintPreviewShowTheMessage()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Browser.PutMessage("alice", "Inbox", "bd.MAI", "Printed", "Printable body")
             Assert.Contains("Printable body", oBrowser.OpenPage("MsgBody.aspx", "ID=bd.MAI&Folder=%5CInbox"))
             Dim sPrint = oBrowser.OpenPage("PrintPreview.aspx", "ID=bd.MAI&Folder=%5CInbox")

@@ -1,12 +1,6 @@
 ''' <summary>The options pages and the mailbox settings commands.</summary>
 Public Class OptionsTests
 
-    Private Shared Function SignedIn(Optional ByVal sUser As String = "alice@example.com", Optional ByVal sPassword As String = "Wonderland1") As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login(sUser, sPassword)
-        Return oBrowser
-    End Function
-
     Private Shared Function Query(ByVal oBrowser As Browser) As String
         Return "?ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken
     End Function
@@ -19,7 +13,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub MailPageSavesAutoResponseRedirectionAndSignature()
-        Using oBrowser = SignedIn("bob@example.com", "Builder22")
+        Using oBrowser = Browser.SignedIn("bob@example.com", "Builder22")
             Dim sSaved = PostMail(oBrowser, New Dictionary(Of String, String) From {
                 {"chkEnableAutoResponse", "on"}, {"txtSubject", "Away"}, {"txtAutoResponse", "Back on Friday"},
                 {"chkRedirect", "on"}, {"chkKeepCopy", "on"}, {"txtRedirect", "alice@example.com,carol@far.example"},
@@ -40,7 +34,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub GeneralAdvancedAndServicesPagesOpen()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sGeneral = Browser.Text(oBrowser.Get("/General.aspx" & Query(oBrowser)))
             Assert.Contains("<option value=""alice@example.com"">", sGeneral)
             Assert.Contains("<option value=""en-GB"">", sGeneral)
@@ -93,7 +87,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub IdentitiesAndSignaturesAreKept()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sSignature = Browser.Element(oBrowser.Command("ADD-MBX-SIGNATURE", "Name", "Work", "Text", "<b>Alice</b><br>Example Ltd"), "SIGNATURE_ID")
             Assert.Contains("<NAME><![CDATA[Work]]></NAME>", oBrowser.Command("LIST-MBX-SIGNATURES"))
             Assert.Equal("Alice" & vbCrLf & "Example Ltd", Browser.Element(oBrowser.Command("GET-MBX-SIGNATURE-TEXT", "SignatureID", sSignature, "HTMLFormat", "0"), "TEXT"))
@@ -114,7 +108,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub FiltersAreAddedEditedAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Dim sFilter = Browser.Element(oBrowser.Command("ADD-MBX-FILTER", "Description", "Newsletters", "MessageFromStatus", "1", "MessageFrom", "news@far.example", "Action", "MOVE", "Folder", "\Archive"), "FILTERID")
             Dim sList = oBrowser.Command("LIST-MBX-FILTERS")
             Assert.Contains("<MESSAGEFROM STATUS=""1""><![CDATA[news@far.example]]>", sList)
@@ -133,7 +127,7 @@ Public Class OptionsTests
     <Fact>
     Public Sub AllowAndBlockListsKeepAddresses()
         Browser.PutMessage("alice", "Junk E-Mail", "wl.MAI", "Not spam")
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             For Each sList In {"WHITELIST", "BLACKLIST"}
                 Assert.Equal("1", Browser.Element(oBrowser.Command("ADD-" & sList, "Address", "pal@far.example"), "RETURNVALUE"))
                 Assert.Equal("0", Browser.Element(oBrowser.Command("ADD-" & sList, "Address", "pal@far.example"), "RETURNVALUE"))
@@ -152,7 +146,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub PopAccountsAreAddedEditedAndDeleted()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oBrowser.Command("ADD-POP-ACCOUNT", "Server", "127.0.0.1", "Port", "110", "POPUsername", "al", "POPPassword", "pw", "Enabled", "1"), "RETURNVALUE"))
             Assert.Equal("0", Browser.Element(oBrowser.Command("ADD-POP-ACCOUNT", "Server", "127.0.0.1", "Port", "110", "POPUsername", "al", "POPPassword", "pw"), "RETURNVALUE"))
             Assert.Contains("<USERNAME><![CDATA[al]]>", oBrowser.Command("LIST-POP-ACCOUNTS"))

@@ -1,15 +1,9 @@
 ''' <summary>Sharing, devices, migration and import, tokens and the remaining commands.</summary>
 Public Class SharingTests
 
-    Private Shared Function SignedIn(Optional ByVal sUser As String = "alice@example.com", Optional ByVal sPassword As String = "Wonderland1") As Browser
-        Dim oBrowser As New Browser
-        oBrowser.Login(sUser, sPassword)
-        Return oBrowser
-    End Function
-
     <Fact>
     Public Sub SharesAreGrantedListedAndRemovedWhileSharingIsLicensed()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Team")
             Assert.Equal("True", Browser.Element(oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob", "ME_ACCESS", "FULL"), "RETURNVALUE"))
             Assert.Contains("The mailbox specified is incorrect", oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "nobody"))
@@ -30,7 +24,7 @@ Public Class SharingTests
     <Fact>
     Public Sub DeviceCachesAreCleared()
         Dim sCache = IO.Path.Combine(Browser.StoreRoot, "MailConfig", "ActiveSync", "example.com", "alice", "PHONE1", "cache.dat")
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Contains("<DEVICE><![CDATA[PHONE1]]></DEVICE><DISPLAY><![CDATA[Alice's phone]]>", oBrowser.Command("LIST-EASDEVICES"))
             Assert.Contains("<DEVICE><![CDATA[PDA1]]>", oBrowser.Command("LIST-SYNCMLDEVICES"))
             Assert.Equal("True", Browser.Element(oBrowser.Command("REMOVE-EASCACHE", "DeviceID", "PHONE1"), "RETURNVALUE"))
@@ -65,7 +59,7 @@ Public Class SharingTests
 
     <Fact>
     Public Sub FoldersAreImportedAndMigrationsQueued()
-        Using oBrowser = SignedIn("bob@example.com", "Builder22")
+        Using oBrowser = Browser.SignedIn("bob@example.com", "Builder22")
             Dim sURL = ServeAddressBook("BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf & "FN:Imogen Import" & vbCrLf & "N:Import;Imogen;;;" & vbCrLf & "EMAIL;TYPE=INTERNET:imogen@far.example" & vbCrLf & "END:VCARD")
             Assert.Equal("1", Browser.Element(oBrowser.Command("IMPORT-FOLDER", "Protocol", "carddav", "Source", sURL, "SourceUserName", "bob", "SourcePassword", "x"), "RETURNVALUE"))
             Assert.Contains("<FULLNAME><![CDATA[Imogen Import]]>", oBrowser.Command("LIST-CONTACTS", "Filter", "imogen"))
@@ -84,7 +78,7 @@ Public Class SharingTests
 
     <Fact>
     Public Sub TokensSignInAgainUntilRevokedAndAdsAreListed()
-        Using oBrowser = SignedIn()
+        Using oBrowser = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oBrowser.Command("TOKEN-GRANT"), "RETURNVALUE"))
             Dim oToken = oBrowser.Cookie("AuthenticationToken")
             Using oOther As New Browser
