@@ -73,7 +73,7 @@ Public Class ContactTests
             Assert.Contains("<GROUP ID=""" & sGroup & """><NAME><![CDATA[Team]]>", oBrowser.Command("LIST-CONTACTGROUPS"))
             Dim sMembers = oBrowser.Command("GET-CONTACTGROUP", "ID", sGroup)
             Assert.Contains("<MEMBER ID=""" & sIvy & """><EMAIL><![CDATA[ivy@far.example]]>", sMembers)
-            Assert.Contains("<FIRSTNAME><![CDATA[Ivy]]></FIRSTNAME>", sMembers)
+            Assert.Contains("<FULLNAME><![CDATA[Ivy Ink]]></FULLNAME>", sMembers)
             Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-CONTACTGROUP", "ID", sGroup, "GroupName", "Crew", "Members", sJon), "RETURNVALUE"))
             Dim sEdited = oBrowser.Command("GET-CONTACTGROUP", "ID", sGroup)
             Assert.Equal("Crew", Browser.Element(sEdited, "NAME"))
