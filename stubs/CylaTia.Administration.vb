@@ -356,8 +356,16 @@ Namespace CylaTia.Administration
     End Class
 
     Partial Public Class SystemOption
-        Public Shared Function CountryIsPermitted(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As String, ByVal a3 As String) As Object
-            Throw New NotImplementedException("SystemOption.CountryIsPermitted")
+        ''' <summary>
+        ''' 0 when the country is in the comma-separated "Blocked Countries" option of the service's
+        ''' section (e.g. "Login-Blocked Countries"; the mailbox's, else its postoffice's, else the
+        ''' global one), else 1.
+        ''' </summary>
+        Public Shared Function CountryIsPermitted(ByVal sCountry As Object, ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sService As String) As Object
+            For Each sCode As String In Options.GetOptionString("Blocked Countries", CStr(sPostoffice), sMailbox, sService).Split(","c)
+                If String.Equals(sCode.Trim(), CStr(sCountry), StringComparison.OrdinalIgnoreCase) Then Return 0
+            Next
+            Return 1
         End Function
         ''' <summary>The country the store's address table gives the address, or "".</summary>
         Public Shared Function GetCountryCodeByIPAddress(ByVal sAddress As String) As String

@@ -14,8 +14,9 @@ Namespace CylaTia.MailboxSearching
         Public Shared Function IndexUpdateRequired(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
             Return False
         End Function
-        Public Shared Function MailboxIsIndexedForSearching(ByVal a0 As String, ByVal a1 As String) As Boolean
-            Throw New NotImplementedException("MailboxSearch.MailboxIsIndexedForSearching")
+        ''' <summary>The stand-in searches the stored messages themselves, so every mailbox of the store can be searched.</summary>
+        Public Shared Function MailboxIsIndexedForSearching(ByVal sPostoffice As String, ByVal sMailbox As String) As Boolean
+            Return IO.Directory.Exists(HostStore.MailboxRoot(sPostoffice, sMailbox))
         End Function
         Public Shared Function MinorIndexUpdateRequired(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
             Return IndexUpdateRequired(sPostoffice, sMailbox)

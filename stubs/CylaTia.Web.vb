@@ -39,8 +39,9 @@ Namespace CylaTia.Web
             Return sPassword
         End Function
 
-        Public Shared Function ServiceIsRunning(ByVal a0 As String, ByVal a1 As Boolean) As Boolean
-            Throw New NotImplementedException("Utilities.ServiceIsRunning")
+        ''' <summary>True when the registry marks the service as running: SOFTWARE\CylaTia\CylaTia\Services\&lt;service&gt;, Running=1.</summary>
+        Public Shared Function ServiceIsRunning(ByVal sService As String, ByVal bLocal As Boolean) As Boolean
+            Return CylaTia.Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\" & sService, "Running", 0, "") = 1
         End Function
         ''' <summary>The summary tool bar is used on touch clients.</summary>
         Public Shared Function UseSummaryToolBar(ByVal oRequest As System.Web.HttpRequest, ByVal oSession As System.Web.SessionState.HttpSessionState) As Boolean

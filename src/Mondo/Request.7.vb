@@ -40,6 +40,7 @@ Partial Class Request
             GMT_Offset = MyValue("offset") * -1
         End If
 
+        oWebRequest.Cmd = Cmd
         Dim requestResult As Long
         Dim strUri As String = MyValue("URI")
         Dim strValidationToken As String

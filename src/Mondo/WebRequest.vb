@@ -20,6 +20,8 @@ Namespace Mondo
         Public RelativeFolderPath As String = "\Inbox"
         Public SelectedUser As New CylaTia.Clients.Web.User
         Public Session As SessionDetails
+        ''' <summary>The command being answered: in a BATCH, the element's own.</summary>
+        Public Cmd As String
 
         Public Enum RequestResult
             Failure = 0
@@ -375,7 +377,7 @@ Namespace Mondo
 
         ''' <summary>Answers the command with the selected mailbox's usage, counted again from the store.</summary>
         Public Sub CalculateQuota()
-            Response.Write(BaseElement.Header(Request("Cmd"), "QUOTA", "") & vbCrLf)
+            Response.Write(BaseElement.Header(Cmd, "QUOTA", "") & vbCrLf)
             Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
             GetMailboxUsage(True)
             Response.Write("</BASEELEMENT>")
@@ -405,7 +407,7 @@ Namespace Mondo
             Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = "\Contacts", .Filter = ""}
             Dim oDirectory As New Directory With {.Account = SelectedUser.Postoffice, .Filter = ""}
             Dim aKnown = oContacts.ListContacts(False).ToTable().Rows.Cast(Of DataRow)().Concat(oDirectory.ListDirectory("CYLATIA").ToTable().Rows.Cast(Of DataRow)()).Select(Function(r) CStr(r("Email"))).ToList()
-            Response.Write(BaseElement.Header(Request("Cmd"), "ADDRESSLIST", "") & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>")
+            Response.Write(BaseElement.Header(Cmd, "ADDRESSLIST", "") & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>")
             For Each sAddress As String In If(Request("Addresses"), "").Split(";"c, ","c).Select(Function(s) s.Trim()).Where(Function(s) s <> "")
                 Response.Write("<ADDRESS VALID=""" & If(modConfig.IsValidEmail(sAddress), 1, 0) & """ KNOWN=""" & If(aKnown.Contains(sAddress, StringComparer.OrdinalIgnoreCase), 1, 0) & """>" & CDATA(sAddress) & "</ADDRESS>")
             Next
@@ -421,7 +423,7 @@ Namespace Mondo
             Dim iUnread As Integer = oFolders.GetUnreadCount("\Inbox")
             Dim iLast As Integer = CInt(Val(oSession("LastUnreadCount")))
             oSession("LastUnreadCount") = iUnread
-            Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+            Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
             Response.Write("<RETURNVALUE>1</RETURNVALUE>")
             Response.Write("<UNREAD_COUNT>" & iUnread & "</UNREAD_COUNT>")
             Response.Write("<NEW_MAIL>" & If(iUnread > iLast, 1, 0) & "</NEW_MAIL>")
@@ -440,7 +442,7 @@ Namespace Mondo
             oList.ListAppointmentsEx(oView, sPostoffice, sMailbox, 0, -1, Date.UtcNow, 0, Date.UtcNow, Date.UtcNow)
             Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = "\Calendar", .MessageClass = 2}
             oStore.OpenFolder(1)
-            Response.Write(BaseElement.Header(Request("Cmd"), "REMINDERS", "") & "<RETURNVALUE>1</RETURNVALUE>")
+            Response.Write(BaseElement.Header(Cmd, "REMINDERS", "") & "<RETURNVALUE>1</RETURNVALUE>")
             For Each oRow As DataRowView In oView
                 Dim sID As String = CStr(oRow("MessageID"))
                 If CStr(If(oStore.GetProperty(sID, "PR_BNP_ReminderSet"), "")) <> "1" Then Continue For
@@ -460,7 +462,7 @@ Namespace Mondo
             Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
             Dim bUseDeletedItems As Boolean = Options.UseDeletedItemsFolder(SelectedUser.Postoffice, SelectedUser.Mailbox)
             Dim iDeleted As Integer = 0
-            Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+            Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
             For Each sID As String In If(Request("ID"), "").Split(","c).Where(Function(s) s.Length > 0)
                 oMessage.MessageID = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sID, True, True)
                 Dim iResult As Integer = oMessage.DeleteMessage(bUseDeletedItems, True)
@@ -513,7 +515,7 @@ Namespace Mondo
             Dim oList As New CylaTia.Messages.MailMessages With {.Postoffice = oFolder.Postoffice, .UserName = oFolder.Mailbox, .RelativeFolderPath = oFolder.RelativePath}
             Dim oView As DataView = oList.ListMessages(CInt(Val(Request("Filter"))), Request("SearchCriteria"))
             If oList.IndexResult = 0 Then
-                Response.Write(BaseElement.Header(Request("Cmd"), "RESULT", "") & vbCrLf)
+                Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
                 Response.Write("<RETURNVALUE>0</RETURNVALUE><ERROR_VALUE>7</ERROR_VALUE>")
                 Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-NotFound!]", True)) & "</ERROR_DESCRIPTION></BASEELEMENT>")
                 Return

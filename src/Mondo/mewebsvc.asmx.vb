@@ -53,6 +53,8 @@ Namespace Mondo
 
             ' Sign-in, token and translation requests are answered before any session is needed.
             If Cmd = "LOGIN" OrElse Cmd = "TOKEN-VERIFY" OrElse Cmd = "GET-TRANSLATIONS" Then
+                oLanguageTokens = New LanguageTokens("Webmail", Session("lang"))
+                oLanguageTokens.LanguageManager = Application("LanguageManager")
                 ProcessRequest(Cmd)
                 Exit Sub
             End If

@@ -112,6 +112,22 @@ Public Class Browser
             "Subject: " & sSubject & vbCrLf & "Date: " & sDate & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & vbCrLf & sBody & vbCrLf)
     End Sub
 
+    ''' <summary>Sets name=value in a section of a settings file of the running server's store (Registry.ini, Options.ini ...); Nothing removes it.</summary>
+    Public Shared Sub SetStoreValue(ByVal sFile As String, ByVal sSection As String, ByVal sName As String, ByVal sValue As String)
+        Dim sPath = IO.Path.Combine(StoreRoot, sFile)
+        Dim aLines As New List(Of String)(If(IO.File.Exists(sPath), IO.File.ReadAllLines(sPath), New String() {}))
+        Dim iLine = aLines.IndexOf("[" & sSection & "]") + 1
+        If iLine = 0 Then
+            aLines.Add("[" & sSection & "]")
+            iLine = aLines.Count
+        End If
+        While iLine < aLines.Count AndAlso Not aLines(iLine).StartsWith("[")
+            If aLines(iLine).StartsWith(sName & "=", StringComparison.OrdinalIgnoreCase) Then aLines.RemoveAt(iLine) Else iLine += 1
+        End While
+        If sValue IsNot Nothing Then aLines.Insert(iLine, sName & "=" & sValue)
+        IO.File.WriteAllLines(sPath, aLines)
+    End Sub
+
     Public Shared Function FolderHas(ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String) As Boolean
         Return IO.File.Exists(IO.Path.Combine(StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, sFolder, sID))
     End Function

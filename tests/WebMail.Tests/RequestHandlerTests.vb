@@ -10,6 +10,10 @@ Public Class RequestHandlerTests
             Assert.Equal("1", Browser.Element(sAnswer, "RETURNVALUE"))
             Assert.Matches("^[0-9a-f-]{36}$", oBrowser.ValidationToken)
             Assert.Matches("^[0-9a-f-]{36}$", Browser.Element(sAnswer, "ME_SID"))
+            sAnswer = Browser.Text(oBrowser.Post(Browser.Handler, New Dictionary(Of String, String) From {
+                {"Cmd", "LOGIN"}, {"Username", "alice@example.com"}, {"Password", "Wonderland1"}, {"Client", "MESYNC"}}))
+            Assert.Equal("5", Browser.Element(sAnswer, "RETURNVALUE"))
+            Assert.Contains("The license for this software prevents access", sAnswer)
         End Using
         Using oBrowser As New Browser
             Dim sJson = Browser.Text(oBrowser.Post(Browser.Handler, New Dictionary(Of String, String) From {
@@ -38,11 +42,27 @@ Public Class RequestHandlerTests
     End Sub
 
     <Fact>
+    Public Sub SignInIsRefusedFromABlockedCountry()
+        Const sGeoIP As String = "SOFTWARE\CylaTia\CylaTia\GeoIP"
+        Browser.SetStoreValue("Registry.ini", sGeoIP, "127.0.0.1", "GB")
+        Try
+            Browser.SetStoreValue("Options.ini", "0:GLOBAL", "Login-Blocked Countries", "FR")
+            Assert.Equal("1", Browser.Element(New Browser().Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
+            Browser.SetStoreValue("Options.ini", "0:GLOBAL", "Login-Blocked Countries", "FR, GB")
+            Assert.Equal("0", Browser.Element(New Browser().Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
+        Finally
+            Browser.SetStoreValue("Options.ini", "0:GLOBAL", "Login-Blocked Countries", Nothing)
+            Browser.SetStoreValue("Registry.ini", sGeoIP, "127.0.0.1", Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BatchAnswersEachCommand()
         Using oBrowser As New Browser
             oBrowser.Login("alice@example.com", "Wonderland1")
-            Dim sAnswer = oBrowser.Command("BATCH", "Batch", "Cmd=GET-AUTORESPONSE" & vbCr & "Part=1" & vbCrLf & "Cmd=GET-AUTOSIGNATURE" & vbCr & "HTMLFormat=1")
-            Assert.Matches("^<BATCH SCHEMA=""RESULTS"" METHOD=""BATCH"" LENGTH=""2"">\s*<BASEELEMENT SCHEMA=""RESULT"" METHOD=""GET-AUTORESPONSE"">.*<BASEELEMENT SCHEMA=""RESULT"" METHOD=""GET-AUTOSIGNATURE"">.*</BATCH>$", sAnswer.Replace(vbCrLf, " "))
+            Dim sAnswer = oBrowser.Command("BATCH", "Batch", "Cmd=GET-AUTORESPONSE" & vbCr & "Part=1" & vbCrLf & "Cmd=GET-AUTOSIGNATURE" & vbCr & "HTMLFormat=1" & vbCrLf & "Cmd=CALCULATE-QUOTA" & vbCr)
+            Assert.Matches("^<BATCH SCHEMA=""RESULTS"" METHOD=""BATCH"" LENGTH=""3"">\s*<BASEELEMENT SCHEMA=""RESULT"" METHOD=""GET-AUTORESPONSE"">.*<BASEELEMENT SCHEMA=""RESULT"" METHOD=""GET-AUTOSIGNATURE"">.*" &
+                "<BASEELEMENT SCHEMA=""QUOTA"" METHOD=""CALCULATE-QUOTA"">.*</BATCH>$", sAnswer.Replace(vbCrLf, " "))
         End Using
     End Sub
 
@@ -66,9 +86,24 @@ Public Class RequestHandlerTests
             Dim sOptions = "<options><option><name>Theme</name><value>Dark</value></option><option><name>DisplayName</name><value>Alice &lt;L&gt;</value></option></options>"
             Assert.Equal("1", Browser.Element(oBrowser.Command("SET-MBX-OPTIONS", "Options", sOptions), "RETURNVALUE"))
             Assert.Contains("<PROP>Theme</PROP><TYPE>string</TYPE><VALUE><![CDATA[Dark]]></VALUE>", oBrowser.Command("GET-MBX-OPTIONS", "Scope", "0"))
-            Dim sAll = oBrowser.Command("GET-MBX-OPTIONS", "Scope", "2")
+            Assert.Equal("1", Browser.Element(oBrowser.Command("SET-MBX-OPTION", "Prop", "WebMail-Favourites", "Val", "\Calendar|SF:example.com/alice/Notes|\Inbox"), "RETURNVALUE"))
+            Const sServices As String = "SOFTWARE\CylaTia\CylaTia\Services\"
+            Browser.SetStoreValue("Options.ini", "2:example.com/alice", "XMPP-Status", "2")
+            Browser.SetStoreValue("Registry.ini", sServices & "mexmpps", "Running", "1")
+            Browser.SetStoreValue("Registry.ini", sServices & "WEBMAIL\Options", "Mailbox Search Enabled", "1")
+            Dim sAll As String
+            Try
+                sAll = oBrowser.Command("GET-MBX-OPTIONS", "Scope", "2")
+            Finally
+                Browser.SetStoreValue("Options.ini", "2:example.com/alice", "XMPP-Status", Nothing)
+                Browser.SetStoreValue("Registry.ini", sServices & "mexmpps", "Running", Nothing)
+                Browser.SetStoreValue("Registry.ini", sServices & "WEBMAIL\Options", "Mailbox Search Enabled", Nothing)
+            End Try
             Assert.Contains("<PROP>LoginPagePath</PROP>", sAll)
             Assert.Contains("<![CDATA[Alice L]]>", sAll)
+            Assert.Matches("<PROP>ChatEnabled</PROP>\s*<TYPE>boolean</TYPE><VALUE><!\[CDATA\[true\]\]>", sAll)
+            Assert.Matches("<PROP>SearchButtonEnabled</PROP>\s*<TYPE>boolean</TYPE><VALUE><!\[CDATA\[true\]\]>", sAll)
+            Assert.Matches("<class><!\[CDATA\[IPF.Appointment\]\]></class>.*<class><!\[CDATA\[IPF.StickyNote\]\]></class>.*<class><!\[CDATA\[IPF.Note\]\]></class>", sAll)
         End Using
     End Sub
 
