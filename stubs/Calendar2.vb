@@ -68,9 +68,9 @@ Namespace CylaTia.Appointments
             Return If(aLines.Count = 0, Nothing, ARPDev.modTime.VCalDateToVBDate(LineValue(aLines(0))))
         End Function
 
-        ''' <summary>When the event is: "When: start - end (UTC)".</summary>
+        ''' <summary>When the event is: "start - end (UTC)".</summary>
         Public Shared Function GetVCALDurationSummary(ByVal sCalendar As String, ByVal sPostoffice As String, ByVal sMailbox As String) As String
-            Return "When: " & EventTime(sCalendar, "DTSTART").ToString("dddd, d MMMM yyyy HH:mm", CultureInfo.InvariantCulture) & " - " & EventTime(sCalendar, "DTEND").ToString("HH:mm", CultureInfo.InvariantCulture) & " (UTC)"
+            Return EventTime(sCalendar, "DTSTART").ToString("dddd, d MMMM yyyy HH:mm", CultureInfo.InvariantCulture) & " - " & EventTime(sCalendar, "DTEND").ToString("HH:mm", CultureInfo.InvariantCulture) & " (UTC)"
         End Function
 
         ''' <summary>The mailbox of the postoffice the event's organizer is; "" for an outside organizer.</summary>

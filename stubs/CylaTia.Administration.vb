@@ -344,8 +344,9 @@ Namespace CylaTia.Administration
     End Class
 
     Partial Public Class StoreUtilities
-        Public Sub CloseDialog(ByVal a0 As System.Web.HttpResponse)
-            Throw New NotImplementedException("StoreUtilities.CloseDialog")
+        ''' <summary>Answers the script that closes the dialog's window.</summary>
+        Public Sub CloseDialog(ByVal oResponse As System.Web.HttpResponse)
+            oResponse.Write("<html><body><script type=""text/javascript"">window.close();</script></body></html>")
         End Sub
         Public Function FileExists(ByVal sPath As String) As Boolean
             Return File.Exists(sPath)
@@ -400,16 +401,14 @@ Namespace CylaTia.Administration
         MinorOnSearch = 1
     End Enum
 
+    ''' <summary>The mailbox's allow list (MailboxWhitelist), asked about one sender.</summary>
     Public Class Whitelist
-        Public Sub New()
-        End Sub
-        Public Property Account As String
+        Inherits MailboxWhitelist
+        ''' <summary>True when the list holds the address Value or its domain.</summary>
         Public Function GetItem() As Object
-            Throw New NotImplementedException("Whitelist.GetItem")
+            Dim sAddress As String = If(Value, "").Trim()
+            Return Contains(sAddress) OrElse Contains(sAddress.Substring(sAddress.LastIndexOf("@"c) + 1))
         End Function
-        Public Property Mode As Integer
-        Public Property User As String
-        Public Property Value As String
     End Class
 
 End Namespace

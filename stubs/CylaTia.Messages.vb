@@ -24,20 +24,36 @@ Namespace CylaTia.Messages
         End Function
         Public Property CurrentBase As String
         Public Property CurrentLanguage As String
-        Public Sub FindReferencedYouTubeVideos(ByVal a0 As String)
-            Throw New NotImplementedException("MailMessage.FindReferencedYouTubeVideos")
+        Private ReadOnly mYouTubeVideoIds As New Dictionary(Of String, String)
+        ''' <summary>
+        ''' Finds the YouTube videos the body links to (youtube.com/watch?v=, youtube.com/embed/,
+        ''' youtu.be/): ReferencedYouTubeVideoIds then holds each id with its first link.
+        ''' </summary>
+        Public Sub FindReferencedYouTubeVideos(ByVal sBody As String)
+            mYouTubeVideoIds.Clear()
+            Dim sPattern As String = "https?://(?:www\.|m\.)?(?:youtube\.com/(?:watch\?(?:[^""'\s<>]*?&(?:amp;)?)?v=|embed/)|youtu\.be/)([A-Za-z0-9_-]{11})"
+            For Each oMatch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(If(sBody, ""), sPattern, Text.RegularExpressions.RegexOptions.IgnoreCase)
+                If Not mYouTubeVideoIds.ContainsKey(oMatch.Groups(1).Value) Then mYouTubeVideoIds.Add(oMatch.Groups(1).Value, oMatch.Value)
+            Next
         End Sub
         Public Function GetHTMLBody(ByVal a0 As Boolean, ByVal a1 As Boolean) As String
             Throw New NotImplementedException("MailMessage.GetHTMLBody")
         End Function
-        Public Function GetImageList(ByVal a0 As System.Data.DataSet, ByVal a1 As String, ByVal a2 As String) As String
-            Throw New NotImplementedException("MailMessage.GetImageList")
+        ''' <summary>The image attachments of the table that GetAttachments answers, each as an img element loaded through the content page.</summary>
+        Public Function GetImageList(ByVal oAttachments As System.Data.DataSet, ByVal sURI As String, ByVal sClass As String) As String
+            Dim sMarkup As String = ""
+            For Each oRow As System.Data.DataRow In oAttachments.Tables(0).Rows
+                If Not CStr(oRow("ContentType")).StartsWith("image/", StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim sSource As String = gGetContentPagePath & "ID=" & HttpUtility.UrlEncode(MessageID) & "&Folder=" & HttpUtility.UrlEncode(RelativeFolderPath) & "&Sequence=" & CStr(oRow("ContentCount"))
+                sMarkup &= "<div class=""ME_ImageAttachment""><img src=""" & HttpUtility.HtmlAttributeEncode(sSource) & """ alt=""" & HttpUtility.HtmlAttributeEncode(CStr(oRow("ContentDepositionFileName"))) & """ /></div>"
+            Next
+            Return sMarkup
         End Function
         Public Property gGetContentPagePath As String
         Public Property HeaderContentTypeMethod As String
         Public ReadOnly Property ReferencedYouTubeVideoIds As Object
             Get
-                Throw New NotImplementedException("MailMessage.ReferencedYouTubeVideoIds")
+                Return mYouTubeVideoIds
             End Get
         End Property
         Public Sub Save(ByVal a0 As Boolean, ByVal a1 As Integer)

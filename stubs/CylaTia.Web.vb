@@ -14,7 +14,7 @@ Namespace CylaTia.Web
         ''' <summary>Adds the character sets the server can convert, by name, to the list.</summary>
         Public Sub FillCharsetList(ByVal oList As System.Web.UI.WebControls.DropDownList)
             For Each oEncoding In System.Text.Encoding.GetEncodings().OrderBy(Function(e) e.Name)
-                oList.Items.Add(New System.Web.UI.WebControls.ListItem(oEncoding.DisplayName, oEncoding.Name))
+                oList.Items.Add(New System.Web.UI.WebControls.ListItem(oEncoding.Name, oEncoding.Name))
             Next
         End Sub
         ''' <summary>True for the user agent of a touch device, the session's own (ClientAgent) first.</summary>

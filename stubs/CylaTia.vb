@@ -4,8 +4,16 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia
     Partial Public Class Common
-        Public Shared Function ConvertStringToByteArray(ByVal a0 As String, ByVal a1 As String) As Object
-            Throw New NotImplementedException("Common.ConvertStringToByteArray")
+        ''' <summary>The text's bytes in the named charset; with none named, in UTF-8, as the web client holds text.</summary>
+        Public Shared Function ConvertStringToByteArray(ByVal sText As String, ByVal sCharset As String) As Object
+            Return CharsetEncoding(sCharset).GetBytes(If(sText, ""))
+        End Function
+        Private Shared Function CharsetEncoding(ByVal sCharset As Object) As Text.Encoding
+            Try
+                If Not String.IsNullOrEmpty(CStr(sCharset)) Then Return Text.Encoding.GetEncoding(CStr(sCharset))
+            Catch ex As ArgumentException
+            End Try
+            Return Text.Encoding.UTF8
         End Function
         Public Shared Function FormatUserMailTime(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Object) As String
             Throw New NotImplementedException("Common.FormatUserMailTime")
@@ -20,8 +28,9 @@ Namespace CylaTia
         Public Shared Sub MakeDir(ByVal sPath As Object)
             IO.Directory.CreateDirectory(CStr(sPath))
         End Sub
-        Public Shared Function MakeUTF8ResponseString(ByVal a0 As Object, ByVal a1 As Object) As Object
-            Throw New NotImplementedException("Common.MakeUTF8ResponseString")
+        ''' <summary>The bytes read in the named charset (UTF-8 when it is unknown), as text for the UTF-8 response.</summary>
+        Public Shared Function MakeUTF8ResponseString(ByVal aBytes As Object, ByVal sCharset As Object) As Object
+            Return CharsetEncoding(sCharset).GetString(CType(aBytes, Byte()))
         End Function
     End Class
 

@@ -87,7 +87,7 @@ Namespace CylaTia.Messages
             If String.IsNullOrEmpty(MessageID) OrElse Not File.Exists(sFile) Then Return False
             mMessage = MimeMessage.Load(sFile)
             Using oHeaders As New MemoryStream
-                mMessage.Headers.WriteTo(oHeaders)
+                HeaderList.Load(sFile).WriteTo(oHeaders)
                 mHeaderText = System.Text.Encoding.UTF8.GetString(oHeaders.ToArray())
             End Using
             Subject = If(mMessage.Subject, "")

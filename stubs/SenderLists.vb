@@ -19,7 +19,7 @@ Namespace CylaTia.Administration
             Return Kind & "|" & Account & "/" & User
         End Function
 
-        Private Function Contains(ByVal sValue As String) As Boolean
+        Protected Function Contains(ByVal sValue As String) As Boolean
             Dim oSection = HostStore.GetSection("SenderLists.ini", Section())
             Return oSection IsNot Nothing AndAlso oSection.ContainsKey(sValue)
         End Function

@@ -52,7 +52,9 @@ Public Class MessageTests
             Assert.Equal("Single", Browser.Element(sMessage, "SUBJECT"))
             Assert.Equal("Bob Builder", Browser.Element(sMessage, "FROM"))
             Assert.Equal("Body text", Browser.Element(sMessage, "BODY").Trim())
-            Assert.Contains("Subject: Single", Browser.Element(oBrowser.Command("GET-HEADERS", "Folder", "\Inbox", "ID", "one.MAI"), "HEADERS"))
+            Dim sHeaders = Browser.Element(oBrowser.Command("GET-HEADERS", "Folder", "\Inbox", "ID", "one.MAI"), "HEADERS")
+            Assert.Contains("Subject: Single", sHeaders)
+            Assert.Contains("Content-Type: text/plain; charset=utf-8", sHeaders)
             Assert.StartsWith("From: Bob Builder <bob@example.com>", Browser.Element(oBrowser.Command("MESSAGE-GETSOURCE", "Folder", "\Inbox", "ID", "one.MAI"), "SOURCE"))
             Assert.Equal("0", Browser.Element(oBrowser.Command("GET-MESSAGE", "Folder", "\Inbox", "ID", "missing.MAI"), "RETURNVALUE"))
         End Using
@@ -129,6 +131,7 @@ Public Class MessageTests
             oBrowser.OpenPage("Read.aspx", "ID=rd.MAI&Folder=%5CInbox&Cmd=Move&TargetFolder=%5CFiled")
             Assert.True(Browser.FolderHas("alice", "Filed", "rd.MAI"))
             Assert.Contains("self.close()", oBrowser.OpenPage("Read.aspx", "Mode=Close&NewWindow=1"))
+            Assert.Contains("<option value=""iso-8859-1"">iso-8859-1</option>", sPage)
         End Using
     End Sub
 
@@ -140,6 +143,52 @@ Public Class MessageTests
             Dim sPrint = oBrowser.OpenPage("PrintPreview.aspx", "ID=bd.MAI&Folder=%5CInbox")
             Assert.Contains("<td id=""Subject"">Printed</td>", sPrint)
             Assert.Contains("Printable body", sPrint)
+            Assert.Contains("window.close();", oBrowser.OpenPage("PrintPreview.aspx", "Mode=Close"))
+        End Using
+    End Sub
+
+    Private Shared Sub PutInvitation(ByVal sID As String, ByVal sCharset As String, ByVal aDescription As Byte())
+        Dim sHead = "From: bob@example.com" & vbCrLf & "Subject: Lunch" & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: text/calendar; method=REQUEST; charset=" & sCharset & vbCrLf &
+            "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf & "BEGIN:VCALENDAR" & vbCrLf & "BEGIN:VEVENT" & vbCrLf & "SUMMARY:Lunch" & vbCrLf & "LOCATION:Corner" & vbCrLf &
+            "DTSTART:20261220T120000Z" & vbCrLf & "DTEND:20261220T130000Z" & vbCrLf & "DESCRIPTION:"
+        Dim sTail = vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf
+        IO.File.WriteAllBytes(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", sID),
+            Text.Encoding.ASCII.GetBytes(sHead).Concat(aDescription).Concat(Text.Encoding.ASCII.GetBytes(sTail)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InvitationsShowWhenWhereAndNotes()
+        Using oBrowser = Browser.SignedIn()
+            PutInvitation("inv8.MAI", "utf-8", Text.Encoding.UTF8.GetBytes("At the café"))
+            Assert.Contains("When: Sunday, 20 December 2026 12:00 - 13:00 (UTC)<br>Where: Corner<br><br>*~*~*~*~*~*~*~*~*~*<br><br>At the caf&#233;", oBrowser.OpenPage("MsgBody.aspx", "ID=inv8.MAI&Folder=%5CInbox"))
+            PutInvitation("inv1.MAI", "iso-8859-1", Text.Encoding.ASCII.GetBytes("Bring plans"))
+            Assert.Contains("<title>Lunch</title>", oBrowser.OpenPage("Read.aspx", "ID=inv1.MAI&Folder=%5CInbox"))
+            Assert.Contains("<span style=""color:#888888;"">Notes:</span> Bring plans", oBrowser.OpenPage("MsgBody.aspx", "ID=inv1.MAI&Folder=%5CInbox"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImagesShowInlineAndRemoteOnesOnlyFromAllowedSenders()
+        Const sOptions As String = "SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options"
+        Using oBrowser = Browser.SignedIn()
+            IO.File.WriteAllText(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", "pic.MAI"),
+                "From: bob@example.com" & vbCrLf & "Subject: Pic" & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: multipart/mixed; boundary=""b""" & vbCrLf & vbCrLf &
+                "--b" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf & "<p><img src=""http://remote.example/x.png""></p>" & vbCrLf & "--b" & vbCrLf &
+                "Content-Type: image/png" & vbCrLf & "Content-Disposition: attachment; filename=""dot.png""" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "iVBORw0KGgo=" & vbCrLf & "--b--" & vbCrLf)
+            Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-PreviewHTML", "1")
+            Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-DisplayImagesInline", "1")
+            Browser.SetStoreValue("Registry.ini", sOptions, "Block Remote Images", "1")
+            Try
+                Assert.Contains("<img src=""/Mondo/lang/sys/Forms/MAI/GetContent.aspx?ID=pic.MAI&amp;Folder=%5cInbox&amp;Sequence=1"" alt=""dot.png"" />", oBrowser.OpenPage("MsgBody.aspx", "ID=pic.MAI&Folder=%5CInbox"))
+                Assert.Contains("<img src="""">", oBrowser.OpenPage("MsgBody.aspx", "ID=pic.MAI&Folder=%5CInbox&FROM=carol%40elsewhere.example"))
+                Assert.Equal("1", Browser.Element(oBrowser.Command("ADD-WHITELIST", "Address", "elsewhere.example"), "RETURNVALUE"))
+                Assert.Contains("<img src=""http://remote.example/x.png"">", oBrowser.OpenPage("MsgBody.aspx", "ID=pic.MAI&Folder=%5CInbox&FROM=carol%40elsewhere.example"))
+            Finally
+                oBrowser.Command("DELETE-WHITELIST", "Address", "elsewhere.example")
+                Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-PreviewHTML", Nothing)
+                Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-DisplayImagesInline", Nothing)
+                Browser.SetStoreValue("Registry.ini", sOptions, "Block Remote Images", Nothing)
+            End Try
         End Using
     End Sub
 
