@@ -11,16 +11,25 @@ Namespace CylaTia.Messages
     Partial Public Class MailMessage
         Public Sub New()
         End Sub
-        Public Sub AddHeaderForDelivery(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException("MailMessage.AddHeaderForDelivery")
+        ''' <summary>Sets the header on the stored message, so that the copy delivered carries it.</summary>
+        Public Sub AddHeaderForDelivery(ByVal sName As String, ByVal sValue As String)
+            AddHeader(sName, sValue)
         End Sub
         Public Property ApplicationPath As Object
-        Public Function Compose_AddAttachment(ByVal a0 As String, ByVal a1 As String, ByVal a2 As String, ByVal a3 As String, ByVal a4 As String) As Integer
-            Throw New NotImplementedException("MailMessage.Compose_AddAttachment")
+        ''' <summary>
+        ''' Attaches the file sFolder &amp; sFile, of the content type, to the message as composed under
+        ''' the name sName and saves it again: 1, or 0 when the file is missing or nothing is saved.
+        ''' </summary>
+        Public Function Compose_AddAttachment(ByVal sContentType As String, ByVal sFolder As String, ByVal sFile As String, ByVal sDescription As String, ByVal sName As String) As Integer
+            Dim sSource As String = (sFolder & sFile).Replace("\"c, Path.DirectorySeparatorChar)
+            If Not File.Exists(sSource) Then Return 0
+            AddAttachment(File.ReadAllBytes(sSource), sName, sDescription, sContentType, "")
+            Return Compose_SaveMessageDetails(True, HTMLFormattingEnabled)
         End Function
         Public Property ContentType As String
-        Public Function ConvertIMGCIDToGetContent(ByVal a0 As Object) As String
-            Throw New NotImplementedException("MailMessage.ConvertIMGCIDToGetContent")
+        ''' <summary>The HTML with each image source "cid:id" pointing at the content page instead: "getcontent.aspx?CID=id".</summary>
+        Public Function ConvertIMGCIDToGetContent(ByVal sHTML As Object) As String
+            Return Text.RegularExpressions.Regex.Replace(CStr(If(sHTML, "")), "(<img\b[^>]*?\bsrc\s*=\s*[""']?)cid:", "$1getcontent.aspx?CID=", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End Function
         Public Property CurrentBase As String
         Public Property CurrentLanguage As String
@@ -36,8 +45,17 @@ Namespace CylaTia.Messages
                 If Not mYouTubeVideoIds.ContainsKey(oMatch.Groups(1).Value) Then mYouTubeVideoIds.Add(oMatch.Groups(1).Value, oMatch.Value)
             Next
         End Sub
-        Public Function GetHTMLBody(ByVal a0 As Boolean, ByVal a1 As Boolean) As String
-            Throw New NotImplementedException("MailMessage.GetHTMLBody")
+        ''' <summary>
+        ''' The stored message's HTML body, or its text as HTML when it has none; with bBodyOnly only
+        ''' what its body element holds; without bTextAsHTML a message without HTML gives "".
+        ''' </summary>
+        Public Function GetHTMLBody(ByVal bBodyOnly As Boolean, ByVal bTextAsHTML As Boolean) As String
+            If Not Load() Then Return ""
+            Dim sHTML As String = mMessage.HtmlBody
+            If sHTML Is Nothing Then sHTML = If(bTextAsHTML, ARPDev.modStrings.HTMLFormatText(If(mMessage.TextBody, "")), "")
+            Dim oBody As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sHTML, "<body\b[^>]*>(.*)</body>", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+            If bBodyOnly AndAlso oBody.Success Then Return oBody.Groups(1).Value
+            Return sHTML
         End Function
         ''' <summary>The image attachments of the table that GetAttachments answers, each as an img element loaded through the content page.</summary>
         Public Function GetImageList(ByVal oAttachments As System.Data.DataSet, ByVal sURI As String, ByVal sClass As String) As String
@@ -56,14 +74,19 @@ Namespace CylaTia.Messages
                 Return mYouTubeVideoIds
             End Get
         End Property
-        Public Sub Save(ByVal a0 As Boolean, ByVal a1 As Integer)
-            Throw New NotImplementedException("MailMessage.Save")
+        ''' <summary>Writes the message as composed to MessageID in its folder, its body as HTML once SetBodyHTML gave one.</summary>
+        Public Sub Save(ByVal bNotify As Boolean, ByVal iMode As Integer)
+            Compose_SaveMessageDetails(True, mBodyIsHTML, iMode)
         End Sub
-        Public Sub SetBodyHTML(ByVal a0 As String, ByVal a1 As Boolean, ByVal a2 As String)
-            Throw New NotImplementedException("MailMessage.SetBodyHTML")
+        Private mBodyIsHTML As Boolean
+        ''' <summary>The body the next save writes, as HTML.</summary>
+        Public Sub SetBodyHTML(ByVal sHTML As String, ByVal bInline As Boolean, ByVal sCharset As String)
+            Body = sHTML
+            mBodyIsHTML = True
         End Sub
-        Public Sub SetSubject(ByVal a0 As String, ByVal a1 As String)
-            Throw New NotImplementedException("MailMessage.SetSubject")
+        ''' <summary>The subject the next save writes.</summary>
+        Public Sub SetSubject(ByVal sSubject As String, ByVal sCharset As String)
+            Subject = sSubject
         End Sub
     End Class
 

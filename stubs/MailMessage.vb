@@ -236,10 +236,10 @@ Namespace CylaTia.Messages
             Return mMessage.Headers(sName)
         End Function
 
-        ''' <summary>Adds a header to the stored message.</summary>
+        ''' <summary>Sets a header of the stored message, replacing any of the same name.</summary>
         Public Sub AddHeader(ByVal sName As String, ByVal sValue As String)
             If mMessage Is Nothing AndAlso Not Load() Then Return
-            mMessage.Headers.Add(sName, sValue)
+            mMessage.Headers.Replace(sName, sValue)
             mMessage.WriteTo(FileOf(FolderPath, MessageID))
         End Sub
 
@@ -721,9 +721,11 @@ Namespace CylaTia.Messages
                 Return Nothing
             End Function
 
-            Public Function GetAttachmentAsBytes(Optional ByVal sUnused As String = "") As Byte()
+            ''' <summary>The attachment's decoded bytes; sContentType is set to its content type.</summary>
+            Public Function GetAttachmentAsBytes(Optional ByRef sContentType As String = "") As Byte()
                 Dim oPart As MimePart = Find()
                 If oPart Is Nothing Then Return New Byte() {}
+                sContentType = oPart.ContentType.MimeType
                 Using oData As New MemoryStream
                     oPart.Content.DecodeTo(oData)
                     Return oData.ToArray()

@@ -61,8 +61,20 @@ Namespace Mondo
             Response.Write(sbOptions.ToString())
         End Sub
 
+        ''' <summary>
+        ''' Counts lCount against the mailbox's quota sQuota, which allows lLimit in an hour: 1 when
+        ''' it fits (it is then counted), 0 when it would go over the limit (nothing is counted).
+        ''' </summary>
         Private Function QuotaCheck(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sQuota As String, ByVal lCount As Long, ByVal lLimit As Long, ByVal oOption As Object) As Integer
-            Throw New NotImplementedException("Request.QuotaCheck")
+            Dim sKey As String = "Quota|" & sQuota & "|" & sPostoffice & "/" & sMailbox
+            SyncLock Cache
+                ' The hour's count and when the hour ends.
+                Dim aUsed As Object() = CType(Cache(sKey), Object())
+                If aUsed Is Nothing Then aUsed = New Object() {0L, Now.AddHours(1)}
+                If CLng(aUsed(0)) + lCount > lLimit Then Return 0
+                Cache.Insert(sKey, New Object() {CLng(aUsed(0)) + lCount, aUsed(1)}, Nothing, CDate(aUsed(1)), Caching.Cache.NoSlidingExpiration)
+            End SyncLock
+            Return 1
         End Function
 
         ''' <summary>SEND-RECEIPT: sends the read receipt the message ID asks for and answers whether it went.</summary>

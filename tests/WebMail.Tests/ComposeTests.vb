@@ -25,7 +25,27 @@ Public Class ComposeTests
             Assert.NotNull(FindMessage(sSubject, "Queue", "Outgoing"))
             Dim sRefused = oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "Subject", "Nobody", "MsgBody", "x")
             Assert.Equal("0", Browser.Element(sRefused, "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "Registered " & sSubject, "MsgBody", "x", "rmail", "1"), "RETURNVALUE"))
+            Assert.Contains("X-RPost-Type: 2", FindMessage("Registered " & sSubject, "Queue", "Outgoing"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendingOverTheHourlyRecipientQuotaIsRefused()
+        Const sSmtp As String = "SOFTWARE\cylatia\cylatia\connectors\smtp"
+        Browser.SetStoreValue("Registry.ini", sSmtp, "Restrict Inbound Message", "1")
+        Browser.SetStoreValue("Registry.ini", sSmtp, "Inbound Message Restriction", "2")
+        Try
+            Using oBrowser = Browser.SignedIn("bob@example.com", "Builder22")
+                Assert.Equal("1", Browser.Element(oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "ToRecipients", "alice@example.com;carol@elsewhere.example", "Subject", "Two", "MsgBody", "x"), "RETURNVALUE"))
+                Dim sRefused = oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "ToRecipients", "alice@example.com", "Subject", "Third", "MsgBody", "x")
+                Assert.Contains("Maximum recipients exceeded", sRefused)
+                Assert.Null(FindMessage("Third", Mailbox("alice", "Inbox")))
+            End Using
+        Finally
+            Browser.SetStoreValue("Registry.ini", sSmtp, "Restrict Inbound Message", Nothing)
+            Browser.SetStoreValue("Registry.ini", sSmtp, "Inbound Message Restriction", Nothing)
+        End Try
     End Sub
 
     <Fact>
@@ -84,13 +104,30 @@ Public Class ComposeTests
             Assert.Matches("value=""[^""]*bob@example.com[^""]*"" name=""txtMsgTo""", sReply)
             Dim sAll = oBrowser.OpenPage("Compose.aspx", "Mode=ReplyAll&Folder=/Inbox&ID=orig.MAI")
             Assert.Contains("value=""carol@elsewhere.example"" name=""txtMsgCc""", sAll)
+            IO.File.WriteAllText(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", "logo.MAI"), "From: bob@example.com" & vbCrLf & "Subject: Logo" & vbCrLf &
+                "MIME-Version: 1.0" & vbCrLf & "Content-Type: multipart/related; boundary=""b""" & vbCrLf & vbCrLf & "--b" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf &
+                "<html><body><p>Our logo <img src=""cid:logo1""></p></body></html>" & vbCrLf & "--b" & vbCrLf & "Content-Type: image/png" & vbCrLf & "Content-ID: <logo1>" & vbCrLf & vbCrLf & "png" & vbCrLf & "--b--" & vbCrLf)
+            Dim sEditor = IO.Path.Combine(Browser.StoreRoot, "..", "..", "tinymce")
+            IO.Directory.CreateDirectory(sEditor)
+            IO.File.WriteAllText(IO.Path.Combine(sEditor, "tinymce.min.js"), "")
+            Try
+                Dim oDraft = Text.RegularExpressions.Regex.Match(oBrowser.OpenPage("Compose.aspx", "Mode=Reply&Folder=/Inbox&ID=logo.MAI"), "Our logo &lt;img src=&quot;getcontent.aspx\?ID=([0-9A-F]+\.MAI)&amp;FLD=\\Drafts&amp;CID=logo1&quot;&gt;")
+                Assert.True(oDraft.Success)
+                Assert.Contains("Content-Id: <logo1>", IO.File.ReadAllText(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Drafts", oDraft.Groups(1).Value)))
+            Finally
+                IO.Directory.Delete(sEditor, True)
+            End Try
             Assert.Contains("value=""FW: Quarterly figures""", oBrowser.OpenPage("Compose.aspx", "Mode=Forward&Folder=/Inbox&ID=orig.MAI"))
             Dim sID = Browser.Element(oBrowser.Command("SAVE-DRAFT", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "Reopen me", "MsgBody", "x"), "MESSAGEID")
             Assert.Contains("value=""Reopen me""", oBrowser.OpenPage("Compose.aspx", "Mode=Compose&ID=" & sID))
-            Dim sSaved = Browser.Text(oBrowser.Post(Browser.Sys & "Compose.aspx?Mode=Save&ID=" & sID & "&ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken,
-                New Dictionary(Of String, String) From {{"txtMsgTo", "dave@far.example"}, {"txtMsgSubject", "Saved from the form"}, {"ddlPriority", "1"}}))
+            Dim sSaved As String = Nothing
+            For Each sPriority As String In {"5", "1"}
+                sSaved = Browser.Text(oBrowser.Post(Browser.Sys & "Compose.aspx?Mode=Save&ID=" & sID & "&ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken,
+                    New Dictionary(Of String, String) From {{"txtMsgTo", "dave@far.example"}, {"txtMsgSubject", "Saved from the form"}, {"ddlPriority", sPriority}}))
+            Next
             Assert.Contains("value=""Saved from the form""", sSaved)
             Assert.Contains("X-Priority: 1", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
+            Assert.DoesNotContain("X-Priority: 5", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
         End Using
     End Sub
 
