@@ -64,7 +64,7 @@ Public Class SessionValidation
     End Enum
 
     Private Shared ReadOnly Shapes As New Dictionary(Of Integer, Regex) From {
-        {1, New Regex("^[^<>""'\\/\r\n]*$")},
+        {1, New Regex("^(?![\\/])(?!.*(^|[\\/])\.\.([\\/]|$))[^<>""'\r\n]*$")},
         {2, New Regex("^-?\d+$")},
         {3, New Regex("^[\w.\-]*(\s*[,;]\s*[\w.\-]+)*$")},
         {4, New Regex("^[^<>""\r\n]*$")},

@@ -130,12 +130,20 @@ Namespace CylaTia.Administration
                 If Not {"Email", "FullName"}.Any(Function(c) CStr(If(IsDBNull(oRow(c)), "", oRow(c))).IndexOf(CStr(sFilter), StringComparison.OrdinalIgnoreCase) >= 0) Then oTable.Rows.Remove(oRow)
             Next
         End Sub
-        ''' <summary>The mailboxes of the Account postoffice, as contact rows (Email, FullName ...).</summary>
+        ''' <summary>
+        ''' The mailboxes of the Account postoffice (of every postoffice when no Account is set), as
+        ''' contact rows (Email, FullName ...): the fields of a mailbox's own directory entry, else
+        ''' its address and description; a mailbox whose entry is unpublished is left out.
+        ''' </summary>
         Public Function ListDirectory(ByVal oSource As Object) As DataView
             Dim oTable As DataTable = CylaTia.MailboxContact.Contacts.NewTable()
+            Dim oEntries = HostStore.ReadIni(EntriesFile)
             For Each oLogin In HostStore.ReadIni("Logins.ini")
                 Dim sAccount As String = Nothing
-                If Not oLogin.Value.TryGetValue("Account", sAccount) OrElse Not String.Equals(sAccount, Account, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If Not oLogin.Value.TryGetValue("Account", sAccount) OrElse Not (String.IsNullOrEmpty(Account) OrElse String.Equals(sAccount, Account, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                Dim oEntry As Dictionary(Of String, String) = Nothing
+                oEntries.TryGetValue(sAccount & "/" & oLogin.Key.Split("@"c)(0), oEntry)
+                If oEntry IsNot Nothing AndAlso oEntry.ContainsKey("Unpublished") Then Continue For
                 Dim oRow As DataRow = oTable.NewRow()
                 For Each oColumn As DataColumn In oTable.Columns
                     oRow(oColumn) = ""
@@ -145,6 +153,12 @@ Namespace CylaTia.Administration
                 Dim sName As String = Nothing
                 oLogin.Value.TryGetValue("Description", sName)
                 oRow("FullName") = If(sName, "")
+                If oEntry IsNot Nothing Then
+                    For Each oColumn As KeyValuePair(Of String, String) In CylaTia.MailboxContact.Contacts.Columns
+                        Dim sValue As String = Nothing
+                        If oEntry.TryGetValue(oColumn.Value, sValue) AndAlso sValue <> "" Then oRow(oColumn.Key) = sValue
+                    Next
+                End If
                 oRow("FullName_Unicode") = oRow("FullName")
                 oRow("ObjectType") = "CONTACT"
                 If String.IsNullOrEmpty(Filter) OrElse CStr(oRow("Email")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse CStr(oRow("FullName")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oRow)

@@ -68,38 +68,78 @@ Namespace CylaTia.Administration
     Partial Public Class DeviceCapabilities
     End Class
 
+    ''' <summary>
+    ''' The directory: a mailbox's own entry is the section "postoffice/mailbox" of the store's
+    ''' Directory.ini, holding the properties set on it (PR_DISPLAY_NAME, PR_EMAIL_ADDRESS ...) and
+    ''' Unpublished=1 once it is taken out of the directory.
+    ''' </summary>
     Partial Public Class Directory
         Public Sub New()
         End Sub
         Public Property Account As String
+        Private ReadOnly mFilter As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly mEntry As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Friend Const EntriesFile As String = "Directory.ini"
+
+        ''' <summary>The section of the entry that the filter's POSTOFFICE and MAILBOX name.</summary>
+        Private Function FilterSection() As String
+            Dim sPostoffice As String = Nothing, sMailbox As String = Nothing
+            mFilter.TryGetValue("POSTOFFICE", sPostoffice)
+            mFilter.TryGetValue("MAILBOX", sMailbox)
+            Return sPostoffice & "/" & sMailbox
+        End Function
+        ''' <summary>Writes the properties set over those of the filter's entry, which is published again.</summary>
+        Private Sub WriteEntry()
+            Dim oData = HostStore.ReadIni(EntriesFile)
+            Dim oEntry As Dictionary(Of String, String) = Nothing
+            If Not oData.TryGetValue(FilterSection(), oEntry) Then
+                oEntry = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                oData(FilterSection()) = oEntry
+            End If
+            For Each oProperty As KeyValuePair(Of String, String) In mEntry
+                oEntry(oProperty.Key) = oProperty.Value
+            Next
+            oEntry.Remove("Unpublished")
+            HostStore.WriteIni(EntriesFile, oData)
+        End Sub
         Public ReadOnly Property Directory_ClearFilter As Integer
             Get
-                Throw New NotImplementedException("Directory.Directory_ClearFilter")
+                mFilter.Clear()
+                Return 1
             End Get
         End Property
+        ''' <summary>Creates the filter's entry from the properties set: 1.</summary>
         Public ReadOnly Property Directory_CreateEntry As Integer
             Get
-                Throw New NotImplementedException("Directory.Directory_CreateEntry")
+                WriteEntry()
+                Return 1
             End Get
         End Property
+        ''' <summary>1 when the filter's entry exists, else 0.</summary>
         Public ReadOnly Property Directory_GetEntry As Object
             Get
-                Throw New NotImplementedException("Directory.Directory_GetEntry")
+                Return If(HostStore.GetSection(EntriesFile, FilterSection()) Is Nothing, 0, 1)
             End Get
         End Property
-        Public Function Directory_SetFilterProperty(ByVal a0 As String, ByVal a1 As String) As Integer
-            Throw New NotImplementedException("Directory.Directory_SetFilterProperty")
+        Public Function Directory_SetFilterProperty(ByVal sName As String, ByVal sValue As String) As Integer
+            mFilter(sName) = sValue
+            Return 1
         End Function
+        ''' <summary>Forgets the properties set so far: 1.</summary>
         Public ReadOnly Property DirectoryEntry_Clear As Integer
             Get
-                Throw New NotImplementedException("Directory.DirectoryEntry_Clear")
+                mEntry.Clear()
+                Return 1
             End Get
         End Property
+        ''' <summary>Writes the properties set into the filter's entry.</summary>
         Public Sub DirectoryEntry_Commit()
-            Throw New NotImplementedException("Directory.DirectoryEntry_Commit")
+            WriteEntry()
         End Sub
-        Public Function DirectoryEntry_SetProperty(ByVal a0 As String, ByVal a1 As String, ByVal a2 As Object) As Integer
-            Throw New NotImplementedException("Directory.DirectoryEntry_SetProperty")
+        ''' <summary>Sets a property of the entry the next commit writes (a date as yyyy-MM-dd): 1.</summary>
+        Public Function DirectoryEntry_SetProperty(ByVal sEntry As String, ByVal sName As String, ByVal oValue As Object) As Integer
+            mEntry(sName) = If(TypeOf oValue Is Date, CDate(oValue).ToString("yyyy-MM-dd"), CStr(If(oValue, "")))
+            Return 1
         End Function
         Public Property DirectoryEntryID As String
         Public Property DirectoryLocatorID As String
@@ -109,9 +149,13 @@ Namespace CylaTia.Administration
         Public Property FilterParameters As String
         Public Property MailAddress As String
         Public Property RecordsPerPage As Integer
+        ''' <summary>Takes the Account's entry DirectoryEntryID ("[mailbox]") out of the directory: 1, or 0 when there is no such entry.</summary>
         Public ReadOnly Property RemoveDirectory As Integer
             Get
-                Throw New NotImplementedException("Directory.RemoveDirectory")
+                Dim sSection As String = Account & "/" & If(DirectoryEntryID, "").Trim("["c, "]"c)
+                If HostStore.GetSection(EntriesFile, sSection) Is Nothing Then Return 0
+                HostStore.SetValue(EntriesFile, sSection, "Unpublished", "1")
+                Return 1
             End Get
         End Property
     End Class

@@ -56,7 +56,11 @@ End Namespace
 
 Namespace CylaTia.Store
     Partial Public Class StoreFolders
-        Public Function GetPhysicalPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String) As String
+        ''' <summary>The folder's place in the store: a mail folder of the mailbox, or with "$FILEROOT" a folder of its My Files.</summary>
+        Public Function GetPhysicalPath(ByVal sFolder As String, ByVal sMailbox As String, ByVal sPostoffice As String) As String
+            If If(sFolder, "").StartsWith("$FILEROOT", StringComparison.OrdinalIgnoreCase) Then
+                Return HostStore.StorePath("Postoffices", sPostoffice, "FILEROOT", sMailbox, sFolder.Substring("$FILEROOT".Length))
+            End If
             Return MessageStore.FolderPath(sPostoffice, sMailbox, sFolder)
         End Function
     End Class

@@ -102,8 +102,14 @@ Namespace CylaTia.Store
             oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", If(TypeOf oValue Is Date, CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), CStr(oValue)))
         End Sub
 
+        ''' <summary>Removes the item, or the message file (a note), of that ID: 1, or 0 when the folder holds neither.</summary>
         Public Function DeleteItem(ByVal sID As String) As Integer
-            If mItems Is Nothing OrElse Not mItems.Remove(If(sID, "")) Then Return 0
+            If mItems Is Nothing Then Return 0
+            If mItems.Remove(If(sID, "")) Then Return 1
+            Dim sFile As String = Path.Combine(FolderPath(), If(sID, ""))
+            If String.IsNullOrEmpty(sID) OrElse Not File.Exists(sFile) Then Return 0
+            File.Delete(sFile)
+            MessageStore.RemoveFlags(FolderPath(), sID)
             Return 1
         End Function
 

@@ -587,9 +587,9 @@ Partial Class Request
                     Dim folder As WebRequest.WebFolderItemPath
                     Dim strID As String = MyValue("ID", Nothing, ArgumentShape.ItemID)
                     folder = GetFolder(MyValue("Folder", strUri, ArgumentShape.Folder), Me.SelectedUser.Mailbox, Me.SelectedUser.Postoffice, "\Contacts")
-                    ' Unlike add and edit, an empty relative path is passed to DeleteItem
+                    ' Unlike add and edit, an empty relative path is passed to DeleteContact
                     ' unchanged.
-                    DeleteItem(Split(strID, ","), folder.RelativePath, "CONTACT")
+                    DeleteContact(strID, folder.RelativePath)
                 Case "GET-MAILBOX-USAGE"
                     ' The header is written before and the closing tag after, so GetMailboxUsage
                     ' must add only inner elements for the document to stay well formed.

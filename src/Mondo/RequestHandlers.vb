@@ -254,7 +254,7 @@ Namespace Mondo
         ''' <summary>Answers the message ID of the folder as it is stored: its headers and MIME source.</summary>
         Private Sub GetMessageSource()
             Dim sID As String = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(MyValue("ID", "", SessionValidation.ArgumentShape.ItemID), True, True)
-            Dim sFile As String = New CylaTia.Store.StoreFolders().GetPhysicalPath(SelectedUser.Postoffice, SelectedUser.Mailbox, RelativeFolderPath) & "\" & sID
+            Dim sFile As String = New CylaTia.Store.StoreFolders().GetPhysicalPath(RelativeFolderPath, SelectedUser.Mailbox, SelectedUser.Postoffice) & "\" & sID
             Response.Write(WebRequest.BaseElement.Header(Cmd, "SOURCE", "") & vbCrLf)
             If sID = "" OrElse Not IO.File.Exists(sFile) Then
                 Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
@@ -369,8 +369,14 @@ Namespace Mondo
             Return Mailbox.MailboxHasAddress(sPostoffice, sMailbox, oMessage.StripAddressList(sFrom))
         End Function
 
+        ''' <summary>How many items the folder holds: its tasks for "TASKS", else its messages (notes are messages of their folder).</summary>
         Private Function GetItemCount(ByVal sSchema As String) As Integer
-            Throw New NotImplementedException("Request.GetItemCount")
+            If sSchema = "TASKS" Then
+                Dim oTaskList As New CylaTia.MailboxTaskList.TaskList With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+                Return oTaskList.ListTasks(0).Count
+            End If
+            Dim oMessageList As New CylaTia.Messages.MailMessages With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+            Return oMessageList.ListMessages(0, "").Count
         End Function
 
     End Class

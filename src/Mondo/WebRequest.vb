@@ -480,12 +480,7 @@ Namespace Mondo
         ''' element each with its PATH, NAME and, for mail folders, UNREAD count.
         ''' </summary>
         Public Sub Folders_List(ByVal sCmd As String, ByVal bFiles As Boolean)
-            Dim sRoot As String
-            If bFiles Then
-                sRoot = CylaTia.Common.GetPostofficeRoot(SelectedUser.Postoffice) & "\FILEROOT\" & SelectedUser.Mailbox
-            Else
-                sRoot = New CylaTia.Store.StoreFolders().GetPhysicalPath(SelectedUser.Postoffice, SelectedUser.Mailbox, "")
-            End If
+            Dim sRoot As String = New CylaTia.Store.StoreFolders().GetPhysicalPath(If(bFiles, "$FILEROOT", ""), SelectedUser.Mailbox, SelectedUser.Postoffice)
             Response.Write(BaseElement.Header(sCmd, "FOLDERS", "") & vbCrLf)
             Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
             Dim oFolders As New MailFolders With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox}

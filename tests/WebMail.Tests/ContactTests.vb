@@ -17,10 +17,10 @@ Public Class ContactTests
             Dim sSummary = oBrowser.Command("GET-CONTACT-SUMMARY", "ID", sID)
             Assert.Equal("0799", Browser.Element(sSummary, "PHONEM"))
             Assert.Null(Browser.Element(sSummary, "NOTE"))
-            Assert.Contains("<RETURNVALUE>1</RETURNVALUE>", oBrowser.Command("DELETE-CONTACT", "ID", sID))
+            Assert.Contains("METHOD=""DELETE-CONTACT""><CONTACT ID=""" & sID & """>" & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>", oBrowser.Command("DELETE-CONTACT", "ID", sID))
             Assert.Equal("0", Browser.Element(oBrowser.Command("GET-CONTACT", "ID", sID), "RETURNVALUE"))
             Assert.Contains("invalid characters", oBrowser.Command("ADD-CONTACT", "Email", "jöhn@far.example"))
-            Assert.Contains("Invalid Target", oBrowser.Command("EDIT-CONTACT", "ID", "a..b", "PhoneM", "1"))
+            Assert.Contains("Invalid Target", oBrowser.Command("EDIT-CONTACT", "ID", "a/b", "PhoneM", "1"))
         End Using
     End Sub
 
@@ -35,6 +35,7 @@ Public Class ContactTests
             Assert.Contains("ITEMS_CURRENT_PAGE=""2""", sList)
             Assert.Matches("(?s)Amy Lister.*Kim Lister.*Zed Lister", sList)
             Assert.Contains("bob@example.com", oBrowser.Command("LIST-CONTACTS", "Source", "1", "Filter", "bob"))
+            Assert.Contains("bob@example.com", oBrowser.Command("LIST-CONTACTS", "Source", "2"))
             Assert.Contains("<FULLNAME><![CDATA[Bob Builder]]></FULLNAME>", oBrowser.Command("LIST-ADDRESSBOOK", "Source", "1", "Columns", "Email,FullName"))
             Assert.Contains("amy@list.example", oBrowser.Command("LIST-ADDRESSBOOK", "Columns", "Email,FullName", "Filter", "Amy"))
             Assert.Contains("<COLUMNS>", oBrowser.Command("GET-CONTACTCOLS"))
@@ -43,6 +44,19 @@ Public Class ContactTests
             Assert.Contains("<ADDRESS VALID=""1"" KNOWN=""1""><![CDATA[amy@list.example]]>", sChecked)
             Assert.Contains("<ADDRESS VALID=""1"" KNOWN=""0""><![CDATA[stranger@x.example]]>", sChecked)
             Assert.Contains("<ADDRESS VALID=""0"" KNOWN=""0""><![CDATA[bad]]>", sChecked)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OwnDirectoryEntryIsEditedAndUnpublished()
+        Using oBrowser = Browser.SignedIn("bob@example.com", "Builder22")
+            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-CONTACT", "ID", "[bob]", "FullName", "Robert Builder", "PhoneM", "0711", "Publish", "1"), "RETURNVALUE"))
+            Dim sEntry = Text.RegularExpressions.Regex.Match(oBrowser.Command("LIST-CONTACTS", "Source", "1", "Filter", "bob@"), "<ELEMENT ID=""bob@example.com"".*?</ELEMENT>", Text.RegularExpressions.RegexOptions.Singleline).Value
+            Assert.Contains("<FULLNAME><![CDATA[Robert Builder]]></FULLNAME>", sEntry)
+            Assert.Contains("<PHONEM><![CDATA[0711]]></PHONEM>", sEntry)
+            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-CONTACT", "ID", "[bob]", "Publish", "0"), "RETURNVALUE"))
+            Assert.DoesNotContain("bob@example.com", oBrowser.Command("LIST-CONTACTS", "Source", "1", "Filter", "bob@"))
+            oBrowser.Command("EDIT-CONTACT", "ID", "[bob]", "FullName", "Bob Builder", "PhoneM", "", "Publish", "1")
         End Using
     End Sub
 
