@@ -221,7 +221,22 @@ Namespace CylaTia.Appointments
             oProps.RecurrenceDayOfMonth = CInt(Val(P(oStore, sID, "PR_BNP_RecurrenceDayOfMonth")))
             oProps.RecurrenceDayOfWeekMask = CInt(Val(P(oStore, sID, "PR_BNP_RecurrenceDayOfWeekMask")))
             oProps.RecurrenceMonthOfYear = CInt(Val(P(oStore, sID, "PR_BNP_RecurrenceMonthOfYear")))
+            oProps.ModifiedOccurrences.Clear()
+            For Each oChanged As Text.RegularExpressions.Match In ChangedOccurrences(P(oStore, sID, "PR_BNP_vCalendar"))
+                Dim sTrigger As String = CStr(AppointmentItem.GetVCALPropVal(oChanged.Value, "TRIGGER", 0, 0))
+                oProps.ModifiedOccurrences.Add(New AppointmentItem.AppointmentItemInstanceProps With {
+                    .OriginalStartDate = Date.SpecifyKind(AppointmentItem.EventTime(oChanged.Value, "RECURRENCE-ID"), DateTimeKind.Utc),
+                    .AppointmentStartDate = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), .AppointmentEndDate = AppointmentItem.EventTime(oChanged.Value, "DTEND"),
+                    .AllDayEvent = oProps.AllDayEvent, .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", ""),
+                    .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""), .Body = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "DESCRIPTION", ""),
+                    .ReminderSet = If(sTrigger = "", "0", "1"), .ReminderMinutesBeforeStart = CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value))})
+            Next
         End Sub
+
+        ''' <summary>The events of the iCalendar text that change one occurrence of its series (those with a RECURRENCE-ID).</summary>
+        Friend Shared Function ChangedOccurrences(ByVal sCalendar As String) As Text.RegularExpressions.MatchCollection
+            Return Text.RegularExpressions.Regex.Matches(sCalendar, "BEGIN:VEVENT(?:(?!END:VEVENT).)*?RECURRENCE-ID.*?END:VEVENT", Text.RegularExpressions.RegexOptions.Singleline)
+        End Function
     End Class
 
 End Namespace
@@ -310,7 +325,7 @@ Namespace CylaTia.Appointments
                         .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), .AppointmentEndDate = Date.SpecifyKind(dStart + oLength, DateTimeKind.Utc), .InstanceDate = Date.SpecifyKind(dStart, DateTimeKind.Utc),
                         .IsRecurring = oSeries.IsRecurring, .ReminderSet = oSeries.ReminderSet, .ReminderMinutesBeforeStart = oSeries.ReminderMinutesBeforeStart})
                 Next
-                For Each oChanged As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(AppointmentItems.P(oStore, sID, "PR_BNP_vCalendar"), "BEGIN:VEVENT(?:(?!END:VEVENT).)*?RECURRENCE-ID.*?END:VEVENT", Text.RegularExpressions.RegexOptions.Singleline)
+                For Each oChanged As Text.RegularExpressions.Match In AppointmentItems.ChangedOccurrences(AppointmentItems.P(oStore, sID, "PR_BNP_vCalendar"))
                     Dim dStart As Date = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), dEnd As Date = AppointmentItem.EventTime(oChanged.Value, "DTEND")
                     If dEnd <= dFrom OrElse dStart >= dTo Then Continue For
                     oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", oSeries.Subject), .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""),

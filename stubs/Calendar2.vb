@@ -122,10 +122,14 @@ Namespace CylaTia.Appointments
             Return New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath) OrElse Not RelativeFolderPath.Trim("\"c, "/"c).Equals("Calendar", StringComparison.OrdinalIgnoreCase), "\Calendar", RelativeFolderPath), .MessageClass = 2}
         End Function
 
-        ''' <summary>Writes the event's fields and text into the item of the calendar: 1 when saved.</summary>
-        Private Function Store(ByVal sCalendar As String, ByVal sID As String, ByVal bNew As Boolean) As Long
+        ''' <summary>
+        ''' Writes the event's fields and text into the item of the calendar, with the class the
+        ''' attendee answered (2 accepted, 1 tentative, 0 declined) as its busy status: 1 when
+        ''' saved, 0 when the text holds no event.
+        ''' </summary>
+        Private Function Store(ByVal sCalendar As String, ByVal sID As String, ByVal bNew As Boolean, ByVal lClass As Long) As Long
             Dim oStore = CalendarStore()
-            If oStore.OpenFolder(1) = 0 Then Return 0
+            If Not If(sCalendar, "").ToUpperInvariant().Contains("BEGIN:VEVENT") OrElse oStore.OpenFolder(1) = 0 Then Return 0
             If bNew Then
                 oStore.CreateItem(sID)
             ElseIf oStore.SelectItem(sID) = 0 Then
@@ -143,12 +147,13 @@ Namespace CylaTia.Appointments
             oStore.SetProperty(sID, "PR_SENT_REPRESENTING_EMAIL_ADDRESS", GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0))), -1)
             oStore.SetProperty(sID, "PR_ATTENDEES", String.Join(";", PropertyLines(sCalendar, "ATTENDEE").Select(Function(l) GetVCalMailtoValue(l))), -1)
             oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
+            oStore.SetProperty(sID, "PR_BNP_BusyStatus", lClass, -1)
             Return oStore.Save(1)
         End Function
 
         ''' <summary>Adds the request's event to the calendar as a new appointment: 1 when saved.</summary>
         Public Function CreateAppointmentFromString(ByVal sCalendar As String, ByRef lClass As Long, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
-            Return Store(sCalendar, If(String.IsNullOrEmpty(sID), Guid.NewGuid().ToString("N").ToUpperInvariant(), sID), True)
+            Return Store(sCalendar, If(String.IsNullOrEmpty(sID), Guid.NewGuid().ToString("N").ToUpperInvariant(), sID), True, lClass)
         End Function
 
         ''' <summary>Replaces the appointment sID by the request's event: 1 when saved.</summary>
@@ -158,7 +163,7 @@ Namespace CylaTia.Appointments
                 If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItemByField("APPOINTMENTUID", GetVCALPropVal(sCalendar, "UID", 0, 0)) = 0 Then Return 0
                 sID = CStr(oStore.GetProperty("", "ME_ITEM_ID"))
             End If
-            Return Store(sCalendar, sID, False)
+            Return Store(sCalendar, sID, False, lClass)
         End Function
 
         ''' <summary>Sets, in the stored appointment of the reply's UID, the replying attendee's PARTSTAT: 1 when saved.</summary>
@@ -186,9 +191,16 @@ Namespace CylaTia.Appointments
         ''' <summary>Gives the occurrence its own times and fields: an event with its RECURRENCE-ID after the series' event.</summary>
         Public Shared Sub UpdateOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, ByVal iFlags As Integer, ByVal bAllDay As Boolean, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo, ByVal bSave As Boolean)
             Dim sRecurrence As String = global.modCalendar.GetVCalTimeString(oInstance.OriginalStartDate, True, "Z")
-            Dim sEvent As String = String.Join(vbCrLf, {"BEGIN:VEVENT", "UID:" & GetVCALPropVal(sCalendar, "UID", 0, 0), "RECURRENCE-ID:" & sRecurrence,
+            Dim aLines As New List(Of String) From {"BEGIN:VEVENT", "UID:" & GetVCALPropVal(sCalendar, "UID", 0, 0), "RECURRENCE-ID:" & sRecurrence,
                 "DTSTART:" & global.modCalendar.GetVCalTimeString(oInstance.AppointmentStartDate, True, "Z"), "DTEND:" & global.modCalendar.GetVCalTimeString(oInstance.AppointmentEndDate, True, "Z"),
-                "SUMMARY:" & global.modCalendar.EncodeDataString(oInstance.Subject, "UTF-8", True), "LOCATION:" & global.modCalendar.EncodeDataString(oInstance.Location, "UTF-8", True), "END:VEVENT"})
+                "SUMMARY:" & global.modCalendar.EncodeDataString(oInstance.Subject, "UTF-8", True), "LOCATION:" & global.modCalendar.EncodeDataString(oInstance.Location, "UTF-8", True)}
+            If Not String.IsNullOrEmpty(oInstance.Body) Then aLines.Add("DESCRIPTION:" & global.modCalendar.EncodeDataString(oInstance.Body, "UTF-8", True))
+            Dim sReminder As String = CStr(If(oInstance.ReminderSet, ""))
+            If sReminder = "1" OrElse sReminder.Equals("True", StringComparison.OrdinalIgnoreCase) Then
+                aLines.AddRange({"BEGIN:VALARM", "ACTION:DISPLAY", "TRIGGER:-PT" & CInt(Val(oInstance.ReminderMinutesBeforeStart)) & "M", "END:VALARM"})
+            End If
+            aLines.Add("END:VEVENT")
+            Dim sEvent As String = String.Join(vbCrLf, aLines)
             Dim sWithout As String = Regex.Replace(If(sCalendar, ""), "BEGIN:VEVENT(?:(?!END:VEVENT).)*RECURRENCE-ID:" & sRecurrence & ".*?END:VEVENT\r?\n", "", RegexOptions.Singleline)
             sCalendar = sWithout.Replace("END:VCALENDAR", sEvent & vbCrLf & "END:VCALENDAR")
         End Sub

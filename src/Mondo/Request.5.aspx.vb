@@ -412,7 +412,7 @@ Partial Public Class Request
     ''' <summary>
     ''' Same flow as AcceptAppointment, with calendar status 0 and reply code 2.
     ''' </summary>
-    Private Function DeclineAppointment(Optional ByVal bSendResponse As Boolean = True, Optional ByVal sAttachmentFileName As String = "") As Integer
+    Private Function DeclineAppointment() As Integer
 
         Dim ApptResult As Long = 0
 

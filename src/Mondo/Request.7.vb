@@ -359,7 +359,7 @@ Partial Class Request
                 Case "APPOINTMENT-ACCEPT"
                     Me.AcceptAppointment(True, "")
                 Case "APPOINTMENT-DECLINE"
-                    Me.DeclineAppointment(True, "")
+                    Me.SendNotification(True, "")
                 Case "APPOINTMENT-TENTATIVE"
                     Me.AcceptAppointmentTentatively(True, "")
                 Case "APPOINTMENT-ATTACHED-ACCEPT"

@@ -265,8 +265,18 @@ Namespace Mondo
             Response.Write("</BASEELEMENT>")
         End Sub
 
+        ''' <summary>
+        ''' The date of the occurrence a unique id names (its part after the last "|", an iCalendar
+        ''' date or date-time such as 20270125T090000Z) and its day-of-week mask (1 Sunday ... 64
+        ''' Saturday): False when the id holds no such date.
+        ''' </summary>
         Private Function GetDateAndDayOfWeekFromUniqueId(ByVal sOccurrenceId As String, ByRef dException As Date, ByRef lDayOfWeekMask As Long) As Boolean
-            Throw New NotImplementedException("Request.GetDateAndDayOfWeekFromUniqueId")
+            Dim sDate As String = If(sOccurrenceId, "")
+            Dim dDate As Date = ARPDev.modTime.VCalDateToVBDate(sDate.Substring(sDate.LastIndexOf("|"c) + 1))
+            If dDate = Nothing Then Return False
+            dException = dDate
+            lDayOfWeekMask = 1L << CInt(dDate.DayOfWeek)
+            Return True
         End Function
 
         Private Function GetClientCompatibilityItem() As String

@@ -435,21 +435,14 @@ Namespace Mondo
         ''' between the reminder time and the end, with their start in the user's time (the offset).
         ''' </summary>
         Public Sub CheckAppointmentReminder(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal lGMTOffset As Long)
-            Dim oList As New AppointmentItems
-            Dim oTable As New DataTable("Appointments")
-            oList.AddColumnsMessagesTable(oTable)
-            Dim oView As New DataView(oTable)
-            oList.ListAppointmentsEx(oView, sPostoffice, sMailbox, 0, -1, Date.UtcNow, 0, Date.UtcNow, Date.UtcNow)
-            Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = "\Calendar", .MessageClass = 2}
-            oStore.OpenFolder(1)
+            Dim iCount As Integer
             Response.Write(BaseElement.Header(Cmd, "REMINDERS", "") & "<RETURNVALUE>1</RETURNVALUE>")
-            For Each oRow As DataRowView In oView
-                Dim sID As String = CStr(oRow("MessageID"))
-                If CStr(If(oStore.GetProperty(sID, "PR_BNP_ReminderSet"), "")) <> "1" Then Continue For
-                Dim dStart As Date = CDate(oRow("StartDate"))
-                Dim dDue As Date = dStart.AddMinutes(-Val(oStore.GetProperty(sID, "PR_BNP_ReminderMinutesBeforeStart")))
-                If Date.UtcNow < dDue OrElse Date.UtcNow > CDate(oRow("EndDate")) Then Continue For
-                Response.Write("<REMINDER ID=""" & System.Security.SecurityElement.Escape(sID) & """><SUBJECT>" & CDATA(ARPDev.TransferEncoding.DecodeMIMEHeader(oRow("Subject"), "UTF-8")) & "</SUBJECT><STARTTIME>" & dStart.AddMinutes(-lGMTOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME></REMINDER>")
+            ' Each occurrence of a series is reminded of on its own, from its own start.
+            For Each oOccurrence As AppointmentItem.AppointmentItemProps In New FreeBusy().GetAppointmentOccurrencesForRange(CStr(sPostoffice), CStr(sMailbox), Date.UtcNow, Date.MaxValue, iCount, "\Calendar")
+                If Not oOccurrence.ReminderSet Then Continue For
+                Dim dStart As Date = oOccurrence.AppointmentStartDate
+                If Date.UtcNow < dStart.AddMinutes(-oOccurrence.ReminderMinutesBeforeStart) OrElse Date.UtcNow > oOccurrence.AppointmentEndDate Then Continue For
+                Response.Write("<REMINDER ID=""" & System.Security.SecurityElement.Escape(oOccurrence.ID) & """><SUBJECT>" & CDATA(oOccurrence.Subject) & "</SUBJECT><STARTTIME>" & dStart.AddMinutes(-lGMTOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME></REMINDER>")
             Next
             Response.Write("</BASEELEMENT>")
         End Sub
@@ -541,8 +534,19 @@ Namespace Mondo
             Response.Write("</BASEELEMENT>")
         End Sub
 
+        ''' <summary>The selected mailbox's appointments from dFrom (UTC) over lDays days, each occurrence of a series on its own row, in the columns of the appointment lists.</summary>
         Public Function GetUpcomingAppointments(ByVal dFrom As Date, ByVal lDays As Long, ByVal iFlags As Integer) As DataView
-            Throw New NotImplementedException("WebRequest.GetUpcomingAppointments")
+            Dim oList As New AppointmentItems
+            Dim oTable As New DataTable("Appointments")
+            Dim iCount As Integer
+            oList.AddColumnsMessagesTable(oTable)
+            Dim oStore As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox, .Folder = "\Calendar", .MessageClass = 2}
+            oStore.OpenFolder(1)
+            For Each oOccurrence As AppointmentItem.AppointmentItemProps In New FreeBusy().GetAppointmentOccurrencesForRange(SelectedUser.Postoffice, SelectedUser.Mailbox, dFrom, dFrom.AddDays(lDays), iCount, "\Calendar")
+                oTable.Rows.Add(oOccurrence.ID, oStore.GetProperty(oOccurrence.ID, "ME_MODIFIED_DATE"), oOccurrence.Subject, oOccurrence.Location, oStore.GetProperty(oOccurrence.ID, "PR_BNP_AppointmentUID"),
+                                oOccurrence.AppointmentStartDate, oOccurrence.AppointmentEndDate, oOccurrence.AllDayEvent, oOccurrence.IsRecurring)
+            Next
+            Return New DataView(oTable)
         End Function
 
         ''' <summary>Writes one listed message as an ELEMENT with its subject, sender, recipients, date (and the date as shown in the culture), size and flags.</summary>

@@ -26,7 +26,13 @@ Public Class CalendarTests
             Dim sSeries = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-11-09-00", "FinishTime", "2027-01-11-09-30", "Description", "Weekly", "IsRecurring", "true",
                                                            "RecurrenceType", "1", "RecurrenceInterval", "1", "Occurrences", "4", "DayOfWeekMask", "2", "PatternStartDate", "2027-01-11"), "UID")
             Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-18 09:00"), "RETURNVALUE"))
-            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-25 09:00", "StartTime", "2027-01-25 13:00", "FinishTime", "2027-01-25 14:00", "Description", "Weekly moved"), "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-25 09:00", "StartTime", "2027-01-25 13:00", "FinishTime", "2027-01-25 14:00", "Description", "Weekly moved",
+                                                           "Notes", "Bring slides", "ReminderSet", "1", "ReminderMinutesBeforeStart", "30"), "RETURNVALUE"))
+            Dim sMoved = oBrowser.Command("GET-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "2027-01-25 09:00")
+            Assert.Equal("2027-01-25-13-00", Browser.Element(sMoved, "STARTTIME"))
+            Assert.Equal("Bring slides", Browser.Element(sMoved, "NOTES"))
+            Assert.Equal("30", Browser.Element(sMoved, "REMINDERMINUTESBEFORESTART"))
+            Assert.Equal("0", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sSeries, "InstanceScope", "occurrence", "InstanceDate", "not a date"), "RETURNVALUE"))
             Dim sFeed = Events(oBrowser, "2027-01-01", "2027-02-28")
             Assert.Contains("""2027-01-11T09:00:00""", sFeed)
             Assert.DoesNotContain("""2027-01-18T09:00:00""", sFeed)
@@ -45,7 +51,13 @@ Public Class CalendarTests
             Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", dSoon.ToString("yyyy-MM-dd-HH-mm"), "FinishTime", dSoon.AddHours(1).ToString("yyyy-MM-dd-HH-mm"), "Description", "Dentist",
                                                        "ReminderSet", "1", "ReminderMinutesBeforeStart", "15"), "UID")
             Assert.Contains("<SUBJECT><![CDATA[Dentist]]></SUBJECT>", oBrowser.Command("LIST-APPOINTMENTS"))
-            Assert.Contains("<REMINDER ID=""" & sID & """>", oBrowser.Command("CHECK-APPOINTMENT-REMINDER"))
+            Dim dLastWeek = dSoon.AddDays(-7)
+            Dim sWeekly = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", dLastWeek.ToString("yyyy-MM-dd-HH-mm"), "FinishTime", dLastWeek.AddHours(1).ToString("yyyy-MM-dd-HH-mm"), "Description", "Weekly sync",
+                                                           "IsRecurring", "true", "RecurrenceType", "0", "RecurrenceInterval", "7", "NoEndDate", "true", "ReminderSet", "1", "ReminderMinutesBeforeStart", "15"), "UID")
+            Dim sReminders = oBrowser.Command("CHECK-APPOINTMENT-REMINDER")
+            Assert.Contains("<REMINDER ID=""" & sID & """>", sReminders)
+            Assert.Contains("<REMINDER ID=""" & sWeekly & """>", sReminders)
+            oBrowser.Command("DELETE-APPOINTMENT", "ID", sWeekly)
             Dim sExport = oBrowser.Command("EXPORT-APPOINTMENT", "ID", sID)
             Assert.StartsWith("BEGIN:VCALENDAR", sExport)
             Assert.Contains("SUMMARY:Dentist", sExport)
@@ -78,6 +90,26 @@ Public Class CalendarTests
             Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-CANCEL", "ID", NewestMessage("bob"), "Folder", "\Inbox"), "RETURNVALUE"))
             Assert.DoesNotContain("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub MeetingRequestsAreDeclinedAndTentativelyAccepted()
+        Dim aInvitations As New List(Of String)
+        Using oAlice = Browser.SignedIn()
+            For Each sHour As String In {"10", "12", "14"}
+                oAlice.Command("ADD-APPOINTMENT", "StartTime", "2027-05-03-" & sHour & "-00", "FinishTime", "2027-05-03-" & sHour & "-30", "Description", "Talk " & sHour, "Attendees", "bob@example.com", "SendEmail", "1")
+                aInvitations.Add(NewestMessage("bob"))
+            Next
+        End Using
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-TENTATIVE", "ID", aInvitations(0), "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-DECLINE", "ID", aInvitations(1), "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.Equal("0", Browser.Element(oBob.Command("APPOINTMENT-ATTACHED-DECLINE", "ID", aInvitations(2), "Folder", "\Inbox", "Filename", "wrong.vcs"), "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-ATTACHED-DECLINE", "ID", aInvitations(2), "Folder", "\Inbox", "Filename", "appointment.vcs"), "RETURNVALUE"))
+            Assert.Equal("1000000000", Browser.Element(oBob.Command("GET-FREEBUSY", "StartDate", "2027-05-03-10-00", "EndDate", "2027-05-03-15-00", "Interval", "30", "Attendees", "bob@example.com"), "FREEBUSY"))
+        End Using
+        Dim aReplies = IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox"), "*.MAI").Select(Function(f) IO.File.ReadAllText(f))
+        Assert.Contains(aReplies, Function(t) t.Contains("Subject: Talk 12") AndAlso t.Contains("ATTENDEE;PARTSTAT=3DDECLINED:mailto:bob@example.com"))
     End Sub
 
     <Fact>
