@@ -100,12 +100,25 @@ Public Class General
     End Function
 
     ''' <summary>The system's time zones, by display name, with their IDs; those whose name holds the filter when one is given.</summary>
+    ''' <summary>
+    ''' The time zones by their offset from UTC, each shown as its own text, e.g. "(UTC+01:00)
+    ''' Europe/Berlin", with its ID; with oFilter only those whose text holds it.
+    ''' </summary>
     Private Function GetTimeZoneList(ByVal oFilter As Object) As Dictionary(Of String, String)
         Dim oList As New Dictionary(Of String, String)
-        For Each oZone In TimeZoneInfo.GetSystemTimeZones().OrderBy(Function(z) z.BaseUtcOffset).ThenBy(Function(z) z.DisplayName)
-            If oFilter Is Nothing OrElse oZone.DisplayName.IndexOf(CStr(oFilter), StringComparison.OrdinalIgnoreCase) >= 0 Then oList(oZone.DisplayName) = oZone.Id
+        Dim aZones As New List(Of TimeZoneInfo)(TimeZoneInfo.GetSystemTimeZones())
+        aZones.Sort(AddressOf CompareTimeZones)
+        For Each oZone As TimeZoneInfo In aZones
+            Dim sText As String = "(UTC" & If(oZone.BaseUtcOffset < TimeSpan.Zero, "-", "+") & oZone.BaseUtcOffset.ToString("hh\:mm") & ") " & oZone.Id
+            If oFilter Is Nothing OrElse sText.IndexOf(CStr(oFilter), StringComparison.OrdinalIgnoreCase) >= 0 Then oList(sText) = oZone.Id
         Next
         Return oList
+    End Function
+
+    Private Shared Function CompareTimeZones(ByVal oFirst As TimeZoneInfo, ByVal oSecond As TimeZoneInfo) As Integer
+        Dim iOrder As Integer = oFirst.BaseUtcOffset.CompareTo(oSecond.BaseUtcOffset)
+        If iOrder = 0 Then iOrder = String.CompareOrdinal(oFirst.Id, oSecond.Id)
+        Return iOrder
     End Function
 
     Private Sub LoadTimeZoneList()

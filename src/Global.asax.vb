@@ -18,6 +18,14 @@ Public Class GlobalApplication
     End Sub
 
     ''' <summary>
+    ''' Every answer names the charset of Web.config's globalization responseEncoding; Mono leaves
+    ''' it out of the Content-Type header unless it is set.
+    ''' </summary>
+    Private Sub Application_BeginRequest(ByVal sender As Object, ByVal e As EventArgs)
+        Response.Charset = Response.ContentEncoding.WebName
+    End Sub
+
+    ''' <summary>
     ''' Reads every Webmail-Mondo.net-tokens-&lt;lang&gt;.map in the folder: one "[ME_TXT-...]=text"
     ''' a line, blank lines and lines starting with # left out.
     ''' </summary>

@@ -69,9 +69,9 @@ Namespace CylaTia.Administration
             mFound = Nothing
         End Sub
 
-        ''' <summary>1 when an entry with these fields exists, else 0.</summary>
+        ''' <summary>Loads the first entry with these fields: 1, or 0 when there is none.</summary>
         Public Function GetAddressMap() As Integer
-            Return If(Matches().Count > 0, 1, 0)
+            Return FindFirstAddressMap
         End Function
 
         ''' <summary>The mailbox the address delivers to in the postoffice, or "".</summary>

@@ -277,8 +277,10 @@ Namespace CylaTia.Administration
     End Module
 
     Partial Public Module modConfig
-        Public Function GetSMTPAddress(ByVal a0 As Object) As Object
-            Throw New NotImplementedException("modConfig.GetSMTPAddress")
+        ''' <summary>The address of a stored "[SMTP:address]" form; a value without that form as it is.</summary>
+        Public Function GetSMTPAddress(ByVal sValue As Object) As Object
+            Dim oMatch As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(CStr(If(sValue, "")), "\[SMTP:([^\]]*)\]", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Return If(oMatch.Success, oMatch.Groups(1).Value, CStr(If(sValue, "")))
         End Function
     End Module
 
@@ -332,9 +334,10 @@ Namespace CylaTia.Administration
     End Class
 
     Public Class Postoffice
+        ''' <summary>The postoffice of the site the request came to: its host name, without the port, in the registry's sites.</summary>
         Public Shared ReadOnly Property GetDefaultPostoffice As String
             Get
-                Throw New NotImplementedException("Postoffice.GetDefaultPostoffice")
+                Return MEWebMail.Features.GetSitePostoffice(HttpContext.Current.Request.Url.Host)
             End Get
         End Property
     End Class

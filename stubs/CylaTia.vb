@@ -15,15 +15,19 @@ Namespace CylaTia
             End Try
             Return Text.Encoding.UTF8
         End Function
-        Public Shared Function FormatUserMailTime(ByVal a0 As Date, ByVal a1 As String, ByVal a2 As String, ByVal a3 As Object) As String
-            Throw New NotImplementedException("Common.FormatUserMailTime")
+        ''' <summary>The time as a mail Date header, in the user's zone when the session's offset (minutes behind UTC) is given.</summary>
+        Public Shared Function FormatUserMailTime(ByVal dTime As Date, ByVal sMailbox As String, ByVal sPostoffice As String, ByVal oOffset As Object) As String
+            Dim oTime As New DateTimeOffset(dTime)
+            If IsNumeric(oOffset) Then oTime = oTime.ToOffset(TimeSpan.FromMinutes(-CDbl(oOffset)))
+            Return MimeKit.Utils.DateUtils.FormatDate(oTime)
         End Function
         ''' <summary>1 when the server blocks the remote images of messages (the registry's "Block Remote Images"), else 0.</summary>
         Public Shared Function GetBlockRemoteImages() As Long
             Return CylaTia.Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\WEBMAIL\Options", "Block Remote Images", 0, "")
         End Function
+        ''' <summary>The connectors' folder of the store, under which each connector keeps its queues (SF\Inbound ...).</summary>
         Public Shared Function GetConnectorRootDirectory() As Object
-            Throw New NotImplementedException("Common.GetConnectorRootDirectory")
+            Return HostStore.StorePath("Connectors")
         End Function
         Public Shared Sub MakeDir(ByVal sPath As Object)
             IO.Directory.CreateDirectory(CStr(sPath))

@@ -110,8 +110,9 @@ Namespace CylaTia.Administration
             HostStore.SetValue("Mailboxes.ini", sPostoffice & "/" & sMailbox, "Signature", If(sSignature, ""))
         End Sub
 
-        Public Function GetAutoSignatureStatus(ByVal sPostoffice As String, ByVal sMailbox As String) As Boolean
-            Return HostStore.GetValue("Mailboxes.ini", sPostoffice & "/" & sMailbox, "AutoSignatureStatus", "0") = "1"
+        ''' <summary>1 when the mailbox's signature is added to new messages, else 0.</summary>
+        Public Function GetAutoSignatureStatus(ByVal sPostoffice As String, ByVal sMailbox As String) As Integer
+            Return If(HostStore.GetValue("Mailboxes.ini", sPostoffice & "/" & sMailbox, "AutoSignatureStatus", "0") = "1", 1, 0)
         End Function
 
         Public Sub SetAutoSignatureStatus(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal bEnabled As Object)

@@ -285,9 +285,18 @@ Namespace Mondo
 
         ''' <summary>EXPORT-APPOINTMENT: the appointment's iCalendar text as an .ics download; an answer of RETURNVALUE 0 when it is not there.</summary>
         Private Sub GetAppointmentSource(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal sID As String)
+            ' As in CheckAccess: without the sharing licence the user's own calendar is read, with
+            ' it another mailbox's only when a share grants reading it.
+            If Not Licensing.AllowSharing() Then
+                sPostoffice = gPostoffice
+                sMailbox = gUserName
+            End If
+            Dim oSecurity As New Security With {.CurrentPostoffice = gPostoffice, .CurrentUser = gUserName}
             Dim oStore As New StoreItem With {.Postoffice = sPostoffice, .Mailbox = sMailbox, .Folder = sFolder, .MessageClass = 2}
             Dim sCalendar As String = ""
-            If oStore.OpenFolder(1) <> 0 AndAlso oStore.SelectItem(sID) = 1 Then sCalendar = CStr(If(oStore.GetProperty(sID, "PR_BNP_vCalendar"), ""))
+            If oSecurity.HasAccess(Security.BuildURI(sPostoffice, sMailbox, sFolder), "R") AndAlso oStore.OpenFolder(1) <> 0 AndAlso oStore.SelectItem(sID) = 1 Then
+                sCalendar = CStr(If(oStore.GetProperty(sID, "PR_BNP_vCalendar"), ""))
+            End If
             If sCalendar = "" Then
                 Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & "<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
                 Return

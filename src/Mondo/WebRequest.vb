@@ -355,6 +355,8 @@ Namespace Mondo
         ''' when sURI names one the user may read): its fields, all of them or the summary.
         ''' </summary>
         Public Sub GetContact(ByVal sCmd As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sID As String, ByVal sFolder As String, ByVal sURI As String, ByVal oSession As HttpSessionState)
+            ' Without the sharing licence, as in CheckAccess, the URI's folder is read in the user's own mailbox.
+            If Not String.IsNullOrEmpty(sURI) AndAlso Not Licensing.AllowSharing() Then sURI = Security.BuildURI(sPostoffice, sMailbox, Security.GetResourceFromURI(sURI))
             Dim oPath As New CylaTia.Clients.Web.ItemPathDetailsBase
             oPath.ParseResource(If(String.IsNullOrEmpty(sURI), sFolder, sURI), sMailbox, sPostoffice, "\Contacts")
             Dim oSecurity As New Security With {.CurrentPostoffice = CStr(oSession("AUTH_ACCOUNT")), .CurrentUser = CStr(oSession("AUTH_USERNAME"))}

@@ -15,7 +15,8 @@ Namespace Mondo
             SelectedMailbox = CStr(Session("AUTH_USERNAME"))
             Dim oSecurity As New Security With {.CurrentPostoffice = SelectedPostoffice, .CurrentUser = SelectedMailbox}
             Dim sURI As String = SessionValidation.ParseArgument(Request, "URI", SessionValidation.ArgumentShape.ResourceUri, "")
-            If Not sURI.StartsWith("SF:", StringComparison.OrdinalIgnoreCase) Then sURI = Security.BuildURI(SelectedPostoffice, SelectedMailbox, "")
+            ' Without the sharing licence, as in CheckAccess, the page acts on the user's own mailbox.
+            If Not sURI.StartsWith("SF:", StringComparison.OrdinalIgnoreCase) OrElse Not Licensing.AllowSharing() Then sURI = Security.BuildURI(SelectedPostoffice, SelectedMailbox, "")
             AccessList = oSecurity.GetUserAccess(sURI)
             If AccessList <> "" Then
                 SelectedPostoffice = Security.GetPostofficeFromURI(sURI)

@@ -17,14 +17,17 @@ Public Class OptionsTests
             Dim sSaved = PostMail(oBrowser, New Dictionary(Of String, String) From {
                 {"chkEnableAutoResponse", "on"}, {"txtSubject", "Away"}, {"txtAutoResponse", "Back on Friday"},
                 {"chkRedirect", "on"}, {"chkKeepCopy", "on"}, {"txtRedirect", "alice@example.com,carol@far.example"},
-                {"chkAutoSignature", "on"}, {"txtSignatureText", "Bob, builder"}})
+                {"chkAutoSignature", "on"}, {"txtSignatureText", "Bob, büilder"}})
             Assert.Contains("OnSubmitSuccess();", sSaved)
-            Dim sShown = Browser.Text(oBrowser.Get("/Mail.aspx" & Query(oBrowser)))
+            Dim oShown = oBrowser.Get("/Mail.aspx" & Query(oBrowser))
+            Assert.Equal("utf-8", oShown.Content.Headers.ContentType.CharSet)
+            Dim sShown = Browser.Text(oShown)
+            Assert.Contains("<input id=""chkAutoSignature"" type=""checkbox"" name=""chkAutoSignature"" checked=""checked"" />", sShown)
             Assert.Contains("value=""Away""", sShown)
             Assert.Contains("Back on Friday", sShown)
             Assert.Contains("alice@example.com,carol@far.example", sShown)
             Assert.Matches("checked=""checked""[^>]*/><label for=""chkKeepCopy""|id=""chkKeepCopy""[^>]*checked", sShown)
-            Assert.Contains("Bob, builder", sShown)
+            Assert.Contains("Bob, b&#252;ilder", sShown)
             Assert.Contains("Feedback('Redirection'", PostMail(oBrowser, New Dictionary(Of String, String) From {{"chkRedirect", "on"}, {"txtRedirect", "not an address"}}))
             Assert.Contains("Feedback('Redirection'", PostMail(oBrowser, New Dictionary(Of String, String) From {{"chkRedirect", "on"}, {"txtRedirect", "bob@example.com"}}))
             Dim sLong = String.Join(",", Enumerable.Range(1, 30).Select(Function(i) "someone" & i & "@far.example"))
@@ -39,6 +42,9 @@ Public Class OptionsTests
             Assert.Contains("<option value=""alice@example.com"">", sGeneral)
             Assert.Contains("<option value=""en-GB"">", sGeneral)
             Assert.Contains("&lt;alice@example.com&gt;", sGeneral)
+            For Each sZone As String In {"Europe/London", "Europe/Berlin", "America/New_York", "Asia/Manila"}
+                Assert.Contains("<option value=""" & sZone & """>", sGeneral)
+            Next
             Assert.Contains("var ImportDefaults", Browser.Text(oBrowser.Get("/Advanced.aspx" & Query(oBrowser))))
             Dim sServices = Browser.Text(oBrowser.Get("/Services.aspx" & Query(oBrowser)))
             Assert.Matches("(?s)IMAP.*127\.0\.0\.1.*143", sServices)
@@ -61,8 +67,8 @@ Public Class OptionsTests
         End Using
     End Sub
 
-    Private Shared Function AnswerQuestions(ByVal oBrowser As Browser, ByVal sFirst As String, ByVal sSecond As String) As String
-        Return Browser.Text(oBrowser.Submit(Browser.Sys & "ForgottenPassword.aspx?Username=alice@example.com", New Dictionary(Of String, String) From {
+    Private Shared Function AnswerQuestions(ByVal oBrowser As Browser, ByVal sFirst As String, ByVal sSecond As String, Optional ByVal sUsername As String = "alice@example.com") As String
+        Return Browser.Text(oBrowser.Submit(Browser.Sys & "ForgottenPassword.aspx?Username=" & sUsername, New Dictionary(Of String, String) From {
             {"__EVENTTARGET", "LinkBtn1"}, {"txtAnswer1", sFirst}, {"txtAnswer2", sSecond}}))
     End Function
 
@@ -75,6 +81,20 @@ Public Class OptionsTests
             Assert.Equal("0", Browser.Element(oBrowser.Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
             Assert.Equal("1", Browser.Element(oBrowser.Login("alice@example.com", sNewPassword), "RETURNVALUE"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("CHANGE-PASSWORD", "Password", sNewPassword, "NewPassword", "Wonderland1"), "RETURNVALUE"))
+        End Using
+        Using oBrowser As New Browser
+            Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-EnableAlternateEmail", "True")
+            Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-AlternateEmail", "alice@elsewhere.example")
+            Try
+                Assert.Contains("emailed to your alternate address", AnswerQuestions(oBrowser, "dinah", "lorina", "alice"))
+            Finally
+                Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-EnableAlternateEmail", Nothing)
+                Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-AlternateEmail", Nothing)
+            End Try
+            Dim sMail = IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Queue", "Outgoing"), "*.MAI").Select(Function(f) IO.File.ReadAllText(f)).Single(Function(t) t.Contains("To: alice@elsewhere.example"))
+            Dim sMailedPassword = Text.RegularExpressions.Regex.Match(sMail, "Your new password is: (\S+)").Groups(1).Value
+            Assert.Equal("1", Browser.Element(oBrowser.Login("alice@example.com", sMailedPassword), "RETURNVALUE"))
+            Assert.Equal("1", Browser.Element(oBrowser.Command("CHANGE-PASSWORD", "Password", sMailedPassword, "NewPassword", "Wonderland1"), "RETURNVALUE"))
         End Using
         Using oBrowser As New Browser
             For i As Integer = 1 To 3
@@ -110,9 +130,11 @@ Public Class OptionsTests
     Public Sub FiltersAreAddedEditedAndDeleted()
         Using oBrowser = Browser.SignedIn()
             Dim sFilter = Browser.Element(oBrowser.Command("ADD-MBX-FILTER", "Description", "Newsletters", "MessageFromStatus", "1", "MessageFrom", "news@far.example", "Action", "MOVE", "Folder", "\Archive"), "FILTERID")
+            oBrowser.Command("ADD-MBX-FILTER", "Description", "Boss", "MessageFromStatus", "1", "MessageFrom", "boss@far.example", "Action", "FORWARD_TO_ADDRESS", "Folder", "bob@example.com")
             Dim sList = oBrowser.Command("LIST-MBX-FILTERS")
             Assert.Contains("<MESSAGEFROM STATUS=""1""><![CDATA[news@far.example]]>", sList)
             Assert.Contains("<ACTION TYPE=""MOVE""><FOLDER><![CDATA[\Archive]]>", sList)
+            Assert.Contains("<ACTION TYPE=""FORWARD_TO_ADDRESS""><![CDATA[bob@example.com]]><![CDATA[[SMTP:bob@example.com]]]></ACTION>", sList)
             Assert.Contains("description", oBrowser.Command("ADD-MBX-FILTER", "MessageFromStatus", "1", "MessageFrom", "x@far.example"))
             Dim sEdited = Browser.Element(oBrowser.Command("EDIT-MBX-FILTER", "FilterID", sFilter, "Description", "Promotions", "MessageSubjectContainsStatus", "1", "MessageSubjectContains", "Sale"), "FILTERID")
             sList = oBrowser.Command("LIST-MBX-FILTERS")

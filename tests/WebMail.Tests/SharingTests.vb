@@ -7,6 +7,7 @@ Public Class SharingTests
             oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Team")
             Assert.Equal("True", Browser.Element(oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob", "ME_ACCESS", "FULL"), "RETURNVALUE"))
             Assert.Contains("The mailbox specified is incorrect", oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "nobody"))
+            Assert.Equal("True", Browser.Element(oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob@example.com", "ME_ACCESS", "FULL"), "RETURNVALUE"))
             Assert.Contains("<RESOURCE><![CDATA[Team]]>", oBrowser.Command("LIST-SHARES"))
             Assert.Equal("0", Browser.Element(oBrowser.Command("GET-MAILBOX-SHARED-STATUS"), "RETURNVALUE"))
             oBrowser.Command("REVOKE-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob")
@@ -18,6 +19,26 @@ Public Class SharingTests
             Assert.Contains("<RETURNVALUE>1</RETURNVALUE></BASEELEMENT>", oBrowser.Command("LIST-CONNECTIONS"))
             Browser.PutMessage("alice", "Team", "own.MAI", "Alice's own")
             Assert.Contains("own.MAI", oBrowser.Command("LIST-MESSAGES", "URI", "SF:example.com/bob/Team"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnotherMailboxStaysClosedWithoutTheSharingLicence()
+        Dim sContact, sAppointment As String
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
+            sContact = Browser.Element(oBob.Command("ADD-CONTACT", "Email", "secret@far.example", "FullName", "Secret Person"), "UID")
+            sAppointment = Browser.Element(oBob.Command("ADD-APPOINTMENT", "StartTime", "2027-06-01-10-00", "FinishTime", "2027-06-01-11-00", "Description", "Bob private"), "UID")
+            Browser.PutMessage("bob", "Inbox", "private.MAI", "Bob private mail")
+            Assert.Equal("True", Browser.Element(oBob.Command("GRANT-ACCESS", "Folder", "\", "ME_MAILBOX_NAME", "alice", "ME_ACCESS", "FULL"), "RETURNVALUE"))
+        End Using
+        Using oAlice = Browser.SignedIn()
+            Assert.Equal("0", Browser.Element(oAlice.Command("GET-CONTACT", "ID", sContact, "URI", "SF:example.com/bob/Contacts"), "RETURNVALUE"))
+            Assert.DoesNotContain("Bob private", oAlice.Command("EXPORT-APPOINTMENT", "ID", sAppointment, "ResourceID", "SF:example.com/bob/Calendar"))
+            Assert.DoesNotContain("Bob private mail", oAlice.OpenPage("Read.aspx", "ID=private.MAI&URI=SF%3Aexample.com%2Fbob%2FInbox"))
+            Assert.DoesNotContain("Bob private mail", oAlice.OpenPage("PrintPreview.aspx", "ID=private.MAI&URI=SF%3Aexample.com%2Fbob%2FInbox"))
+        End Using
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
+            oBob.Command("REVOKE-ACCESS", "Folder", "\", "ME_MAILBOX_NAME", "alice")
         End Using
     End Sub
 
