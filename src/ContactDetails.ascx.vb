@@ -8,6 +8,9 @@ Public Class ContactDetails
 
     Public Function GetDisplayName() As String
         Dim oDirectory As New Directory With {.Account = CStr(Session("AUTH_ACCOUNT")), .Filter = GetAddress()}
-        Return oDirectory.ListDirectory("CYLATIA").Cast(Of DataRowView)().Select(Function(r) CStr(r("FullName"))).FirstOrDefault()
+        For Each oRow As DataRowView In oDirectory.ListDirectory("CYLATIA")
+            Return CStr(oRow("FullName"))
+        Next
+        Return Nothing
     End Function
 End Class

@@ -6,7 +6,8 @@ Imports System.Web.Configuration
 Public Class GlobalApplication
     Inherits HttpApplication
 
-    Private Shared ReadOnly ConfiguredValues As String() = {"MessagePollFrequency", "MarkAsReadDelay", "SelectNextMessage", "AppointmentReminderPollFrequency", "MessagePreview", "AutoSaveFrequency", "Editor_RTLSupport", "Editor_PasteWebKitStyles"}
+    Private Shared ReadOnly ConfiguredValues As String() = {"MessagePollFrequency", "MarkAsReadDelay", "SelectNextMessage", "AppointmentReminderPollFrequency",
+                                                            "MessagePreview", "AutoSaveFrequency", "Editor_RTLSupport", "Editor_PasteWebKitStyles"}
 
     Private Sub Application_Start(ByVal sender As Object, ByVal e As EventArgs)
         For Each sName As String In ConfiguredValues

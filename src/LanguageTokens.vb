@@ -15,11 +15,15 @@ Public Class LanguageTokens
         mFallbackToEnglish = bFallbackToEnglish
     End Sub
 
-    Private Shared Function Lookup(ByVal oManager As Dictionary(Of String, Dictionary(Of String, Dictionary(Of String, String))), ByVal sLanguage As String, ByVal sApplication As String, ByVal sToken As String) As String
+    Private Shared Function Lookup(ByVal oManager As Dictionary(Of String, Dictionary(Of String, Dictionary(Of String, String))),
+                                   ByVal sLanguage As String, ByVal sApplication As String, ByVal sToken As String) As String
         Dim oApplications As Dictionary(Of String, Dictionary(Of String, String)) = Nothing
         Dim oTokens As Dictionary(Of String, String) = Nothing
         Dim sText As String = Nothing
-        If oManager IsNot Nothing AndAlso oManager.TryGetValue(sLanguage, oApplications) AndAlso oApplications.TryGetValue(sApplication, oTokens) AndAlso oTokens.TryGetValue(sToken, sText) Then Return sText
+        If oManager IsNot Nothing AndAlso oManager.TryGetValue(sLanguage, oApplications) AndAlso
+            oApplications.TryGetValue(sApplication, oTokens) AndAlso oTokens.TryGetValue(sToken, sText) Then
+            Return sText
+        End If
         Return Nothing
     End Function
 
@@ -36,22 +40,29 @@ Public Class LanguageTokens
     ''' tokens. Missing texts come from English when bFallbackToEnglish is set.
     ''' </summary>
     Public Shared Function SerialiseLanguage(ByVal sLanguage As String, ByVal oManager As Object, ByVal sTokens As String, ByVal bFallbackToEnglish As Boolean) As String
-        Dim oLanguages = CType(oManager, Dictionary(Of String, Dictionary(Of String, Dictionary(Of String, String))))
+        Dim oLanguages As Dictionary(Of String, Dictionary(Of String, Dictionary(Of String, String))) = CType(oManager, Dictionary(Of String, Dictionary(Of String, Dictionary(Of String, String))))
         If String.IsNullOrEmpty(sLanguage) Then sLanguage = "en"
         Dim oResult As New Dictionary(Of String, String)
         For Each sSource As String In If(bFallbackToEnglish, New String() {"en", sLanguage}, New String() {sLanguage})
             Dim oApplications As Dictionary(Of String, Dictionary(Of String, String)) = Nothing
             If oLanguages IsNot Nothing AndAlso oLanguages.TryGetValue(sSource, oApplications) Then
-                For Each oTokens In oApplications.Values
-                    For Each oToken In oTokens
+                For Each oTokens As Dictionary(Of String, String) In oApplications.Values
+                    For Each oToken As KeyValuePair(Of String, String) In oTokens
                         oResult(oToken.Key) = oToken.Value
                     Next
                 Next
             End If
         Next
         If Not String.IsNullOrEmpty(sTokens) Then
-            Dim oWanted As New HashSet(Of String)(sTokens.Split(","c).Select(Function(s) s.Trim()))
-            oResult = oResult.Where(Function(t) oWanted.Contains(t.Key)).ToDictionary(Function(t) t.Key, Function(t) t.Value)
+            Dim oWanted As New HashSet(Of String)
+            For Each sToken As String In sTokens.Split(","c)
+                oWanted.Add(sToken.Trim())
+            Next
+            Dim oFiltered As New Dictionary(Of String, String)
+            For Each oToken As KeyValuePair(Of String, String) In oResult
+                If oWanted.Contains(oToken.Key) Then oFiltered(oToken.Key) = oToken.Value
+            Next
+            oResult = oFiltered
         End If
         Return Newtonsoft.Json.JsonConvert.SerializeObject(oResult)
     End Function

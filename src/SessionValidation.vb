@@ -76,7 +76,8 @@ Public Class SessionValidation
         {12, New Regex("^[^<>""'\r\n]*$")},
         {17, New Regex("^[^\s<>""',;()]*$")}}
 
-    Public Shared Function ParseArgument(ByVal sValue As String, Optional ByVal Shape As ArgumentShape = ArgumentShape.None, Optional ByVal DefaultValue As String = "", Optional ByVal bUseDefaultOnFailure As Boolean = True) As String
+    Public Shared Function ParseArgument(ByVal sValue As String, Optional ByVal Shape As ArgumentShape = ArgumentShape.None,
+                                         Optional ByVal DefaultValue As String = "", Optional ByVal bUseDefaultOnFailure As Boolean = True) As String
         If String.IsNullOrEmpty(sValue) Then Return DefaultValue
         Dim oShape As Regex = Nothing
         If Shapes.TryGetValue(Shape, oShape) AndAlso Not oShape.IsMatch(sValue) Then
@@ -85,7 +86,8 @@ Public Class SessionValidation
         Return sValue
     End Function
 
-    Public Shared Function ParseArgument(ByVal oRequest As HttpRequest, ByVal sKey As String, Optional ByVal Shape As ArgumentShape = ArgumentShape.None, Optional ByVal DefaultValue As String = "", Optional ByVal bUseDefaultOnFailure As Boolean = True) As String
+    Public Shared Function ParseArgument(ByVal oRequest As HttpRequest, ByVal sKey As String, Optional ByVal Shape As ArgumentShape = ArgumentShape.None,
+                                         Optional ByVal DefaultValue As String = "", Optional ByVal bUseDefaultOnFailure As Boolean = True) As String
         Return ParseArgument(oRequest.Item(sKey), Shape, DefaultValue, bUseDefaultOnFailure)
     End Function
 

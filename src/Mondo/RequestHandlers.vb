@@ -48,7 +48,11 @@ Namespace Mondo
 
         ''' <summary>True when the column list (Nothing when none was given) names the column.</summary>
         Private Function HasColumn(ByVal sColumns As String(), ByVal sColumn As String) As Boolean
-            Return sColumns IsNot Nothing AndAlso sColumns.Any(Function(s) String.Equals(s.Trim(), sColumn, StringComparison.OrdinalIgnoreCase))
+            If sColumns Is Nothing Then Return False
+            For Each sName As String In sColumns
+                If String.Equals(sName.Trim(), sColumn, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+            Return False
         End Function
 
         ''' <summary>Writes the client's timing settings as SYSOPTION elements.</summary>
@@ -65,7 +69,8 @@ Namespace Mondo
         ''' Counts lCount against the mailbox's quota sQuota, which allows lLimit in an hour: 1 when
         ''' it fits (it is then counted), 0 when it would go over the limit (nothing is counted).
         ''' </summary>
-        Private Function QuotaCheck(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sQuota As String, ByVal lCount As Long, ByVal lLimit As Long, ByVal oOption As Object) As Integer
+        Private Function QuotaCheck(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sQuota As String,
+                                    ByVal lCount As Long, ByVal lLimit As Long, ByVal oOption As Object) As Integer
             Dim sKey As String = "Quota|" & sQuota & "|" & sPostoffice & "/" & sMailbox
             SyncLock Cache
                 ' The hour's count and when the hour ends.
@@ -104,23 +109,30 @@ Namespace Mondo
                     oStore.CreateItem(sID)
                     oStore.SetProperty(sID, "ME_ITEM_ID", sID, -1)
                 End If
-                For Each aField In {({"Subject", "PR_SUBJECT"}), ({"Importance", "PR_IMPORTANCE"}), ({"Status", "PR_BNP_Status"}), ({"PercComp", "PR_BNP_PercentComplete"}),
-                                    ({"TotalWork", "PR_BNP_TotalWork"}), ({"ActualWork", "PR_BNP_ActualWork"}), ({"Mileage", "PR_BNP_Mileage"}), ({"Sensitivity", "PR_SENSITIVITY"}),
-                                    ({"Notes", "PR_BODY"}), ({"ReminderSet", "PR_BNP_ReminderSet"}), ({"ReminderMinutesBeforeStart", "PR_BNP_ReminderMinutesBeforeStart"})}
+                For Each aField As String() In New String()() {
+                        New String() {"Subject", "PR_SUBJECT"}, New String() {"Importance", "PR_IMPORTANCE"}, New String() {"Status", "PR_BNP_Status"},
+                        New String() {"PercComp", "PR_BNP_PercentComplete"}, New String() {"TotalWork", "PR_BNP_TotalWork"}, New String() {"ActualWork", "PR_BNP_ActualWork"},
+                        New String() {"Mileage", "PR_BNP_Mileage"}, New String() {"Sensitivity", "PR_SENSITIVITY"}, New String() {"Notes", "PR_BODY"},
+                        New String() {"ReminderSet", "PR_BNP_ReminderSet"}, New String() {"ReminderMinutesBeforeStart", "PR_BNP_ReminderMinutesBeforeStart"}}
                     Dim sValue As String = CStr(MyValue(aField(0), Nothing, SessionValidation.ArgumentShape.Unrestricted))
                     If sValue IsNot Nothing Then oStore.SetProperty(sID, aField(1), sValue, -1)
                 Next
-                For Each aField In {({"StartDate", "PR_BNP_StartDate"}), ({"DueDate", "PR_BNP_DueDate"})}
+                For Each aField As String() In New String()() {New String() {"StartDate", "PR_BNP_StartDate"}, New String() {"DueDate", "PR_BNP_DueDate"}}
                     Dim dValue As Date
-                    If Date.TryParse(CStr(MyValue(aField(0), "", SessionValidation.ArgumentShape.Unrestricted)), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dValue) Then
-                        oStore.SetProperty(sID, aField(1), dValue.AddMinutes(CDbl(Val(Session("offset")))).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), -1)
+                    If Date.TryParse(CStr(MyValue(aField(0), "", SessionValidation.ArgumentShape.Unrestricted)), Globalization.CultureInfo.InvariantCulture,
+                                     Globalization.DateTimeStyles.None, dValue) Then
+                        oStore.SetProperty(sID, aField(1), dValue.AddMinutes(CDbl(Val(Session("offset")))).ToString("yyyy-MM-dd HH:mm:ss",
+                                                                                                                      Globalization.CultureInfo.InvariantCulture), -1)
                     End If
                 Next
                 lResult = oStore.Save(1)
             End If
             Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
             Response.Write("<RETURNVALUE>" & lResult & "</RETURNVALUE>" & vbCrLf)
-            If lResult = 1 Then Response.Write("<UID>" & System.Security.SecurityElement.Escape(sID) & "</UID>" & vbCrLf & "<MODIFIEDDATE>" & oStore.GetProperty(sID, "ME_MODIFIED_DATE") & "</MODIFIEDDATE>" & vbCrLf)
+            If lResult = 1 Then
+                Response.Write("<UID>" & System.Security.SecurityElement.Escape(sID) & "</UID>" & vbCrLf)
+                Response.Write("<MODIFIEDDATE>" & oStore.GetProperty(sID, "ME_MODIFIED_DATE") & "</MODIFIEDDATE>" & vbCrLf)
+            End If
             Response.Write("</BASEELEMENT>")
             oStore.CloseFolder()
         End Sub
@@ -133,7 +145,8 @@ Namespace Mondo
         ''' iMarkAsRead -1 marks it read.
         ''' </summary>
         Private Sub GetMessage(ByVal sSchema As String, ByVal iMarkAsRead As Integer)
-            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .Password = gPassword, .RelativeFolderPath = RelativeFolderPath}
+            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .Password = gPassword,
+                                                                     .RelativeFolderPath = RelativeFolderPath}
             oMessage.MessageID = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(MyValue("ID", "", SessionValidation.ArgumentShape.ItemID), True, True)
             oMessage.HTMLFormattingEnabled = MyValue("HTMLFormat", "0", SessionValidation.ArgumentShape.Number) = "1"
             oMessage.MarkAsRead = iMarkAsRead
@@ -161,7 +174,7 @@ Namespace Mondo
 
         ''' <summary>The iIndex-th (from 1) piece of the text split at the separator; the whole text for a text without it, "" past the end.</summary>
         Private Function GetListItem(ByVal sList As String, ByVal sSeparator As String, ByVal iIndex As Integer) As String
-            Dim aItems = If(sList, "").Split(New String() {sSeparator}, StringSplitOptions.None)
+            Dim aItems As String() = If(sList, "").Split(New String() {sSeparator}, StringSplitOptions.None)
             Return If(iIndex >= 1 AndAlso iIndex <= aItems.Length, aItems(iIndex - 1).Trim(), "")
         End Function
 
@@ -204,7 +217,11 @@ Namespace Mondo
         ''' <summary>The folder (a "/" or "\" path under the user's My Files) and, when it is inside it, the file of that name; "" when the name leaves it.</summary>
         Private Function FileRootPath(ByVal sFolder As String, ByVal sName As String) As String
             Dim sRoot As String = IO.Path.GetFullPath(IO.Path.Combine(Common.GetPostofficeRoot(gPostoffice), "FILEROOT", gUserName))
-            Dim sPath As String = IO.Path.GetFullPath(IO.Path.Combine({sRoot}.Concat(If(sFolder, "").Split({"/"c, "\"c}, StringSplitOptions.RemoveEmptyEntries)).Concat({ItemPathDetailsBase.SecurePath(sName, True, True)}).ToArray()))
+            Dim sPath As String = sRoot
+            For Each sPart As String In If(sFolder, "").Split(New Char() {"/"c, "\"c}, StringSplitOptions.RemoveEmptyEntries)
+                sPath = IO.Path.Combine(sPath, sPart)
+            Next
+            sPath = IO.Path.GetFullPath(IO.Path.Combine(sPath, ItemPathDetailsBase.SecurePath(sName, True, True)))
             Return If(sPath.StartsWith(sRoot, StringComparison.Ordinal), sPath, "")
         End Function
 
@@ -227,10 +244,12 @@ Namespace Mondo
             Dim sFolder As String = MyValue("Folder", "", SessionValidation.ArgumentShape.FolderPath)
             Dim sTarget As String = MyValue("TargetFolder", "", SessionValidation.ArgumentShape.FolderPath)
             Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
-            For Each sFile As String In CStr(MyValue("ID", "", SessionValidation.ArgumentShape.Unrestricted)).Split(","c).Where(Function(s) s <> "")
+            For Each sFile As String In CStr(MyValue("ID", "", SessionValidation.ArgumentShape.Unrestricted)).Split(","c)
+                If sFile = "" Then Continue For
                 Dim sFrom As String = FileRootPath(sFolder, sFile)
                 Dim sTo As String = FileRootPath(sTarget, sFile)
-                Dim bDone As Boolean = sFrom <> "" AndAlso sTo <> "" AndAlso IO.File.Exists(sFrom) AndAlso IO.Directory.Exists(IO.Path.GetDirectoryName(sTo)) AndAlso Not IO.File.Exists(sTo)
+                Dim bDone As Boolean = sFrom <> "" AndAlso sTo <> "" AndAlso IO.File.Exists(sFrom) AndAlso
+                    IO.Directory.Exists(IO.Path.GetDirectoryName(sTo)) AndAlso Not IO.File.Exists(sTo)
                 If bDone Then
                     IO.File.Move(sFrom, sTo)
                     CylaTia.Folders.MailFolder.UpdateIndexCache(gPostoffice, gUserName, gPassword, "$FILEROOT" & sFolder, "ITEM-DEL", IO.Path.GetFileName(sFrom), "", "WEBMAIL")
@@ -294,7 +313,8 @@ Namespace Mondo
             Dim oSecurity As New Security With {.CurrentPostoffice = gPostoffice, .CurrentUser = gUserName}
             Dim oStore As New StoreItem With {.Postoffice = sPostoffice, .Mailbox = sMailbox, .Folder = sFolder, .MessageClass = 2}
             Dim sCalendar As String = ""
-            If oSecurity.HasAccess(Security.BuildURI(sPostoffice, sMailbox, sFolder), "R") AndAlso oStore.OpenFolder(1) <> 0 AndAlso oStore.SelectItem(sID) = 1 Then
+            If oSecurity.HasAccess(Security.BuildURI(sPostoffice, sMailbox, sFolder), "R") AndAlso
+                oStore.OpenFolder(1) <> 0 AndAlso oStore.SelectItem(sID) = 1 Then
                 sCalendar = CStr(If(oStore.GetProperty(sID, "PR_BNP_vCalendar"), ""))
             End If
             If sCalendar = "" Then
@@ -324,37 +344,58 @@ Namespace Mondo
 
         ''' <summary>The address list with each ";" inside a quoted display name written twice, so that a single ";" only separates addresses.</summary>
         Private Function DoubleUpSemiColons(ByVal sValue As String) As String
-            Return Regex.Replace(If(sValue, ""), """[^""]*""", Function(m) m.Value.Replace(";", ";;"))
+            Return Regex.Replace(If(sValue, ""), """[^""]*""", AddressOf DoubleUpQuotedSemiColons)
+        End Function
+
+        Private Shared Function DoubleUpQuotedSemiColons(ByVal oQuoted As Match) As String
+            Return oQuoted.Value.Replace(";", ";;")
         End Function
 
         ''' <summary>The contact ID of the folder (\Contacts by default), its fields by WebRequest.ContactFields; Nothing when it is not there.</summary>
         Private Function ReadContact(ByVal sID As String) As Dictionary(Of String, String)
-            Dim oItem As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox, .Folder = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .MessageClass = 1}
+            Dim oItem As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox,
+                                             .Folder = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .MessageClass = 1}
             If oItem.OpenFolder(1) = 0 OrElse oItem.SelectItem(sID) = 0 Then Return Nothing
-            Return WebRequest.ContactFields.ToDictionary(Function(f) f.Key, Function(f) ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, f.Value), "UTF-8"))
+            Dim oContact As New Dictionary(Of String, String)
+            For Each oField As KeyValuePair(Of String, String) In WebRequest.ContactFields
+                oContact(oField.Key) = ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, oField.Value), "UTF-8")
+            Next
+            Return oContact
+        End Function
+
+        ''' <summary>A field of the contact as a vCard value: "\", ";" and "," escaped, line breaks as \n.</summary>
+        Private Shared Function VCardValue(ByVal oContact As Dictionary(Of String, String), ByVal sField As String) As String
+            Return Regex.Replace(oContact(sField), "([\\;,])", "\$1").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
         End Function
 
         ''' <summary>CONTACT-GETSOURCE: the contact ID as a vCard (3.0).</summary>
         Private Sub ContactGetSource(ByVal sCmd As String)
             Dim sID As String = MyValue("ID", "", SessionValidation.ArgumentShape.ItemID)
-            Dim oContact = ReadContact(sID)
+            Dim oContact As Dictionary(Of String, String) = ReadContact(sID)
             Response.Write(WebRequest.BaseElement.Header(sCmd, "SOURCE", "") & vbCrLf)
             If oContact Is Nothing Then
                 Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
                 Return
             End If
-            Dim V = Function(sField As String) Regex.Replace(oContact(sField), "([\\;,])", "\$1").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
             Dim oCard As New Text.StringBuilder("BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf)
-            oCard.Append("UID:" & sID & vbCrLf & "FN:" & V("FULLNAME") & vbCrLf)
-            oCard.Append("N:" & String.Join(";", V("LASTNAME"), V("FIRSTNAME"), V("MIDDLENAME"), V("TITLE"), "") & vbCrLf)
-            For Each oLine In {({"NICKNAME", "NICKNAME"}), ({"EMAIL;TYPE=INTERNET", "EMAIL"}), ({"EMAIL;TYPE=INTERNET,WORK", "EMAILWORK"}), ({"EMAIL;TYPE=INTERNET,OTHER", "EMAILOTHER"}),
-                               ({"TEL;TYPE=WORK", "PHONEW"}), ({"TEL;TYPE=CELL", "PHONEM"}), ({"TEL;TYPE=HOME", "PHONEH"}), ({"TEL;TYPE=FAX", "PHONEF"}), ({"TEL;TYPE=PAGER", "PHONEP"}),
-                               ({"TITLE", "JOBTITLE"}), ({"URL", "HOMEPAGE"}), ({"BDAY", "BIRTHDAY"}), ({"NOTE", "NOTE"})}
-                If oContact(oLine(1)) <> "" Then oCard.Append(oLine(0) & ":" & V(oLine(1)) & vbCrLf)
+            oCard.Append("UID:" & sID & vbCrLf & "FN:" & VCardValue(oContact, "FULLNAME") & vbCrLf)
+            oCard.Append("N:" & String.Join(";", VCardValue(oContact, "LASTNAME"), VCardValue(oContact, "FIRSTNAME"), VCardValue(oContact, "MIDDLENAME"),
+                                            VCardValue(oContact, "TITLE"), "") & vbCrLf)
+            For Each aLine As String() In New String()() {
+                    New String() {"NICKNAME", "NICKNAME"}, New String() {"EMAIL;TYPE=INTERNET", "EMAIL"}, New String() {"EMAIL;TYPE=INTERNET,WORK", "EMAILWORK"},
+                    New String() {"EMAIL;TYPE=INTERNET,OTHER", "EMAILOTHER"}, New String() {"TEL;TYPE=WORK", "PHONEW"}, New String() {"TEL;TYPE=CELL", "PHONEM"},
+                    New String() {"TEL;TYPE=HOME", "PHONEH"}, New String() {"TEL;TYPE=FAX", "PHONEF"}, New String() {"TEL;TYPE=PAGER", "PHONEP"},
+                    New String() {"TITLE", "JOBTITLE"}, New String() {"URL", "HOMEPAGE"}, New String() {"BDAY", "BIRTHDAY"}, New String() {"NOTE", "NOTE"}}
+                If oContact(aLine(1)) <> "" Then oCard.Append(aLine(0) & ":" & VCardValue(oContact, aLine(1)) & vbCrLf)
             Next
-            If oContact("BUSINESS") & oContact("DEPARTMENT") <> "" Then oCard.Append("ORG:" & V("BUSINESS") & ";" & V("DEPARTMENT") & vbCrLf)
-            For Each sKind As String In {"", "HOME", "OTHER"}
-                Dim aParts = {"STREETADDRESS", "LOCALITY", "PROVINCE", "POSTALCODE", "COUNTRY"}.Select(Function(p) V(sKind & p)).ToArray()
+            If oContact("BUSINESS") & oContact("DEPARTMENT") <> "" Then
+                oCard.Append("ORG:" & VCardValue(oContact, "BUSINESS") & ";" & VCardValue(oContact, "DEPARTMENT") & vbCrLf)
+            End If
+            For Each sKind As String In New String() {"", "HOME", "OTHER"}
+                Dim aParts As New List(Of String)
+                For Each sPart As String In New String() {"STREETADDRESS", "LOCALITY", "PROVINCE", "POSTALCODE", "COUNTRY"}
+                    aParts.Add(VCardValue(oContact, sKind & sPart))
+                Next
                 If String.Concat(aParts) <> "" Then oCard.Append("ADR;TYPE=" & If(sKind = "", "WORK", sKind) & ":;;" & String.Join(";", aParts) & vbCrLf)
             Next
             oCard.Append("END:VCARD" & vbCrLf)
@@ -363,17 +404,26 @@ Namespace Mondo
 
         ''' <summary>CONTACT-GETLISTASCSV: the contacts of the folder as a CSV download, a column per field.</summary>
         Private Sub ContactGetListAsCSV(ByVal sCmd As String)
-            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .Filter = ""}
-            Dim Q = Function(s As String) """" & s.Replace("""", """""") & """"
-            Dim oCsv As New Text.StringBuilder(String.Join(",", WebRequest.ContactFields.Keys.Select(Q)) & vbCrLf)
+            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                .RelativeFolderPath = MyValue("Folder", "\Contacts", SessionValidation.ArgumentShape.FolderPath), .Filter = ""}
+            Dim oCsv As New Text.StringBuilder(CsvLine(WebRequest.ContactFields.Keys))
             For Each oRow As DataRowView In oContacts.ListContacts(False)
-                Dim oContact = ReadContact(CStr(oRow("MessageID")))
-                If oContact IsNot Nothing AndAlso CStr(oRow("ObjectType")) = "CONTACT" Then oCsv.Append(String.Join(",", oContact.Values.Select(Q)) & vbCrLf)
+                Dim oContact As Dictionary(Of String, String) = ReadContact(CStr(oRow("MessageID")))
+                If oContact IsNot Nothing AndAlso CStr(oRow("ObjectType")) = "CONTACT" Then oCsv.Append(CsvLine(oContact.Values))
             Next
             Response.ContentType = "text/csv"
             Response.AddHeader("Content-Disposition", "attachment; filename=contacts.csv")
             Response.Write(oCsv.ToString())
         End Sub
+
+        ''' <summary>The values as one CSV line, each quoted (a quote inside written twice).</summary>
+        Private Shared Function CsvLine(ByVal aValues As IEnumerable(Of String)) As String
+            Dim aQuoted As New List(Of String)
+            For Each sValue As String In aValues
+                aQuoted.Add("""" & sValue.Replace("""", """""") & """")
+            Next
+            Return String.Join(",", aQuoted) & vbCrLf
+        End Function
 
         ''' <summary>The mailbox of the postoffice an attendee entry ("Name" &lt;mailto:address&gt;) delivers to; "" when it is no local address.</summary>
         Private Function CleanEmail(ByVal sEmail As String) As String
@@ -391,10 +441,12 @@ Namespace Mondo
         ''' <summary>How many items the folder holds: its tasks for "TASKS", else its messages (notes are messages of their folder).</summary>
         Private Function GetItemCount(ByVal sSchema As String) As Integer
             If sSchema = "TASKS" Then
-                Dim oTaskList As New CylaTia.MailboxTaskList.TaskList With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+                Dim oTaskList As New CylaTia.MailboxTaskList.TaskList With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                                                                            .RelativeFolderPath = RelativeFolderPath}
                 Return oTaskList.ListTasks(0).Count
             End If
-            Dim oMessageList As New CylaTia.Messages.MailMessages With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+            Dim oMessageList As New CylaTia.Messages.MailMessages With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                                                                        .RelativeFolderPath = RelativeFolderPath}
             Return oMessageList.ListMessages(0, "").Count
         End Function
 

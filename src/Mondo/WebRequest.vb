@@ -206,7 +206,22 @@ Namespace Mondo
 
         ''' <summary>A list that holds [MOBILE:number] entries, ";" or "," separated, as those entries joined by ",".</summary>
         Public Shared Function FormatMobileRecipientList(ByVal sRecipients As String) As String
-            Return String.Join(",", Text.RegularExpressions.Regex.Matches(sRecipients, "\[MOBILE:[^\]]*\]", Text.RegularExpressions.RegexOptions.IgnoreCase).Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value))
+            Dim aEntries As New List(Of String)
+            For Each oEntry As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(sRecipients, "\[MOBILE:[^\]]*\]",
+                                                                                                   Text.RegularExpressions.RegexOptions.IgnoreCase)
+                aEntries.Add(oEntry.Value)
+            Next
+            Return String.Join(",", aEntries)
+        End Function
+
+        ''' <summary>A text as an iCalendar value: trimmed, its "\", ";", "," and line breaks escaped.</summary>
+        Private Shared Function VCalText(ByVal sText As String) As String
+            Return modCalendar.EncodeDataString(If(sText, "").Trim(), "UTF-8", True)
+        End Function
+
+        ''' <summary>A property of the stored item, "" when it has none.</summary>
+        Private Shared Function StoredValue(ByVal oStoreItem As StoreItem, ByVal sID As String, ByVal sName As String) As String
+            Return CStr(If(oStoreItem.GetProperty(sID, sName), ""))
         End Function
 
         ''' <summary>
@@ -216,34 +231,43 @@ Namespace Mondo
         ''' gives the rule when the properties have none.
         ''' </summary>
         Public Shared Function GetAppointmentAsVCal(ByVal oProps As VCalendarProps, ByVal oStoreItem As StoreItem, ByVal bUnicode As Boolean) As String
-            Dim E = Function(sText As String) modCalendar.EncodeDataString(If(sText, "").Trim(), "UTF-8", True)
             Dim oText As New Text.StringBuilder("BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//CylaTia//WebMail//EN" & vbCrLf)
             If Not String.IsNullOrEmpty(oProps.Method) Then oText.Append("METHOD:" & oProps.Method & vbCrLf)
-            oText.Append("BEGIN:VEVENT" & vbCrLf & "UID:" & If(oProps.UID, CStr(oProps.ItemID)) & vbCrLf & "DTSTAMP:" & If(String.IsNullOrEmpty(oProps.sLastModified), modCalendar.GetVCalTimeString(Date.UtcNow, True, "Z"), oProps.sLastModified) & vbCrLf)
+            oText.Append("BEGIN:VEVENT" & vbCrLf & "UID:" & If(oProps.UID, CStr(oProps.ItemID)) & vbCrLf)
+            oText.Append("DTSTAMP:" & If(String.IsNullOrEmpty(oProps.sLastModified), modCalendar.GetVCalTimeString(Date.UtcNow, True, "Z"), oProps.sLastModified) & vbCrLf)
             If oProps.bAllDayEvent Then
-                oText.Append("DTSTART;VALUE=DATE:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, False, "") & vbCrLf & "DTEND;VALUE=DATE:" & modCalendar.GetVCalTimeString(If(oProps.oLocalFinishTime > oProps.oLocalStartTime.Date, oProps.oLocalFinishTime, oProps.oLocalStartTime.AddDays(1)), False, "") & vbCrLf)
+                Dim dFinish As Date = If(oProps.oLocalFinishTime > oProps.oLocalStartTime.Date, oProps.oLocalFinishTime, oProps.oLocalStartTime.AddDays(1))
+                oText.Append("DTSTART;VALUE=DATE:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, False, "") & vbCrLf)
+                oText.Append("DTEND;VALUE=DATE:" & modCalendar.GetVCalTimeString(dFinish, False, "") & vbCrLf)
             Else
-                oText.Append("DTSTART:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, True, "Z") & vbCrLf & "DTEND:" & modCalendar.GetVCalTimeString(oProps.oLocalFinishTime, True, "Z") & vbCrLf)
+                oText.Append("DTSTART:" & modCalendar.GetVCalTimeString(oProps.oLocalStartTime, True, "Z") & vbCrLf)
+                oText.Append("DTEND:" & modCalendar.GetVCalTimeString(oProps.oLocalFinishTime, True, "Z") & vbCrLf)
             End If
-            oText.Append("SUMMARY:" & E(oProps.Summary) & vbCrLf)
-            If Not String.IsNullOrEmpty(oProps.Location) Then oText.Append("LOCATION:" & E(oProps.Location) & vbCrLf)
-            If Not String.IsNullOrEmpty(oProps.Description) Then oText.Append("DESCRIPTION:" & E(oProps.Description) & vbCrLf)
-            If Not String.IsNullOrEmpty(oProps.OrganizerEMail) Then oText.Append("ORGANIZER" & If(String.IsNullOrEmpty(oProps.SenderDisplayName), "", ";CN=""" & oProps.SenderDisplayName.Replace("""", "") & """") & ":mailto:" & oProps.OrganizerEMail & vbCrLf)
-            For Each oAttendee In {({oProps.sAttendees, "REQ-PARTICIPANT"}), ({oProps.sOptionalAttendees, "OPT-PARTICIPANT"})}
-                For Each sAddress As String In Text.RegularExpressions.Regex.Matches(If(oAttendee(0), ""), "[^\s;,<>""]+@[^\s;,<>""]+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value).Distinct(StringComparer.OrdinalIgnoreCase)
-                    oText.Append("ATTENDEE;ROLE=" & oAttendee(1) & ";PARTSTAT=NEEDS-ACTION;RSVP=TRUE:mailto:" & sAddress & vbCrLf)
+            oText.Append("SUMMARY:" & VCalText(oProps.Summary) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.Location) Then oText.Append("LOCATION:" & VCalText(oProps.Location) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.Description) Then oText.Append("DESCRIPTION:" & VCalText(oProps.Description) & vbCrLf)
+            If Not String.IsNullOrEmpty(oProps.OrganizerEMail) Then
+                Dim sName As String = If(String.IsNullOrEmpty(oProps.SenderDisplayName), "", ";CN=""" & oProps.SenderDisplayName.Replace("""", "") & """")
+                oText.Append("ORGANIZER" & sName & ":mailto:" & oProps.OrganizerEMail & vbCrLf)
+            End If
+            For Each aAttendees As String() In New String()() {New String() {oProps.sAttendees, "REQ-PARTICIPANT"}, New String() {oProps.sOptionalAttendees, "OPT-PARTICIPANT"}}
+                Dim oWritten As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                For Each oAddress As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(If(aAttendees(0), ""), "[^\s;,<>""]+@[^\s;,<>""]+")
+                    If oWritten.Add(oAddress.Value) Then oText.Append("ATTENDEE;ROLE=" & aAttendees(1) & ";PARTSTAT=NEEDS-ACTION;RSVP=TRUE:mailto:" & oAddress.Value & vbCrLf)
                 Next
             Next
             If Not String.IsNullOrEmpty(oProps.sCDOBusyStatus) Then oText.Append("X-MICROSOFT-CDO-BUSYSTATUS:" & oProps.sCDOBusyStatus & vbCrLf)
             oText.Append("CLASS:" & If(oProps.sSensitivity = "2" OrElse oProps.sSensitivity = "3", "PRIVATE", "PUBLIC") & vbCrLf)
             Dim sRule As String = oProps.sRRule
             If String.IsNullOrEmpty(sRule) AndAlso oStoreItem IsNot Nothing AndAlso CStr(oStoreItem.GetProperty(CStr(oProps.ItemID), "PR_BNP_IsRecurring")) = "True" Then
-                Dim P = Function(sName As String) CStr(If(oStoreItem.GetProperty(CStr(oProps.ItemID), sName), ""))
-                sRule = "FREQ=" & {"DAILY", "WEEKLY", "MONTHLY", "MONTHLY", "YEARLY", "YEARLY", "YEARLY"}(Math.Max(0, Math.Min(6, CInt(Val(P("PR_BNP_RecurrenceType")))))) & ";INTERVAL=" & Math.Max(1, CInt(Val(P("PR_BNP_RecurrenceInterval"))))
-                If Val(P("PR_BNP_Occurrences")) > 0 Then
-                    sRule &= ";COUNT=" & CInt(Val(P("PR_BNP_Occurrences")))
-                ElseIf P("PR_BNP_NoEndDate") <> "True" AndAlso IsDate(P("PR_BNP_PatternEndDate")) Then
-                    sRule &= ";UNTIL=" & modCalendar.GetVCalTimeString(CDate(P("PR_BNP_PatternEndDate")), True, "Z")
+                Dim sID As String = CStr(oProps.ItemID)
+                Dim aFrequencies As String() = {"DAILY", "WEEKLY", "MONTHLY", "MONTHLY", "YEARLY", "YEARLY", "YEARLY"}
+                sRule = "FREQ=" & aFrequencies(Math.Max(0, Math.Min(6, CInt(Val(StoredValue(oStoreItem, sID, "PR_BNP_RecurrenceType")))))) &
+                    ";INTERVAL=" & Math.Max(1, CInt(Val(StoredValue(oStoreItem, sID, "PR_BNP_RecurrenceInterval"))))
+                If Val(StoredValue(oStoreItem, sID, "PR_BNP_Occurrences")) > 0 Then
+                    sRule &= ";COUNT=" & CInt(Val(StoredValue(oStoreItem, sID, "PR_BNP_Occurrences")))
+                ElseIf StoredValue(oStoreItem, sID, "PR_BNP_NoEndDate") <> "True" AndAlso IsDate(StoredValue(oStoreItem, sID, "PR_BNP_PatternEndDate")) Then
+                    sRule &= ";UNTIL=" & modCalendar.GetVCalTimeString(CDate(StoredValue(oStoreItem, sID, "PR_BNP_PatternEndDate")), True, "Z")
                 End If
             End If
             If Not String.IsNullOrEmpty(sRule) Then oText.Append("RRULE:" & sRule & vbCrLf)
@@ -265,7 +289,8 @@ Namespace Mondo
         End Sub
 
         ''' <summary>Keeps the token an outside sign-in service (sProvider) issued for the mailbox, with its account ID and lifetime, among the mailbox's options.</summary>
-        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sAuthId As String, ByVal sProvider As String, ByVal sToken As String, ByVal sExpiresIn As String)
+        Public Shared Sub GrantAccessToken(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sAuthId As String, ByVal sProvider As String,
+                                           ByVal sToken As String, ByVal sExpiresIn As String)
             Dim sExpires As String = If(IsNumeric(sExpiresIn), Date.UtcNow.AddSeconds(CDbl(sExpiresIn)).ToString("o"), "")
             SystemOption.SetSystemOption(2, sPostoffice & "/" & sMailbox, "AccessToken-" & sProvider, String.Join("|", sAuthId, sToken, sExpires))
         End Sub
@@ -315,13 +340,15 @@ Namespace Mondo
         ''' whose share still grants it access), each with its URI, mailbox, folder and rights; the
         ''' request ID is echoed as RID.
         ''' </summary>
-        Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String, ByVal sRequestID As Object, ByVal bShared As Boolean)
+        Public Shared Sub ListConnections(ByVal oResponse As HttpResponse, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sCmd As String,
+                                          ByVal sRequestID As Object, ByVal bShared As Boolean)
             Dim oSecurity As New Security With {.CurrentPostoffice = CStr(sPostoffice), .CurrentUser = CStr(sMailbox)}
             oResponse.Write(BaseElement.Header(sCmd, "CONNECTIONS", "RID=""" & System.Security.SecurityElement.Escape(CStr(If(sRequestID, ""))) & """") & "<RETURNVALUE>1</RETURNVALUE>")
             For Each sURI As String In oSecurity.GetConnections()
                 Dim sAccess As String = oSecurity.GetUserAccess(sURI)
                 If bShared AndAlso sAccess = "" Then Continue For
-                oResponse.Write("<CONNECTION><URI>" & CDATA(sURI) & "</URI><MAILBOX>" & CDATA(Security.GetMailboxFromURI(sURI)) & "</MAILBOX><FOLDER>" & CDATA(Security.GetResourceFromURI(sURI)) & "</FOLDER><ACCESS>" & sAccess & "</ACCESS></CONNECTION>")
+                oResponse.Write("<CONNECTION><URI>" & CDATA(sURI) & "</URI><MAILBOX>" & CDATA(Security.GetMailboxFromURI(sURI)) & "</MAILBOX>")
+                oResponse.Write("<FOLDER>" & CDATA(Security.GetResourceFromURI(sURI)) & "</FOLDER><ACCESS>" & sAccess & "</ACCESS></CONNECTION>")
             Next
             oResponse.Write("</BASEELEMENT>")
         End Sub
@@ -354,7 +381,8 @@ Namespace Mondo
         ''' Answers the contact sID of the folder (\Contacts when none; another mailbox's folder
         ''' when sURI names one the user may read): its fields, all of them or the summary.
         ''' </summary>
-        Public Sub GetContact(ByVal sCmd As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sID As String, ByVal sFolder As String, ByVal sURI As String, ByVal oSession As HttpSessionState)
+        Public Sub GetContact(ByVal sCmd As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sID As String, ByVal sFolder As String,
+                              ByVal sURI As String, ByVal oSession As HttpSessionState)
             ' Without the sharing licence, as in CheckAccess, the URI's folder is read in the user's own mailbox.
             If Not String.IsNullOrEmpty(sURI) AndAlso Not Licensing.AllowSharing() Then sURI = Security.BuildURI(sPostoffice, sMailbox, Security.GetResourceFromURI(sURI))
             Dim oPath As New CylaTia.Clients.Web.ItemPathDetailsBase
@@ -367,7 +395,7 @@ Namespace Mondo
                 Return
             End If
             Response.Write("<RETURNVALUE>1</RETURNVALUE><ELEMENT ID=""" & System.Security.SecurityElement.Escape(sID) & """>" & vbCrLf)
-            For Each oField In ContactFields.Take(If(mFullContact, ContactFields.Count, ContactSummaryFields))
+            For Each oField As KeyValuePair(Of String, String) In ContactFields.Take(If(mFullContact, ContactFields.Count, ContactSummaryFields))
                 Response.Write("<" & oField.Key & ">" & CDATA(ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, oField.Value), "UTF-8")) & "</" & oField.Key & ">" & vbCrLf)
             Next
             Response.Write("<HASPICTURE>" & If(oItem.GetProperty(sID, "PR_ATTACHMENT_CONTACTPHOTO") = "", 0, 1) & "</HASPICTURE>")
@@ -406,12 +434,22 @@ Namespace Mondo
         ''' is a valid address and whether the directory or the user's contacts know it.
         ''' </summary>
         Public Sub CheckAddressList()
-            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = "\Contacts", .Filter = ""}
+            Dim oContacts As New CylaTia.MailboxContact.Contacts With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                                                                     .RelativeFolderPath = "\Contacts", .Filter = ""}
             Dim oDirectory As New Directory With {.Account = SelectedUser.Postoffice, .Filter = ""}
-            Dim aKnown = oContacts.ListContacts(False).ToTable().Rows.Cast(Of DataRow)().Concat(oDirectory.ListDirectory("CYLATIA").ToTable().Rows.Cast(Of DataRow)()).Select(Function(r) CStr(r("Email"))).ToList()
+            Dim oKnown As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each oRow As DataRowView In oContacts.ListContacts(False)
+                oKnown.Add(CStr(oRow("Email")))
+            Next
+            For Each oRow As DataRowView In oDirectory.ListDirectory("CYLATIA")
+                oKnown.Add(CStr(oRow("Email")))
+            Next
             Response.Write(BaseElement.Header(Cmd, "ADDRESSLIST", "") & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>")
-            For Each sAddress As String In If(Request("Addresses"), "").Split(";"c, ","c).Select(Function(s) s.Trim()).Where(Function(s) s <> "")
-                Response.Write("<ADDRESS VALID=""" & If(modConfig.IsValidEmail(sAddress), 1, 0) & """ KNOWN=""" & If(aKnown.Contains(sAddress, StringComparer.OrdinalIgnoreCase), 1, 0) & """>" & CDATA(sAddress) & "</ADDRESS>")
+            For Each sEntry As String In If(Request("Addresses"), "").Split(";"c, ","c)
+                Dim sAddress As String = sEntry.Trim()
+                If sAddress = "" Then Continue For
+                Dim iValid As Integer = If(modConfig.IsValidEmail(sAddress), 1, 0)
+                Response.Write("<ADDRESS VALID=""" & iValid & """ KNOWN=""" & If(oKnown.Contains(sAddress), 1, 0) & """>" & CDATA(sAddress) & "</ADDRESS>")
             Next
             Response.Write("</BASEELEMENT>")
         End Sub
@@ -440,11 +478,14 @@ Namespace Mondo
             Dim iCount As Integer
             Response.Write(BaseElement.Header(Cmd, "REMINDERS", "") & "<RETURNVALUE>1</RETURNVALUE>")
             ' Each occurrence of a series is reminded of on its own, from its own start.
-            For Each oOccurrence As AppointmentItem.AppointmentItemProps In New FreeBusy().GetAppointmentOccurrencesForRange(CStr(sPostoffice), CStr(sMailbox), Date.UtcNow, Date.MaxValue, iCount, "\Calendar")
+            Dim oOccurrences As List(Of AppointmentItem.AppointmentItemProps) =
+                New FreeBusy().GetAppointmentOccurrencesForRange(CStr(sPostoffice), CStr(sMailbox), Date.UtcNow, Date.MaxValue, iCount, "\Calendar")
+            For Each oOccurrence As AppointmentItem.AppointmentItemProps In oOccurrences
                 If Not oOccurrence.ReminderSet Then Continue For
                 Dim dStart As Date = oOccurrence.AppointmentStartDate
                 If Date.UtcNow < dStart.AddMinutes(-oOccurrence.ReminderMinutesBeforeStart) OrElse Date.UtcNow > oOccurrence.AppointmentEndDate Then Continue For
-                Response.Write("<REMINDER ID=""" & System.Security.SecurityElement.Escape(oOccurrence.ID) & """><SUBJECT>" & CDATA(oOccurrence.Subject) & "</SUBJECT><STARTTIME>" & dStart.AddMinutes(-lGMTOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME></REMINDER>")
+                Response.Write("<REMINDER ID=""" & System.Security.SecurityElement.Escape(oOccurrence.ID) & """><SUBJECT>" & CDATA(oOccurrence.Subject) & "</SUBJECT>")
+                Response.Write("<STARTTIME>" & dStart.AddMinutes(-lGMTOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME></REMINDER>")
             Next
             Response.Write("</BASEELEMENT>")
         End Sub
@@ -454,11 +495,13 @@ Namespace Mondo
         ''' the mailbox's option says so, and answers each message's result and the mailbox usage.
         ''' </summary>
         Public Sub DeleteMessage()
-            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox, .RelativeFolderPath = RelativeFolderPath}
+            Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox,
+                                                                     .RelativeFolderPath = RelativeFolderPath}
             Dim bUseDeletedItems As Boolean = Options.UseDeletedItemsFolder(SelectedUser.Postoffice, SelectedUser.Mailbox)
             Dim iDeleted As Integer = 0
             Response.Write(BaseElement.Header(Cmd, "RESULT", "") & vbCrLf)
-            For Each sID As String In If(Request("ID"), "").Split(","c).Where(Function(s) s.Length > 0)
+            For Each sID As String In If(Request("ID"), "").Split(","c)
+                If sID.Length = 0 Then Continue For
                 oMessage.MessageID = CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sID, True, True)
                 Dim iResult As Integer = oMessage.DeleteMessage(bUseDeletedItems, True)
                 iDeleted += iResult
@@ -475,7 +518,8 @@ Namespace Mondo
         ''' element each with its PATH, NAME and, for mail folders, UNREAD count.
         ''' </summary>
         Public Sub Folders_List(ByVal sCmd As String, ByVal bFiles As Boolean)
-            Dim sRoot As String = New CylaTia.Store.StoreFolders().GetPhysicalPath(If(bFiles, "$FILEROOT", ""), SelectedUser.Mailbox, SelectedUser.Postoffice)
+            Dim oStoreFolders As New CylaTia.Store.StoreFolders
+            Dim sRoot As String = oStoreFolders.GetPhysicalPath(If(bFiles, "$FILEROOT", ""), SelectedUser.Mailbox, SelectedUser.Postoffice)
             Response.Write(BaseElement.Header(sCmd, "FOLDERS", "") & vbCrLf)
             Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
             Dim oFolders As New MailFolders With {.Postoffice = SelectedUser.Postoffice, .UserName = SelectedUser.Mailbox}
@@ -485,7 +529,9 @@ Namespace Mondo
 
         Private Sub WriteFolders(ByVal sPath As String, ByVal sRelativePath As String, ByVal oFolders As MailFolders, ByVal bFiles As Boolean)
             If Not IO.Directory.Exists(sPath) Then Return
-            For Each sFolder As String In IO.Directory.GetDirectories(sPath).OrderBy(Function(s) s, StringComparer.OrdinalIgnoreCase)
+            Dim aFolders As String() = IO.Directory.GetDirectories(sPath)
+            Array.Sort(aFolders, StringComparer.OrdinalIgnoreCase)
+            For Each sFolder As String In aFolders
                 Dim sName As String = IO.Path.GetFileName(sFolder)
                 Dim sRelative As String = sRelativePath & "\" & sName
                 Response.Write("<FOLDER><PATH>" & CDATA(sRelative) & "</PATH><NAME>" & CDATA(Mailbox.RFC3501_DecodeMailbox(sName)) & "</NAME>")
@@ -523,7 +569,7 @@ Namespace Mondo
             Dim sCulture As String = ARPDev.modTime.ConvertLanguageToCulture(Session.Language)
             Dim oFolders As New MailFolders With {.Postoffice = oFolder.Postoffice, .UserName = oFolder.Mailbox}
 
-            Response.Write("<BASEELEMENT SCHEMA=""MESSAGES"" METHOD=""" & HttpUtility.HtmlAttributeEncode(Request("Cmd")) & """" &
+            Response.Write("<BASEELEMENT SCHEMA=""MESSAGES"" METHOD=""" & HttpUtility.HtmlAttributeEncode(Cmd) & """" &
                            WriteAttribute("FOLDER_PATH", oFolder.RelativePath.Replace("\", "/")) & WriteAttribute("SORT_COLUMN", sSortField) &
                            WriteAttribute("SORT_ORDER", sSortOrder) & WriteAttribute("UNREAD_MESSAGES", CStr(oFolders.GetUnreadCount(oFolder.RelativePath))) &
                            WriteAttribute("PAGE", CStr(iPage)) & WriteAttribute("IPP", CStr(iPerPage)) & WriteAttribute("TOTAL_ITEMS", CStr(oView.Count)) & ">" & vbCrLf)
@@ -531,7 +577,11 @@ Namespace Mondo
                 WriteMessageEntry(oView(i).Row, False, oList, sCulture, oFolder.RelativePath)
             Next
             If oSortFields.bSelectAll AndAlso String.Equals(Request("Mode"), "SELECT-ALL", StringComparison.OrdinalIgnoreCase) Then
-                Response.Write("<SELECTED_MESSAGES>" & String.Join(",", oView.Cast(Of DataRowView)().Select(Function(r) CStr(r("MessageID")))) & "</SELECTED_MESSAGES>")
+                Dim aSelected As New List(Of String)
+                For Each oRow As DataRowView In oView
+                    aSelected.Add(CStr(oRow("MessageID")))
+                Next
+                Response.Write("<SELECTED_MESSAGES>" & String.Join(",", aSelected) & "</SELECTED_MESSAGES>")
             End If
             Response.Write("</BASEELEMENT>")
         End Sub
@@ -544,9 +594,12 @@ Namespace Mondo
             oList.AddColumnsMessagesTable(oTable)
             Dim oStore As New StoreItem With {.Postoffice = SelectedUser.Postoffice, .Mailbox = SelectedUser.Mailbox, .Folder = "\Calendar", .MessageClass = 2}
             oStore.OpenFolder(1)
-            For Each oOccurrence As AppointmentItem.AppointmentItemProps In New FreeBusy().GetAppointmentOccurrencesForRange(SelectedUser.Postoffice, SelectedUser.Mailbox, dFrom, dFrom.AddDays(lDays), iCount, "\Calendar")
-                oTable.Rows.Add(oOccurrence.ID, oStore.GetProperty(oOccurrence.ID, "ME_MODIFIED_DATE"), oOccurrence.Subject, oOccurrence.Location, oStore.GetProperty(oOccurrence.ID, "PR_BNP_AppointmentUID"),
-                                oOccurrence.AppointmentStartDate, oOccurrence.AppointmentEndDate, oOccurrence.AllDayEvent, oOccurrence.IsRecurring)
+            Dim oOccurrences As List(Of AppointmentItem.AppointmentItemProps) =
+                New FreeBusy().GetAppointmentOccurrencesForRange(SelectedUser.Postoffice, SelectedUser.Mailbox, dFrom, dFrom.AddDays(lDays), iCount, "\Calendar")
+            For Each oOccurrence As AppointmentItem.AppointmentItemProps In oOccurrences
+                oTable.Rows.Add(oOccurrence.ID, oStore.GetProperty(oOccurrence.ID, "ME_MODIFIED_DATE"), oOccurrence.Subject, oOccurrence.Location,
+                                oStore.GetProperty(oOccurrence.ID, "PR_BNP_AppointmentUID"), oOccurrence.AppointmentStartDate, oOccurrence.AppointmentEndDate,
+                                oOccurrence.AllDayEvent, oOccurrence.IsRecurring)
             Next
             Return New DataView(oTable)
         End Function
