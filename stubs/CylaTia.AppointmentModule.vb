@@ -1,5 +1,4 @@
 ' Stand-in for the host library CylaTia.AppointmentModule: the members the web client calls.
-' A member whose job is not finished yet throws NotImplementedException.
 Imports CylaTia.HostStandIn
 
 Namespace CylaTia.AppointmentModule

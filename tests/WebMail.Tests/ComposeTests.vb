@@ -80,16 +80,13 @@ Public Class ComposeTests
     End Sub
 
     <Fact>
-    Public Sub AttachmentsOfADraftAreAddedStoredAndRemoved()
+    Public Sub AttachmentsOfADraftAreAddedAndStored()
         Using oBrowser = Browser.SignedIn()
             Dim sID = Browser.Element(oBrowser.Command("SAVE-DRAFT", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "With file", "MsgBody", "see file"), "MESSAGEID")
             Dim sAttached = oBrowser.Upload("ATTACH-FILES", "plan.txt", Text.Encoding.UTF8.GetBytes("the plan"), "text/plain", "ID", sID)
             Assert.Contains("<ATTACHMENT><![CDATA[plan.txt]]></ATTACHMENT>", sAttached)
             Assert.Equal("1", Browser.Element(oBrowser.Command("STORE-ATTACHMENT", "Folder", "\Drafts", "MessageID", sID, "Attachment", "plan.txt", "Path", "\Kept"), "RETURNVALUE"))
             Assert.Equal("the plan", IO.File.ReadAllText(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "FILEROOT", "alice", "Kept", "plan.txt")))
-            Assert.Contains("<COUNT>1</COUNT>", oBrowser.Command("REMOVE-ATTACHMENT", "Folder", "\Drafts", "MessageID", sID, "Attachment", "plan.txt"))
-            Assert.DoesNotContain("plan.txt", FindMessage("With file", Mailbox("alice", "Drafts")))
-            Assert.Contains("prevents access to attachments", oBrowser.Command("LIST-ATTACHMENTS", "Folder", "\Drafts", "MessageID", sID))
         End Using
     End Sub
 

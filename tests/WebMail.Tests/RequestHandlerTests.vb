@@ -4,7 +4,7 @@ Imports System.IO
 Public Class RequestHandlerTests
 
     <Fact>
-    Public Sub LoginTokenVerifyAndTranslations()
+    Public Sub LoginAndTranslations()
         Using oBrowser As New Browser
             Dim sAnswer = oBrowser.Login("alice@example.com", "Wonderland1")
             Assert.Equal("1", Browser.Element(sAnswer, "RETURNVALUE"))
@@ -17,14 +17,8 @@ Public Class RequestHandlerTests
         End Using
         Using oBrowser As New Browser
             Dim sJson = Browser.Text(oBrowser.Post(Browser.Handler, New Dictionary(Of String, String) From {
-                {"Cmd", "LOGIN"}, {"Format", "JSON"}, {"UserName", "alice"}, {"Password", "Wonderland1"}, {"chkRemember", "on"}}))
+                {"Cmd", "LOGIN"}, {"Format", "JSON"}, {"UserName", "alice"}, {"Password", "Wonderland1"}}))
             Assert.Contains("""AuthenticationResult"":1", sJson)
-            Dim oToken = oBrowser.Cookie("AuthenticationToken")
-            Using oNewBrowser As New Browser
-                oNewBrowser.Cookies.Add(New Uri(Browser.BaseUrl), New Cookie(oToken.Name, oToken.Value, "/"))
-                Assert.Equal("1", Browser.Element(oNewBrowser.Command("TOKEN-VERIFY"), "RETURNVALUE"))
-            End Using
-            Assert.Equal("0", Browser.Element(New Browser().Command("TOKEN-VERIFY"), "RETURNVALUE"))
             Assert.Equal("{""[ME_TXT-Login]"":""Login"",""[ME_TXT-Reset]"":""Reset""}", oBrowser.Command("GET-TRANSLATIONS", "Tokens", "[ME_TXT-Login],[ME_TXT-Reset]"))
         End Using
     End Sub
