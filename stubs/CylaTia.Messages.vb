@@ -52,8 +52,11 @@ Namespace CylaTia.Messages
             If Not Load() Then Return ""
             Dim sHTML As String = mMessage.HtmlBody
             If sHTML Is Nothing Then sHTML = If(bTextAsHTML, ARPDev.modStrings.HTMLFormatText(If(mMessage.TextBody, "")), "")
-            Dim oBody As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sHTML, "<body\b[^>]*>(.*)</body>", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
-            If bBodyOnly AndAlso oBody.Success Then Return oBody.Groups(1).Value
+            If bBodyOnly Then
+                Dim oBody As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sHTML, "<body\b[^>]*>(.*)</body>",
+                                                                                                  Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+                If oBody.Success Then Return oBody.Groups(1).Value
+            End If
             Return sHTML
         End Function
         ''' <summary>The image attachments of the table that GetAttachments answers, each as an img element loaded through the content page.</summary>
