@@ -20,7 +20,6 @@ Public Class SessionValidation
         MessageBody = 0
         Password = 0
         AnyNotNull = 0
-        ItemID = 1
         ID = 1
         MessageID = 1
         AppointmentID = 1
@@ -57,6 +56,7 @@ Public Class SessionValidation
         SingleLine = 9
         ParseType_Validate = 9
         Alphanumeric = 12
+        ItemID = 12
         EmailAddress = 17
         Email = 17
         Username = 17

@@ -328,9 +328,12 @@ Namespace CylaTia.Appointments
                 For Each oChanged As Text.RegularExpressions.Match In AppointmentItems.ChangedOccurrences(AppointmentItems.P(oStore, sID, "PR_BNP_vCalendar"))
                     Dim dStart As Date = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), dEnd As Date = AppointmentItem.EventTime(oChanged.Value, "DTEND")
                     If dEnd <= dFrom OrElse dStart >= dTo Then Continue For
+                    Dim sTrigger As String = CStr(AppointmentItem.GetVCALPropVal(oChanged.Value, "TRIGGER", 0, 0))
                     oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", oSeries.Subject), .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""),
                         .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), .AppointmentEndDate = Date.SpecifyKind(dEnd, DateTimeKind.Utc), .IsRecurring = True,
-                        .InstanceDate = Date.SpecifyKind(AppointmentItem.EventTime(oChanged.Value, "RECURRENCE-ID"), DateTimeKind.Utc)})
+                        .InstanceDate = Date.SpecifyKind(AppointmentItem.EventTime(oChanged.Value, "RECURRENCE-ID"), DateTimeKind.Utc),
+                        .ReminderSet = sTrigger <> "" OrElse oSeries.ReminderSet,
+                        .ReminderMinutesBeforeStart = If(sTrigger = "", oSeries.ReminderMinutesBeforeStart, CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value)))})
                 Next
             Next
             iCount = oList.Count

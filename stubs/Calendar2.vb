@@ -124,10 +124,10 @@ Namespace CylaTia.Appointments
 
         ''' <summary>
         ''' Writes the event's fields and text into the item of the calendar, with the class the
-        ''' attendee answered (2 accepted, 1 tentative, 0 declined) as its busy status: 1 when
-        ''' saved, 0 when the text holds no event.
+        ''' attendee answered (2 accepted, 1 tentative, 0 declined) as its busy status, kept as it
+        ''' was when no class is given (an update): 1 when saved, 0 when the text holds no event.
         ''' </summary>
-        Private Function Store(ByVal sCalendar As String, ByVal sID As String, ByVal bNew As Boolean, ByVal lClass As Long) As Long
+        Private Function Store(ByVal sCalendar As String, ByVal sID As String, ByVal bNew As Boolean, ByVal lClass As Object) As Long
             Dim oStore = CalendarStore()
             If Not If(sCalendar, "").ToUpperInvariant().Contains("BEGIN:VEVENT") OrElse oStore.OpenFolder(1) = 0 Then Return 0
             If bNew Then
@@ -147,17 +147,17 @@ Namespace CylaTia.Appointments
             oStore.SetProperty(sID, "PR_SENT_REPRESENTING_EMAIL_ADDRESS", GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0))), -1)
             oStore.SetProperty(sID, "PR_ATTENDEES", String.Join(";", PropertyLines(sCalendar, "ATTENDEE").Select(Function(l) GetVCalMailtoValue(l))), -1)
             oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
-            oStore.SetProperty(sID, "PR_BNP_BusyStatus", lClass, -1)
+            If lClass IsNot Nothing Then oStore.SetProperty(sID, "PR_BNP_BusyStatus", lClass, -1)
             Return oStore.Save(1)
         End Function
 
         ''' <summary>Adds the request's event to the calendar as a new appointment: 1 when saved.</summary>
-        Public Function CreateAppointmentFromString(ByVal sCalendar As String, ByRef lClass As Long, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
+        Public Function CreateAppointmentFromString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
             Return Store(sCalendar, If(String.IsNullOrEmpty(sID), Guid.NewGuid().ToString("N").ToUpperInvariant(), sID), True, lClass)
         End Function
 
         ''' <summary>Replaces the appointment sID by the request's event: 1 when saved.</summary>
-        Public Function UpdateAppointmentByString(ByVal sCalendar As String, ByRef lClass As Long, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
+        Public Function UpdateAppointmentByString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
             If String.IsNullOrEmpty(sID) Then
                 Dim oStore = CalendarStore()
                 If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItemByField("APPOINTMENTUID", GetVCALPropVal(sCalendar, "UID", 0, 0)) = 0 Then Return 0

@@ -391,9 +391,10 @@ Namespace CylaTia.Administration
     End Class
 
     Partial Public Class StoreUtilities
-        ''' <summary>Answers the script that closes the dialog's window.</summary>
+        ''' <summary>Answers the script that closes the dialog's window, and nothing after it.</summary>
         Public Sub CloseDialog(ByVal oResponse As System.Web.HttpResponse)
             oResponse.Write("<html><body><script type=""text/javascript"">window.close();</script></body></html>")
+            oResponse.End()
         End Sub
         Public Function FileExists(ByVal sPath As String) As Boolean
             Return File.Exists(sPath)

@@ -10,9 +10,10 @@ Namespace CylaTia.Messages
     Partial Public Class MailMessage
         Public Sub New()
         End Sub
-        ''' <summary>Sets the header on the stored message, so that the copy delivered carries it.</summary>
+        Private ReadOnly mDeliveryHeaders As New Dictionary(Of String, String)
+        ''' <summary>Sets the header on the copy that SendMessage delivers; the stored message stays as written.</summary>
         Public Sub AddHeaderForDelivery(ByVal sName As String, ByVal sValue As String)
-            AddHeader(sName, sValue)
+            mDeliveryHeaders(sName) = sValue
         End Sub
         Public Property ApplicationPath As Object
         ''' <summary>

@@ -44,7 +44,7 @@ Namespace CylaTia.Messages
         End Property
 
         Private Function FileOf(ByVal sFolderPath As String, ByVal sID As String) As String
-            Return Path.Combine(sFolderPath, sID)
+            Return Path.Combine(sFolderPath, CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sID, True, True))
         End Function
 
         ''' <summary>Forgets the loaded message and its fields.</summary>
@@ -505,8 +505,9 @@ Namespace CylaTia.Messages
             Dim oOld As MimeMessage = If(File.Exists(sFile), MimeMessage.Load(sFile), Nothing)
             Dim oMessage As New MimeMessage
             If oOld IsNot Nothing Then
-                For Each oHeader As Header In oOld.Headers.Where(Function(h) h.Field.StartsWith("X-", StringComparison.OrdinalIgnoreCase) OrElse h.Field = "Disposition-Notification-To")
-                    oMessage.Headers.Add(oHeader.Field, oHeader.Value)
+                For Each oHeader As Header In oOld.Headers
+                    If oHeader.Field.Equals("X-Priority", StringComparison.OrdinalIgnoreCase) OrElse oHeader.Field.Equals("X-MSMail-Priority", StringComparison.OrdinalIgnoreCase) Then Continue For
+                    If oHeader.Field.StartsWith("X-", StringComparison.OrdinalIgnoreCase) OrElse oHeader.Field = "Disposition-Notification-To" Then oMessage.Headers.Add(oHeader.Field, oHeader.Value)
                 Next
             End If
             oMessage.From.AddRange(ParseAddresses(FromRecipients))
@@ -581,9 +582,19 @@ Namespace CylaTia.Messages
             Dim sFile As String = FileOf(FolderPath, MessageID)
             If Not File.Exists(sFile) Then Return 0
             If String.IsNullOrEmpty(ResolvedRecipients) AndAlso Not ResolveRecipients(True) Then Return 0
+            Dim sDelivered As String = sFile
+            If mDeliveryHeaders.Count > 0 Then
+                Dim oDelivered As MimeMessage = MimeMessage.Load(sFile)
+                For Each oHeader As KeyValuePair(Of String, String) In mDeliveryHeaders
+                    oDelivered.Headers.Replace(oHeader.Key, oHeader.Value)
+                Next
+                sDelivered = Path.GetTempFileName()
+                oDelivered.WriteTo(sDelivered)
+            End If
             For Each oMatch As Match In Regex.Matches(ResolvedRecipients, "\[SMTP:([^\]]+)\]")
-                Delivery.Deliver(sFile, oMatch.Groups(1).Value)
+                Delivery.Deliver(sDelivered, oMatch.Groups(1).Value)
             Next
+            If sDelivered <> sFile Then File.Delete(sDelivered)
             Dim bKeep As Boolean = SaveToSentItems <> 0 AndAlso CylaTia.Administration.SystemOption.GetSystemOption(2, Postoffice & "/" & UserName, "WebMail-SaveToSentItems", "1") <> "0"
             Dim sSent As String = MessageStore.FolderPath(Postoffice, UserName, "\Sent Items")
             If bKeep AndAlso Not String.Equals(Path.GetFullPath(FolderPath), Path.GetFullPath(sSent), StringComparison.OrdinalIgnoreCase) Then

@@ -24,6 +24,11 @@ Namespace CylaTia.Store
             Return HostStore.StorePath("Postoffices", Postoffice, "MAILROOT", Mailbox, sFolder)
         End Function
 
+        ''' <summary>The message file of the ID in the folder, kept inside it: separators and ".." are left out.</summary>
+        Private Function ItemFile(ByVal sID As String) As String
+            Return Path.Combine(FolderPath(), CylaTia.Clients.Web.ItemPathDetailsBase.SecurePath(sID, True, True))
+        End Function
+
         ''' <summary>The folder's item file, relative to the store root.</summary>
         Private Function ItemsFile() As String
             Return Path.Combine(FolderPath(), "Items.ini").Substring(HostStore.Root().Length)
@@ -62,7 +67,7 @@ Namespace CylaTia.Store
 
         ''' <summary>1 when the folder holds an item, or a message file, of that ID; it becomes the current item.</summary>
         Public Function SelectItem(ByVal sID As String) As Long
-            If ItemOf(If(sID, "-")) Is Nothing AndAlso Not File.Exists(Path.Combine(FolderPath(), If(sID, "-"))) Then Return 0
+            If ItemOf(If(sID, "-")) Is Nothing AndAlso Not File.Exists(ItemFile(If(sID, "-"))) Then Return 0
             mCurrent = sID
             Return 1
         End Function
@@ -106,7 +111,7 @@ Namespace CylaTia.Store
         Public Function DeleteItem(ByVal sID As String) As Integer
             If mItems Is Nothing Then Return 0
             If mItems.Remove(If(sID, "")) Then Return 1
-            Dim sFile As String = Path.Combine(FolderPath(), If(sID, ""))
+            Dim sFile As String = ItemFile(If(sID, ""))
             If String.IsNullOrEmpty(sID) OrElse Not File.Exists(sFile) Then Return 0
             File.Delete(sFile)
             MessageStore.RemoveFlags(FolderPath(), sID)

@@ -383,14 +383,18 @@ Namespace Mondo
         ''' </summary>
         Public Sub GetContact(ByVal sCmd As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sID As String, ByVal sFolder As String,
                               ByVal sURI As String, ByVal oSession As HttpSessionState)
-            ' Without the sharing licence, as in CheckAccess, the URI's folder is read in the user's own mailbox.
-            If Not String.IsNullOrEmpty(sURI) AndAlso Not Licensing.AllowSharing() Then sURI = Security.BuildURI(sPostoffice, sMailbox, Security.GetResourceFromURI(sURI))
+            Dim sResource As String = If(String.IsNullOrEmpty(sURI), sFolder, sURI)
+            ' Without the sharing licence, as in CheckAccess, another mailbox's folder is read in the user's own mailbox.
+            If If(sResource, "").Contains(":") AndAlso Not Licensing.AllowSharing() Then
+                sResource = Security.BuildURI(sPostoffice, sMailbox, Security.GetResourceFromURI(sResource))
+            End If
             Dim oPath As New CylaTia.Clients.Web.ItemPathDetailsBase
-            oPath.ParseResource(If(String.IsNullOrEmpty(sURI), sFolder, sURI), sMailbox, sPostoffice, "\Contacts")
+            oPath.ParseResource(sResource, sMailbox, sPostoffice, "\Contacts")
             Dim oSecurity As New Security With {.CurrentPostoffice = CStr(oSession("AUTH_ACCOUNT")), .CurrentUser = CStr(oSession("AUTH_USERNAME"))}
             Dim oItem As New StoreItem With {.Postoffice = oPath.Postoffice, .Mailbox = oPath.Mailbox, .Folder = oPath.RelativePath, .MessageClass = 1}
             Response.Write(BaseElement.Header(sCmd, "CONTACT", "") & vbCrLf)
-            If Not oSecurity.HasAccess(sURI, "R") OrElse oItem.OpenFolder(1) = 0 OrElse oItem.SelectItem(sID) = 0 Then
+            Dim sOpened As String = Security.BuildURI(oPath.Postoffice, oPath.Mailbox, oPath.RelativePath)
+            If Not oSecurity.HasAccess(sOpened, "R") OrElse oItem.OpenFolder(1) = 0 OrElse oItem.SelectItem(sID) = 0 Then
                 Response.Write("<RETURNVALUE>0</RETURNVALUE></BASEELEMENT>")
                 Return
             End If

@@ -58,6 +58,13 @@ Public Class CalendarTests
             Assert.Contains("<REMINDER ID=""" & sID & """>", sReminders)
             Assert.Contains("<REMINDER ID=""" & sWeekly & """>", sReminders)
             oBrowser.Command("DELETE-APPOINTMENT", "ID", sWeekly)
+            Dim dTomorrow = dSoon.AddDays(1)
+            Dim sDaily = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", dTomorrow.ToString("yyyy-MM-dd-HH-mm"), "FinishTime", dTomorrow.AddHours(1).ToString("yyyy-MM-dd-HH-mm"), "Description", "Daily",
+                                                          "IsRecurring", "true", "RecurrenceType", "0", "RecurrenceInterval", "1", "NoEndDate", "true", "ReminderSet", "1", "ReminderMinutesBeforeStart", "15"), "UID")
+            oBrowser.Command("EDIT-APPOINTMENT", "ID", sDaily, "InstanceScope", "occurrence", "InstanceDate", dTomorrow.ToString("yyyy-MM-dd HH:mm"),
+                             "StartTime", dSoon.ToString("yyyy-MM-dd HH:mm"), "FinishTime", dSoon.AddHours(1).ToString("yyyy-MM-dd HH:mm"), "Description", "Daily moved")
+            Assert.Contains("<REMINDER ID=""" & sDaily & """>", oBrowser.Command("CHECK-APPOINTMENT-REMINDER"))
+            oBrowser.Command("DELETE-APPOINTMENT", "ID", sDaily)
             Dim sExport = oBrowser.Command("EXPORT-APPOINTMENT", "ID", sID)
             Assert.StartsWith("BEGIN:VCALENDAR", sExport)
             Assert.Contains("SUMMARY:Dentist", sExport)
@@ -84,11 +91,19 @@ Public Class CalendarTests
         Using oAlice = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oAlice.Command("APPOINTMENT-UPDATE-ATTENDEE-STATUS", "ID", NewestMessage("alice"), "Folder", "\Inbox"), "RETURNVALUE"))
             Assert.Matches("<ATTENDEE ID=""bob@example.com""><PARTSTAT>ACCEPTED</PARTSTAT>", oAlice.Command("GET-ATTENDEES-RESPONSE-STATUS", "ID", sMeeting))
+            oAlice.Command("EDIT-APPOINTMENT", "ID", sMeeting, "StartTime", "2027-02-03-15-00", "FinishTime", "2027-02-03-16-30", "Description", "Review moved", "Attendees", "bob@example.com", "SendEmail", "1")
+        End Using
+        Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
+            Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-UPDATE", "ID", NewestMessage("bob"), "Folder", "\Inbox"), "RETURNVALUE"))
+            Assert.Contains("Review moved]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
+            Assert.Equal("2", Browser.Element(oBob.Command("GET-FREEBUSY", "StartDate", "2027-02-03-15-00", "EndDate", "2027-02-03-16-00", "Interval", "60", "Attendees", "bob@example.com"), "FREEBUSY"))
+        End Using
+        Using oAlice = Browser.SignedIn()
             Assert.Equal("1", Browser.Element(oAlice.Command("DELETE-APPOINTMENT", "ID", sMeeting), "RETURNVALUE"))
         End Using
         Using oBob = Browser.SignedIn("bob@example.com", "Builder22")
             Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-CANCEL", "ID", NewestMessage("bob"), "Folder", "\Inbox"), "RETURNVALUE"))
-            Assert.DoesNotContain("<SUBJECT><![CDATA[Review]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
+            Assert.DoesNotContain("Review moved]]></SUBJECT>", oBob.Command("LIST-APPOINTMENTS"))
         End Using
     End Sub
 

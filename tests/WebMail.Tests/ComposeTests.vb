@@ -27,6 +27,7 @@ Public Class ComposeTests
             Assert.Equal("0", Browser.Element(sRefused, "RETURNVALUE"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("SEND-MESSAGE", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "Registered " & sSubject, "MsgBody", "x", "rmail", "1"), "RETURNVALUE"))
             Assert.Contains("X-RPost-Type: 2", FindMessage("Registered " & sSubject, "Queue", "Outgoing"))
+            Assert.DoesNotContain("X-RPost-Type", FindMessage("Registered " & sSubject, Mailbox("alice", "Sent Items")))
         End Using
     End Sub
 
@@ -118,13 +119,16 @@ Public Class ComposeTests
             Dim sID = Browser.Element(oBrowser.Command("SAVE-DRAFT", "Folder", "\Drafts", "ToRecipients", "bob@example.com", "Subject", "Reopen me", "MsgBody", "x"), "MESSAGEID")
             Assert.Contains("value=""Reopen me""", oBrowser.OpenPage("Compose.aspx", "Mode=Compose&ID=" & sID))
             Dim sSaved As String = Nothing
-            For Each sPriority As String In {"5", "1"}
+            For Each sPriority As String In {"5", "1", "3"}
                 sSaved = Browser.Text(oBrowser.Post(Browser.Sys & "Compose.aspx?Mode=Save&ID=" & sID & "&ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken,
                     New Dictionary(Of String, String) From {{"txtMsgTo", "dave@far.example"}, {"txtMsgSubject", "Saved from the form"}, {"ddlPriority", sPriority}}))
+                If sPriority = "1" Then
+                    Assert.Contains("X-Priority: 1", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
+                    Assert.DoesNotContain("X-Priority: 5", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
+                End If
             Next
             Assert.Contains("value=""Saved from the form""", sSaved)
-            Assert.Contains("X-Priority: 1", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
-            Assert.DoesNotContain("X-Priority: 5", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
+            Assert.DoesNotContain("X-Priority", FindMessage("Saved from the form", Mailbox("alice", "Drafts")))
         End Using
     End Sub
 

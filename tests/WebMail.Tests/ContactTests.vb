@@ -20,7 +20,7 @@ Public Class ContactTests
             Assert.Contains("METHOD=""DELETE-CONTACT""><CONTACT ID=""" & sID & """>" & vbCrLf & "<RETURNVALUE>1</RETURNVALUE>", oBrowser.Command("DELETE-CONTACT", "ID", sID))
             Assert.Equal("0", Browser.Element(oBrowser.Command("GET-CONTACT", "ID", sID), "RETURNVALUE"))
             Assert.Contains("invalid characters", oBrowser.Command("ADD-CONTACT", "Email", "jöhn@far.example"))
-            Assert.Contains("Invalid Target", oBrowser.Command("EDIT-CONTACT", "ID", "a/b", "PhoneM", "1"))
+            Assert.Contains("Invalid Target", oBrowser.Command("EDIT-CONTACT", "ID", "../x", "PhoneM", "1"))
         End Using
     End Sub
 

@@ -143,7 +143,9 @@ Public Class MessageTests
             Dim sPrint = oBrowser.OpenPage("PrintPreview.aspx", "ID=bd.MAI&Folder=%5CInbox")
             Assert.Contains("<td id=""Subject"">Printed</td>", sPrint)
             Assert.Contains("Printable body", sPrint)
-            Assert.Contains("window.close();", oBrowser.OpenPage("PrintPreview.aspx", "Mode=Close"))
+            Dim sClosed = oBrowser.OpenPage("PrintPreview.aspx", "Mode=Close")
+            Assert.Contains("window.close();", sClosed)
+            Assert.DoesNotContain("window.print()", sClosed)
         End Using
     End Sub
 

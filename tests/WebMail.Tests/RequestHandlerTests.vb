@@ -98,6 +98,7 @@ Public Class RequestHandlerTests
             Assert.Matches("<PROP>ChatEnabled</PROP>\s*<TYPE>boolean</TYPE><VALUE><!\[CDATA\[true\]\]>", sAll)
             Assert.Matches("<PROP>SearchButtonEnabled</PROP>\s*<TYPE>boolean</TYPE><VALUE><!\[CDATA\[true\]\]>", sAll)
             Assert.Matches("<class><!\[CDATA\[IPF.Appointment\]\]></class>.*<class><!\[CDATA\[IPF.StickyNote\]\]></class>.*<class><!\[CDATA\[IPF.Note\]\]></class>", sAll)
+            Assert.Contains("<path><![CDATA[SF:example.com/alice/Notes]]></path><name><![CDATA[Notes]]></name>", sAll)
         End Using
     End Sub
 

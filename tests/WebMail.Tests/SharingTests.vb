@@ -33,6 +33,7 @@ Public Class SharingTests
         End Using
         Using oAlice = Browser.SignedIn()
             Assert.Equal("0", Browser.Element(oAlice.Command("GET-CONTACT", "ID", sContact, "URI", "SF:example.com/bob/Contacts"), "RETURNVALUE"))
+            Assert.Equal("0", Browser.Element(oAlice.Command("GET-CONTACT", "ID", sContact, "Folder", "SF:example.com/bob/Contacts"), "RETURNVALUE"))
             Assert.DoesNotContain("Bob private", oAlice.Command("EXPORT-APPOINTMENT", "ID", sAppointment, "ResourceID", "SF:example.com/bob/Calendar"))
             Assert.DoesNotContain("Bob private mail", oAlice.OpenPage("Read.aspx", "ID=private.MAI&URI=SF%3Aexample.com%2Fbob%2FInbox"))
             Assert.DoesNotContain("Bob private mail", oAlice.OpenPage("PrintPreview.aspx", "ID=private.MAI&URI=SF%3Aexample.com%2Fbob%2FInbox"))
