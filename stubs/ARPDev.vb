@@ -37,13 +37,20 @@ Namespace ARPDev
     Public Module modStrings
         ''' <summary>Puts each address of a comma- or semicolon-separated list on its own folded header line.</summary>
         Public Function FormatAddressHeader(ByVal sAddresses As Object) As String
-            Dim aParts = CStr(If(sAddresses, "")).Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).Where(Function(s) s.Length > 0)
+            Dim aParts As New List(Of String)
+            For Each sPart As String In CStr(If(sAddresses, "")).Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries)
+                If sPart.Trim().Length > 0 Then aParts.Add(sPart.Trim())
+            Next
             Return String.Join("," & vbCrLf & vbTab, aParts)
         End Function
 
         ''' <summary>How many non-empty fields the separator splits the text into.</summary>
         Public Function GetFieldCount(ByVal sText As Object, ByVal sSeparator As String) As Integer
-            Return CStr(If(sText, "")).Split(New String() {sSeparator}, StringSplitOptions.RemoveEmptyEntries).Count(Function(s) s.Trim().Length > 0)
+            Dim iCount As Integer = 0
+            For Each sField As String In CStr(If(sText, "")).Split(New String() {sSeparator}, StringSplitOptions.RemoveEmptyEntries)
+                If sField.Trim().Length > 0 Then iCount += 1
+            Next
+            Return iCount
         End Function
 
         ''' <summary>HTML-encoded text; with bLineBreaks, line ends become &lt;br&gt;.</summary>
@@ -103,7 +110,10 @@ Namespace ARPDev
 
         ''' <summary>A date the client sends, "yyyy-MM-dd-HH-mm" or "yyyy-MM-dd" (any separators); Nothing when it is none.</summary>
         Public Function GetDateFromString(ByVal sDate As String) As Date
-            Dim aParts = Text.RegularExpressions.Regex.Matches(If(sDate, ""), "\d+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) CInt(m.Value)).ToList()
+            Dim aParts As New List(Of Integer)
+            For Each oMatch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(If(sDate, ""), "\d+")
+                aParts.Add(CInt(oMatch.Value))
+            Next
             If aParts.Count < 3 Then Return Nothing
             Try
                 Return New Date(aParts(0), aParts(1), aParts(2), If(aParts.Count > 3, aParts(3), 0), If(aParts.Count > 4, aParts(4), 0), If(aParts.Count > 5, aParts(5), 0))
@@ -154,7 +164,10 @@ Namespace ARPDev
 
         ''' <summary>True when the text holds characters outside printable ASCII.</summary>
         Public Shared Function HasExtendedChars(ByVal sText As String) As Boolean
-            Return If(sText, "").Any(Function(c) AscW(c) > 126 OrElse (AscW(c) < 32 AndAlso c <> vbTab))
+            For Each cCharacter As Char In If(sText, "")
+                If AscW(cCharacter) > 126 OrElse (AscW(cCharacter) < 32 AndAlso cCharacter <> vbTab) Then Return True
+            Next
+            Return False
         End Function
 
         ''' <summary>True when the text has extended characters or already looks like an encoded word.</summary>

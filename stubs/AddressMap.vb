@@ -29,13 +29,15 @@ Namespace CylaTia.Administration
 
         ''' <summary>The entries that match the set fields; an empty field, or a Status of -1, matches any.</summary>
         Private Function Matches() As List(Of Dictionary(Of String, String))
-            Return HostStore.ReadIni("AddressMap.ini").Values.Where(Function(e)
-                                                                        Return (Account = "" OrElse String.Equals(Field(e, "Account"), Account, StringComparison.OrdinalIgnoreCase)) _
-                                                                            AndAlso (SourceAddress = "" OrElse String.Equals(Field(e, "Source"), SourceAddress, StringComparison.OrdinalIgnoreCase)) _
-                                                                            AndAlso (DestinationAddress = "" OrElse String.Equals(Field(e, "Destination"), DestinationAddress, StringComparison.OrdinalIgnoreCase)) _
-                                                                            AndAlso (Scope = "" OrElse Field(e, "Scope") = Scope) _
-                                                                            AndAlso (CInt(Status) = -1 OrElse Field(e, "Status") = CStr(Status))
-                                                                    End Function).ToList()
+            Dim oMatches As New List(Of Dictionary(Of String, String))
+            For Each oEntry As Dictionary(Of String, String) In HostStore.ReadIni("AddressMap.ini").Values
+                If (Account = "" OrElse String.Equals(Field(oEntry, "Account"), Account, StringComparison.OrdinalIgnoreCase)) _
+                    AndAlso (SourceAddress = "" OrElse String.Equals(Field(oEntry, "Source"), SourceAddress, StringComparison.OrdinalIgnoreCase)) _
+                    AndAlso (DestinationAddress = "" OrElse String.Equals(Field(oEntry, "Destination"), DestinationAddress, StringComparison.OrdinalIgnoreCase)) _
+                    AndAlso (Scope = "" OrElse Field(oEntry, "Scope") = Scope) _
+                    AndAlso (CInt(Status) = -1 OrElse Field(oEntry, "Status") = CStr(Status)) Then oMatches.Add(oEntry)
+            Next
+            Return oMatches
         End Function
 
         Private Function Current() As Integer
@@ -96,12 +98,16 @@ Namespace CylaTia.Administration
         ''' with DomainName set to it, else 0.
         ''' </summary>
         Public Function FindFirstDomain() As Integer
-            Dim oDomains = HostStore.ReadIni("AddressMap.ini").Values.Where(Function(e) e.ContainsKey("Account") AndAlso String.Equals(e("Account"), AccountName, StringComparison.OrdinalIgnoreCase) AndAlso e.ContainsKey("Source")) _
-                .Select(Function(e) Text.RegularExpressions.Regex.Match(e("Source"), "^\[SMTP:[^@\]]*@([^\]]+)\]$").Groups(1).Value).Where(Function(d) d <> "").Distinct(StringComparer.OrdinalIgnoreCase)
-            Dim sFound As String = oDomains.FirstOrDefault(Function(d) String.IsNullOrEmpty(DomainName) OrElse String.Equals(d, DomainName, StringComparison.OrdinalIgnoreCase))
-            If sFound Is Nothing Then Return 0
-            DomainName = sFound
-            Return 1
+            For Each oEntry As Dictionary(Of String, String) In HostStore.ReadIni("AddressMap.ini").Values
+                If Not oEntry.ContainsKey("Account") OrElse Not oEntry.ContainsKey("Source") Then Continue For
+                If Not String.Equals(oEntry("Account"), AccountName, StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim sDomain As String = Text.RegularExpressions.Regex.Match(oEntry("Source"), "^\[SMTP:[^@\]]*@([^\]]+)\]$").Groups(1).Value
+                If sDomain <> "" AndAlso (String.IsNullOrEmpty(DomainName) OrElse String.Equals(sDomain, DomainName, StringComparison.OrdinalIgnoreCase)) Then
+                    DomainName = sDomain
+                    Return 1
+                End If
+            Next
+            Return 0
         End Function
 
         ''' <summary>1 when DomainName is a mail domain of the account, else 0.</summary>

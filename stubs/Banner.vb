@@ -14,7 +14,11 @@ Namespace CylaTia.Clients.WebMail
             Get
                 Dim sFile As String = HostStore.StorePath("Ads.xml")
                 If Not File.Exists(sFile) Then Return ""
-                Return String.Concat(Xml.Linq.XDocument.Load(sFile).Root.Elements("AD").Select(Function(e) e.ToString(Xml.Linq.SaveOptions.DisableFormatting)))
+                Dim oAds As New Text.StringBuilder
+                For Each oAd As Xml.Linq.XElement In Xml.Linq.XDocument.Load(sFile).Root.Elements("AD")
+                    oAds.Append(oAd.ToString(Xml.Linq.SaveOptions.DisableFormatting))
+                Next
+                Return oAds.ToString()
             End Get
         End Property
     End Class

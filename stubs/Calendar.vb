@@ -136,8 +136,14 @@ Namespace CylaTia.Appointments
         Private Shared Function Busy(ByVal dStart As Date, ByVal dEnd As Date, ByVal sExceptID As String) As List(Of Tuple(Of Date, Date, Integer))
             Dim oStore As New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, .Folder = "\Calendar", .MessageClass = 2}
             oStore.OpenFolder(1)
-            Return New FreeBusy().GetAppointmentOccurrencesForRange(CStr(Postoffice), Mailbox, dStart, dEnd, 0, "\Calendar").Where(Function(o) o.ID <> sExceptID).Select(
-                Function(o) Tuple.Create(o.AppointmentStartDate, o.AppointmentEndDate, If(P(oStore, o.ID, "PR_BNP_BusyStatus") = "", 2, CInt(Val(P(oStore, o.ID, "PR_BNP_BusyStatus")))))).ToList()
+            Dim aBusy As New List(Of Tuple(Of Date, Date, Integer))
+            For Each oOccurrence As AppointmentItem.AppointmentItemProps In _
+                New FreeBusy().GetAppointmentOccurrencesForRange(CStr(Postoffice), Mailbox, dStart, dEnd, 0, "\Calendar")
+                If oOccurrence.ID = sExceptID Then Continue For
+                Dim sStatus As String = P(oStore, oOccurrence.ID, "PR_BNP_BusyStatus")
+                aBusy.Add(Tuple.Create(oOccurrence.AppointmentStartDate, oOccurrence.AppointmentEndDate, If(sStatus = "", 2, CInt(Val(sStatus)))))
+            Next
+            Return aBusy
         End Function
 
         ''' <summary>The calendar's free/busy over the range, a digit per interval (minutes): the highest busy status of what overlaps it.</summary>
@@ -147,7 +153,11 @@ Namespace CylaTia.Appointments
             Dim dSlot As Date = dStart
             While dSlot < dEnd AndAlso lInterval > 0
                 Dim dSlotEnd As Date = dSlot.AddMinutes(lInterval)
-                oMask.Append(aBusy.Where(Function(b) b.Item1 < dSlotEnd AndAlso b.Item2 > dSlot).Select(Function(b) b.Item3).DefaultIfEmpty(0).Max())
+                Dim iStatus As Integer = 0
+                For Each oBusy As Tuple(Of Date, Date, Integer) In aBusy
+                    If oBusy.Item1 < dSlotEnd AndAlso oBusy.Item2 > dSlot AndAlso oBusy.Item3 > iStatus Then iStatus = oBusy.Item3
+                Next
+                oMask.Append(iStatus)
                 dSlot = dSlotEnd
             End While
             Return oMask.ToString()
@@ -155,7 +165,10 @@ Namespace CylaTia.Appointments
 
         ''' <summary>1 when something other than the appointment sID keeps the calendar busy (status 2 or 3) in the range, else 0.</summary>
         Public Shared Function CheckFreeBusy(ByVal dStart As Date, ByVal dEnd As Date, ByVal lInterval As Long, ByVal iFlags As Integer, ByVal sID As String) As Long
-            Return If(Busy(dStart, dEnd, sID).Any(Function(b) b.Item3 >= 2), 1, 0)
+            For Each oBusy As Tuple(Of Date, Date, Integer) In Busy(dStart, dEnd, sID)
+                If oBusy.Item3 >= 2 Then Return 1
+            Next
+            Return 0
         End Function
 
         ''' <summary>The mailbox's time zone (its TimeZone option); Nothing when it has none.</summary>
@@ -200,13 +213,12 @@ Namespace CylaTia.Appointments
         ''' <summary>Reads the appointment oProps.ID of the opened calendar: its fields, times in the time zone (else moved back by the offset, minutes) and its recurrence.</summary>
         Public Shared Sub GetAppointmentItemProps(ByVal oProps As AppointmentItem.AppointmentItemProps, ByVal oStore As StoreItem, ByVal lOffset As Long, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo)
             Dim sID As String = oProps.ID
-            Dim Local = Function(dUtc As Date) If(dUtc = Nothing, dUtc, If(oTimeZone IsNot Nothing, dUtc.AddMinutes(oTimeZone.GetUtcOffset(dUtc, DateTimeKind.Utc).TotalMinutes), dUtc.AddMinutes(-lOffset)))
             oProps.Subject = ARPDev.TransferEncoding.DecodeMIMEHeader(P(oStore, sID, "PR_SUBJECT"), "UTF-8")
             oProps.Location = ARPDev.TransferEncoding.DecodeMIMEHeader(P(oStore, sID, "PR_LOCATION"), "UTF-8")
             oProps.Body = P(oStore, sID, "PR_BODY").Replace("\n", vbCrLf).Replace("\,", ",").Replace("\;", ";").Replace("\\", "\")
             oProps.AllDayEvent = P(oStore, sID, "PR_BNP_AllDayEvent") = "1" OrElse P(oStore, sID, "PR_BNP_AllDayEvent").ToUpperInvariant() = "TRUE"
-            oProps.AppointmentStartDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_START_DATE"), Local(D(oStore, sID, "PR_START_DATE")))
-            oProps.AppointmentEndDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_END_DATE"), Local(D(oStore, sID, "PR_END_DATE")))
+            oProps.AppointmentStartDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_START_DATE"), LocalTime(D(oStore, sID, "PR_START_DATE"), oTimeZone, lOffset))
+            oProps.AppointmentEndDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_END_DATE"), LocalTime(D(oStore, sID, "PR_END_DATE"), oTimeZone, lOffset))
             oProps.ReminderSet = P(oStore, sID, "PR_BNP_ReminderSet") = "1"
             oProps.ReminderMinutesBeforeStart = CInt(Val(P(oStore, sID, "PR_BNP_ReminderMinutesBeforeStart")))
             oProps.IsRecurring = P(oStore, sID, "PR_BNP_IsRecurring") = "True"
@@ -232,6 +244,13 @@ Namespace CylaTia.Appointments
                     .ReminderSet = If(sTrigger = "", "0", "1"), .ReminderMinutesBeforeStart = CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value))})
             Next
         End Sub
+
+        ''' <summary>The UTC time in the time zone, else moved back by the offset (minutes); an empty date stays empty.</summary>
+        Private Shared Function LocalTime(ByVal dUtc As Date, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo, ByVal lOffset As Long) As Date
+            If dUtc = Nothing Then Return dUtc
+            If oTimeZone IsNot Nothing Then Return dUtc.AddMinutes(oTimeZone.GetUtcOffset(dUtc, DateTimeKind.Utc).TotalMinutes)
+            Return dUtc.AddMinutes(-lOffset)
+        End Function
 
         ''' <summary>The events of the iCalendar text that change one occurrence of its series (those with a RECURRENCE-ID).</summary>
         Friend Shared Function ChangedOccurrences(ByVal sCalendar As String) As Text.RegularExpressions.MatchCollection
@@ -284,8 +303,11 @@ Namespace CylaTia.Appointments
             Dim iMask As Integer = CInt(Val(AppointmentItems.P(oStore, sID, "PR_BNP_RecurrenceDayOfWeekMask")))
             If iMask = 0 Then iMask = 1 << CInt(dStart.DayOfWeek)
             Dim sCalendar As String = AppointmentItems.P(oStore, sID, "PR_BNP_vCalendar")
-            Dim aDeleted = Text.RegularExpressions.Regex.Matches(sCalendar, "^(?:EXDATE|RECURRENCE-ID)[^:]*:(\S+)", Text.RegularExpressions.RegexOptions.Multiline).Cast(Of Text.RegularExpressions.Match)().Select(
-                Function(m) ARPDev.modTime.VCalDateToVBDate(m.Groups(1).Value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)).ToArray()
+            Dim aDeleted As New List(Of String)
+            For Each oMatch As Text.RegularExpressions.Match In _
+                Text.RegularExpressions.Regex.Matches(sCalendar, "^(?:EXDATE|RECURRENCE-ID)[^:]*:(\S+)", Text.RegularExpressions.RegexOptions.Multiline)
+                aDeleted.Add(ARPDev.modTime.VCalDateToVBDate(oMatch.Groups(1).Value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+            Next
             Dim iStep As Integer = 0
             While oStarts.Count < 1000
                 Dim aCandidates As New List(Of Date)
@@ -302,8 +324,9 @@ Namespace CylaTia.Appointments
                     Case Else
                         aCandidates.Add(dStart.AddDays(iInterval * iStep))
                 End Select
-                For Each dCandidate As Date In aCandidates.Where(Function(c) c >= dStart)
-                    If dCandidate > dEnd OrElse dCandidate >= dTo OrElse (iCount > 0 AndAlso oStarts.Count + aDeleted.Length >= iCount) Then Return oStarts
+                For Each dCandidate As Date In aCandidates
+                    If dCandidate < dStart Then Continue For
+                    If dCandidate > dEnd OrElse dCandidate >= dTo OrElse (iCount > 0 AndAlso oStarts.Count + aDeleted.Count >= iCount) Then Return oStarts
                     If Not aDeleted.Contains(dCandidate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)) Then oStarts.Add(dCandidate)
                 Next
                 iStep += 1

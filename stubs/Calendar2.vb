@@ -15,13 +15,25 @@ Namespace CylaTia.Appointments
 
         ''' <summary>The lines of the property (name, then ";" parameters or ":") in the first VEVENT, else before it (METHOD ...).</summary>
         Friend Shared Function PropertyLines(ByVal sCalendar As String, ByVal sName As String) As List(Of String)
-            Dim aLines = Unfold(sCalendar)
-            Dim iStart As Integer = Array.FindIndex(aLines, Function(l) l.Equals("BEGIN:VEVENT", StringComparison.OrdinalIgnoreCase))
-            Dim iEnd As Integer = Array.FindIndex(aLines, Math.Max(0, iStart), Function(l) l.Equals("END:VEVENT", StringComparison.OrdinalIgnoreCase))
+            Dim aLines As String() = Unfold(sCalendar)
+            Dim iStart As Integer = -1
+            Dim iEnd As Integer = -1
+            For i As Integer = 0 To aLines.Length - 1
+                If iStart < 0 AndAlso aLines(i).Equals("BEGIN:VEVENT", StringComparison.OrdinalIgnoreCase) Then iStart = i
+                If iStart >= 0 AndAlso iEnd < 0 AndAlso aLines(i).Equals("END:VEVENT", StringComparison.OrdinalIgnoreCase) Then iEnd = i
+            Next
             If iStart < 0 OrElse iEnd < 0 Then iStart = 0 : iEnd = aLines.Length
-            Dim IsProperty = Function(l As String) Regex.IsMatch(l, "^" & Regex.Escape(sName) & "[;:]", RegexOptions.IgnoreCase)
-            Dim aFound = aLines.Skip(iStart).Take(iEnd - iStart).Where(IsProperty).ToList()
-            Return If(aFound.Count > 0, aFound, aLines.Take(Math.Max(iStart, 0)).Where(IsProperty).ToList())
+            Dim aFound As List(Of String) = LinesOfProperty(aLines, sName, iStart, iEnd)
+            Return If(aFound.Count > 0, aFound, LinesOfProperty(aLines, sName, 0, iStart))
+        End Function
+
+        ''' <summary>The lines from iFrom up to iTo that are of the property.</summary>
+        Private Shared Function LinesOfProperty(ByVal aLines As String(), ByVal sName As String, ByVal iFrom As Integer, ByVal iTo As Integer) As List(Of String)
+            Dim aFound As New List(Of String)
+            For i As Integer = iFrom To iTo - 1
+                If Regex.IsMatch(aLines(i), "^" & Regex.Escape(sName) & "[;:]", RegexOptions.IgnoreCase) Then aFound.Add(aLines(i))
+            Next
+            Return aFound
         End Function
 
         ''' <summary>The value of a property line: the text after the first ":" outside quotes.</summary>
@@ -80,7 +92,10 @@ Namespace CylaTia.Appointments
 
         ''' <summary>The text with the first event's METHOD replaced and the lines given put before its END:VEVENT (lines of those names replaced).</summary>
         Friend Shared Function Rewrite(ByVal sCalendar As String, ByVal sMethod As String, ParamArray aLines() As String) As String
-            Dim aNames = aLines.Select(Function(l) Regex.Match(l, "^[^;:]+").Value.ToUpperInvariant()).ToList()
+            Dim aNames As New List(Of String)
+            For Each sNew As String In aLines
+                aNames.Add(Regex.Match(sNew, "^[^;:]+").Value.ToUpperInvariant())
+            Next
             Dim oOut As New List(Of String)
             Dim bInEvent As Boolean, bDone As Boolean
             For Each sLine As String In Unfold(sCalendar)
@@ -107,15 +122,26 @@ Namespace CylaTia.Appointments
         Public Shared Function GetResponseVCal(ByVal sCalendar As String, ByVal iResponse As Integer, ByVal sAttendee As String, ByVal sSubject As String, ByVal oStore As StoreItem) As String
             Dim sState As String = {"ACCEPTED", "TENTATIVE", "DECLINED"}(Math.Max(0, Math.Min(2, iResponse)))
             Dim sReply = Rewrite(sCalendar, "REPLY", "ATTENDEE;PARTSTAT=" & sState & ":mailto:" & GetVCalMailtoValue("mailto:" & Regex.Match(If(sAttendee, ""), "[^\s<>""]+@[^\s<>""]+").Value))
-            Return String.Join(vbCrLf, Unfold(sReply).Where(Function(l) Not l.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) OrElse l.Contains("PARTSTAT=" & sState & ":mailto:"))) & vbCrLf
+            Dim oOut As New List(Of String)
+            For Each sLine As String In Unfold(sReply)
+                If Not sLine.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) OrElse sLine.Contains("PARTSTAT=" & sState & ":mailto:") Then oOut.Add(sLine)
+            Next
+            Return String.Join(vbCrLf, oOut) & vbCrLf
         End Function
 
         ''' <summary>The fields of the request's event, as the client shows an invitation (times moved by the offset).</summary>
         Public Shared Function GetAppointmentPropsFromString(ByVal sCalendar As String, ByVal lOffset As Long) As String
-            Dim E = Function(s As String) "<![CDATA[" & s.Replace("]]>", "]]]]><![CDATA[>") & "]]>"
-            Return "<UID>" & E(GetVCALPropVal(sCalendar, "UID", 0, 0)) & "</UID><SUBJECT>" & E(GetVCALPropertyValueAsUTF8(sCalendar, "SUMMARY", "")) & "</SUBJECT><LOCATION>" & E(GetVCALPropertyValueAsUTF8(sCalendar, "LOCATION", "")) & "</LOCATION>" &
-                "<STARTTIME>" & EventTime(sCalendar, "DTSTART").AddMinutes(-lOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME><FINISHTIME>" & EventTime(sCalendar, "DTEND").AddMinutes(-lOffset).ToString("yyyy-MM-dd-HH-mm") & "</FINISHTIME>" &
-                "<ORGANIZER>" & E(GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0)))) & "</ORGANIZER><METHOD>" & E(GetVCALPropVal(sCalendar, "METHOD", 0, 0)) & "</METHOD>"
+            Return "<UID>" & CDataOf(GetVCALPropVal(sCalendar, "UID", 0, 0)) & "</UID>" & _
+                "<SUBJECT>" & CDataOf(GetVCALPropertyValueAsUTF8(sCalendar, "SUMMARY", "")) & "</SUBJECT>" & _
+                "<LOCATION>" & CDataOf(GetVCALPropertyValueAsUTF8(sCalendar, "LOCATION", "")) & "</LOCATION>" & _
+                "<STARTTIME>" & EventTime(sCalendar, "DTSTART").AddMinutes(-lOffset).ToString("yyyy-MM-dd-HH-mm") & "</STARTTIME>" & _
+                "<FINISHTIME>" & EventTime(sCalendar, "DTEND").AddMinutes(-lOffset).ToString("yyyy-MM-dd-HH-mm") & "</FINISHTIME>" & _
+                "<ORGANIZER>" & CDataOf(GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0)))) & "</ORGANIZER>" & _
+                "<METHOD>" & CDataOf(GetVCALPropVal(sCalendar, "METHOD", 0, 0)) & "</METHOD>"
+        End Function
+
+        Private Shared Function CDataOf(ByVal sText As String) As String
+            Return "<![CDATA[" & sText.Replace("]]>", "]]]]><![CDATA[>") & "]]>"
         End Function
 
         Private Function CalendarStore() As StoreItem
@@ -135,7 +161,14 @@ Namespace CylaTia.Appointments
             ElseIf oStore.SelectItem(sID) = 0 Then
                 Return 0
             End If
-            Dim bAllDay As Boolean = PropertyLines(sCalendar, "DTSTART").Any(Function(l) l.ToUpperInvariant().Contains("VALUE=DATE"))
+            Dim bAllDay As Boolean = False
+            For Each sLine As String In PropertyLines(sCalendar, "DTSTART")
+                If sLine.ToUpperInvariant().Contains("VALUE=DATE") Then bAllDay = True
+            Next
+            Dim aAttendees As New List(Of String)
+            For Each sLine As String In PropertyLines(sCalendar, "ATTENDEE")
+                aAttendees.Add(GetVCalMailtoValue(sLine))
+            Next
             oStore.SetProperty(sID, "ME_ITEM_ID", sID, -1)
             oStore.SetProperty(sID, "PR_BNP_AppointmentUID", GetVCALPropVal(sCalendar, "UID", 0, 0), -1)
             oStore.SetProperty(sID, "PR_SUBJECT", ARPDev.TransferEncoding.EncodeMIMEHeader(GetVCALPropertyValueAsUTF8(sCalendar, "SUMMARY", ""), "UTF-8"), -1)
@@ -145,7 +178,7 @@ Namespace CylaTia.Appointments
             oStore.SetProperty(sID, "PR_END_DATE", EventTime(sCalendar, "DTEND"), -1)
             oStore.SetProperty(sID, "PR_BNP_AllDayEvent", If(bAllDay, "1", "0"), -1)
             oStore.SetProperty(sID, "PR_SENT_REPRESENTING_EMAIL_ADDRESS", GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0))), -1)
-            oStore.SetProperty(sID, "PR_ATTENDEES", String.Join(";", PropertyLines(sCalendar, "ATTENDEE").Select(Function(l) GetVCalMailtoValue(l))), -1)
+            oStore.SetProperty(sID, "PR_ATTENDEES", String.Join(";", aAttendees), -1)
             oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
             If lClass IsNot Nothing Then oStore.SetProperty(sID, "PR_BNP_BusyStatus", lClass, -1)
             Return oStore.Save(1)
@@ -175,8 +208,15 @@ Namespace CylaTia.Appointments
             For Each sLine As String In PropertyLines(sReply, "ATTENDEE")
                 Dim sAddress As String = GetVCalMailtoValue(sLine)
                 Dim sState As String = GetVCalMultipartPropVal(sLine, "PARTSTAT")
-                sStored = String.Join(vbCrLf, Unfold(sStored).Select(Function(l) If(l.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) AndAlso GetVCalMailtoValue(l).Equals(sAddress, StringComparison.OrdinalIgnoreCase),
-                    Regex.Replace(If(l.ToUpperInvariant().Contains("PARTSTAT="), l, l.Replace(":mailto:", ";PARTSTAT=NEEDS-ACTION:mailto:")), "PARTSTAT=[^;:]*", "PARTSTAT=" & sState, RegexOptions.IgnoreCase), l))) & vbCrLf
+                Dim aLines As String() = Unfold(sStored)
+                For i As Integer = 0 To aLines.Length - 1
+                    Dim sStoredLine As String = aLines(i)
+                    If Not sStoredLine.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) Then Continue For
+                    If Not GetVCalMailtoValue(sStoredLine).Equals(sAddress, StringComparison.OrdinalIgnoreCase) Then Continue For
+                    If Not sStoredLine.ToUpperInvariant().Contains("PARTSTAT=") Then sStoredLine = sStoredLine.Replace(":mailto:", ";PARTSTAT=NEEDS-ACTION:mailto:")
+                    aLines(i) = Regex.Replace(sStoredLine, "PARTSTAT=[^;:]*", "PARTSTAT=" & sState, RegexOptions.IgnoreCase)
+                Next
+                sStored = String.Join(vbCrLf, aLines) & vbCrLf
             Next
             oStore.SetProperty(sID, "PR_BNP_vCalendar", sStored, -1)
             Return oStore.Save(1)
@@ -184,7 +224,9 @@ Namespace CylaTia.Appointments
 
         ''' <summary>Leaves the occurrence out of the series (an EXDATE): 1.</summary>
         Public Shared Function DeleteOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal iFlags As Integer) As Integer
-            sCalendar = Rewrite(sCalendar, GetVCALPropVal(sCalendar, "METHOD", 0, 0), PropertyLines(sCalendar, "EXDATE").Concat({"EXDATE:" & global.modCalendar.GetVCalTimeString(oInstance.OriginalStartDate, True, "Z")}).ToArray())
+            Dim aExceptions As List(Of String) = PropertyLines(sCalendar, "EXDATE")
+            aExceptions.Add("EXDATE:" & global.modCalendar.GetVCalTimeString(oInstance.OriginalStartDate, True, "Z"))
+            sCalendar = Rewrite(sCalendar, GetVCALPropVal(sCalendar, "METHOD", 0, 0), aExceptions.ToArray())
             Return 1
         End Function
 

@@ -32,7 +32,9 @@ Namespace CylaTia.MailboxContact
             {"IM", "PR_MSMESSENGER"}, {"Assistant", "PR_ASSISTANT"}, {"HomePage", "PR_BUSINESS_HOME_PAGE"}, {"Birthday", "PR_BIRTHDAY"}, {"PhotoFileName", "PR_ATTACHMENT_CONTACTPHOTO"}}
 
         Public Sub SetFromCollection(ByVal oValues As Specialized.NameValueCollection)
-            For Each sField As String In Fields.Keys.Concat({"Publish"})
+            Dim aFields As New List(Of String)(Fields.Keys)
+            aFields.Add("Publish")
+            For Each sField As String In aFields
                 If oValues(sField) IsNot Nothing Then GetType(ContactProperties).GetField("s" & sField).SetValue(Me, oValues(sField))
             Next
         End Sub
@@ -99,8 +101,11 @@ Namespace CylaTia.MailboxContact
             Dim oTable As DataTable = NewTable()
             IndexResult = oStore.OpenFolder(1)
             If IndexResult = 0 Then Return New DataView(oTable)
-            Dim aSearch As String() = If(FilterParameters, "").Split(","c).Select(Function(s) s.Trim()).Where(Function(s) Columns.ContainsKey(s)).ToArray()
-            If bSearchEmailAndFullName OrElse aSearch.Length = 0 Then aSearch = {"Email", "FullName"}
+            Dim aSearch As New List(Of String)
+            For Each sColumn As String In If(FilterParameters, "").Split(","c)
+                If Columns.ContainsKey(sColumn.Trim()) Then aSearch.Add(sColumn.Trim())
+            Next
+            If bSearchEmailAndFullName OrElse aSearch.Count = 0 Then aSearch = New List(Of String) From {"Email", "FullName"}
             For Each oItem In oStore.Items()
                 Dim oRow As DataRow = oTable.NewRow()
                 oRow("MessageID") = oItem.Key
@@ -112,7 +117,11 @@ Namespace CylaTia.MailboxContact
                 oRow("HasPicture") = If(oItem.Value.ContainsKey("PR_ATTACHMENT_CONTACTPHOTO") AndAlso oItem.Value("PR_ATTACHMENT_CONTACTPHOTO") <> "", "1", "0")
                 oRow("FullName_Unicode") = oRow("FullName")
                 oRow("Nickname_Unicode") = oRow("Nickname")
-                If String.IsNullOrEmpty(Filter) OrElse aSearch.Any(Function(c) CStr(oRow(c)).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0) Then oTable.Rows.Add(oRow)
+                Dim bFound As Boolean = String.IsNullOrEmpty(Filter)
+                For Each sColumn As String In aSearch
+                    If Not bFound AndAlso CStr(oRow(sColumn)).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then bFound = True
+                Next
+                If bFound Then oTable.Rows.Add(oRow)
             Next
             Return New DataView(oTable)
         End Function
@@ -126,8 +135,13 @@ Namespace CylaTia.Administration
         ''' <summary>Removes the rows whose Email and FullName both lack the filter text; an empty filter keeps all.</summary>
         Public Sub FilterTable(ByVal oTable As DataTable, ByVal sFilter As Object)
             If String.IsNullOrEmpty(CStr(sFilter)) Then Return
-            For Each oRow As DataRow In oTable.Rows.Cast(Of DataRow)().ToList()
-                If Not {"Email", "FullName"}.Any(Function(c) CStr(If(IsDBNull(oRow(c)), "", oRow(c))).IndexOf(CStr(sFilter), StringComparison.OrdinalIgnoreCase) >= 0) Then oTable.Rows.Remove(oRow)
+            For i As Integer = oTable.Rows.Count - 1 To 0 Step -1
+                Dim oRow As DataRow = oTable.Rows(i)
+                Dim bFound As Boolean = False
+                For Each sColumn As String In New String() {"Email", "FullName"}
+                    If CStr(If(IsDBNull(oRow(sColumn)), "", oRow(sColumn))).IndexOf(CStr(sFilter), StringComparison.OrdinalIgnoreCase) >= 0 Then bFound = True
+                Next
+                If Not bFound Then oTable.Rows.Remove(oRow)
             Next
         End Sub
         ''' <summary>
@@ -199,7 +213,11 @@ Namespace CylaTia.MailboxContact
 
         ''' <summary>Sets the members to the contact IDs listed (";" or "," separated); bSave writes the group.</summary>
         Public Sub SetMembers(ByVal sMembers As String, ByVal bSave As Boolean)
-            mMembers = If(sMembers, "").Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).Where(Function(s) s <> "").Distinct().ToArray()
+            Dim aMembers As New List(Of String)
+            For Each sMember As String In If(sMembers, "").Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                If sMember.Trim() <> "" AndAlso Not aMembers.Contains(sMember.Trim()) Then aMembers.Add(sMember.Trim())
+            Next
+            mMembers = aMembers.ToArray()
             If Not bSave Then Return
             Dim oStore = Store()
             If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItem(ListID) = 0 Then Return
@@ -211,9 +229,12 @@ Namespace CylaTia.MailboxContact
         ''' <summary>The members that are contacts of the folder, a row each with their fields.</summary>
         Public Function ListMembers(Optional ByVal sFilter As Object = Nothing, Optional ByVal iThumbnails As Long = 0) As DataView
             Dim oTable As New DataTable("Members")
-            Dim aColumns = {({"ContactID", "ME_ITEM_ID"})}.Concat({"Email", "LastName", "FirstName", "MiddleName", "FullName", "NickName", "Title", "PhoneW", "PhoneH", "PhoneM", "Business", "Department"}.Select(
-                Function(c) {c, ContactProperties.Fields(c)})).ToArray()
-            For Each aColumn In aColumns
+            Dim aColumns As New List(Of String()) From {New String() {"ContactID", "ME_ITEM_ID"}}
+            For Each sColumn As String In New String() {"Email", "LastName", "FirstName", "MiddleName", "FullName", "NickName", "Title",
+                                                        "PhoneW", "PhoneH", "PhoneM", "Business", "Department"}
+                aColumns.Add(New String() {sColumn, ContactProperties.Fields(sColumn)})
+            Next
+            For Each aColumn As String() In aColumns
                 oTable.Columns.Add(aColumn(0), GetType(String))
             Next
             Dim oStore = Store()
@@ -221,7 +242,7 @@ Namespace CylaTia.MailboxContact
             For Each sMember As String In mMembers
                 If oStore.SelectItem(sMember) = 0 Then Continue For
                 Dim oRow As DataRow = oTable.NewRow()
-                For Each aColumn In aColumns
+                For Each aColumn As String() In aColumns
                     oRow(aColumn(0)) = If(oStore.GetProperty(sMember, aColumn(1)), "")
                 Next
                 oRow("ContactID") = sMember
@@ -248,7 +269,8 @@ Namespace CylaTia.MailboxContact
             Dim oTable As New DataTable("Groups")
             oTable.Columns.Add("ID", GetType(String))
             oTable.Columns.Add("Name", GetType(String))
-            For Each oItem In Store().Items().Where(Function(i) i.Value.ContainsKey("PR_OBJECT_TYPE") AndAlso i.Value("PR_OBJECT_TYPE") = "GROUP")
+            For Each oItem As KeyValuePair(Of String, Dictionary(Of String, String)) In Store().Items()
+                If Not oItem.Value.ContainsKey("PR_OBJECT_TYPE") OrElse oItem.Value("PR_OBJECT_TYPE") <> "GROUP" Then Continue For
                 Dim sName As String = ARPDev.TransferEncoding.DecodeMIMEHeader(If(oItem.Value.ContainsKey("PR_DISPLAY_NAME"), oItem.Value("PR_DISPLAY_NAME"), ""), "UTF-8")
                 If String.IsNullOrEmpty(sFilter) OrElse sName.IndexOf(sFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oItem.Key, sName)
             Next

@@ -41,9 +41,10 @@ Namespace CylaTia.Administration
             Dim iRemoved As Integer = 0
             If Not String.IsNullOrEmpty(sMessageID) AndAlso File.Exists(sFile) Then
                 Dim oMessage As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(sFile)
-                For Each oPart As MimeKit.MimeEntity In oMessage.Attachments.ToList()
+                Dim oNames As New HashSet(Of String)(aNames, StringComparer.OrdinalIgnoreCase)
+                For Each oPart As MimeKit.MimeEntity In New List(Of MimeKit.MimeEntity)(oMessage.Attachments)
                     Dim sName As String = If(TryCast(oPart, MimeKit.MimePart)?.FileName, oPart.ContentType.Name)
-                    If aNames.Contains(sName, StringComparer.OrdinalIgnoreCase) Then
+                    If oNames.Contains(sName) Then
                         Dim oIterator As New MimeKit.MimeIterator(oMessage)
                         While oIterator.MoveNext()
                             If oIterator.Current Is oPart Then
@@ -319,7 +320,11 @@ Namespace CylaTia.Administration
         Public Function ValidatePasswordPolicy(ByVal sPassword As String, ByVal sPostoffice As String, ByVal sMailbox As String) As PasswordPolicyViolations
             Dim oViolations As New PasswordPolicyViolations
             If Len(sPassword) < mMinimumLength Then oViolations.Add(PasswordPolicyReason.MinimumLength)
-            If mRequireDigits AndAlso Not If(sPassword, "").Any(Function(c) Char.IsDigit(c)) Then oViolations.Add(PasswordPolicyReason.RequireDigits)
+            Dim bDigit As Boolean = False
+            For Each cCharacter As Char In If(sPassword, "")
+                If Char.IsDigit(cCharacter) Then bDigit = True
+            Next
+            If mRequireDigits AndAlso Not bDigit Then oViolations.Add(PasswordPolicyReason.RequireDigits)
             Return oViolations
         End Function
 

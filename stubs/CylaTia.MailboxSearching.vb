@@ -45,12 +45,27 @@ Namespace CylaTia.MailboxSearching
                     For Each sField As String In If(sFields, "").Split(vbTab(0))
                         sText &= " " & If(sField = "Body", oMessage.Body, If(sField = "Subject", oMessage.Subject, "")).ToLowerInvariant()
                     Next
-                    If aWords.Length = 0 OrElse Not aWords.All(Function(w) sText.Contains(w)) Then Continue For
-                    Dim iScore As Integer = aWords.Sum(Function(w) (sText.Length - sText.Replace(w, "").Length) \ w.Length)
+                    If aWords.Length = 0 Then Continue For
+                    Dim iScore As Integer = 0
+                    Dim bAll As Boolean = True
+                    For Each sWord As String In aWords
+                        If Not sText.Contains(sWord) Then bAll = False
+                        iScore += (sText.Length - sText.Replace(sWord, "").Length) \ sWord.Length
+                    Next
+                    If Not bAll Then Continue For
                     aResults.Add(New Dictionary(Of String, Object) From {{"id", sID}, {"folder", sRelative}, {"subject", oMessage.Subject}, {"from", oMessage.FromRecipients}, {"date", oMessage.MessageDate}, {"score", iScore}})
                 Next
             Next
-            Dim aBest = aResults.OrderByDescending(Function(r) CInt(r("score"))).Take(Math.Max(0, iMax)).ToList()
+            ' Best first; results of the same score keep the order they were found in.
+            Dim aBest As New List(Of Dictionary(Of String, Object))
+            For Each oResult As Dictionary(Of String, Object) In aResults
+                Dim iAt As Integer = aBest.Count
+                While iAt > 0 AndAlso CInt(aBest(iAt - 1)("score")) < CInt(oResult("score"))
+                    iAt -= 1
+                End While
+                aBest.Insert(iAt, oResult)
+            Next
+            If aBest.Count > Math.Max(0, iMax) Then aBest.RemoveRange(Math.Max(0, iMax), aBest.Count - Math.Max(0, iMax))
             Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"total", aResults.Count}, {"results", aBest}})
         End Function
         Public Shared Sub UpdateSearchIndex(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As CylaTia.MailboxSearching.IndexingOptions)

@@ -49,20 +49,38 @@ Namespace CylaTia.Migration
 
         Public Sub LoadFromStorage()
             mOperations.Clear()
-            For Each oSection In HostStore.ReadIni("Migrations.ini")
-                Dim V = Function(sName As String) If(oSection.Value.ContainsKey(sName), oSection.Value(sName), "")
-                Dim aKey = oSection.Key.Split("/"c)
+            For Each oSection As KeyValuePair(Of String, Dictionary(Of String, String)) In HostStore.ReadIni("Migrations.ini")
+                Dim oValues As Dictionary(Of String, String) = oSection.Value
+                Dim aKey As String() = oSection.Key.Split("/"c)
                 mOperations.Add(New MailboxMigrationOperation With {
-                    .Postoffice = aKey(0), .Mailbox = aKey(1), .Username = V("Username"), .Password = V("Password"), .Status = CType(CInt(Val(V("Status"))), MigrationStatus),
-                    .FailureMessage = V("FailureMessage"), .Progress = Val(V("Progress")),
-                    .OperationMigrationStrategy = New IMAPMigrationStrategy With {.RemoteServerAddress = V("Server"), .Port = CInt(Val(V("Port"))), .UseSSL = V("UseSSL") = "1",
-                        .RemoteAddressBookServerAddress = V("AddressBookServer"), .RemoteCalendarServerAddress = V("CalendarServer")}})
+                    .Postoffice = aKey(0), .Mailbox = aKey(1), .Username = Setting(oValues, "Username"), .Password = Setting(oValues, "Password"),
+                    .Status = CType(CInt(Val(Setting(oValues, "Status"))), MigrationStatus),
+                    .FailureMessage = Setting(oValues, "FailureMessage"), .Progress = Val(Setting(oValues, "Progress")),
+                    .OperationMigrationStrategy = New IMAPMigrationStrategy With {
+                        .RemoteServerAddress = Setting(oValues, "Server"), .Port = CInt(Val(Setting(oValues, "Port"))), .UseSSL = Setting(oValues, "UseSSL") = "1",
+                        .RemoteAddressBookServerAddress = Setting(oValues, "AddressBookServer"), .RemoteCalendarServerAddress = Setting(oValues, "CalendarServer")}})
             Next
         End Sub
 
-        Public Function FindMigrationOperation(ByVal sPostoffice As String, ByVal sMailbox As String) As MailboxMigrationOperation
-            Return mOperations.FirstOrDefault(Function(o) String.Equals(o.Postoffice, sPostoffice, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(o.Mailbox, sMailbox, StringComparison.OrdinalIgnoreCase))
+        Private Shared Function Setting(ByVal oValues As Dictionary(Of String, String), ByVal sName As String) As String
+            Return If(oValues.ContainsKey(sName), oValues(sName), "")
         End Function
+
+        Public Function FindMigrationOperation(ByVal sPostoffice As String, ByVal sMailbox As String) As MailboxMigrationOperation
+            For Each oOperation As MailboxMigrationOperation In mOperations
+                If String.Equals(oOperation.Postoffice, sPostoffice, StringComparison.OrdinalIgnoreCase) AndAlso
+                    String.Equals(oOperation.Mailbox, sMailbox, StringComparison.OrdinalIgnoreCase) Then Return oOperation
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>Takes the operations of that postoffice/mailbox key off the list (the key's case counts only with bExactCase).</summary>
+        Private Sub RemoveOperations(ByVal sKey As String, ByVal bExactCase As Boolean)
+            For i As Integer = mOperations.Count - 1 To 0 Step -1
+                Dim sOperationKey As String = mOperations(i).Postoffice & "/" & mOperations(i).Mailbox
+                If String.Equals(sOperationKey, sKey, If(bExactCase, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)) Then mOperations.RemoveAt(i)
+            Next
+        End Sub
 
         ''' <summary>Queues the mailbox's migration, replacing one queued before.</summary>
         Public Sub QueueMailboxForMigration(ByVal oOperation As MailboxMigrationOperation)
@@ -75,7 +93,7 @@ Namespace CylaTia.Migration
                 HostStore.SetValue("Migrations.ini", sKey, oValue.Key, If(oValue.Value, ""))
             Next
             oOperation.Status = MigrationStatus.Queued
-            mOperations.RemoveAll(Function(o) o.Postoffice & "/" & o.Mailbox = sKey)
+            RemoveOperations(sKey, True)
             mOperations.Add(oOperation)
         End Sub
 
@@ -83,7 +101,7 @@ Namespace CylaTia.Migration
         Public Sub CancelMigration(ByVal oOperation As MailboxMigrationOperation)
             If FindMigrationOperation(oOperation.Postoffice, oOperation.Mailbox) Is Nothing Then Throw New InvalidOperationException("No migration is queued for the mailbox")
             HostStore.RemoveSection("Migrations.ini", oOperation.Postoffice & "/" & oOperation.Mailbox)
-            mOperations.RemoveAll(Function(o) String.Equals(o.Postoffice & "/" & o.Mailbox, oOperation.Postoffice & "/" & oOperation.Mailbox, StringComparison.OrdinalIgnoreCase))
+            RemoveOperations(oOperation.Postoffice & "/" & oOperation.Mailbox, False)
         End Sub
     End Class
 
@@ -97,7 +115,11 @@ Namespace CylaTia.Migration
                 If Not String.IsNullOrEmpty(sUser) Then oRequest.Headers.Authorization = New Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(sUser & ":" & sPassword)))
                 Dim oResponse = oClient.SendAsync(oRequest).Result
                 If Not oResponse.IsSuccessStatusCode Then Throw New HttpRequestException("The server answered " & CInt(oResponse.StatusCode) & " " & oResponse.ReasonPhrase)
-                Return XDocument.Parse(oResponse.Content.ReadAsStringAsync().Result).Descendants().Where(Function(e) e.Name.LocalName = sDataName).Select(Function(e) e.Value).ToList()
+                Dim aItems As New List(Of String)
+                For Each oElement As XElement In XDocument.Parse(oResponse.Content.ReadAsStringAsync().Result).Descendants()
+                    If oElement.Name.LocalName = sDataName Then aItems.Add(oElement.Value)
+                Next
+                Return aItems
             End Using
         End Function
 
@@ -131,39 +153,42 @@ Namespace CylaTia.Migration
         ''' <summary>Imports the events of the CalDAV collection into the mailbox's calendar folder: True, else False with the reason in oLog.</summary>
         Public Shared Function ImportCalDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
             Const sQuery As String = "<?xml version=""1.0""?><c:calendar-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:caldav""><d:prop><c:calendar-data/></d:prop><c:filter><c:comp-filter name=""VCALENDAR""/></c:filter></c:calendar-query>"
-            Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 2, sQuery, "calendar-data",
-                Sub(oStore, sID, sCalendar)
-                    oStore.SetProperty(sID, "PR_BNP_AppointmentUID", PropertyValue(sCalendar, "UID"), -1)
-                    oStore.SetProperty(sID, "PR_SUBJECT", PropertyValue(sCalendar, "SUMMARY"), -1)
-                    oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
-                End Sub)
+            Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 2, sQuery, "calendar-data", AddressOf StoreEvent)
         End Function
+
+        Private Shared Sub StoreEvent(ByVal oStore As StoreItem, ByVal sID As String, ByVal sCalendar As String)
+            oStore.SetProperty(sID, "PR_BNP_AppointmentUID", PropertyValue(sCalendar, "UID"), -1)
+            oStore.SetProperty(sID, "PR_SUBJECT", PropertyValue(sCalendar, "SUMMARY"), -1)
+            oStore.SetProperty(sID, "PR_BNP_vCalendar", sCalendar, -1)
+        End Sub
 
         ''' <summary>Imports the vCards of the CardDAV collection as contacts of the folder: True, else False with the reason in oLog.</summary>
         Public Shared Function ImportCardDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
             Const sQuery As String = "<?xml version=""1.0""?><c:addressbook-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:carddav""><d:prop><c:address-data/></d:prop></c:addressbook-query>"
-            Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 1, sQuery, "address-data",
-                Sub(oStore, sID, sCard)
-                    Dim aName = PropertyValue(sCard, "N").Split(";"c)
-                    For Each aField In {({"PR_DISPLAY_NAME", "FN"}), ({"PR_EMAIL_ADDRESS", "EMAIL"}), ({"PR_NICKNAME", "NICKNAME"}), ({"PR_TITLE", "TITLE"}), ({"PR_NOTE", "NOTE"}),
-                                        ({"PR_BUSINESS_HOME_PAGE", "URL"}), ({"PR_BIRTHDAY", "BDAY"})}
-                        oStore.SetProperty(sID, aField(0), PropertyValue(sCard, aField(1)), -1)
-                    Next
-                    oStore.SetProperty(sID, "PR_SURNAME", aName(0), -1)
-                    oStore.SetProperty(sID, "PR_GIVEN_NAME", If(aName.Length > 1, aName(1), ""), -1)
-                    oStore.SetProperty(sID, "PR_COMPANY_NAME", PropertyValue(sCard, "ORG").Split(";"c)(0), -1)
-                    oStore.SetProperty(sID, "PR_CELLULAR_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=CELL"), -1)
-                    oStore.SetProperty(sID, "PR_OFFICE_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=WORK"), -1)
-                    oStore.SetProperty(sID, "PR_HOME_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=HOME"), -1)
-                End Sub)
+            Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 1, sQuery, "address-data", AddressOf StoreCard)
         End Function
+
+        Private Shared Sub StoreCard(ByVal oStore As StoreItem, ByVal sID As String, ByVal sCard As String)
+            Dim aName As String() = PropertyValue(sCard, "N").Split(";"c)
+            For Each aField As String() In {({"PR_DISPLAY_NAME", "FN"}), ({"PR_EMAIL_ADDRESS", "EMAIL"}), ({"PR_NICKNAME", "NICKNAME"}), ({"PR_TITLE", "TITLE"}), ({"PR_NOTE", "NOTE"}),
+                                            ({"PR_BUSINESS_HOME_PAGE", "URL"}), ({"PR_BIRTHDAY", "BDAY"})}
+                oStore.SetProperty(sID, aField(0), PropertyValue(sCard, aField(1)), -1)
+            Next
+            oStore.SetProperty(sID, "PR_SURNAME", aName(0), -1)
+            oStore.SetProperty(sID, "PR_GIVEN_NAME", If(aName.Length > 1, aName(1), ""), -1)
+            oStore.SetProperty(sID, "PR_COMPANY_NAME", PropertyValue(sCard, "ORG").Split(";"c)(0), -1)
+            oStore.SetProperty(sID, "PR_CELLULAR_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=CELL"), -1)
+            oStore.SetProperty(sID, "PR_OFFICE_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=WORK"), -1)
+            oStore.SetProperty(sID, "PR_HOME_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=HOME"), -1)
+        End Sub
 
         ''' <summary>Copies every message of every folder of the IMAP account into the same folder of the mailbox (INBOX into Inbox); throws when the server cannot be reached or refuses the login.</summary>
         Public Shared Sub ImportIMAPMailbox(ByVal sServer As String, ByVal iPort As Integer, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sUser As String, ByVal sPassword As String, ByVal iTLS As Integer, ByVal iFlags As Integer)
             Using oClient As New MailKit.Net.Imap.ImapClient With {.Timeout = 20000}
                 oClient.Connect(sServer, iPort, If(iTLS = 1, MailKit.Security.SecureSocketOptions.SslOnConnect, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable))
                 oClient.Authenticate(sUser, sPassword)
-                For Each oFolder In oClient.GetFolders(oClient.PersonalNamespaces(0)).Where(Function(f) Not f.Attributes.HasFlag(MailKit.FolderAttributes.NoSelect))
+                For Each oFolder As MailKit.IMailFolder In oClient.GetFolders(oClient.PersonalNamespaces(0))
+                    If oFolder.Attributes.HasFlag(MailKit.FolderAttributes.NoSelect) Then Continue For
                     Dim sLocal As String = If(oFolder.FullName.Equals("INBOX", StringComparison.OrdinalIgnoreCase), "Inbox", oFolder.FullName.Replace(oFolder.DirectorySeparator, "\"c))
                     Dim sPath As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "\" & sLocal)
                     IO.Directory.CreateDirectory(sPath)

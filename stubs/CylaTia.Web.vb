@@ -12,8 +12,13 @@ Namespace CylaTia.Web
         End Sub
         ''' <summary>Adds the character sets the server can convert, by name, to the list.</summary>
         Public Sub FillCharsetList(ByVal oList As System.Web.UI.WebControls.DropDownList)
-            For Each oEncoding In System.Text.Encoding.GetEncodings().OrderBy(Function(e) e.Name)
-                oList.Items.Add(New System.Web.UI.WebControls.ListItem(oEncoding.Name, oEncoding.Name))
+            Dim aNames As New List(Of String)
+            For Each oEncoding As System.Text.EncodingInfo In System.Text.Encoding.GetEncodings()
+                aNames.Add(oEncoding.Name)
+            Next
+            aNames.Sort()
+            For Each sName As String In aNames
+                oList.Items.Add(New System.Web.UI.WebControls.ListItem(sName, sName))
             Next
         End Sub
         ''' <summary>True for the user agent of a touch device, the session's own (ClientAgent) first.</summary>
@@ -22,7 +27,10 @@ Namespace CylaTia.Web
             Dim sAgent As String = Nothing
             If oContext.Session IsNot Nothing Then sAgent = CStr(oContext.Session("USER_AGENT"))
             If String.IsNullOrEmpty(sAgent) Then sAgent = If(oContext.Request.UserAgent, "")
-            Return New String() {"iPhone", "iPad", "Android", "Touch", "Mobile"}.Any(Function(s) sAgent.IndexOf(s, StringComparison.OrdinalIgnoreCase) >= 0)
+            For Each sDevice As String In New String() {"iPhone", "iPad", "Android", "Touch", "Mobile"}
+                If sAgent.IndexOf(sDevice, StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            Next
+            Return False
         End Function
         ''' <summary>A new random password of letters and digits that the password rules accept.</summary>
         Public Shared Function RandomPassword(ByVal sUsername As String, ByVal sPostoffice As String, ByVal sPrefix As String) As String
@@ -32,10 +40,23 @@ Namespace CylaTia.Web
             Using oRandom = Security.Cryptography.RandomNumberGenerator.Create()
                 Do
                     oRandom.GetBytes(aBytes)
-                    sPassword = If(sPrefix, "") & New String(aBytes.Select(Function(b) sChars(b Mod sChars.Length)).ToArray())
-                Loop Until sPassword.Any(AddressOf Char.IsDigit) AndAlso sPassword.Any(AddressOf Char.IsLetter) AndAlso CylaTia.Login.IsValidPassword(sPassword)
+                    Dim oPassword As New Text.StringBuilder(If(sPrefix, ""))
+                    For Each bValue As Byte In aBytes
+                        oPassword.Append(sChars(bValue Mod sChars.Length))
+                    Next
+                    sPassword = oPassword.ToString()
+                Loop Until HasDigitAndLetter(sPassword) AndAlso CylaTia.Login.IsValidPassword(sPassword)
             End Using
             Return sPassword
+        End Function
+        Private Shared Function HasDigitAndLetter(ByVal sText As String) As Boolean
+            Dim bDigit As Boolean = False
+            Dim bLetter As Boolean = False
+            For Each cCharacter As Char In sText
+                If Char.IsDigit(cCharacter) Then bDigit = True
+                If Char.IsLetter(cCharacter) Then bLetter = True
+            Next
+            Return bDigit AndAlso bLetter
         End Function
 
         ''' <summary>True when the registry marks the service as running: SOFTWARE\CylaTia\CylaTia\Services\&lt;service&gt;, Running=1.</summary>

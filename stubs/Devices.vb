@@ -25,7 +25,9 @@ Namespace CylaTia.Administration
                 oTable.Columns.Add(sColumn, GetType(String))
             Next
             If IO.Directory.Exists(MailboxFolder()) Then
-                For Each sFolder As String In IO.Directory.GetDirectories(MailboxFolder()).OrderBy(Function(f) f)
+                Dim aFolders As String() = IO.Directory.GetDirectories(MailboxFolder())
+                Array.Sort(aFolders)
+                For Each sFolder As String In aFolders
                     Dim sID As String = Path.GetFileName(sFolder)
                     If Not String.IsNullOrEmpty(sFilter) AndAlso sID.IndexOf(sFilter, StringComparison.OrdinalIgnoreCase) < 0 Then Continue For
                     Dim sIni As String = Path.Combine(sFolder, "device.ini").Substring(HostStore.Root().Length)
@@ -39,8 +41,8 @@ Namespace CylaTia.Administration
         Protected Function ClearCache() As Integer
             Dim sFolder As String = Path.Combine(MailboxFolder(), Path.GetFileName(If(DeviceID, "").Replace("\"c, "/"c)))
             If String.IsNullOrEmpty(DeviceID) OrElse Not IO.Directory.Exists(sFolder) Then Return 0
-            For Each sFile As String In IO.Directory.GetFiles(sFolder).Where(Function(f) Not Path.GetFileName(f).Equals("device.ini", StringComparison.OrdinalIgnoreCase))
-                File.Delete(sFile)
+            For Each sFile As String In IO.Directory.GetFiles(sFolder)
+                If Not Path.GetFileName(sFile).Equals("device.ini", StringComparison.OrdinalIgnoreCase) Then File.Delete(sFile)
             Next
             Return 1
         End Function

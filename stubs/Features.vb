@@ -48,10 +48,12 @@ Namespace MEWebMail
         ''' <summary>The skin folders under the given path that hold a skin stylesheet, tab-separated.</summary>
         Public Function AvailableSkins(ByVal sPostoffice As String, ByVal sSkinsPath As String, ByVal bIncludeHidden As Boolean) As String
             If Not IO.Directory.Exists(sSkinsPath) Then Return ""
-            Dim oSkins = (From sDir In IO.Directory.GetDirectories(sSkinsPath)
-                          Where File.Exists(Path.Combine(sDir, GetSkinCSSFileName()))
-                          Select Path.GetFileName(sDir)).OrderBy(Function(s) s)
-            Return String.Join(vbTab, oSkins.ToArray())
+            Dim aSkins As New List(Of String)
+            For Each sDir As String In IO.Directory.GetDirectories(sSkinsPath)
+                If File.Exists(Path.Combine(sDir, GetSkinCSSFileName())) Then aSkins.Add(Path.GetFileName(sDir))
+            Next
+            aSkins.Sort()
+            Return String.Join(vbTab, aSkins)
         End Function
 
         ''' <summary>

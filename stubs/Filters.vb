@@ -31,7 +31,11 @@ Namespace CylaTia.Administration
         Protected Sub Save()
             SyncLock GetType(FilterRecord)
                 Dim oData = HostStore.ReadIni("Filters.ini")
-                oData(Section(Keys())) = Fields().ToDictionary(Function(f) f.Key, Function(f) If(f.Value, ""))
+                Dim oValues As New Dictionary(Of String, String)
+                For Each oField As KeyValuePair(Of String, String) In Fields()
+                    oValues.Add(oField.Key, If(oField.Value, ""))
+                Next
+                oData(Section(Keys())) = oValues
                 HostStore.WriteIni("Filters.ini", oData)
             End SyncLock
         End Sub
@@ -40,26 +44,42 @@ Namespace CylaTia.Administration
         Protected Function Remove(ByVal sPrefix As String) As Integer
             SyncLock GetType(FilterRecord)
                 Dim oData = HostStore.ReadIni("Filters.ini")
-                Dim aKeys = oData.Keys.Where(Function(k) k.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase)).ToList()
-                aKeys.ForEach(Sub(k) oData.Remove(k))
+                Dim aKeys As New List(Of String)
+                For Each sKey As String In oData.Keys
+                    If sKey.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase) Then aKeys.Add(sKey)
+                Next
+                For Each sKey As String In aKeys
+                    oData.Remove(sKey)
+                Next
                 HostStore.WriteIni("Filters.ini", oData)
                 Return aKeys.Count
             End SyncLock
         End Function
 
         Protected Function FindFirst() As Integer
-            Dim oWanted = Fields()
-            Dim aKeys = Keys()
-            mFound = HostStore.ReadIni("Filters.ini").Where(Function(s)
-                                                               Dim aParts = s.Key.Split("|"c)
-                                                               If aParts.Length <> aKeys.Length + 2 OrElse aParts(0) <> Kind OrElse Not String.Equals(aParts(1), Postoffice & "/" & Mailbox, StringComparison.OrdinalIgnoreCase) Then Return False
-                                                               For i As Integer = 0 To aKeys.Length - 1
-                                                                   If Not Matches(aKeys(i), aParts(i + 2)) Then Return False
-                                                               Next
-                                                               Return oWanted.Where(Function(f) f.Key <> "DefaultOperator").All(Function(f) Matches(f.Value, If(s.Value.ContainsKey(f.Key), s.Value(f.Key), "")))
-                                                           End Function).ToList()
+            Dim oWanted As Dictionary(Of String, String) = Fields()
+            Dim aKeys As String() = Keys()
+            mFound = New List(Of KeyValuePair(Of String, Dictionary(Of String, String)))
+            For Each oSection As KeyValuePair(Of String, Dictionary(Of String, String)) In HostStore.ReadIni("Filters.ini")
+                If IsWanted(oSection, aKeys, oWanted) Then mFound.Add(oSection)
+            Next
             mIndex = -1
             Return FindNext()
+        End Function
+
+        ''' <summary>True when the record is of this kind and mailbox, its keys match aKeys and its fields (DefaultOperator aside) match oWanted.</summary>
+        Private Function IsWanted(ByVal oSection As KeyValuePair(Of String, Dictionary(Of String, String)), ByVal aKeys As String(), ByVal oWanted As Dictionary(Of String, String)) As Boolean
+            Dim aParts As String() = oSection.Key.Split("|"c)
+            If aParts.Length <> aKeys.Length + 2 OrElse aParts(0) <> Kind Then Return False
+            If Not String.Equals(aParts(1), Postoffice & "/" & Mailbox, StringComparison.OrdinalIgnoreCase) Then Return False
+            For i As Integer = 0 To aKeys.Length - 1
+                If Not Matches(aKeys(i), aParts(i + 2)) Then Return False
+            Next
+            For Each oField As KeyValuePair(Of String, String) In oWanted
+                If oField.Key = "DefaultOperator" Then Continue For
+                If Not Matches(oField.Value, If(oSection.Value.ContainsKey(oField.Key), oSection.Value(oField.Key), "")) Then Return False
+            Next
+            Return True
         End Function
 
         Protected Function FindNext() As Integer

@@ -113,7 +113,11 @@ Namespace CylaTia.Connections
         End Function
 
         Public Function FormatDelimitedMessageList(ByVal sIDs As String, ByVal sSeparator As String) As String
-            Return String.Join(" ", If(sIDs, "").Split(New String() {sSeparator}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()))
+            Dim aIDs As New List(Of String)
+            For Each sID As String In If(sIDs, "").Split(New String() {sSeparator}, StringSplitOptions.RemoveEmptyEntries)
+                aIDs.Add(sID.Trim())
+            Next
+            Return String.Join(" ", aIDs)
         End Function
 
         Public Function SendToAllClients(ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sPath As String, ByVal sClient As String, ByVal sMessage As String, ByVal iLength As Integer) As Integer
@@ -157,12 +161,15 @@ Namespace CylaTia.Administration
         End Function
 
         Public Shared Function RFC3501_DecodeMailbox(ByVal sName As String) As String
-            Return Text.RegularExpressions.Regex.Replace(If(sName, ""), "&([^-]*)-", Function(m)
-                                                                                    If m.Groups(1).Value = "" Then Return "&"
-                                                                                    Dim sBase64 As String = m.Groups(1).Value.Replace(",", "/")
-                                                                                    sBase64 = sBase64.PadRight(sBase64.Length + (4 - sBase64.Length Mod 4) Mod 4, "="c)
-                                                                                    Return Encoding.BigEndianUnicode.GetString(Convert.FromBase64String(sBase64))
-                                                                                End Function)
+            Return Text.RegularExpressions.Regex.Replace(If(sName, ""), "&([^-]*)-", AddressOf DecodeShiftedPart)
+        End Function
+
+        ''' <summary>One "&amp;...-" part of a folder name: "&amp;" for an empty one, else its modified base64 as UTF-16 text.</summary>
+        Private Shared Function DecodeShiftedPart(ByVal oMatch As Text.RegularExpressions.Match) As String
+            If oMatch.Groups(1).Value = "" Then Return "&"
+            Dim sBase64 As String = oMatch.Groups(1).Value.Replace(",", "/")
+            sBase64 = sBase64.PadRight(sBase64.Length + (4 - sBase64.Length Mod 4) Mod 4, "="c)
+            Return Encoding.BigEndianUnicode.GetString(Convert.FromBase64String(sBase64))
         End Function
     End Class
 
@@ -203,7 +210,12 @@ Namespace CylaTia.Administration
         ''' <summary>True when the current user holds every right letter asked for (R read, W write, F full ...) on the resource.</summary>
         Public Function HasAccess(ByVal sURI As String, ByVal sRights As String) As Boolean
             Dim sGranted As String = GetUserAccess(sURI)
-            Return sGranted <> "" AndAlso (sGranted.Contains("F") OrElse If(sRights, "").All(Function(c) sGranted.Contains(c)))
+            If sGranted = "" Then Return False
+            If sGranted.Contains("F") Then Return True
+            For Each cRight As Char In If(sRights, "")
+                If Not sGranted.Contains(cRight) Then Return False
+            Next
+            Return True
         End Function
 
         ''' <summary>The current user's rights on the resource: "F" on their own mailbox (which no URI names), else the rights a share grants, else "".</summary>
@@ -227,7 +239,7 @@ Namespace CylaTia.Administration
         Public Function RemoveShare(ByVal sFolder As String, ByVal bSubfolders As Boolean) As Boolean
             Dim sResource As String = BuildURI(CurrentPostoffice, CurrentUser, sFolder).TrimEnd("/"c)
             Dim bRemoved As Boolean = False
-            For Each sShared As String In HostStore.ReadIni("Shares.ini").Keys.ToList()
+            For Each sShared As String In New List(Of String)(HostStore.ReadIni("Shares.ini").Keys)
                 If String.Equals(sShared, sResource, StringComparison.OrdinalIgnoreCase) OrElse (bSubfolders AndAlso sShared.StartsWith(sResource & "/", StringComparison.OrdinalIgnoreCase)) Then
                     HostStore.RemoveSection("Shares.ini", sShared)
                     bRemoved = True

@@ -176,7 +176,11 @@ Namespace CylaTia.HostStandIn
 
         Public Shared Function MessageIDs(ByVal sFolderPath As String) As List(Of String)
             If Not IO.Directory.Exists(sFolderPath) Then Return New List(Of String)
-            Return IO.Directory.GetFiles(sFolderPath, "*.MAI").Select(Function(s) Path.GetFileName(s)).ToList()
+            Dim aIDs As New List(Of String)
+            For Each sFile As String In IO.Directory.GetFiles(sFolderPath, "*.MAI")
+                aIDs.Add(Path.GetFileName(sFile))
+            Next
+            Return aIDs
         End Function
 
         Public Shared Function FlagsPath(ByVal sFolderPath As String) As String
@@ -197,14 +201,22 @@ Namespace CylaTia.HostStandIn
 
         Public Shared Function UnreadCount(ByVal sFolderPath As String) As Integer
             Dim oFlags = HostStore.ReadIni(FlagsPath(sFolderPath))
-            Return MessageIDs(sFolderPath).Where(Function(sID) Not (oFlags.ContainsKey(sID) AndAlso oFlags(sID).ContainsKey("Read") AndAlso oFlags(sID)("Read") = "1")).Count()
+            Dim iUnread As Integer = 0
+            For Each sID As String In MessageIDs(sFolderPath)
+                If Not (oFlags.ContainsKey(sID) AndAlso oFlags(sID).ContainsKey("Read") AndAlso oFlags(sID)("Read") = "1") Then iUnread += 1
+            Next
+            Return iUnread
         End Function
 
         ''' <summary>The bytes the mailbox's files take up.</summary>
         Public Shared Function MailboxSize(ByVal sPostoffice As String, ByVal sMailbox As String) As Long
             Dim sRoot As String = HostStore.MailboxRoot(sPostoffice, sMailbox)
             If Not IO.Directory.Exists(sRoot) Then Return 0
-            Return IO.Directory.GetFiles(sRoot, "*", SearchOption.AllDirectories).Where(Function(s) Path.GetFileName(s) <> ".keep").Sum(Function(s) New FileInfo(s).Length)
+            Dim lSize As Long = 0
+            For Each sFile As String In IO.Directory.GetFiles(sRoot, "*", SearchOption.AllDirectories)
+                If Path.GetFileName(sFile) <> ".keep" Then lSize += New FileInfo(sFile).Length
+            Next
+            Return lSize
         End Function
 
     End Class

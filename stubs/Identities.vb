@@ -21,15 +21,19 @@ Namespace CylaTia.Administration
         End Function
 
         Private Function Read(ByVal sKind As String) As IEnumerable(Of KeyValuePair(Of String, Dictionary(Of String, String)))
-            Return HostStore.ReadIni("Identities.ini").Where(Function(s) s.Key.StartsWith(Prefix(sKind), StringComparison.OrdinalIgnoreCase)).ToList()
+            Dim oItems As New List(Of KeyValuePair(Of String, Dictionary(Of String, String)))
+            For Each oSection As KeyValuePair(Of String, Dictionary(Of String, String)) In HostStore.ReadIni("Identities.ini")
+                If oSection.Key.StartsWith(Prefix(sKind), StringComparison.OrdinalIgnoreCase) Then oItems.Add(oSection)
+            Next
+            Return oItems
         End Function
 
         Private Sub Write(ByVal sKind As String, ByVal oItems As IEnumerable(Of KeyValuePair(Of String, Dictionary(Of String, String))))
             Dim oData = HostStore.ReadIni("Identities.ini")
-            For Each sKey As String In oData.Keys.Where(Function(k) k.StartsWith(Prefix(sKind), StringComparison.OrdinalIgnoreCase)).ToList()
-                oData.Remove(sKey)
+            For Each sKey As String In New List(Of String)(oData.Keys)
+                If sKey.StartsWith(Prefix(sKind), StringComparison.OrdinalIgnoreCase) Then oData.Remove(sKey)
             Next
-            For Each oItem In oItems
+            For Each oItem As KeyValuePair(Of String, Dictionary(Of String, String)) In oItems
                 oData(Prefix(sKind) & oItem.Key) = oItem.Value
             Next
             HostStore.WriteIni("Identities.ini", oData)
@@ -46,8 +50,12 @@ Namespace CylaTia.Administration
         End Function
 
         Public Function SerializeIdentitiesData(ByVal oIdentities As IdentityCollection) As Integer
-            Write("I", oIdentities.Identities.Values.Select(Function(i) New KeyValuePair(Of String, Dictionary(Of String, String))(i.ID(), New Dictionary(Of String, String) From {
-                {"Name", i.DisplayName}, {"Email", i.EmailAddress}, {"ReplyTo", If(i.ReplyToAddress, "")}, {"Signature", If(i.SignatureID, "")}})))
+            Dim oItems As New List(Of KeyValuePair(Of String, Dictionary(Of String, String)))
+            For Each oIdentity As Identity In oIdentities.Identities.Values
+                oItems.Add(New KeyValuePair(Of String, Dictionary(Of String, String))(oIdentity.ID(), New Dictionary(Of String, String) From {
+                    {"Name", oIdentity.DisplayName}, {"Email", oIdentity.EmailAddress}, {"ReplyTo", If(oIdentity.ReplyToAddress, "")}, {"Signature", If(oIdentity.SignatureID, "")}}))
+            Next
+            Write("I", oItems)
             Return 1
         End Function
 
@@ -63,8 +71,12 @@ Namespace CylaTia.Administration
         End Function
 
         Public Function SerializeSignaturesData(ByVal oSignatures As SignatureCollection) As Integer
-            Write("S", oSignatures.Signatures.Values.Select(Function(s) New KeyValuePair(Of String, Dictionary(Of String, String))(s.ID, New Dictionary(Of String, String) From {
-                {"Name", s.DisplayName}, {"Text", s.Text}, {"HTML", If(s.IsHTML, "1", "0")}})))
+            Dim oItems As New List(Of KeyValuePair(Of String, Dictionary(Of String, String)))
+            For Each oSignature As Signature In oSignatures.Signatures.Values
+                oItems.Add(New KeyValuePair(Of String, Dictionary(Of String, String))(oSignature.ID, New Dictionary(Of String, String) From {
+                    {"Name", oSignature.DisplayName}, {"Text", oSignature.Text}, {"HTML", If(oSignature.IsHTML, "1", "0")}}))
+            Next
+            Write("S", oItems)
             Return 1
         End Function
     End Class
@@ -165,7 +177,10 @@ Namespace CylaTia.Administration
         End Function
 
         Public Function GetIdentityByName(ByVal sName As String) As Identity
-            Return Identities.Values.FirstOrDefault(Function(i) String.Equals(i.DisplayName, sName, StringComparison.OrdinalIgnoreCase))
+            For Each oIdentity As Identity In Identities.Values
+                If String.Equals(oIdentity.DisplayName, sName, StringComparison.OrdinalIgnoreCase) Then Return oIdentity
+            Next
+            Return Nothing
         End Function
 
         Public Function IdentityExists(ByVal sName As String) As Boolean
@@ -176,14 +191,23 @@ Namespace CylaTia.Administration
         Public Function GetMissingAddressMapIdentities() As IEnumerable(Of Identity)
             Dim oList As New List(Of Identity)
             Dim sName As String = Mailbox.GetDisplayName(mMailbox, mPostoffice)
-            For Each oEntry In HostStore.ReadIni("AddressMap.ini").Values.Where(Function(e) e.ContainsKey("Destination") AndAlso String.Equals(e("Destination"), "[SF:" & mPostoffice & "/" & mMailbox & "]", StringComparison.OrdinalIgnoreCase))
+            For Each oEntry As Dictionary(Of String, String) In HostStore.ReadIni("AddressMap.ini").Values
+                If Not oEntry.ContainsKey("Destination") Then Continue For
+                If Not String.Equals(oEntry("Destination"), "[SF:" & mPostoffice & "/" & mMailbox & "]", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim sAddress As String = Regex.Match(If(oEntry.ContainsKey("Source"), oEntry("Source"), ""), "^\[SMTP:([^\]*]+)\]$").Groups(1).Value
-                If sAddress = "" OrElse Identities.Values.Any(Function(i) String.Equals(i.EmailAddress, sAddress, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                If sAddress = "" OrElse HasIdentityFor(sAddress) Then Continue For
                 Dim oIdentity As New Identity With {.Postoffice = mPostoffice, .Mailbox = mMailbox, .DisplayName = sName, .EmailAddress = sAddress}
                 oIdentity.SetID(sAddress)
                 oList.Add(oIdentity)
             Next
             Return oList
+        End Function
+
+        Private Function HasIdentityFor(ByVal sAddress As String) As Boolean
+            For Each oIdentity As Identity In Identities.Values
+                If String.Equals(oIdentity.EmailAddress, sAddress, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+            Return False
         End Function
     End Class
 
@@ -237,7 +261,10 @@ Namespace CylaTia.Administration
         End Function
 
         Public Function GetSignatureByName(ByVal sName As String) As Signature
-            Return Signatures.Values.FirstOrDefault(Function(s) String.Equals(s.DisplayName, sName, StringComparison.OrdinalIgnoreCase))
+            For Each oSignature As Signature In Signatures.Values
+                If String.Equals(oSignature.DisplayName, sName, StringComparison.OrdinalIgnoreCase) Then Return oSignature
+            Next
+            Return Nothing
         End Function
     End Class
 

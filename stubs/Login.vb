@@ -63,7 +63,11 @@ Namespace CylaTia
 
         ''' <summary>A password may hold any printable characters but no spaces or control characters.</summary>
         Public Shared Function IsValidPassword(ByVal sPassword As String) As Boolean
-            Return Not String.IsNullOrEmpty(sPassword) AndAlso sPassword.All(Function(c) Not Char.IsControl(c) AndAlso Not Char.IsWhiteSpace(c))
+            If String.IsNullOrEmpty(sPassword) Then Return False
+            For Each cCharacter As Char In sPassword
+                If Char.IsControl(cCharacter) OrElse Char.IsWhiteSpace(cCharacter) Then Return False
+            Next
+            Return True
         End Function
 
         Public Shared Function GetMailboxID(ByVal sUserName As String) As String

@@ -71,15 +71,27 @@ Namespace CylaTia.Messages
         End Function
 
         Private Shared Function AddressText(ByVal oList As InternetAddressList) As String
-            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, """" & m.Name & """ <" & m.Address & ">")))
+            Dim aAddresses As New List(Of String)
+            For Each oMailbox As MailboxAddress In oList.Mailboxes
+                aAddresses.Add(If(String.IsNullOrEmpty(oMailbox.Name), oMailbox.Address, """" & oMailbox.Name & """ <" & oMailbox.Address & ">"))
+            Next
+            Return String.Join(", ", aAddresses)
         End Function
 
         Private Shared Function AliasText(ByVal oList As InternetAddressList) As String
-            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, m.Name)))
+            Dim aNames As New List(Of String)
+            For Each oMailbox As MailboxAddress In oList.Mailboxes
+                aNames.Add(If(String.IsNullOrEmpty(oMailbox.Name), oMailbox.Address, oMailbox.Name))
+            Next
+            Return String.Join(", ", aNames)
         End Function
 
         Private Shared Function EmailText(ByVal oList As InternetAddressList) As String
-            Return String.Join(";", oList.Mailboxes.Select(Function(m) m.Address))
+            Dim aAddresses As New List(Of String)
+            For Each oMailbox As MailboxAddress In oList.Mailboxes
+                aAddresses.Add(oMailbox.Address)
+            Next
+            Return String.Join(";", aAddresses)
         End Function
 
         Private Function Load() As Boolean
@@ -100,7 +112,13 @@ Namespace CylaTia.Messages
             ReplyTo = If(mMessage.ReplyTo.Count > 0, AddressText(mMessage.ReplyTo), FromRecipients)
             HeaderContentType = mMessage.Body.ContentType.MimeType
             ContentClass = If(mMessage.Headers("Content-Class"), "")
-            Dim oPart = TryCast(If(mMessage.HtmlBody IsNot Nothing, CType(mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault(Function(p) p.IsHtml), MimeEntity), mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault()), TextPart)
+            ' The part the body is read from: the first HTML one when there is an HTML body, else the first text part.
+            Dim bHTML As Boolean = mMessage.HtmlBody IsNot Nothing
+            Dim oPart As TextPart = Nothing
+            For Each oEntity As MimeEntity In mMessage.BodyParts
+                Dim oText As TextPart = TryCast(oEntity, TextPart)
+                If oPart Is Nothing AndAlso oText IsNot Nothing AndAlso (Not bHTML OrElse oText.IsHtml) Then oPart = oText
+            Next
             CharSet = If(oPart IsNot Nothing AndAlso oPart.ContentType.Charset IsNot Nothing, oPart.ContentType.Charset, "utf-8")
             Received = MessageDate
             FlagStatus = If(MessageStore.GetFlag(FolderPath, MessageID, "FlagStatus"), "")
@@ -162,7 +180,11 @@ Namespace CylaTia.Messages
 
         Public ReadOnly Property Attachment As Boolean
             Get
-                Return mMessage IsNot Nothing AndAlso mMessage.Attachments.Any()
+                If mMessage Is Nothing Then Return False
+                For Each oPart As MimeEntity In mMessage.Attachments
+                    Return True
+                Next
+                Return False
             End Get
         End Property
 
@@ -194,8 +216,12 @@ Namespace CylaTia.Messages
         Public ReadOnly Property ReplyToEmail As String
             Get
                 If mMessage Is Nothing Then Return ""
-                Dim aSkip As String() = {Recipient, ReplyTo, FromRecipientsEmail}
-                Return String.Join(";", mMessage.To.Mailboxes.Select(Function(m) m.Address).Where(Function(a) Not aSkip.Contains(a, StringComparer.OrdinalIgnoreCase)))
+                Dim oSkip As New HashSet(Of String)({Recipient, ReplyTo, FromRecipientsEmail}, StringComparer.OrdinalIgnoreCase)
+                Dim aAddresses As New List(Of String)
+                For Each oMailbox As MailboxAddress In mMessage.To.Mailboxes
+                    If Not oSkip.Contains(oMailbox.Address) Then aAddresses.Add(oMailbox.Address)
+                Next
+                Return String.Join(";", aAddresses)
             End Get
         End Property
 
@@ -203,7 +229,11 @@ Namespace CylaTia.Messages
         Public ReadOnly Property ReplyToCCEmail As String
             Get
                 If mMessage Is Nothing Then Return ""
-                Return String.Join(";", mMessage.Cc.Mailboxes.Select(Function(m) m.Address).Where(Function(a) Not String.Equals(a, Recipient, StringComparison.OrdinalIgnoreCase)))
+                Dim aAddresses As New List(Of String)
+                For Each oMailbox As MailboxAddress In mMessage.Cc.Mailboxes
+                    If Not String.Equals(oMailbox.Address, Recipient, StringComparison.OrdinalIgnoreCase) Then aAddresses.Add(oMailbox.Address)
+                Next
+                Return String.Join(";", aAddresses)
             End Get
         End Property
         Public ReadOnly Property Recipient As String
@@ -253,8 +283,9 @@ Namespace CylaTia.Messages
         ''' <summary>Sets a flag of each message in the comma-separated MessageID; answers how many were set.</summary>
         Public Function SetProperty(ByVal sName As String, ByVal sValue As String, ByVal iOptions As Integer) As Integer
             Dim iCount As Integer = 0
-            For Each sID As String In MessageID.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) File.Exists(FileOf(FolderPath, s)))
-                MessageStore.SetFlag(FolderPath, sID, sName, sValue)
+            For Each sID As String In MessageID.Split(","c)
+                If Not File.Exists(FileOf(FolderPath, sID.Trim())) Then Continue For
+                MessageStore.SetFlag(FolderPath, sID.Trim(), sName, sValue)
                 iCount += 1
             Next
             Return iCount
@@ -290,8 +321,8 @@ Namespace CylaTia.Messages
         Public Function MoveMessage(ByVal sTargetFolder As String) As Integer
             Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, sTargetFolder)
             Dim bAll As Boolean = True
-            For Each sID As String In MessageID.Split(","c).Select(Function(s) s.Trim())
-                bAll = Relocate(FolderPath, sID, sTarget, False) AndAlso bAll
+            For Each sID As String In MessageID.Split(","c)
+                bAll = Relocate(FolderPath, sID.Trim(), sTarget, False) AndAlso bAll
             Next
             Return If(bAll, 1, 0)
         End Function
@@ -301,8 +332,8 @@ Namespace CylaTia.Messages
             Dim sSource As String = MessageStore.FolderPath(Postoffice, UserName, sSourceFolder)
             Dim sTarget As String = MessageStore.FolderPath(Postoffice, UserName, sTargetFolder)
             Dim bAll As Boolean = True
-            For Each sID As String In If(sIDs, "").Split(","c).Select(Function(s) s.Trim())
-                bAll = Relocate(sSource, sID, sTarget, True) AndAlso bAll
+            For Each sID As String In If(sIDs, "").Split(","c)
+                bAll = Relocate(sSource, sID.Trim(), sTarget, True) AndAlso bAll
             Next
             Return If(bAll, 1, 0)
         End Function
@@ -327,7 +358,11 @@ Namespace CylaTia.Messages
 
         ''' <summary>Deletes every message of the folder, into Deleted Items when bUseDeletedItems; answers how many.</summary>
         Public Function DeleteMessages(ByVal bUseDeletedItems As Boolean) As Integer
-            Return MessageStore.MessageIDs(FolderPath).Where(Function(sID) Remove(sID, bUseDeletedItems)).Count()
+            Dim iDeleted As Integer = 0
+            For Each sID As String In MessageStore.MessageIDs(FolderPath)
+                If Remove(sID, bUseDeletedItems) Then iDeleted += 1
+            Next
+            Return iDeleted
         End Function
 
         ''' <summary>Moves the message to Junk E-Mail, or to Quarantine when iAction is 2: 1 when moved, else 0.</summary>
@@ -351,7 +386,9 @@ Namespace CylaTia.Messages
             oTable.Columns.Add("ContentID", GetType(String))
             If mMessage IsNot Nothing OrElse Load() Then
                 Dim iCount As Integer = 0
-                For Each oPart As MimePart In mMessage.BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse (bIncludeInline AndAlso Not TypeOf p Is TextPart))
+                For Each oEntity As MimeEntity In mMessage.BodyParts
+                    Dim oPart As MimePart = TryCast(oEntity, MimePart)
+                    If oPart Is Nothing OrElse Not (oPart.IsAttachment OrElse (bIncludeInline AndAlso Not TypeOf oPart Is TextPart)) Then Continue For
                     iCount += 1
                     Dim lSize As Long
                     Using oData As New MemoryStream
@@ -368,9 +405,12 @@ Namespace CylaTia.Messages
 
         ''' <summary>The attachments as a JSON array for the page's script: name, type, size and sequence of each.</summary>
         Public Function GetAttachmentsJSList(ByVal sVirtualDirectory As Object, ByVal oRequest As HttpRequest) As String
-            Dim oRows = GetAttachments(False, False).Tables(0).Rows.Cast(Of DataRow)()
-            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(oRows.Select(Function(r) New Dictionary(Of String, Object) From {
-                {"name", r("ContentDepositionFileName")}, {"type", r("ContentType")}, {"size", r("ContentSize")}, {"sequence", r("ContentCount")}}).ToList())
+            Dim aList As New List(Of Dictionary(Of String, Object))
+            For Each oRow As DataRow In GetAttachments(False, False).Tables(0).Rows
+                aList.Add(New Dictionary(Of String, Object) From {
+                    {"name", oRow("ContentDepositionFileName")}, {"type", oRow("ContentType")}, {"size", oRow("ContentSize")}, {"sequence", oRow("ContentCount")}})
+            Next
+            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(aList)
         End Function
 
         ' ---- composing and sending ----
@@ -399,18 +439,21 @@ Namespace CylaTia.Messages
         ''' </summary>
         Public Function FormatRecipientHeader(ByVal sAddresses As String, ByVal bQuote As Boolean, ByVal bUnique As Boolean) As String
             Dim aParts As New List(Of String)
-            For Each sPart As String In Regex.Split(If(sAddresses, ""), "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Trim()).Where(Function(s) s <> "")
+            Dim oSeen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each sSplit As String In Regex.Split(If(sAddresses, ""), "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)")
+                Dim sPart As String = sSplit.Trim()
+                If sPart = "" Then Continue For
                 Dim oAddress As MailboxAddress = Nothing
                 Dim sText As String = sPart
                 If MailboxAddress.TryParse(sPart, oAddress) Then sText = If(String.IsNullOrEmpty(oAddress.Name), oAddress.Address, """" & oAddress.Name & """ <" & oAddress.Address & ">")
-                If Not (bUnique AndAlso aParts.Contains(sText, StringComparer.OrdinalIgnoreCase)) Then aParts.Add(sText)
+                If Not bUnique OrElse oSeen.Add(sText) Then aParts.Add(sText)
             Next
             Return String.Join(", ", aParts)
         End Function
 
         ''' <summary>The bare addresses of an address list, ";" separated.</summary>
         Public Function StripAddressList(ByVal sAddresses As String) As String
-            Return String.Join(";", ParseAddresses(sAddresses).Mailboxes.Select(Function(m) m.Address))
+            Return EmailText(ParseAddresses(sAddresses))
         End Function
 
         ''' <summary>
@@ -421,11 +464,18 @@ Namespace CylaTia.Messages
         Public Function ResolveRecipients(ByVal bExpand As Boolean) As Boolean
             mUnresolved = New List(Of String)
             Dim aResolved As New List(Of String)
-            For Each sPart As String In Regex.Split(ToRecipients & ";" & CCRecipients & ";" & BCCRecipients, "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Trim()).Where(Function(s) s <> "")
+            Dim aUnique As New List(Of String)
+            Dim oSeen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each sSplit As String In Regex.Split(ToRecipients & ";" & CCRecipients & ";" & BCCRecipients, "[;,](?=(?:[^""]*""[^""]*"")*[^""]*$)")
+                Dim sPart As String = sSplit.Trim()
+                If sPart = "" Then Continue For
                 Dim oAddress As MailboxAddress = Nothing
                 If MailboxAddress.TryParse(sPart, oAddress) AndAlso oAddress.Address.Contains("@") Then aResolved.Add("[SMTP:" & oAddress.Address & "]") Else mUnresolved.Add(sPart)
             Next
-            ResolvedRecipients = String.Join(";", aResolved.Distinct(StringComparer.OrdinalIgnoreCase))
+            For Each sResolved As String In aResolved
+                If oSeen.Add(sResolved) Then aUnique.Add(sResolved)
+            Next
+            ResolvedRecipients = String.Join(";", aUnique)
             Return aResolved.Count > 0 AndAlso mUnresolved.Count = 0
         End Function
 
@@ -436,10 +486,13 @@ Namespace CylaTia.Messages
         ''' </summary>
         Public Function ResolveAddressList(ByVal sList As String, ByRef sResolved As String, ByRef sUnresolved As String, ByVal bExpand As Boolean, ByVal iMode As Integer, ByVal bUnique As Boolean) As Boolean
             Dim aGood As New List(Of String), aBad As New List(Of String)
-            For Each sPart As String In Regex.Split(If(sList, ""), "(?<!;);(?!;)|,(?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(Function(s) s.Replace(";;", ";").Trim()).Where(Function(s) s <> "")
+            Dim oSeen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each sSplit As String In Regex.Split(If(sList, ""), "(?<!;);(?!;)|,(?=(?:[^""]*""[^""]*"")*[^""]*$)")
+                Dim sPart As String = sSplit.Replace(";;", ";").Trim()
+                If sPart = "" Then Continue For
                 Dim oAddress As MailboxAddress = Nothing
                 If MailboxAddress.TryParse(sPart, oAddress) AndAlso oAddress.Address.Contains("@") Then
-                    If Not (bUnique AndAlso aGood.Contains(oAddress.Address, StringComparer.OrdinalIgnoreCase)) Then aGood.Add(oAddress.Address)
+                    If Not bUnique OrElse oSeen.Add(oAddress.Address) Then aGood.Add(oAddress.Address)
                 Else
                     aBad.Add(sPart)
                 End If
@@ -513,7 +566,11 @@ Namespace CylaTia.Messages
             oMessage.From.AddRange(ParseAddresses(FromRecipients))
             If oMessage.From.Count = 1 AndAlso Not String.IsNullOrEmpty(FromRecipientsAlias) Then CType(oMessage.From(0), MailboxAddress).Name = FromRecipientsAlias
             oMessage.To.AddRange(ParseAddresses(ToRecipients))
-            If Not oMessage.To.Mailboxes.Any() AndAlso Not String.IsNullOrEmpty(ToRecipients) Then
+            Dim bToMailbox As Boolean = False
+            For Each oMailbox As MailboxAddress In oMessage.To.Mailboxes
+                bToMailbox = True
+            Next
+            If Not bToMailbox AndAlso Not String.IsNullOrEmpty(ToRecipients) Then
                 oMessage.To.Clear()
                 oMessage.Headers.Replace("X-Mobile-Recipients", ToRecipients)
             End If
@@ -568,8 +625,11 @@ Namespace CylaTia.Messages
         ''' <summary>The text of the message's first text/calendar part; "" when it has none.</summary>
         Public Function GetFirstVCalendar() As String
             If Not Load() Then Return ""
-            Dim oPart = mMessage.BodyParts.OfType(Of TextPart)().FirstOrDefault(Function(p) p.ContentType.IsMimeType("text", "calendar"))
-            Return If(oPart Is Nothing, "", oPart.Text)
+            For Each oEntity As MimeEntity In mMessage.BodyParts
+                Dim oPart As TextPart = TryCast(oEntity, TextPart)
+                If oPart IsNot Nothing AndAlso oPart.ContentType.IsMimeType("text", "calendar") Then Return oPart.Text
+            Next
+            Return ""
         End Function
 
         ''' <summary>
@@ -648,17 +708,21 @@ Namespace CylaTia.Messages
                 oMessage.GetMessageSummary()
                 Dim oMine As Dictionary(Of String, String) = Nothing
                 oFlags.TryGetValue(sID, oMine)
-                Dim Flag = Function(sName As String) If(oMine IsNot Nothing AndAlso oMine.ContainsKey(sName), CInt(Val(oMine(sName))), 0)
                 Dim dReceived As Date = File.GetLastWriteTimeUtc(sFile)
                 Dim oDate As DateTimeOffset
                 If DateTimeOffset.TryParse(oMessage.MessageDate, CultureInfo.InvariantCulture, DateTimeStyles.None, oDate) Then dReceived = oDate.UtcDateTime
-                If iFilter = 1 AndAlso Flag("Read") = 1 Then Continue For
-                If iFilter = 2 AndAlso Flag("FlagStatus") = 0 Then Continue For
+                If iFilter = 1 AndAlso Flag(oMine, "Read") = 1 Then Continue For
+                If iFilter = 2 AndAlso Flag(oMine, "FlagStatus") = 0 Then Continue For
                 If Not String.IsNullOrEmpty(sSearch) AndAlso Not (oMessage.Subject & " " & oMessage.FromRecipients & " " & oMessage.ToRecipients).ToLowerInvariant().Contains(sSearch.ToLowerInvariant()) Then Continue For
                 oTable.Rows.Add(sID, oMessage.Subject, oMessage.FromRecipientsEmail, oMessage.FromRecipientsAlias, oMessage.ToRecipients, dReceived, New FileInfo(sFile).Length,
-                                Flag("Read"), Flag("FlagStatus"), If(oMessage.Attachment, 1, 0), CInt(oMessage.Importance), Flag("Sensitivity"))
+                                Flag(oMine, "Read"), Flag(oMine, "FlagStatus"), If(oMessage.Attachment, 1, 0), CInt(oMessage.Importance), Flag(oMine, "Sensitivity"))
             Next
             Return New DataView(oTable, "", If(String.IsNullOrEmpty(SortOrder), "Received Desc", SortOrder), DataViewRowState.CurrentRows)
+        End Function
+
+        ''' <summary>A flag of the message's Flags.ini section as a number; 0 when it has none.</summary>
+        Private Shared Function Flag(ByVal oFlags As Dictionary(Of String, String), ByVal sName As String) As Integer
+            Return If(oFlags IsNot Nothing AndAlso oFlags.ContainsKey(sName), CInt(Val(oFlags(sName))), 0)
         End Function
 
         ''' <summary>A subject as shown: its encoded words decoded.</summary>
@@ -699,7 +763,11 @@ Namespace CylaTia.Messages
         Public Shared Function WebPrep_AddressAlias(ByVal sAddresses As Object) As String
             Dim oList As InternetAddressList = Nothing
             If Not InternetAddressList.TryParse(CStr(If(sAddresses, "")), oList) Then Return CStr(If(sAddresses, ""))
-            Return String.Join(", ", oList.Mailboxes.Select(Function(m) If(String.IsNullOrEmpty(m.Name), m.Address, m.Name)))
+            Dim aNames As New List(Of String)
+            For Each oMailbox As MailboxAddress In oList.Mailboxes
+                aNames.Add(If(String.IsNullOrEmpty(oMailbox.Name), oMailbox.Address, oMailbox.Name))
+            Next
+            Return String.Join(", ", aNames)
         End Function
 
     End Class
@@ -724,9 +792,17 @@ Namespace CylaTia.Messages
             Private Function Find() As MimePart
                 Dim sFile As String = Path.Combine(MessageStore.FolderPath(Postoffice, UserName, RelativeFolderPath), MessageID)
                 If String.IsNullOrEmpty(MessageID) OrElse Not File.Exists(sFile) Then Return Nothing
-                Dim aParts = MimeMessage.Load(sFile).BodyParts.OfType(Of MimePart)().Where(Function(p) p.IsAttachment OrElse p.ContentId IsNot Nothing OrElse p.FileName IsNot Nothing).ToList()
-                If Not String.IsNullOrEmpty(AttachmentFileName) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase))
-                If Not String.IsNullOrEmpty(ContentID) Then Return aParts.FirstOrDefault(Function(p) String.Equals(p.ContentId, ContentID.Trim("<"c, ">"c), StringComparison.OrdinalIgnoreCase))
+                Dim aParts As New List(Of MimePart)
+                For Each oEntity As MimeEntity In MimeMessage.Load(sFile).BodyParts
+                    Dim oPart As MimePart = TryCast(oEntity, MimePart)
+                    If oPart IsNot Nothing AndAlso (oPart.IsAttachment OrElse oPart.ContentId IsNot Nothing OrElse oPart.FileName IsNot Nothing) Then aParts.Add(oPart)
+                Next
+                For Each oPart As MimePart In aParts
+                    If Not String.IsNullOrEmpty(AttachmentFileName) AndAlso String.Equals(oPart.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase) Then Return oPart
+                    If String.IsNullOrEmpty(AttachmentFileName) AndAlso Not String.IsNullOrEmpty(ContentID) AndAlso
+                        String.Equals(oPart.ContentId, ContentID.Trim("<"c, ">"c), StringComparison.OrdinalIgnoreCase) Then Return oPart
+                Next
+                If Not String.IsNullOrEmpty(AttachmentFileName) OrElse Not String.IsNullOrEmpty(ContentID) Then Return Nothing
                 Dim iSequence As Integer = CInt(Val(SequenceID))
                 If iSequence > 0 AndAlso iSequence <= aParts.Count Then Return aParts(iSequence - 1)
                 Return Nothing

@@ -56,12 +56,13 @@ Namespace CylaTia.Administration
         ''' <summary>The mailbox's accounts with the server, port and user set (empty or -1: any), the first loaded: 1, else 0.</summary>
         Public Function FindFirstPOPRetreiver() As Integer
             Dim sPrefix As String = LocalPostoffice & "/" & LocalMailbox & "|"
-            mFound = HostStore.ReadIni(StoreFile).Keys.Where(Function(k)
-                                                                 Dim aParts = k.Split("|"c)
-                                                                 Return k.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase) AndAlso aParts.Length = 4 AndAlso
-                                                                     (MailServer = "" OrElse String.Equals(aParts(1), MailServer, StringComparison.OrdinalIgnoreCase)) AndAlso
-                                                                     (Port = -1 OrElse aParts(2) = CStr(Port)) AndAlso (UserName = "" OrElse aParts(3) = UserName)
-                                                             End Function).ToList()
+            mFound = New List(Of String)
+            For Each sKey As String In HostStore.ReadIni(StoreFile).Keys
+                Dim aParts As String() = sKey.Split("|"c)
+                If sKey.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase) AndAlso aParts.Length = 4 AndAlso
+                    (MailServer = "" OrElse String.Equals(aParts(1), MailServer, StringComparison.OrdinalIgnoreCase)) AndAlso
+                    (Port = -1 OrElse aParts(2) = CStr(Port)) AndAlso (UserName = "" OrElse aParts(3) = UserName) Then mFound.Add(sKey)
+            Next
             mIndex = -1
             Return FindNextPOPRetreiver()
         End Function

@@ -52,7 +52,9 @@ Namespace CylaTia.Administration
             oTable.Columns.Add("Value", GetType(String))
             Dim oSection = HostStore.GetSection("SenderLists.ini", Section())
             If oSection IsNot Nothing Then
-                For Each sValue As String In oSection.Keys.OrderBy(Function(v) v, StringComparer.OrdinalIgnoreCase)
+                Dim aValues As New List(Of String)(oSection.Keys)
+                aValues.Sort(StringComparer.OrdinalIgnoreCase)
+                For Each sValue As String In aValues
                     oTable.Rows.Add(sValue)
                 Next
             End If

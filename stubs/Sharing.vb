@@ -27,7 +27,8 @@ Namespace CylaTia.Administration
             oTable.Columns.Add("RESOURCE", GetType(String))
             oTable.Columns.Add("DESCRIPTION", GetType(String))
             Dim sPrefix As String = OwnURI("") & "/"
-            For Each oShare In HostStore.ReadIni("Shares.ini").Where(Function(s) s.Key.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase))
+            For Each oShare As KeyValuePair(Of String, Dictionary(Of String, String)) In HostStore.ReadIni("Shares.ini")
+                If Not oShare.Key.StartsWith(sPrefix, StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim sResource As String = oShare.Key.Substring(sPrefix.Length)
                 If bICSOnly AndAlso Not sResource.EndsWith(".ics", StringComparison.OrdinalIgnoreCase) Then Continue For
                 If Not String.IsNullOrEmpty(sFilter) AndAlso sResource.IndexOf(sFilter, StringComparison.OrdinalIgnoreCase) < 0 Then Continue For
@@ -48,20 +49,34 @@ Namespace CylaTia.Administration
 
         ''' <summary>The shares of the postoffice that grant the user access, by mailbox, as MAILBOX elements.</summary>
         Public Function ListSharedMailboxesAsXML(ByVal sUser As String) As String
-            Dim aMailboxes = SharedToUser().Select(Function(s) GetMailboxFromURI(s)).Distinct(StringComparer.OrdinalIgnoreCase)
-            Return String.Concat(aMailboxes.Select(Function(m) "<MAILBOX><![CDATA[" & m & "]]></MAILBOX>"))
+            Dim oMailboxes As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Dim oXML As New Text.StringBuilder
+            For Each sShared As String In SharedToUser()
+                Dim sMailbox As String = GetMailboxFromURI(sShared)
+                If oMailboxes.Add(sMailbox) Then oXML.Append("<MAILBOX><![CDATA[" & sMailbox & "]]></MAILBOX>")
+            Next
+            Return oXML.ToString()
         End Function
 
         ''' <summary>The folders of the mailbox shared with the user, as FOLDER elements with their URI and rights.</summary>
         Public Function GetSharedResourcesAsXML(ByVal sUser As Object, ByVal sMailbox As String) As String
-            Return String.Concat(SharedToUser().Where(Function(s) String.Equals(GetMailboxFromURI(s), sMailbox, StringComparison.OrdinalIgnoreCase)).Select(
-                Function(s) "<FOLDER><URI><![CDATA[" & s & "]]></URI><PATH><![CDATA[" & GetResourceFromURI(s) & "]]></PATH><ACCESS>" & GetUserAccess(s) & "</ACCESS></FOLDER>"))
+            Dim oXML As New Text.StringBuilder
+            For Each sShared As String In SharedToUser()
+                If Not String.Equals(GetMailboxFromURI(sShared), sMailbox, StringComparison.OrdinalIgnoreCase) Then Continue For
+                oXML.Append("<FOLDER><URI><![CDATA[" & sShared & "]]></URI><PATH><![CDATA[" & GetResourceFromURI(sShared) & "]]></PATH>" & _
+                            "<ACCESS>" & GetUserAccess(sShared) & "</ACCESS></FOLDER>")
+            Next
+            Return oXML.ToString()
         End Function
 
         Private Function SharedToUser() As IEnumerable(Of String)
-            Return HostStore.ReadIni("Shares.ini").Where(Function(s) String.Equals(GetPostofficeFromURI(s.Key), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                            Not String.Equals(GetMailboxFromURI(s.Key), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                            (s.Value.ContainsKey(CurrentPostoffice & "/" & CurrentUser) OrElse s.Value.ContainsKey("{$EVERYONE}"))).Select(Function(s) s.Key).ToList()
+            Dim aShared As New List(Of String)
+            For Each oShare As KeyValuePair(Of String, Dictionary(Of String, String)) In HostStore.ReadIni("Shares.ini")
+                If Not String.Equals(GetPostofficeFromURI(oShare.Key), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If String.Equals(GetMailboxFromURI(oShare.Key), CurrentUser, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If oShare.Value.ContainsKey(CurrentPostoffice & "/" & CurrentUser) OrElse oShare.Value.ContainsKey("{$EVERYONE}") Then aShared.Add(oShare.Key)
+            Next
+            Return aShared
         End Function
 
         ''' <summary>Connects the user to a share: True when not connected yet.</summary>
@@ -82,7 +97,7 @@ Namespace CylaTia.Administration
         ''' <summary>The user's connections to others' shares, by URI.</summary>
         Public Function GetConnections() As IEnumerable(Of String)
             Dim oConnections = HostStore.GetSection("Connections.ini", CurrentPostoffice & "/" & CurrentUser)
-            Return If(oConnections Is Nothing, New List(Of String), oConnections.Keys.ToList())
+            Return If(oConnections Is Nothing, New List(Of String), New List(Of String)(oConnections.Keys))
         End Function
 
         ''' <summary>A key that lets a client outside the web session act for the mailbox (see ValidSession).</summary>
@@ -106,7 +121,14 @@ Namespace CylaTia.Administration
         Public ReadOnly Property FindFirstMailbox As Integer
             Get
                 Dim sRoot As String = HostStore.StorePath("Postoffices", Postoffice, "MAILROOT")
-                mFound = If(IO.Directory.Exists(sRoot), IO.Directory.GetDirectories(sRoot).Select(Function(d) Path.GetFileName(d)).Where(Function(m) String.IsNullOrEmpty(Mailbox) OrElse String.Equals(m, Mailbox, StringComparison.OrdinalIgnoreCase)).OrderBy(Function(m) m).ToList(), New List(Of String))
+                mFound = New List(Of String)
+                If IO.Directory.Exists(sRoot) Then
+                    For Each sDir As String In IO.Directory.GetDirectories(sRoot)
+                        Dim sFound As String = Path.GetFileName(sDir)
+                        If String.IsNullOrEmpty(Mailbox) OrElse String.Equals(sFound, Mailbox, StringComparison.OrdinalIgnoreCase) Then mFound.Add(sFound)
+                    Next
+                    mFound.Sort()
+                End If
                 mFoundIndex = -1
                 Return FindNextMailbox
             End Get

@@ -32,15 +32,22 @@ Namespace CylaTia.MailboxTaskList
             oTable.Columns.Add("DueDate", GetType(Date))
             IndexResult = oStore.OpenFolder(1)
             If IndexResult = 0 Then Return New DataView(oTable)
-            For Each oItem In oStore.Items()
-                Dim P = Function(sName As String) If(oItem.Value.ContainsKey(sName), oItem.Value(sName), "")
-                Dim bComplete As Boolean = P("PR_BNP_PercentComplete") = "100"
+            For Each oItem As KeyValuePair(Of String, Dictionary(Of String, String)) In oStore.Items()
+                Dim oValues As Dictionary(Of String, String) = oItem.Value
+                Dim bComplete As Boolean = Field(oValues, "PR_BNP_PercentComplete") = "100"
                 If (iFilter = 1 AndAlso bComplete) OrElse (iFilter = 2 AndAlso Not bComplete) Then Continue For
-                oTable.Rows.Add(oItem.Key, P("PR_SUBJECT"), P("PR_SUBJECT"), P("PR_IMPORTANCE"), P("PR_BNP_Status"), P("PR_BNP_PercentComplete"), If(bComplete, "1", "0"),
-                                If(P("PR_SENSITIVITY") = "", "0", P("PR_SENSITIVITY")), P("PR_ME_ReadStatus"), P("ME_MODIFIED_DATE"), "0", "0", P("PR_BNP_ActualWork"), P("PR_BNP_TotalWork"),
-                                P("PR_BNP_BillingInformation"), P("PR_BNP_Company"), P("PR_BNP_Mileage"), ReadDate(P("PR_BNP_StartDate")), ReadDate(P("PR_BNP_DueDate")))
+                oTable.Rows.Add(oItem.Key, Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_IMPORTANCE"), Field(oValues, "PR_BNP_Status"),
+                                Field(oValues, "PR_BNP_PercentComplete"), If(bComplete, "1", "0"),
+                                If(Field(oValues, "PR_SENSITIVITY") = "", "0", Field(oValues, "PR_SENSITIVITY")), Field(oValues, "PR_ME_ReadStatus"), Field(oValues, "ME_MODIFIED_DATE"),
+                                "0", "0", Field(oValues, "PR_BNP_ActualWork"), Field(oValues, "PR_BNP_TotalWork"),
+                                Field(oValues, "PR_BNP_BillingInformation"), Field(oValues, "PR_BNP_Company"), Field(oValues, "PR_BNP_Mileage"),
+                                ReadDate(Field(oValues, "PR_BNP_StartDate")), ReadDate(Field(oValues, "PR_BNP_DueDate")))
             Next
             Return New DataView(oTable)
+        End Function
+
+        Private Shared Function Field(ByVal oValues As Dictionary(Of String, String), ByVal sName As String) As String
+            Return If(oValues.ContainsKey(sName), oValues(sName), "")
         End Function
     End Class
 

@@ -399,8 +399,11 @@ Namespace Mondo
                 Return
             End If
             Response.Write("<RETURNVALUE>1</RETURNVALUE><ELEMENT ID=""" & System.Security.SecurityElement.Escape(sID) & """>" & vbCrLf)
-            For Each oField As KeyValuePair(Of String, String) In ContactFields.Take(If(mFullContact, ContactFields.Count, ContactSummaryFields))
+            Dim iField As Integer = 0
+            For Each oField As KeyValuePair(Of String, String) In ContactFields
+                If Not mFullContact AndAlso iField >= ContactSummaryFields Then Exit For
                 Response.Write("<" & oField.Key & ">" & CDATA(ARPDev.TransferEncoding.DecodeMIMEHeader(oItem.GetProperty(sID, oField.Value), "UTF-8")) & "</" & oField.Key & ">" & vbCrLf)
+                iField += 1
             Next
             Response.Write("<HASPICTURE>" & If(oItem.GetProperty(sID, "PR_ATTACHMENT_CONTACTPHOTO") = "", 0, 1) & "</HASPICTURE>")
             Response.Write("<MODIFIEDDATE>" & CDATA(oItem.GetProperty(sID, "ME_MODIFIED_DATE")) & "</MODIFIEDDATE></ELEMENT></BASEELEMENT>")

@@ -9,7 +9,12 @@ Public Class CalendarTests
     End Function
 
     Private Shared Function NewestMessage(ByVal sMailbox As String) As String
-        Return IO.Path.GetFileName(IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, "Inbox"), "*.MAI").OrderBy(Function(f) IO.File.GetLastWriteTimeUtc(f)).ThenBy(Function(f) f).Last())
+        Dim sNewest As String = Nothing
+        For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, "Inbox"), "*.MAI")
+            If sNewest Is Nothing OrElse IO.File.GetLastWriteTimeUtc(sFile) > IO.File.GetLastWriteTimeUtc(sNewest) OrElse
+                (IO.File.GetLastWriteTimeUtc(sFile) = IO.File.GetLastWriteTimeUtc(sNewest) AndAlso String.CompareOrdinal(sFile, sNewest) > 0) Then sNewest = sFile
+        Next
+        Return IO.Path.GetFileName(sNewest)
     End Function
 
     <Fact>
@@ -123,8 +128,12 @@ Public Class CalendarTests
             Assert.Equal("1", Browser.Element(oBob.Command("APPOINTMENT-ATTACHED-DECLINE", "ID", aInvitations(2), "Folder", "\Inbox", "Filename", "appointment.vcs"), "RETURNVALUE"))
             Assert.Equal("1000000000", Browser.Element(oBob.Command("GET-FREEBUSY", "StartDate", "2027-05-03-10-00", "EndDate", "2027-05-03-15-00", "Interval", "30", "Attendees", "bob@example.com"), "FREEBUSY"))
         End Using
-        Dim aReplies = IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox"), "*.MAI").Select(Function(f) IO.File.ReadAllText(f))
-        Assert.Contains(aReplies, Function(t) t.Contains("Subject: Talk 12") AndAlso t.Contains("ATTENDEE;PARTSTAT=3DDECLINED:mailto:bob@example.com"))
+        Dim bDeclined As Boolean = False
+        For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox"), "*.MAI")
+            Dim sReply As String = IO.File.ReadAllText(sFile)
+            If sReply.Contains("Subject: Talk 12") AndAlso sReply.Contains("ATTENDEE;PARTSTAT=3DDECLINED:mailto:bob@example.com") Then bDeclined = True
+        Next
+        Assert.True(bDeclined)
     End Sub
 
     <Fact>

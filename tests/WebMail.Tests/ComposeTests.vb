@@ -3,9 +3,14 @@ Public Class ComposeTests
 
     ''' <summary>The text of the first message file under the store folder (a mailbox folder or the queue) that holds sText; Nothing when none does.</summary>
     Private Shared Function FindMessage(ByVal sText As String, ParamArray aFolder() As String) As String
-        Dim sPath = IO.Path.Combine({Browser.StoreRoot}.Concat(aFolder).ToArray())
+        Dim aPath As New List(Of String) From {Browser.StoreRoot}
+        aPath.AddRange(aFolder)
+        Dim sPath As String = IO.Path.Combine(aPath.ToArray())
         If Not IO.Directory.Exists(sPath) Then Return Nothing
-        Return IO.Directory.GetFiles(sPath, "*.MAI").Select(Function(f) IO.File.ReadAllText(f)).FirstOrDefault(Function(t) t.Contains(sText))
+        For Each sFile As String In IO.Directory.GetFiles(sPath, "*.MAI")
+            If IO.File.ReadAllText(sFile).Contains(sText) Then Return IO.File.ReadAllText(sFile)
+        Next
+        Return Nothing
     End Function
 
     Private Shared Function Mailbox(ByVal sMailbox As String, ByVal sFolder As String) As String()

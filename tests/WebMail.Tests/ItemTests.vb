@@ -2,7 +2,9 @@
 Public Class ItemTests
 
     Private Shared Function FileRoot(ParamArray aParts() As String) As String
-        Return IO.Path.Combine({Browser.StoreRoot, "Postoffices", "example.com", "FILEROOT", "alice"}.Concat(aParts).ToArray())
+        Dim aPath As New List(Of String) From {Browser.StoreRoot, "Postoffices", "example.com", "FILEROOT", "alice"}
+        aPath.AddRange(aParts)
+        Return IO.Path.Combine(aPath.ToArray())
     End Function
 
     <Fact>

@@ -154,8 +154,10 @@ Public Class MessageTests
             "Content-Transfer-Encoding: 8bit" & vbCrLf & vbCrLf & "BEGIN:VCALENDAR" & vbCrLf & "BEGIN:VEVENT" & vbCrLf & "SUMMARY:Lunch" & vbCrLf & "LOCATION:Corner" & vbCrLf &
             "DTSTART:20261220T120000Z" & vbCrLf & "DTEND:20261220T130000Z" & vbCrLf & "DESCRIPTION:"
         Dim sTail = vbCrLf & "END:VEVENT" & vbCrLf & "END:VCALENDAR" & vbCrLf
-        IO.File.WriteAllBytes(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", sID),
-            Text.Encoding.ASCII.GetBytes(sHead).Concat(aDescription).Concat(Text.Encoding.ASCII.GetBytes(sTail)).ToArray())
+        Dim aMessage As New List(Of Byte)(Text.Encoding.ASCII.GetBytes(sHead))
+        aMessage.AddRange(aDescription)
+        aMessage.AddRange(Text.Encoding.ASCII.GetBytes(sTail))
+        IO.File.WriteAllBytes(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "alice", "Inbox", sID), aMessage.ToArray())
     End Sub
 
     <Fact>

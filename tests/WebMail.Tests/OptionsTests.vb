@@ -30,7 +30,11 @@ Public Class OptionsTests
             Assert.Contains("Bob, b&#252;ilder", sShown)
             Assert.Contains("Feedback('Redirection'", PostMail(oBrowser, New Dictionary(Of String, String) From {{"chkRedirect", "on"}, {"txtRedirect", "not an address"}}))
             Assert.Contains("Feedback('Redirection'", PostMail(oBrowser, New Dictionary(Of String, String) From {{"chkRedirect", "on"}, {"txtRedirect", "bob@example.com"}}))
-            Dim sLong = String.Join(",", Enumerable.Range(1, 30).Select(Function(i) "someone" & i & "@far.example"))
+            Dim aLong As New List(Of String)
+            For i As Integer = 1 To 30
+                aLong.Add("someone" & i & "@far.example")
+            Next
+            Dim sLong As String = String.Join(",", aLong)
             Assert.Contains("Feedback('Redirection'", PostMail(oBrowser, New Dictionary(Of String, String) From {{"chkRedirect", "on"}, {"txtRedirect", sLong}}))
         End Using
     End Sub
@@ -91,7 +95,13 @@ Public Class OptionsTests
                 Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-EnableAlternateEmail", Nothing)
                 Browser.SetStoreValue("Options.ini", "2:example.com/alice", "WebMail-AlternateEmail", Nothing)
             End Try
-            Dim sMail = IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Queue", "Outgoing"), "*.MAI").Select(Function(f) IO.File.ReadAllText(f)).Single(Function(t) t.Contains("To: alice@elsewhere.example"))
+            Dim sMail As String = Nothing
+            For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Queue", "Outgoing"), "*.MAI")
+                If Not IO.File.ReadAllText(sFile).Contains("To: alice@elsewhere.example") Then Continue For
+                Assert.Null(sMail)
+                sMail = IO.File.ReadAllText(sFile)
+            Next
+            Assert.NotNull(sMail)
             Dim sMailedPassword = Text.RegularExpressions.Regex.Match(sMail, "Your new password is: (\S+)").Groups(1).Value
             Assert.Equal("1", Browser.Element(oBrowser.Login("alice@example.com", sMailedPassword), "RETURNVALUE"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("CHANGE-PASSWORD", "Password", sMailedPassword, "NewPassword", "Wonderland1"), "RETURNVALUE"))

@@ -67,17 +67,23 @@ Public Class SharingTests
         Dim oListener As New HttpListener
         oListener.Prefixes.Add(sURL)
         oListener.Start()
-        Threading.Tasks.Task.Run(Sub()
-                                     Dim oContext = oListener.GetContext()
-                                     Dim aBody = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0""?><d:multistatus xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:carddav""><d:response><d:href>/contacts/1.vcf</d:href><d:propstat><d:prop><c:address-data>" &
-                                                                             Security.SecurityElement.Escape(sCard) & "</c:address-data></d:prop></d:propstat></d:response></d:multistatus>")
-                                     oContext.Response.StatusCode = If(oContext.Request.HttpMethod = "REPORT", 207, 405)
-                                     oContext.Response.OutputStream.Write(aBody, 0, aBody.Length)
-                                     oContext.Response.Close()
-                                     oListener.Stop()
-                                 End Sub)
+        Dim oServer As New Threading.Thread(AddressOf AnswerReport)
+        oServer.Start(New Object() {oListener, sCard})
         Return sURL
     End Function
+
+    ''' <summary>Answers the listener's one request (oState: the listener and the vCard) and stops it.</summary>
+    Private Shared Sub AnswerReport(ByVal oState As Object)
+        Dim oListener As HttpListener = CType(oState(0), HttpListener)
+        Dim oContext As HttpListenerContext = oListener.GetContext()
+        Dim aBody As Byte() = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0""?><d:multistatus xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:carddav""><d:response>" &
+            "<d:href>/contacts/1.vcf</d:href><d:propstat><d:prop><c:address-data>" & Security.SecurityElement.Escape(CStr(oState(1))) &
+            "</c:address-data></d:prop></d:propstat></d:response></d:multistatus>")
+        oContext.Response.StatusCode = If(oContext.Request.HttpMethod = "REPORT", 207, 405)
+        oContext.Response.OutputStream.Write(aBody, 0, aBody.Length)
+        oContext.Response.Close()
+        oListener.Stop()
+    End Sub
 
     <Fact>
     Public Sub FoldersAreImportedAndMigrationsQueued()

@@ -74,7 +74,14 @@ Public Class SignInTests
         End Using
         Using oBrowser As New Browser
             Dim oResponse = oBrowser.SignIn("alice@example.com", "Wonderland1", False)
-            Dim sCleared = oResponse.Headers.GetValues("Set-Cookie").Single(Function(s) s.StartsWith("AuthenticationToken="))
+            Dim sCleared As String = Nothing
+            For Each sCookie As String In oResponse.Headers.GetValues("Set-Cookie")
+                If sCookie.StartsWith("AuthenticationToken=") Then
+                    Assert.Null(sCleared)
+                    sCleared = sCookie
+                End If
+            Next
+            Assert.NotNull(sCleared)
             Assert.Matches("^AuthenticationToken=;.*expires=[^;]*20\d\d", sCleared)
             Assert.True(DateTime.Parse(Text.RegularExpressions.Regex.Match(sCleared, "expires=([^;]*)").Groups(1).Value) < Now)
         End Using
