@@ -191,23 +191,20 @@ Namespace CylaTia.Administration
         Public Function GetMissingAddressMapIdentities() As IEnumerable(Of Identity)
             Dim oList As New List(Of Identity)
             Dim sName As String = Mailbox.GetDisplayName(mMailbox, mPostoffice)
+            Dim oUsed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each oIdentity As Identity In Identities.Values
+                oUsed.Add(oIdentity.EmailAddress)
+            Next
             For Each oEntry As Dictionary(Of String, String) In HostStore.ReadIni("AddressMap.ini").Values
                 If Not oEntry.ContainsKey("Destination") Then Continue For
                 If Not String.Equals(oEntry("Destination"), "[SF:" & mPostoffice & "/" & mMailbox & "]", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim sAddress As String = Regex.Match(If(oEntry.ContainsKey("Source"), oEntry("Source"), ""), "^\[SMTP:([^\]*]+)\]$").Groups(1).Value
-                If sAddress = "" OrElse HasIdentityFor(sAddress) Then Continue For
+                If sAddress = "" OrElse oUsed.Contains(sAddress) Then Continue For
                 Dim oIdentity As New Identity With {.Postoffice = mPostoffice, .Mailbox = mMailbox, .DisplayName = sName, .EmailAddress = sAddress}
                 oIdentity.SetID(sAddress)
                 oList.Add(oIdentity)
             Next
             Return oList
-        End Function
-
-        Private Function HasIdentityFor(ByVal sAddress As String) As Boolean
-            For Each oIdentity As Identity In Identities.Values
-                If String.Equals(oIdentity.EmailAddress, sAddress, StringComparison.OrdinalIgnoreCase) Then Return True
-            Next
-            Return False
         End Function
     End Class
 
