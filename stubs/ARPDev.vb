@@ -116,7 +116,8 @@ Namespace ARPDev
             Next
             If aParts.Count < 3 Then Return Nothing
             Try
-                Return New Date(aParts(0), aParts(1), aParts(2), If(aParts.Count > 3, aParts(3), 0), If(aParts.Count > 4, aParts(4), 0), If(aParts.Count > 5, aParts(5), 0))
+                Return New Date(aParts(0), aParts(1), aParts(2), If(aParts.Count > 3, aParts(3), 0), If(aParts.Count > 4, aParts(4), 0), _
+                    If(aParts.Count > 5, aParts(5), 0))
             Catch ex As ArgumentOutOfRangeException
                 Return Nothing
             End Try
@@ -136,21 +137,24 @@ Namespace ARPDev
         Public Function VCalDateToVBDate(ByVal sDate As String) As Date
             Dim sValue As String = If(sDate, "").Trim().TrimEnd("Z"c)
             Dim dDate As Date
-            If Date.TryParseExact(sValue, {"yyyyMMdd'T'HHmmss", "yyyyMMdd'T'HHmm", "yyyyMMdd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate) Then Return dDate
+            If Date.TryParseExact(sValue, {"yyyyMMdd'T'HHmmss", "yyyyMMdd'T'HHmm", "yyyyMMdd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, _
+                dDate) Then Return dDate
             Return Nothing
         End Function
     End Module
 
     Public Class TransferEncoding
         ''' <summary>Decodes the RFC 2047 encoded words of a header value.</summary>
-        Public Shared Function DecodeMIMEHeader(ByVal sValue As Object, ByVal sCharset As String, Optional ByVal bStrict As Boolean = False, Optional ByVal bUnfold As Boolean = False) As String
+        Public Shared Function DecodeMIMEHeader(ByVal sValue As Object, ByVal sCharset As String, Optional ByVal bStrict As Boolean = False, _
+            Optional ByVal bUnfold As Boolean = False) As String
             Dim sText As String = CStr(If(sValue, ""))
             If Not sText.Contains("=?") Then Return sText
             Return MimeKit.Utils.Rfc2047.DecodeText(Encoding.UTF8.GetBytes(sText))
         End Function
 
         ''' <summary>The text as RFC 2047 encoded words in the charset when it needs encoding, else unchanged.</summary>
-        Public Shared Function EncodeMIMEHeader(ByVal sText As Object, Optional ByVal sCharset As String = "utf-8", Optional ByVal bPhrase As Boolean = False, Optional ByVal bFold As Boolean = False) As String
+        Public Shared Function EncodeMIMEHeader(ByVal sText As Object, Optional ByVal sCharset As String = "utf-8", _
+            Optional ByVal bPhrase As Boolean = False, Optional ByVal bFold As Boolean = False) As String
             Dim sValue As String = CStr(If(sText, ""))
             If Not StringNeedsEncoding(sValue) Then Return sValue
             Dim oEncoding As Encoding = Encoding.UTF8

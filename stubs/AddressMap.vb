@@ -33,7 +33,8 @@ Namespace CylaTia.Administration
             For Each oEntry As Dictionary(Of String, String) In HostStore.ReadIni("AddressMap.ini").Values
                 If (Account = "" OrElse String.Equals(Field(oEntry, "Account"), Account, StringComparison.OrdinalIgnoreCase)) _
                     AndAlso (SourceAddress = "" OrElse String.Equals(Field(oEntry, "Source"), SourceAddress, StringComparison.OrdinalIgnoreCase)) _
-                    AndAlso (DestinationAddress = "" OrElse String.Equals(Field(oEntry, "Destination"), DestinationAddress, StringComparison.OrdinalIgnoreCase)) _
+                    AndAlso (DestinationAddress = "" OrElse String.Equals(Field(oEntry, "Destination"), DestinationAddress, _
+                    StringComparison.OrdinalIgnoreCase)) _
                     AndAlso (Scope = "" OrElse Field(oEntry, "Scope") = Scope) _
                     AndAlso (CInt(Status) = -1 OrElse Field(oEntry, "Status") = CStr(Status)) Then oMatches.Add(oEntry)
             Next

@@ -8,7 +8,8 @@ Namespace CylaTia.Administration
 
     Public Class RegistryAccess
         ''' <summary>A value "~" or starting "~\" names a folder under the web application's root.</summary>
-        Public Shared Function GetRegistryString(ByVal sKey As String, ByVal sName As String, Optional ByVal sDefault As String = "", Optional ByVal sServer As String = "") As String
+        Public Shared Function GetRegistryString(ByVal sKey As String, ByVal sName As String, Optional ByVal sDefault As String = "", _
+            Optional ByVal sServer As String = "") As String
             Dim sValue As String = HostStore.GetValue("Registry.ini", sKey, sName, sDefault)
             If sValue IsNot Nothing AndAlso (sValue = "~" OrElse sValue.StartsWith("~\")) Then
                 sValue = HostStore.AppRoot().TrimEnd("/"c, "\"c) & sValue.Substring(1)
@@ -16,7 +17,8 @@ Namespace CylaTia.Administration
             Return sValue
         End Function
 
-        Public Shared Function GetRegistryLong(ByVal sKey As String, ByVal sName As String, Optional ByVal lDefault As Long = 0, Optional ByVal sServer As String = "") As Long
+        Public Shared Function GetRegistryLong(ByVal sKey As String, ByVal sName As String, Optional ByVal lDefault As Long = 0, _
+            Optional ByVal sServer As String = "") As Long
             Dim lValue As Long
             If Long.TryParse(HostStore.GetValue("Registry.ini", sKey, sName, ""), lValue) Then Return lValue
             Return lDefault
@@ -33,11 +35,13 @@ Namespace CylaTia.Administration
         Public Sub New(Optional ByVal bCache As Boolean = False)
         End Sub
 
-        Public Shared Function GetSystemOption(ByVal Scope As Object, ByVal Query As String, ByVal ValueName As String, Optional ByVal DefaultValue As String = "", Optional ByVal Server As String = "", Optional ByRef oOption As SystemOption = Nothing) As String
+        Public Shared Function GetSystemOption(ByVal Scope As Object, ByVal Query As String, ByVal ValueName As String, _
+            Optional ByVal DefaultValue As String = "", Optional ByVal Server As String = "", Optional ByRef oOption As SystemOption = Nothing) As String
             Return HostStore.GetValue("Options.ini", CStr(Scope) & ":" & Query, ValueName, DefaultValue)
         End Function
 
-        Public Shared Sub SetSystemOption(ByVal Scope As Object, ByVal Query As String, ByVal ValueName As String, ByVal Value As Object, Optional ByVal Server As String = "")
+        Public Shared Sub SetSystemOption(ByVal Scope As Object, ByVal Query As String, ByVal ValueName As String, ByVal Value As Object, _
+            Optional ByVal Server As String = "")
             HostStore.SetValue("Options.ini", CStr(Scope) & ":" & Query, ValueName, CStr(Value))
         End Sub
 
@@ -47,7 +51,8 @@ Namespace CylaTia.Administration
 
     Public Class Options
         ''' <summary>Mailbox options are the scope 2 system options of "postoffice/mailbox".</summary>
-        Public Shared Function GetMailboxOption(ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, Optional ByVal DefaultValue As String = "", Optional ByVal SearchAllPossibilities As Boolean = False) As String
+        Public Shared Function GetMailboxOption(ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, _
+            Optional ByVal DefaultValue As String = "", Optional ByVal SearchAllPossibilities As Boolean = False) As String
             Dim sValue As String = SystemOption.GetSystemOption(2, Postoffice & "/" & Mailbox, OptionName, Nothing)
             If sValue Is Nothing AndAlso SearchAllPossibilities Then
                 sValue = SystemOption.GetSystemOption(1, Postoffice, OptionName, Nothing)
@@ -56,7 +61,8 @@ Namespace CylaTia.Administration
             Return If(sValue, DefaultValue)
         End Function
 
-        Public Shared Function GetMailboxOption(ByVal oOption As SystemOption, ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, ByVal DefaultValue As String, ByVal SearchAllPossibilities As Boolean) As String
+        Public Shared Function GetMailboxOption(ByVal oOption As SystemOption, ByVal Postoffice As String, ByVal Mailbox As String, _
+            ByVal OptionName As String, ByVal DefaultValue As String, ByVal SearchAllPossibilities As Boolean) As String
             Return GetMailboxOption(Postoffice, Mailbox, OptionName, DefaultValue, SearchAllPossibilities)
         End Function
 
@@ -64,13 +70,16 @@ Namespace CylaTia.Administration
         ''' An option of a section ("WebMail", "XMPP"), named "section-name": the mailbox's own value,
         ''' else its postoffice's, else the global one, else the default.
         ''' </summary>
-        Public Shared Function GetOptionValue(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, Optional ByVal DefaultValue As Long = 0, Optional ByVal Section As String = "WebMail", Optional ByVal Unset As Long = -1, Optional ByVal oOption As SystemOption = Nothing) As Object
+        Public Shared Function GetOptionValue(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, _
+            Optional ByVal DefaultValue As Long = 0, Optional ByVal Section As String = "WebMail", Optional ByVal Unset As Long = -1, _
+            Optional ByVal oOption As SystemOption = Nothing) As Object
             Dim sValue As String = GetOptionString(OptionName, Postoffice, Mailbox, Section)
             If String.IsNullOrEmpty(sValue) Then Return DefaultValue
             Return sValue
         End Function
 
-        Public Shared Function GetOptionString(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, Optional ByVal Section As String = "WebMail") As String
+        Public Shared Function GetOptionString(ByVal OptionName As String, ByVal Postoffice As String, ByVal Mailbox As String, _
+            Optional ByVal Section As String = "WebMail") As String
             Dim sName As String = If(String.IsNullOrEmpty(Section), "", Section & "-") & OptionName
             Dim sValue As String = Nothing
             If Not String.IsNullOrEmpty(Mailbox) Then sValue = SystemOption.GetSystemOption(2, Postoffice & "/" & Mailbox, sName, Nothing)
@@ -79,12 +88,14 @@ Namespace CylaTia.Administration
             Return If(sValue, "")
         End Function
 
-        Public Shared Function GetSystemOptionStatus(ByVal OptionName As String, Optional ByVal Postoffice As String = "", Optional ByVal Mailbox As String = "", Optional ByVal Section As String = "WebMail") As Integer
+        Public Shared Function GetSystemOptionStatus(ByVal OptionName As String, Optional ByVal Postoffice As String = "", _
+            Optional ByVal Mailbox As String = "", Optional ByVal Section As String = "WebMail") As Integer
             Return CInt(Val(GetOptionValue(OptionName, Postoffice, Mailbox, 0, Section)))
         End Function
 
         ''' <summary>The mailbox's own option, without a section prefix, else the default.</summary>
-        Public Shared Function GetSingleUserOptionValue(ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, ByVal DefaultValue As String, Optional ByVal Server As String = "") As String
+        Public Shared Function GetSingleUserOptionValue(ByVal Postoffice As String, ByVal Mailbox As String, ByVal OptionName As String, _
+            ByVal DefaultValue As String, Optional ByVal Server As String = "") As String
             Return SystemOption.GetSystemOption(2, Postoffice & "/" & Mailbox, OptionName, DefaultValue)
         End Function
 
@@ -254,8 +265,10 @@ Namespace CylaTia.Administration
 
     Public Class AuthToken
         Public Shared Function GetApplicationId(ByVal sProvider As String, ByVal sPostoffice As String) As String
-            Dim sId As String = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Providers\Authentication\" & sProvider & "\" & sPostoffice, "ApplicationId", "", "")
-            If String.IsNullOrEmpty(sId) Then sId = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Providers\Authentication\" & sProvider, "ApplicationId", "", "")
+            Dim sId As String = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Providers\Authentication\" & sProvider & "\" & _
+                sPostoffice, "ApplicationId", "", "")
+            If String.IsNullOrEmpty(sId) Then sId = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Providers\Authentication\" & _
+                sProvider, "ApplicationId", "", "")
             Return sId
         End Function
     End Class
@@ -264,7 +277,10 @@ Namespace CylaTia.Administration
     End Class
 
     Public Class Settings
-        ''' <summary>A setting's value for the Postoffice and Mailbox the keys name: the mailbox's, else the postoffice's, else the global value, else the default.</summary>
+        ''' <summary>
+        ''' A setting's value for the Postoffice and Mailbox the keys name: the mailbox's, else the
+        ''' postoffice's, else the global value, else the default.
+        ''' </summary>
         Public Shared Function GetControlValue(ByVal sName As String, ByVal sDefault As String, ByVal oKeys As Dictionary(Of String, String)) As String
             Dim sPostoffice As String = "", sMailbox As String = ""
             If oKeys IsNot Nothing Then
@@ -278,7 +294,8 @@ Namespace CylaTia.Administration
         ''' <summary>The settings the host knows, by name, with their default values.</summary>
         Public Shared Sub GetSettingList(ByRef oList As Dictionary(Of String, String))
             oList = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-                {"poMigrationCalDAVURL", ""}, {"poMigrationCardDAVURL", ""}, {"poMigrationIMAPServer", ""}, {"poMigrationIMAPPort", "143"}, {"poMigrationIMAPSSL", "0"}}
+                {"poMigrationCalDAVURL", ""}, {"poMigrationCardDAVURL", ""}, {"poMigrationIMAPServer", ""}, {"poMigrationIMAPPort", "143"}, _
+                {"poMigrationIMAPSSL", "0"}}
         End Sub
 
         ''' <summary>The setting of that name in the list, to read its value for a postoffice or mailbox.</summary>
@@ -295,7 +312,8 @@ Namespace CylaTia.Administration
             End Function
         End Class
 
-        Public Shared Function RenderSetting(ByVal sName As String, ByVal bShowLabel As Boolean, ByVal sLang As String, ByVal arrParams As System.Collections.Specialized.NameValueCollection) As String
+        Public Shared Function RenderSetting(ByVal sName As String, ByVal bShowLabel As Boolean, ByVal sLang As String, _
+            ByVal arrParams As System.Collections.Specialized.NameValueCollection) As String
             Throw New NotImplementedException("Settings.RenderSetting")
         End Function
 

@@ -132,7 +132,10 @@ Namespace CylaTia.Appointments
             Return lMonth
         End Function
 
-        ''' <summary>The busy status (0 free, 1 tentative, 2 busy, 3 away) of each occurrence of the calendar of Postoffice and Mailbox over the range.</summary>
+        ''' <summary>
+        ''' The busy status (0 free, 1 tentative, 2 busy, 3 away) of each occurrence of the calendar of
+        ''' Postoffice and Mailbox over the range.
+        ''' </summary>
         Private Shared Function Busy(ByVal dStart As Date, ByVal dEnd As Date, ByVal sExceptID As String) As List(Of Tuple(Of Date, Date, Integer))
             Dim oStore As New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, .Folder = "\Calendar", .MessageClass = 2}
             oStore.OpenFolder(1)
@@ -164,7 +167,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>1 when something other than the appointment sID keeps the calendar busy (status 2 or 3) in the range, else 0.</summary>
-        Public Shared Function CheckFreeBusy(ByVal dStart As Date, ByVal dEnd As Date, ByVal lInterval As Long, ByVal iFlags As Integer, ByVal sID As String) As Long
+        Public Shared Function CheckFreeBusy(ByVal dStart As Date, ByVal dEnd As Date, ByVal lInterval As Long, ByVal iFlags As Integer, _
+            ByVal sID As String) As Long
             For Each oBusy As Tuple(Of Date, Date, Integer) In Busy(dStart, dEnd, sID)
                 If oBusy.Item3 >= 2 Then Return 1
             Next
@@ -173,7 +177,8 @@ Namespace CylaTia.Appointments
 
         ''' <summary>The mailbox's time zone (its TimeZone option); Nothing when it has none.</summary>
         Public Shared Function GetUserTimeZone(ByVal sPostoffice As Object, ByVal sMailbox As Object) As CylaTia.Administration.InteropTimeZoneInfo
-            Return CylaTia.Administration.modTimeZone.GetTimeZonebyID(CylaTia.Administration.SystemOption.GetSystemOption(2, sPostoffice & "/" & sMailbox, "TimeZone", ""))
+            Return CylaTia.Administration.modTimeZone.GetTimeZonebyID(CylaTia.Administration.SystemOption.GetSystemOption(2, sPostoffice & "/" & _
+                sMailbox, "TimeZone", ""))
         End Function
 
         ''' <summary>The columns of an appointment list.</summary>
@@ -188,36 +193,46 @@ Namespace CylaTia.Appointments
         End Sub
 
         ''' <summary>Fills the view's table with the appointments of the mailbox's calendar (UTC times): how many.</summary>
-        Public Function ListAppointmentsEx(ByVal oView As DataView, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal iFlags As Integer, ByVal iStatus As Integer, ByVal dFrom As Date, ByVal iMode As Integer, ByVal dStart As Date, ByVal dEnd As Date) As Long
+        Public Function ListAppointmentsEx(ByVal oView As DataView, ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal iFlags As Integer, _
+            ByVal iStatus As Integer, ByVal dFrom As Date, ByVal iMode As Integer, ByVal dStart As Date, ByVal dEnd As Date) As Long
             Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = "\Calendar", .MessageClass = 2}
             For Each sID As String In oStore.Items().Keys
-                oView.Table.Rows.Add(sID, P(oStore, sID, "ME_MODIFIED_DATE"), P(oStore, sID, "PR_SUBJECT"), P(oStore, sID, "PR_LOCATION"), P(oStore, sID, "PR_BNP_AppointmentUID"),
-                                     D(oStore, sID, "PR_START_DATE"), D(oStore, sID, "PR_END_DATE"), P(oStore, sID, "PR_BNP_AllDayEvent") = "1" OrElse P(oStore, sID, "PR_BNP_AllDayEvent").ToUpperInvariant() = "TRUE",
+                oView.Table.Rows.Add(sID, P(oStore, sID, "ME_MODIFIED_DATE"), P(oStore, sID, "PR_SUBJECT"), P(oStore, sID, "PR_LOCATION"), _
+                    P(oStore, sID, "PR_BNP_AppointmentUID"),
+                                     D(oStore, sID, "PR_START_DATE"), D(oStore, sID, "PR_END_DATE"), _
+                                     P(oStore, sID, "PR_BNP_AllDayEvent") = "1" OrElse P(oStore, sID, "PR_BNP_AllDayEvent").ToUpperInvariant() = "TRUE",
                                      P(oStore, sID, "PR_BNP_IsRecurring") = "True")
             Next
             Return oView.Count
         End Function
 
         ''' <summary>The calendar folder's appointments as one iCalendar: the VEVENTs of their stored iCalendar text.</summary>
-        Public Shared Function GetVCalendar(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, ByVal eFlags As StoreItem.StoreFlags) As String
+        Public Shared Function GetVCalendar(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, _
+            ByVal eFlags As StoreItem.StoreFlags) As String
             Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = sFolder, .MessageClass = 2}
             Dim oText As New Text.StringBuilder("BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//CylaTia//WebMail//EN" & vbCrLf)
             For Each sID As String In oStore.Items().Keys
-                For Each oEvent As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(P(oStore, sID, "PR_BNP_vCalendar"), "BEGIN:VEVENT.*?END:VEVENT\r?\n", Text.RegularExpressions.RegexOptions.Singleline)
+                For Each oEvent As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(P(oStore, sID, "PR_BNP_vCalendar"), _
+                    "BEGIN:VEVENT.*?END:VEVENT\r?\n", Text.RegularExpressions.RegexOptions.Singleline)
                     oText.Append(oEvent.Value)
                 Next
             Next
             Return oText.Append("END:VCALENDAR" & vbCrLf).ToString()
         End Function
 
-        ''' <summary>Reads the appointment oProps.ID of the opened calendar: its fields, times in the time zone (else moved back by the offset, minutes) and its recurrence.</summary>
-        Public Shared Sub GetAppointmentItemProps(ByVal oProps As AppointmentItem.AppointmentItemProps, ByVal oStore As StoreItem, ByVal lOffset As Long, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo)
+        ''' <summary>
+        ''' Reads the appointment oProps.ID of the opened calendar: its fields, times in the time zone (else
+        ''' moved back by the offset, minutes) and its recurrence.
+        ''' </summary>
+        Public Shared Sub GetAppointmentItemProps(ByVal oProps As AppointmentItem.AppointmentItemProps, ByVal oStore As StoreItem, _
+            ByVal lOffset As Long, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo)
             Dim sID As String = oProps.ID
             oProps.Subject = ARPDev.TransferEncoding.DecodeMIMEHeader(P(oStore, sID, "PR_SUBJECT"), "UTF-8")
             oProps.Location = ARPDev.TransferEncoding.DecodeMIMEHeader(P(oStore, sID, "PR_LOCATION"), "UTF-8")
             oProps.Body = P(oStore, sID, "PR_BODY").Replace("\n", vbCrLf).Replace("\,", ",").Replace("\;", ";").Replace("\\", "\")
             oProps.AllDayEvent = P(oStore, sID, "PR_BNP_AllDayEvent") = "1" OrElse P(oStore, sID, "PR_BNP_AllDayEvent").ToUpperInvariant() = "TRUE"
-            oProps.AppointmentStartDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_START_DATE"), LocalTime(D(oStore, sID, "PR_START_DATE"), oTimeZone, lOffset))
+            oProps.AppointmentStartDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_START_DATE"), _
+                LocalTime(D(oStore, sID, "PR_START_DATE"), oTimeZone, lOffset))
             oProps.AppointmentEndDate = If(oProps.AllDayEvent, D(oStore, sID, "PR_END_DATE"), LocalTime(D(oStore, sID, "PR_END_DATE"), oTimeZone, lOffset))
             oProps.ReminderSet = P(oStore, sID, "PR_BNP_ReminderSet") = "1"
             oProps.ReminderMinutesBeforeStart = CInt(Val(P(oStore, sID, "PR_BNP_ReminderMinutesBeforeStart")))
@@ -238,10 +253,13 @@ Namespace CylaTia.Appointments
                 Dim sTrigger As String = CStr(AppointmentItem.GetVCALPropVal(oChanged.Value, "TRIGGER", 0, 0))
                 oProps.ModifiedOccurrences.Add(New AppointmentItem.AppointmentItemInstanceProps With {
                     .OriginalStartDate = Date.SpecifyKind(AppointmentItem.EventTime(oChanged.Value, "RECURRENCE-ID"), DateTimeKind.Utc),
-                    .AppointmentStartDate = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), .AppointmentEndDate = AppointmentItem.EventTime(oChanged.Value, "DTEND"),
+                    .AppointmentStartDate = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), _
+                    .AppointmentEndDate = AppointmentItem.EventTime(oChanged.Value, "DTEND"),
                     .AllDayEvent = oProps.AllDayEvent, .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", ""),
-                    .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""), .Body = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "DESCRIPTION", ""),
-                    .ReminderSet = If(sTrigger = "", "0", "1"), .ReminderMinutesBeforeStart = CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value))})
+                    .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""), _
+                    .Body = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "DESCRIPTION", ""),
+                    .ReminderSet = If(sTrigger = "", "0", "1"), _
+                    .ReminderMinutesBeforeStart = CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value))})
             Next
         End Sub
 
@@ -254,7 +272,8 @@ Namespace CylaTia.Appointments
 
         ''' <summary>The events of the iCalendar text that change one occurrence of its series (those with a RECURRENCE-ID).</summary>
         Friend Shared Function ChangedOccurrences(ByVal sCalendar As String) As Text.RegularExpressions.MatchCollection
-            Return Text.RegularExpressions.Regex.Matches(sCalendar, "BEGIN:VEVENT(?:(?!END:VEVENT).)*?RECURRENCE-ID.*?END:VEVENT", Text.RegularExpressions.RegexOptions.Singleline)
+            Return Text.RegularExpressions.Regex.Matches(sCalendar, "BEGIN:VEVENT(?:(?!END:VEVENT).)*?RECURRENCE-ID.*?END:VEVENT", _
+                Text.RegularExpressions.RegexOptions.Singleline)
         End Function
     End Class
 
@@ -298,7 +317,8 @@ Namespace CylaTia.Appointments
             Dim iType As Integer = CInt(Val(AppointmentItems.P(oStore, sID, "PR_BNP_RecurrenceType")))
             Dim iInterval As Integer = Math.Max(1, CInt(Val(AppointmentItems.P(oStore, sID, "PR_BNP_RecurrenceInterval"))))
             Dim iCount As Integer = CInt(Val(AppointmentItems.P(oStore, sID, "PR_BNP_Occurrences")))
-            Dim dEnd As Date = If(AppointmentItems.P(oStore, sID, "PR_BNP_NoEndDate") = "True", Date.MaxValue, AppointmentItems.D(oStore, sID, "PR_BNP_PatternEndDate"))
+            Dim dEnd As Date = If(AppointmentItems.P(oStore, sID, "PR_BNP_NoEndDate") = "True", Date.MaxValue, _
+                AppointmentItems.D(oStore, sID, "PR_BNP_PatternEndDate"))
             If dEnd = Nothing OrElse iCount > 0 Then dEnd = Date.MaxValue
             Dim iMask As Integer = CInt(Val(AppointmentItems.P(oStore, sID, "PR_BNP_RecurrenceDayOfWeekMask")))
             If iMask = 0 Then iMask = 1 << CInt(dStart.DayOfWeek)
@@ -335,7 +355,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>The occurrences (UTC times) of the calendar's appointments that overlap dFrom to dTo; iCount is set to how many.</summary>
-        Public Function GetAppointmentOccurrencesForRange(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal dFrom As Date, ByVal dTo As Date, ByRef iCount As Integer, ByVal sFolder As String) As List(Of AppointmentItem.AppointmentItemProps)
+        Public Function GetAppointmentOccurrencesForRange(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal dFrom As Date, _
+            ByVal dTo As Date, ByRef iCount As Integer, ByVal sFolder As String) As List(Of AppointmentItem.AppointmentItemProps)
             Dim oStore As New StoreItem With {.Postoffice = sPostoffice, .Mailbox = sMailbox, .Folder = sFolder, .MessageClass = 2}
             Dim oList As New List(Of AppointmentItem.AppointmentItemProps)
             For Each sID As String In oStore.Items().Keys
@@ -344,19 +365,26 @@ Namespace CylaTia.Appointments
                 Dim oLength As TimeSpan = oSeries.AppointmentEndDate - oSeries.AppointmentStartDate
                 For Each dStart As Date In OccurrenceStarts(oStore, sID, dTo)
                     If dStart + oLength <= dFrom OrElse dStart >= dTo Then Continue For
-                    oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = oSeries.Subject, .Location = oSeries.Location, .Body = oSeries.Body, .AllDayEvent = oSeries.AllDayEvent,
-                        .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), .AppointmentEndDate = Date.SpecifyKind(dStart + oLength, DateTimeKind.Utc), .InstanceDate = Date.SpecifyKind(dStart, DateTimeKind.Utc),
-                        .IsRecurring = oSeries.IsRecurring, .ReminderSet = oSeries.ReminderSet, .ReminderMinutesBeforeStart = oSeries.ReminderMinutesBeforeStart})
+                    oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = oSeries.Subject, .Location = oSeries.Location, _
+                        .Body = oSeries.Body, .AllDayEvent = oSeries.AllDayEvent,
+                        .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), _
+                        .AppointmentEndDate = Date.SpecifyKind(dStart + oLength, DateTimeKind.Utc), .InstanceDate = Date.SpecifyKind(dStart, DateTimeKind.Utc),
+                        .IsRecurring = oSeries.IsRecurring, .ReminderSet = oSeries.ReminderSet, _
+                        .ReminderMinutesBeforeStart = oSeries.ReminderMinutesBeforeStart})
                 Next
                 For Each oChanged As Text.RegularExpressions.Match In AppointmentItems.ChangedOccurrences(AppointmentItems.P(oStore, sID, "PR_BNP_vCalendar"))
                     Dim dStart As Date = AppointmentItem.EventTime(oChanged.Value, "DTSTART"), dEnd As Date = AppointmentItem.EventTime(oChanged.Value, "DTEND")
                     If dEnd <= dFrom OrElse dStart >= dTo Then Continue For
                     Dim sTrigger As String = CStr(AppointmentItem.GetVCALPropVal(oChanged.Value, "TRIGGER", 0, 0))
-                    oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", oSeries.Subject), .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""),
-                        .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), .AppointmentEndDate = Date.SpecifyKind(dEnd, DateTimeKind.Utc), .IsRecurring = True,
+                    oList.Add(New AppointmentItem.AppointmentItemProps With {.ID = sID, _
+                        .Subject = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "SUMMARY", oSeries.Subject), _
+                        .Location = AppointmentItem.GetVCALPropertyValueAsUTF8(oChanged.Value, "LOCATION", ""),
+                        .AppointmentStartDate = Date.SpecifyKind(dStart, DateTimeKind.Utc), _
+                        .AppointmentEndDate = Date.SpecifyKind(dEnd, DateTimeKind.Utc), .IsRecurring = True,
                         .InstanceDate = Date.SpecifyKind(AppointmentItem.EventTime(oChanged.Value, "RECURRENCE-ID"), DateTimeKind.Utc),
                         .ReminderSet = sTrigger <> "" OrElse oSeries.ReminderSet,
-                        .ReminderMinutesBeforeStart = If(sTrigger = "", oSeries.ReminderMinutesBeforeStart, CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value)))})
+                        .ReminderMinutesBeforeStart = If(sTrigger = "", oSeries.ReminderMinutesBeforeStart, _
+                        CInt(Val(Text.RegularExpressions.Regex.Match(sTrigger, "\d+").Value)))})
                 Next
             Next
             iCount = oList.Count

@@ -28,7 +28,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>The lines from iFrom up to iTo that are of the property.</summary>
-        Private Shared Function LinesOfProperty(ByVal aLines As String(), ByVal sName As String, ByVal iFrom As Integer, ByVal iTo As Integer) As List(Of String)
+        Private Shared Function LinesOfProperty(ByVal aLines As String(), ByVal sName As String, ByVal iFrom As Integer, _
+            ByVal iTo As Integer) As List(Of String)
             Dim aFound As New List(Of String)
             For i As Integer = iFrom To iTo - 1
                 If Regex.IsMatch(aLines(i), "^" & Regex.Escape(sName) & "[;:]", RegexOptions.IgnoreCase) Then aFound.Add(aLines(i))
@@ -50,7 +51,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>A text property's value with the iCalendar escapes undone, or the default.</summary>
-        Public Shared Function GetVCALPropertyValueAsUTF8(ByVal sCalendar As String, ByVal sName As String, Optional ByVal sDefault As String = Nothing) As String
+        Public Shared Function GetVCALPropertyValueAsUTF8(ByVal sCalendar As String, ByVal sName As String, _
+            Optional ByVal sDefault As String = Nothing) As String
             Dim aLines = PropertyLines(sCalendar, sName)
             If aLines.Count = 0 Then Return If(sDefault, "")
             Return LineValue(aLines(0)).Replace("\n", vbCrLf).Replace("\N", vbCrLf).Replace("\,", ",").Replace("\;", ";").Replace("\\", "\")
@@ -82,12 +84,14 @@ Namespace CylaTia.Appointments
 
         ''' <summary>When the event is: "start - end (UTC)".</summary>
         Public Shared Function GetVCALDurationSummary(ByVal sCalendar As String, ByVal sPostoffice As String, ByVal sMailbox As String) As String
-            Return EventTime(sCalendar, "DTSTART").ToString("dddd, d MMMM yyyy HH:mm", CultureInfo.InvariantCulture) & " - " & EventTime(sCalendar, "DTEND").ToString("HH:mm", CultureInfo.InvariantCulture) & " (UTC)"
+            Return EventTime(sCalendar, "DTSTART").ToString("dddd, d MMMM yyyy HH:mm", CultureInfo.InvariantCulture) & " - " & _
+                EventTime(sCalendar, "DTEND").ToString("HH:mm", CultureInfo.InvariantCulture) & " (UTC)"
         End Function
 
         ''' <summary>The mailbox of the postoffice the event's organizer is; "" for an outside organizer.</summary>
         Public Shared Function GetOrganiserMailbox(ByVal sCalendar As String, ByVal sPostoffice As Object) As String
-            Return If(CylaTia.Administration.AddressMap.ResolveMailboxFromEmailAddress(GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0))), CStr(sPostoffice)), "")
+            Return If(CylaTia.Administration.AddressMap.ResolveMailboxFromEmailAddress( _
+                GetVCalMailtoValue(CStr(GetVCALPropVal(sCalendar, "ORGANIZER", 0, 0))), CStr(sPostoffice)), "")
         End Function
 
         ''' <summary>The text with the first event's METHOD replaced and the lines given put before its END:VEVENT (lines of those names replaced).</summary>
@@ -108,7 +112,8 @@ Namespace CylaTia.Appointments
                     bDone = True
                 End If
                 oOut.Add(sLine)
-                If sLine.Equals("BEGIN:VCALENDAR", StringComparison.OrdinalIgnoreCase) AndAlso Not String.IsNullOrEmpty(sMethod) Then oOut.Add("METHOD:" & sMethod)
+                If sLine.Equals("BEGIN:VCALENDAR", StringComparison.OrdinalIgnoreCase) AndAlso _
+                    Not String.IsNullOrEmpty(sMethod) Then oOut.Add("METHOD:" & sMethod)
             Next
             Return String.Join(vbCrLf, oOut) & vbCrLf
         End Function
@@ -119,12 +124,15 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>The attendee's answer to the request: METHOD:REPLY with only that attendee, accepted (0), tentative (1) or declined (2).</summary>
-        Public Shared Function GetResponseVCal(ByVal sCalendar As String, ByVal iResponse As Integer, ByVal sAttendee As String, ByVal sSubject As String, ByVal oStore As StoreItem) As String
+        Public Shared Function GetResponseVCal(ByVal sCalendar As String, ByVal iResponse As Integer, ByVal sAttendee As String, _
+            ByVal sSubject As String, ByVal oStore As StoreItem) As String
             Dim sState As String = {"ACCEPTED", "TENTATIVE", "DECLINED"}(Math.Max(0, Math.Min(2, iResponse)))
-            Dim sReply = Rewrite(sCalendar, "REPLY", "ATTENDEE;PARTSTAT=" & sState & ":mailto:" & GetVCalMailtoValue("mailto:" & Regex.Match(If(sAttendee, ""), "[^\s<>""]+@[^\s<>""]+").Value))
+            Dim sReply = Rewrite(sCalendar, "REPLY", "ATTENDEE;PARTSTAT=" & sState & ":mailto:" & _
+                GetVCalMailtoValue("mailto:" & Regex.Match(If(sAttendee, ""), "[^\s<>""]+@[^\s<>""]+").Value))
             Dim oOut As New List(Of String)
             For Each sLine As String In Unfold(sReply)
-                If Not sLine.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) OrElse sLine.Contains("PARTSTAT=" & sState & ":mailto:") Then oOut.Add(sLine)
+                If Not sLine.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) OrElse _
+                    sLine.Contains("PARTSTAT=" & sState & ":mailto:") Then oOut.Add(sLine)
             Next
             Return String.Join(vbCrLf, oOut) & vbCrLf
         End Function
@@ -145,7 +153,10 @@ Namespace CylaTia.Appointments
         End Function
 
         Private Function CalendarStore() As StoreItem
-            Return New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath) OrElse Not RelativeFolderPath.Trim("\"c, "/"c).Equals("Calendar", StringComparison.OrdinalIgnoreCase), "\Calendar", RelativeFolderPath), .MessageClass = 2}
+            Return New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = Mailbox, _
+                .Folder = If(String.IsNullOrEmpty(RelativeFolderPath) OrElse _
+                Not RelativeFolderPath.Trim("\"c, "/"c).Equals("Calendar", StringComparison.OrdinalIgnoreCase), "\Calendar", RelativeFolderPath), _
+                .MessageClass = 2}
         End Function
 
         ''' <summary>
@@ -185,12 +196,14 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>Adds the request's event to the calendar as a new appointment: 1 when saved.</summary>
-        Public Function CreateAppointmentFromString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
+        Public Function CreateAppointmentFromString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, _
+            ByVal lOffset As Long) As Long
             Return Store(sCalendar, If(String.IsNullOrEmpty(sID), Guid.NewGuid().ToString("N").ToUpperInvariant(), sID), True, lClass)
         End Function
 
         ''' <summary>Replaces the appointment sID by the request's event: 1 when saved.</summary>
-        Public Function UpdateAppointmentByString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, ByVal lOffset As Long) As Long
+        Public Function UpdateAppointmentByString(ByVal sCalendar As String, ByRef lClass As Object, ByVal iFlags As Integer, ByVal sID As String, _
+            ByVal lOffset As Long) As Long
             If String.IsNullOrEmpty(sID) Then
                 Dim oStore = CalendarStore()
                 If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItemByField("APPOINTMENTUID", GetVCALPropVal(sCalendar, "UID", 0, 0)) = 0 Then Return 0
@@ -213,7 +226,8 @@ Namespace CylaTia.Appointments
                     Dim sStoredLine As String = aLines(i)
                     If Not sStoredLine.StartsWith("ATTENDEE", StringComparison.OrdinalIgnoreCase) Then Continue For
                     If Not GetVCalMailtoValue(sStoredLine).Equals(sAddress, StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If Not sStoredLine.ToUpperInvariant().Contains("PARTSTAT=") Then sStoredLine = sStoredLine.Replace(":mailto:", ";PARTSTAT=NEEDS-ACTION:mailto:")
+                    If Not sStoredLine.ToUpperInvariant().Contains("PARTSTAT=") Then sStoredLine = sStoredLine.Replace(":mailto:", _
+                        ";PARTSTAT=NEEDS-ACTION:mailto:")
                     aLines(i) = Regex.Replace(sStoredLine, "PARTSTAT=[^;:]*", "PARTSTAT=" & sState, RegexOptions.IgnoreCase)
                 Next
                 sStored = String.Join(vbCrLf, aLines) & vbCrLf
@@ -223,7 +237,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>Leaves the occurrence out of the series (an EXDATE): 1.</summary>
-        Public Shared Function DeleteOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal iFlags As Integer) As Integer
+        Public Shared Function DeleteOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, _
+            ByVal sPostoffice As String, ByVal sMailbox As String, ByVal iFlags As Integer) As Integer
             Dim aExceptions As List(Of String) = PropertyLines(sCalendar, "EXDATE")
             aExceptions.Add("EXDATE:" & global.modCalendar.GetVCalTimeString(oInstance.OriginalStartDate, True, "Z"))
             sCalendar = Rewrite(sCalendar, GetVCALPropVal(sCalendar, "METHOD", 0, 0), aExceptions.ToArray())
@@ -231,11 +246,14 @@ Namespace CylaTia.Appointments
         End Function
 
         ''' <summary>Gives the occurrence its own times and fields: an event with its RECURRENCE-ID after the series' event.</summary>
-        Public Shared Sub UpdateOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, ByVal iFlags As Integer, ByVal bAllDay As Boolean, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo, ByVal bSave As Boolean)
+        Public Shared Sub UpdateOccurrence(ByRef sCalendar As String, ByVal oInstance As AppointmentItemInstanceProps, ByVal iFlags As Integer, _
+            ByVal bAllDay As Boolean, ByVal oTimeZone As CylaTia.Administration.InteropTimeZoneInfo, ByVal bSave As Boolean)
             Dim sRecurrence As String = global.modCalendar.GetVCalTimeString(oInstance.OriginalStartDate, True, "Z")
             Dim aLines As New List(Of String) From {"BEGIN:VEVENT", "UID:" & GetVCALPropVal(sCalendar, "UID", 0, 0), "RECURRENCE-ID:" & sRecurrence,
-                "DTSTART:" & global.modCalendar.GetVCalTimeString(oInstance.AppointmentStartDate, True, "Z"), "DTEND:" & global.modCalendar.GetVCalTimeString(oInstance.AppointmentEndDate, True, "Z"),
-                "SUMMARY:" & global.modCalendar.EncodeDataString(oInstance.Subject, "UTF-8", True), "LOCATION:" & global.modCalendar.EncodeDataString(oInstance.Location, "UTF-8", True)}
+                "DTSTART:" & global.modCalendar.GetVCalTimeString(oInstance.AppointmentStartDate, True, "Z"), "DTEND:" & _
+                global.modCalendar.GetVCalTimeString(oInstance.AppointmentEndDate, True, "Z"),
+                "SUMMARY:" & global.modCalendar.EncodeDataString(oInstance.Subject, "UTF-8", True), "LOCATION:" & _
+                global.modCalendar.EncodeDataString(oInstance.Location, "UTF-8", True)}
             If Not String.IsNullOrEmpty(oInstance.Body) Then aLines.Add("DESCRIPTION:" & global.modCalendar.EncodeDataString(oInstance.Body, "UTF-8", True))
             Dim sReminder As String = CStr(If(oInstance.ReminderSet, ""))
             If sReminder = "1" OrElse sReminder.Equals("True", StringComparison.OrdinalIgnoreCase) Then
@@ -243,7 +261,8 @@ Namespace CylaTia.Appointments
             End If
             aLines.Add("END:VEVENT")
             Dim sEvent As String = String.Join(vbCrLf, aLines)
-            Dim sWithout As String = Regex.Replace(If(sCalendar, ""), "BEGIN:VEVENT(?:(?!END:VEVENT).)*RECURRENCE-ID:" & sRecurrence & ".*?END:VEVENT\r?\n", "", RegexOptions.Singleline)
+            Dim sWithout As String = Regex.Replace(If(sCalendar, ""), "BEGIN:VEVENT(?:(?!END:VEVENT).)*RECURRENCE-ID:" & sRecurrence & _
+                ".*?END:VEVENT\r?\n", "", RegexOptions.Singleline)
             sCalendar = sWithout.Replace("END:VCALENDAR", sEvent & vbCrLf & "END:VCALENDAR")
         End Sub
     End Class

@@ -26,10 +26,14 @@ Namespace CylaTia.MailboxContact
             {"LastName", "PR_SURNAME"}, {"NickName", "PR_NICKNAME"}, {"PhoneW", "PR_OFFICE_TELEPHONE_NUMBER"}, {"PhoneM", "PR_CELLULAR_TELEPHONE_NUMBER"},
             {"PhoneH", "PR_HOME_TELEPHONE_NUMBER"}, {"PhoneF", "PR_BUSINESS_FAX_NUMBER"}, {"PhoneP", "PR_PAGER_TELEPHONE_NUMBER"},
             {"Department", "PR_DEPARTMENT_NAME"}, {"JobTitle", "PR_TITLE"}, {"Business", "PR_COMPANY_NAME"}, {"Note", "PR_NOTE"},
-            {"StreetAddress", "PR_STREET_ADDRESS"}, {"PostalCode", "PR_POSTAL_CODE"}, {"Locality", "PR_LOCALITY"}, {"Province", "PR_STATE_OR_PROVINCE"}, {"Country", "PR_COUNTRY"},
-            {"HomeStreetAddress", "PR_HOME_STREET_ADDRESS"}, {"HomePostalCode", "PR_HOME_POSTAL_CODE"}, {"HomeLocality", "PR_HOME_LOCALITY"}, {"HomeProvince", "PR_HOME_STATE_OR_PROVINCE"}, {"HomeCountry", "PR_HOME_COUNTRY"},
-            {"OtherStreetAddress", "PR_OTHER_STREET_ADDRESS"}, {"OtherPostalCode", "PR_OTHER_POSTAL_CODE"}, {"OtherLocality", "PR_OTHER_LOCALITY"}, {"OtherProvince", "PR_OTHER_STATE_OR_PROVINCE"}, {"OtherCountry", "PR_OTHER_COUNTRY"},
-            {"IM", "PR_MSMESSENGER"}, {"Assistant", "PR_ASSISTANT"}, {"HomePage", "PR_BUSINESS_HOME_PAGE"}, {"Birthday", "PR_BIRTHDAY"}, {"PhotoFileName", "PR_ATTACHMENT_CONTACTPHOTO"}}
+            {"StreetAddress", "PR_STREET_ADDRESS"}, {"PostalCode", "PR_POSTAL_CODE"}, {"Locality", "PR_LOCALITY"}, _
+            {"Province", "PR_STATE_OR_PROVINCE"}, {"Country", "PR_COUNTRY"},
+            {"HomeStreetAddress", "PR_HOME_STREET_ADDRESS"}, {"HomePostalCode", "PR_HOME_POSTAL_CODE"}, {"HomeLocality", "PR_HOME_LOCALITY"}, _
+            {"HomeProvince", "PR_HOME_STATE_OR_PROVINCE"}, {"HomeCountry", "PR_HOME_COUNTRY"},
+            {"OtherStreetAddress", "PR_OTHER_STREET_ADDRESS"}, {"OtherPostalCode", "PR_OTHER_POSTAL_CODE"}, {"OtherLocality", "PR_OTHER_LOCALITY"}, _
+            {"OtherProvince", "PR_OTHER_STATE_OR_PROVINCE"}, {"OtherCountry", "PR_OTHER_COUNTRY"},
+            {"IM", "PR_MSMESSENGER"}, {"Assistant", "PR_ASSISTANT"}, {"HomePage", "PR_BUSINESS_HOME_PAGE"}, {"Birthday", "PR_BIRTHDAY"}, _
+            {"PhotoFileName", "PR_ATTACHMENT_CONTACTPHOTO"}}
 
         Public Sub SetFromCollection(ByVal oValues As Specialized.NameValueCollection)
             Dim aFields As New List(Of String)(Fields.Keys)
@@ -58,7 +62,8 @@ Namespace CylaTia.MailboxContact
         ''' Writes the fields the request held into the item: the note MIME-encoded, the photo as
         ''' the data of the uploaded picture it names.
         ''' </summary>
-        Public Shared Sub SetContactProperties(ByVal oItem As StoreItem, ByVal sID As String, ByVal oCp As ContactProperties, Optional ByVal sAccount As Object = Nothing, Optional ByVal sMailbox As Object = Nothing)
+        Public Shared Sub SetContactProperties(ByVal oItem As StoreItem, ByVal sID As String, ByVal oCp As ContactProperties, _
+            Optional ByVal sAccount As Object = Nothing, Optional ByVal sMailbox As Object = Nothing)
             For Each oField In ContactProperties.Fields
                 Dim sValue As String = oCp.Value(oField.Key)
                 If sValue Is Nothing Then Continue For
@@ -70,7 +75,8 @@ Namespace CylaTia.MailboxContact
         End Sub
 
         ''' <summary>The picture uploaded to the mailbox's My Files under that name, base64; with bRemove the upload is then removed.</summary>
-        Public Shared Function GetPhotoData(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFileName As Object, ByVal bRemove As Boolean) As String
+        Public Shared Function GetPhotoData(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFileName As Object, _
+            ByVal bRemove As Boolean) As String
             Dim sFile As String = HostStore.StorePath("Postoffices", CStr(sPostoffice), "FILEROOT", CStr(sMailbox), CStr(sFileName))
             If CStr(sFileName).Contains("..") OrElse Not File.Exists(sFile) Then Return ""
             Dim sData As String = Convert.ToBase64String(File.ReadAllBytes(sFile))
@@ -97,7 +103,8 @@ Namespace CylaTia.MailboxContact
         ''' empty Filter.
         ''' </summary>
         Public Function ListContacts(ByVal bSearchEmailAndFullName As Boolean) As DataView
-            Dim oStore As New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
+            Dim oStore As New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, _
+                .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
             Dim oTable As DataTable = NewTable()
             IndexResult = oStore.OpenFolder(1)
             If IndexResult = 0 Then Return New DataView(oTable)
@@ -111,7 +118,8 @@ Namespace CylaTia.MailboxContact
                 oRow("MessageID") = oItem.Key
                 For Each oColumn In Columns
                     Dim sValue As String = Nothing
-                    oRow(oColumn.Key) = If(oItem.Value.TryGetValue(oColumn.Value, sValue), ARPDev.TransferEncoding.DecodeMIMEHeader(sValue, "UTF-8", False, False), "")
+                    oRow(oColumn.Key) = If(oItem.Value.TryGetValue(oColumn.Value, sValue), _
+                        ARPDev.TransferEncoding.DecodeMIMEHeader(sValue, "UTF-8", False, False), "")
                 Next
                 If CStr(oRow("ObjectType")) = "" Then oRow("ObjectType") = "CONTACT"
                 oRow("HasPicture") = If(oItem.Value.ContainsKey("PR_ATTACHMENT_CONTACTPHOTO") AndAlso oItem.Value("PR_ATTACHMENT_CONTACTPHOTO") <> "", "1", "0")
@@ -154,7 +162,8 @@ Namespace CylaTia.Administration
             Dim oEntries = HostStore.ReadIni(EntriesFile)
             For Each oLogin In HostStore.ReadIni("Logins.ini")
                 Dim sAccount As String = Nothing
-                If Not oLogin.Value.TryGetValue("Account", sAccount) OrElse Not (String.IsNullOrEmpty(Account) OrElse String.Equals(sAccount, Account, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                If Not oLogin.Value.TryGetValue("Account", sAccount) OrElse _
+                    Not (String.IsNullOrEmpty(Account) OrElse String.Equals(sAccount, Account, StringComparison.OrdinalIgnoreCase)) Then Continue For
                 Dim oEntry As Dictionary(Of String, String) = Nothing
                 oEntries.TryGetValue(sAccount & "/" & oLogin.Key.Split("@"c)(0), oEntry)
                 If oEntry IsNot Nothing AndAlso oEntry.ContainsKey("Unpublished") Then Continue For
@@ -175,7 +184,8 @@ Namespace CylaTia.Administration
                 End If
                 oRow("FullName_Unicode") = oRow("FullName")
                 oRow("ObjectType") = "CONTACT"
-                If String.IsNullOrEmpty(Filter) OrElse CStr(oRow("Email")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse CStr(oRow("FullName")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oRow)
+                If String.IsNullOrEmpty(Filter) OrElse CStr(oRow("Email")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse _
+                    CStr(oRow("FullName")).IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oRow)
             Next
             Return New DataView(oTable)
         End Function
@@ -199,16 +209,19 @@ Namespace CylaTia.MailboxContact
         Private mMembers As String() = {}
 
         Friend Function Store() As StoreItem
-            Return New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
+            Return New StoreItem With {.Postoffice = Postoffice, .Mailbox = UserName, _
+                .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath), .MessageClass = 1}
         End Function
 
         ''' <summary>Reads the group ListID: its name, date and members (none when there is no such group).</summary>
         Public Sub Fetch()
             Dim oStore = Store()
-            Dim bFound As Boolean = oStore.OpenFolder(1) = 1 AndAlso oStore.SelectItem(ListID) = 1 AndAlso oStore.GetProperty(ListID, "PR_OBJECT_TYPE") = "GROUP"
+            Dim bFound As Boolean = oStore.OpenFolder(1) = 1 AndAlso oStore.SelectItem(ListID) = 1 AndAlso _
+                oStore.GetProperty(ListID, "PR_OBJECT_TYPE") = "GROUP"
             _GroupName = If(bFound, oStore.GetProperty(ListID, "PR_DISPLAY_NAME"), "")
             _ModifiedDate = If(bFound, oStore.GetProperty(ListID, "ME_MODIFIED_DATE"), "")
-            mMembers = If(bFound, CStr(If(oStore.GetProperty(ListID, "PR_GROUP_MEMBERS"), "")).Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries), {})
+            mMembers = If(bFound, CStr(If(oStore.GetProperty(ListID, "PR_GROUP_MEMBERS"), "")).Split(New Char() {";"c}, _
+                StringSplitOptions.RemoveEmptyEntries), {})
         End Sub
 
         ''' <summary>Sets the members to the contact IDs listed (";" or "," separated); bSave writes the group.</summary>
@@ -271,7 +284,8 @@ Namespace CylaTia.MailboxContact
             oTable.Columns.Add("Name", GetType(String))
             For Each oItem As KeyValuePair(Of String, Dictionary(Of String, String)) In Store().Items()
                 If Not oItem.Value.ContainsKey("PR_OBJECT_TYPE") OrElse oItem.Value("PR_OBJECT_TYPE") <> "GROUP" Then Continue For
-                Dim sName As String = ARPDev.TransferEncoding.DecodeMIMEHeader(If(oItem.Value.ContainsKey("PR_DISPLAY_NAME"), oItem.Value("PR_DISPLAY_NAME"), ""), "UTF-8")
+                Dim sName As String = ARPDev.TransferEncoding.DecodeMIMEHeader(If(oItem.Value.ContainsKey("PR_DISPLAY_NAME"), _
+                    oItem.Value("PR_DISPLAY_NAME"), ""), "UTF-8")
                 If String.IsNullOrEmpty(sFilter) OrElse sName.IndexOf(sFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then oTable.Rows.Add(oItem.Key, sName)
             Next
             Return New DataView(oTable)
@@ -289,14 +303,16 @@ Namespace CylaTia.MailboxContact
             oStore.SetProperty(sID, "PR_DISPLAY_NAME", sName, -1)
             oStore.Save(1)
             _ErrorCode = 0
-            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
+            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), _
+                .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
             oGroup.Fetch()
             Return oGroup
         End Function
 
         ''' <summary>Renames the group and sets its members: True when the group was there.</summary>
         Public Function UpdateGroup(ByVal sID As String, ByVal sName As String, ByVal sMembers As String) As Boolean
-            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
+            Dim oGroup As New ContactGroup With {.Postoffice = CStr(Postoffice), .UserName = CStr(UserName), _
+                .RelativeFolderPath = RelativeFolderPath, .ListID = sID}
             Dim oStore = oGroup.Store()
             If oStore.OpenFolder(1) = 0 OrElse oStore.SelectItem(sID) = 0 OrElse oStore.GetProperty(sID, "PR_OBJECT_TYPE") <> "GROUP" Then Return False
             If sName IsNot Nothing Then oStore.SetProperty(sID, "PR_DISPLAY_NAME", sName, -1)

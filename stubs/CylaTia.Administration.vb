@@ -6,7 +6,8 @@ Namespace CylaTia.Administration
 
     Public Class Attachments
         ''' <summary>Adds the files posted with the request to the draft as attachments and answers their names.</summary>
-        Public Shared Sub AddUploadedAttachments(ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sMessageID As Object, ByVal oRequest As System.Web.HttpRequest, ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
+        Public Shared Sub AddUploadedAttachments(ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sMessageID As Object, _
+            ByVal oRequest As System.Web.HttpRequest, ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
             Dim sFile As String = Path.Combine(MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "\Drafts"), CStr(If(sMessageID, "")))
             Dim aNames As New List(Of String)
             If Not String.IsNullOrEmpty(CStr(sMessageID)) AndAlso File.Exists(sFile) AndAlso oRequest.Files.Count > 0 Then
@@ -36,7 +37,8 @@ Namespace CylaTia.Administration
             oResponse.Write("</BASEELEMENT>")
         End Sub
         ''' <summary>Removes the attachments of those names from the stored message and answers how many it removed.</summary>
-        Public Shared Sub RemoveAttachment(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, ByVal sMessageID As String, ByVal aNames As String(), ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
+        Public Shared Sub RemoveAttachment(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFolder As String, _
+            ByVal sMessageID As String, ByVal aNames As String(), ByVal oResponse As System.Web.HttpResponse, ByVal sRootPath As String)
             Dim sFile As String = Path.Combine(MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), sFolder), If(sMessageID, ""))
             Dim iRemoved As Integer = 0
             If Not String.IsNullOrEmpty(sMessageID) AndAlso File.Exists(sFile) Then
@@ -208,7 +210,8 @@ Namespace CylaTia.Administration
         ''' <summary>True when the address is the mailbox's own (mailbox@postoffice) or its DefaultAddress option.</summary>
         Public Shared Function MailboxHasAddress(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sAddress As String) As Boolean
             Dim sEmail As String = If(sAddress, "").Trim().Trim("<"c, ">"c)
-            Return String.Equals(sEmail, sMailbox & "@" & sPostoffice, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(sEmail, GetDefaultSender(sPostoffice, sMailbox, 0), StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(sEmail, sMailbox & "@" & sPostoffice, StringComparison.OrdinalIgnoreCase) OrElse _
+                String.Equals(sEmail, GetDefaultSender(sPostoffice, sMailbox, 0), StringComparison.OrdinalIgnoreCase)
         End Function
         ''' <summary>
         ''' Finds the folder's messages that meet the criterion (older than dAge, subject or sender
@@ -216,18 +219,23 @@ Namespace CylaTia.Administration
         ''' Compute only counts; HardDelete deletes them, SoftDelete moves them to Deleted Items and
         ''' DoNothing files them in the archive folder.
         ''' </summary>
-        Public Shared Function ProcessFolderItems(ByVal oResults As ProcessResults, ByVal sMailbox As String, ByVal sPostoffice As String, ByVal sFolder As String, ByVal iAction As TargetActions, ByVal sArchiveFolder As String, ByVal oOperator As Object, ByVal iCriteria As ActionCriteriaMode, ByVal dAge As Date, ByVal iSize As Integer, ByVal bRecursive As Boolean, ByVal sCriteria As String) As Boolean
+        Public Shared Function ProcessFolderItems(ByVal oResults As ProcessResults, ByVal sMailbox As String, ByVal sPostoffice As String, _
+            ByVal sFolder As String, ByVal iAction As TargetActions, ByVal sArchiveFolder As String, ByVal oOperator As Object, _
+            ByVal iCriteria As ActionCriteriaMode, ByVal dAge As Date, ByVal iSize As Integer, ByVal bRecursive As Boolean, _
+            ByVal sCriteria As String) As Boolean
             Dim sFolderPath As String = MessageStore.FolderPath(sPostoffice, sMailbox, sFolder)
             If Not IO.Directory.Exists(sFolderPath) OrElse iCriteria = ActionCriteriaMode.DoNothing Then Return False
             Dim sText As String = If(sCriteria, "").ToLowerInvariant()
             For Each sID As String In MessageStore.MessageIDs(sFolderPath)
-                Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = sPostoffice, .UserName = sMailbox, .RelativeFolderPath = sFolder, .MessageID = sID}
+                Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = sPostoffice, .UserName = sMailbox, _
+                    .RelativeFolderPath = sFolder, .MessageID = sID}
                 oMessage.GetMessageSummary()
                 Dim bMatch As Boolean
                 Select Case iCriteria
                     Case ActionCriteriaMode.Age
                         Dim oDate As DateTimeOffset
-                        bMatch = DateTimeOffset.TryParse(oMessage.MessageDate, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, oDate) AndAlso oDate.LocalDateTime < dAge
+                        bMatch = DateTimeOffset.TryParse(oMessage.MessageDate, Globalization.CultureInfo.InvariantCulture, _
+                            Globalization.DateTimeStyles.None, oDate) AndAlso oDate.LocalDateTime < dAge
                     Case ActionCriteriaMode.Subject
                         bMatch = oMessage.Subject.ToLowerInvariant().Contains(sText)
                     Case ActionCriteriaMode.Sender
@@ -280,7 +288,8 @@ Namespace CylaTia.Administration
     Partial Public Module modConfig
         ''' <summary>The address of a stored "[SMTP:address]" form; a value without that form as it is.</summary>
         Public Function GetSMTPAddress(ByVal sValue As Object) As Object
-            Dim oMatch As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(CStr(If(sValue, "")), "\[SMTP:([^\]]*)\]", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim oMatch As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(CStr(If(sValue, "")), "\[SMTP:([^\]]*)\]", _
+                Text.RegularExpressions.RegexOptions.IgnoreCase)
             Return If(oMatch.Success, oMatch.Groups(1).Value, CStr(If(sValue, "")))
         End Function
     End Module
@@ -386,7 +395,10 @@ Namespace CylaTia.Administration
         Public Shared Function getGUID() As String
             Return Guid.NewGuid().ToString("N").ToUpperInvariant()
         End Function
-        ''' <summary>The id as a file name of the store: only letters, digits, "-", "_" and "."; with the extension added when missing; "" when nothing is left.</summary>
+        ''' <summary>
+        ''' The id as a file name of the store: only letters, digits, "-", "_" and "."; with the extension
+        ''' added when missing; "" when nothing is left.
+        ''' </summary>
         Public Shared Function GetValidItemFileName(ByVal sID As Object, ByVal sExtension As String) As String
             Dim sName As String = Text.RegularExpressions.Regex.Replace(CStr(If(sID, "")), "[^A-Za-z0-9_.\-]", "").Trim("."c)
             If sName = "" Then Return ""
@@ -415,7 +427,8 @@ Namespace CylaTia.Administration
         ''' section (e.g. "Login-Blocked Countries"; the mailbox's, else its postoffice's, else the
         ''' global one), else 1.
         ''' </summary>
-        Public Shared Function CountryIsPermitted(ByVal sCountry As Object, ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sService As String) As Object
+        Public Shared Function CountryIsPermitted(ByVal sCountry As Object, ByVal sPostoffice As Object, ByVal sMailbox As String, _
+            ByVal sService As String) As Object
             For Each sCode As String In Options.GetOptionString("Blocked Countries", CStr(sPostoffice), sMailbox, sService).Split(","c)
                 If String.Equals(sCode.Trim(), CStr(sCountry), StringComparison.OrdinalIgnoreCase) Then Return 0
             Next

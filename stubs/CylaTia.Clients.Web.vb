@@ -4,7 +4,8 @@ Imports CylaTia.HostStandIn
 Namespace CylaTia.Clients.Web
     Partial Public Class ItemPathDetailsBase
         ''' <summary>The resource: a URI of a mailbox's folder, or a folder of the mailbox and postoffice given; RelativePath is "/"-separated.</summary>
-        Public Sub New(Optional ByVal sResource As String = Nothing, Optional ByVal sMailbox As String = Nothing, Optional ByVal sPostoffice As String = Nothing)
+        Public Sub New(Optional ByVal sResource As String = Nothing, Optional ByVal sMailbox As String = Nothing, _
+            Optional ByVal sPostoffice As String = Nothing)
             ParseResource(sResource, sMailbox, sPostoffice, "")
             RelativePath = RelativePath.Replace("\", "/")
         End Sub

@@ -26,7 +26,8 @@ Namespace CylaTia.MailboxSearching
         ''' Subject, Body) hold every word of the query, as JSON: {"total": n, "results": [{"id",
         ''' "folder", "subject", "from", "date", "score"}]}, best first, at most iMax.
         ''' </summary>
-        Public Function SearchMailbox_JSON(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFields As String, ByVal sQuery As String, ByVal iMax As Integer, ByVal sOrder As String, ByVal sFolder As String) As String
+        Public Function SearchMailbox_JSON(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal sFields As String, ByVal sQuery As String, _
+            ByVal iMax As Integer, ByVal sOrder As String, ByVal sFolder As String) As String
             Dim aWords = If(sQuery, "").ToLowerInvariant().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Dim sRoot As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "")
             Dim sStart As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), sFolder)
@@ -39,7 +40,8 @@ Namespace CylaTia.MailboxSearching
             For Each sPath As String In aFolders
                 Dim sRelative As String = "\" & sPath.Substring(sRoot.Length).Trim(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, "\"c)
                 For Each sID As String In MessageStore.MessageIDs(sPath)
-                    Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = CStr(sPostoffice), .UserName = CStr(sMailbox), .RelativeFolderPath = sRelative, .MessageID = sID, .HTMLFormattingEnabled = False}
+                    Dim oMessage As New CylaTia.Messages.MailMessage With {.Postoffice = CStr(sPostoffice), .UserName = CStr(sMailbox), _
+                        .RelativeFolderPath = sRelative, .MessageID = sID, .HTMLFormattingEnabled = False}
                     If Not oMessage.GetMessage(True, True, False, False, False, False, False) Then Continue For
                     Dim sText As String = ""
                     For Each sField As String In If(sFields, "").Split(vbTab(0))
@@ -53,7 +55,8 @@ Namespace CylaTia.MailboxSearching
                         iScore += (sText.Length - sText.Replace(sWord, "").Length) \ sWord.Length
                     Next
                     If Not bAll Then Continue For
-                    aResults.Add(New Dictionary(Of String, Object) From {{"id", sID}, {"folder", sRelative}, {"subject", oMessage.Subject}, {"from", oMessage.FromRecipients}, {"date", oMessage.MessageDate}, {"score", iScore}})
+                    aResults.Add(New Dictionary(Of String, Object) From {{"id", sID}, {"folder", sRelative}, {"subject", oMessage.Subject}, _
+                        {"from", oMessage.FromRecipients}, {"date", oMessage.MessageDate}, {"score", iScore}})
                 Next
             Next
             ' Best first; results of the same score keep the order they were found in.
@@ -66,7 +69,8 @@ Namespace CylaTia.MailboxSearching
                 aBest.Insert(iAt, oResult)
             Next
             If aBest.Count > Math.Max(0, iMax) Then aBest.RemoveRange(Math.Max(0, iMax), aBest.Count - Math.Max(0, iMax))
-            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"total", aResults.Count}, {"results", aBest}})
+            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"total", _
+                aResults.Count}, {"results", aBest}})
         End Function
         Public Shared Sub UpdateSearchIndex(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As CylaTia.MailboxSearching.IndexingOptions)
             Throw New NotImplementedException("MailboxSearch.UpdateSearchIndex")

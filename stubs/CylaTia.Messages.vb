@@ -20,7 +20,8 @@ Namespace CylaTia.Messages
         ''' Attaches the file sFolder &amp; sFile, of the content type, to the message as composed under
         ''' the name sName and saves it again: 1, or 0 when the file is missing or nothing is saved.
         ''' </summary>
-        Public Function Compose_AddAttachment(ByVal sContentType As String, ByVal sFolder As String, ByVal sFile As String, ByVal sDescription As String, ByVal sName As String) As Integer
+        Public Function Compose_AddAttachment(ByVal sContentType As String, ByVal sFolder As String, ByVal sFile As String, _
+            ByVal sDescription As String, ByVal sName As String) As Integer
             Dim sSource As String = (sFolder & sFile).Replace("\"c, Path.DirectorySeparatorChar)
             If Not File.Exists(sSource) Then Return 0
             AddAttachment(File.ReadAllBytes(sSource), sName, sDescription, sContentType, "")
@@ -29,7 +30,8 @@ Namespace CylaTia.Messages
         Public Property ContentType As String
         ''' <summary>The HTML with each image source "cid:id" pointing at the content page instead: "getcontent.aspx?CID=id".</summary>
         Public Function ConvertIMGCIDToGetContent(ByVal sHTML As Object) As String
-            Return Text.RegularExpressions.Regex.Replace(CStr(If(sHTML, "")), "(<img\b[^>]*?\bsrc\s*=\s*[""']?)cid:", "$1getcontent.aspx?CID=", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Return Text.RegularExpressions.Regex.Replace(CStr(If(sHTML, "")), "(<img\b[^>]*?\bsrc\s*=\s*[""']?)cid:", "$1getcontent.aspx?CID=", _
+                Text.RegularExpressions.RegexOptions.IgnoreCase)
         End Function
         Public Property CurrentBase As String
         Public Property CurrentLanguage As String
@@ -41,7 +43,8 @@ Namespace CylaTia.Messages
         Public Sub FindReferencedYouTubeVideos(ByVal sBody As String)
             mYouTubeVideoIds.Clear()
             Dim sPattern As String = "https?://(?:www\.|m\.)?(?:youtube\.com/(?:watch\?(?:[^""'\s<>]*?&(?:amp;)?)?v=|embed/)|youtu\.be/)([A-Za-z0-9_-]{11})"
-            For Each oMatch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(If(sBody, ""), sPattern, Text.RegularExpressions.RegexOptions.IgnoreCase)
+            For Each oMatch As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(If(sBody, ""), sPattern, _
+                Text.RegularExpressions.RegexOptions.IgnoreCase)
                 If Not mYouTubeVideoIds.ContainsKey(oMatch.Groups(1).Value) Then mYouTubeVideoIds.Add(oMatch.Groups(1).Value, oMatch.Value)
             Next
         End Sub
@@ -55,7 +58,7 @@ Namespace CylaTia.Messages
             If sHTML Is Nothing Then sHTML = If(bTextAsHTML, ARPDev.modStrings.HTMLFormatText(If(mMessage.TextBody, "")), "")
             If bBodyOnly Then
                 Dim oBody As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sHTML, "<body\b[^>]*>(.*)</body>",
-                                                                                                  Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+                    Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
                 If oBody.Success Then Return oBody.Groups(1).Value
             End If
             Return sHTML
@@ -65,8 +68,10 @@ Namespace CylaTia.Messages
             Dim sMarkup As String = ""
             For Each oRow As System.Data.DataRow In oAttachments.Tables(0).Rows
                 If Not CStr(oRow("ContentType")).StartsWith("image/", StringComparison.OrdinalIgnoreCase) Then Continue For
-                Dim sSource As String = gGetContentPagePath & "ID=" & HttpUtility.UrlEncode(MessageID) & "&Folder=" & HttpUtility.UrlEncode(RelativeFolderPath) & "&Sequence=" & CStr(oRow("ContentCount"))
-                sMarkup &= "<div class=""ME_ImageAttachment""><img src=""" & HttpUtility.HtmlAttributeEncode(sSource) & """ alt=""" & HttpUtility.HtmlAttributeEncode(CStr(oRow("ContentDepositionFileName"))) & """ /></div>"
+                Dim sSource As String = gGetContentPagePath & "ID=" & HttpUtility.UrlEncode(MessageID) & "&Folder=" & _
+                    HttpUtility.UrlEncode(RelativeFolderPath) & "&Sequence=" & CStr(oRow("ContentCount"))
+                sMarkup &= "<div class=""ME_ImageAttachment""><img src=""" & HttpUtility.HtmlAttributeEncode(sSource) & """ alt=""" & _
+                    HttpUtility.HtmlAttributeEncode(CStr(oRow("ContentDepositionFileName"))) & """ /></div>"
             Next
             Return sMarkup
         End Function

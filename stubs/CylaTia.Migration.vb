@@ -57,8 +57,10 @@ Namespace CylaTia.Migration
                     .Status = CType(CInt(Val(Setting(oValues, "Status"))), MigrationStatus),
                     .FailureMessage = Setting(oValues, "FailureMessage"), .Progress = Val(Setting(oValues, "Progress")),
                     .OperationMigrationStrategy = New IMAPMigrationStrategy With {
-                        .RemoteServerAddress = Setting(oValues, "Server"), .Port = CInt(Val(Setting(oValues, "Port"))), .UseSSL = Setting(oValues, "UseSSL") = "1",
-                        .RemoteAddressBookServerAddress = Setting(oValues, "AddressBookServer"), .RemoteCalendarServerAddress = Setting(oValues, "CalendarServer")}})
+                        .RemoteServerAddress = Setting(oValues, "Server"), .Port = CInt(Val(Setting(oValues, "Port"))), _
+                        .UseSSL = Setting(oValues, "UseSSL") = "1",
+                        .RemoteAddressBookServerAddress = Setting(oValues, "AddressBookServer"), _
+                        .RemoteCalendarServerAddress = Setting(oValues, "CalendarServer")}})
             Next
         End Sub
 
@@ -87,9 +89,11 @@ Namespace CylaTia.Migration
             Dim sKey As String = oOperation.Postoffice & "/" & oOperation.Mailbox
             Dim oStrategy = If(oOperation.OperationMigrationStrategy, New IMAPMigrationStrategy)
             HostStore.RemoveSection("Migrations.ini", sKey)
-            For Each oValue In New Dictionary(Of String, String) From {{"Username", oOperation.Username}, {"Password", CStr(oOperation.Password)}, {"Status", CStr(CInt(MigrationStatus.Queued))},
+            For Each oValue In New Dictionary(Of String, String) From {{"Username", oOperation.Username}, {"Password", CStr(oOperation.Password)}, _
+                {"Status", CStr(CInt(MigrationStatus.Queued))},
                     {"Server", oStrategy.RemoteServerAddress}, {"Port", CStr(oStrategy.Port)}, {"UseSSL", If(oStrategy.UseSSL, "1", "0")},
-                    {"AddressBookServer", oStrategy.RemoteAddressBookServerAddress}, {"CalendarServer", oStrategy.RemoteCalendarServerAddress}, {"Progress", "0"}}
+                    {"AddressBookServer", oStrategy.RemoteAddressBookServerAddress}, {"CalendarServer", oStrategy.RemoteCalendarServerAddress}, _
+                    {"Progress", "0"}}
                 HostStore.SetValue("Migrations.ini", sKey, oValue.Key, If(oValue.Value, ""))
             Next
             oOperation.Status = MigrationStatus.Queued
@@ -99,7 +103,8 @@ Namespace CylaTia.Migration
 
         ''' <summary>Takes the mailbox's migration off the queue; throws when it has none.</summary>
         Public Sub CancelMigration(ByVal oOperation As MailboxMigrationOperation)
-            If FindMigrationOperation(oOperation.Postoffice, oOperation.Mailbox) Is Nothing Then Throw New InvalidOperationException("No migration is queued for the mailbox")
+            If FindMigrationOperation(oOperation.Postoffice, _
+                oOperation.Mailbox) Is Nothing Then Throw New InvalidOperationException("No migration is queued for the mailbox")
             HostStore.RemoveSection("Migrations.ini", oOperation.Postoffice & "/" & oOperation.Mailbox)
             RemoveOperations(oOperation.Postoffice & "/" & oOperation.Mailbox, False)
         End Sub
@@ -108,13 +113,17 @@ Namespace CylaTia.Migration
     Public Class MailboxFolderMigration
 
         ''' <summary>The items of a CalDAV or CardDAV collection: the calendar-data or address-data of each, by a REPORT request.</summary>
-        Private Shared Function ReportCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sBody As String, ByVal sDataName As String) As List(Of String)
+        Private Shared Function ReportCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sBody As String, _
+            ByVal sDataName As String) As List(Of String)
             Using oClient As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
-                Dim oRequest As New HttpRequestMessage(New HttpMethod("REPORT"), sURL) With {.Content = New StringContent(sBody, Encoding.UTF8, "application/xml")}
+                Dim oRequest As New HttpRequestMessage(New HttpMethod("REPORT"), _
+                    sURL) With {.Content = New StringContent(sBody, Encoding.UTF8, "application/xml")}
                 oRequest.Headers.Add("Depth", "1")
-                If Not String.IsNullOrEmpty(sUser) Then oRequest.Headers.Authorization = New Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(sUser & ":" & sPassword)))
+                If Not String.IsNullOrEmpty(sUser) Then oRequest.Headers.Authorization = New Headers.AuthenticationHeaderValue("Basic", _
+                    Convert.ToBase64String(Encoding.UTF8.GetBytes(sUser & ":" & sPassword)))
                 Dim oResponse = oClient.SendAsync(oRequest).Result
-                If Not oResponse.IsSuccessStatusCode Then Throw New HttpRequestException("The server answered " & CInt(oResponse.StatusCode) & " " & oResponse.ReasonPhrase)
+                If Not oResponse.IsSuccessStatusCode Then Throw New HttpRequestException("The server answered " & CInt(oResponse.StatusCode) & " " & _
+                    oResponse.ReasonPhrase)
                 Dim aItems As New List(Of String)
                 For Each oElement As XElement In XDocument.Parse(oResponse.Content.ReadAsStringAsync().Result).Descendants()
                     If oElement.Name.LocalName = sDataName Then aItems.Add(oElement.Value)
@@ -123,8 +132,10 @@ Namespace CylaTia.Migration
             End Using
         End Function
 
-        Private Shared Function ImportCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String,
-                                                 ByVal oLog As IO.StringWriter, ByVal iClass As Integer, ByVal sBody As String, ByVal sDataName As String, ByVal oStoreAs As Action(Of StoreItem, String, String)) As Boolean
+        Private Shared Function ImportCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, _
+            ByVal sPostoffice As Object, ByVal sFolder As String,
+                                                 ByVal oLog As IO.StringWriter, ByVal iClass As Integer, ByVal sBody As String, _
+                                                 ByVal sDataName As String, ByVal oStoreAs As Action(Of StoreItem, String, String)) As Boolean
             Try
                 Dim aItems = ReportCollection(sURL, sUser, sPassword, sBody, sDataName)
                 Dim oStore As New StoreItem With {.Postoffice = CStr(sPostoffice), .Mailbox = CStr(sMailbox), .Folder = sFolder, .MessageClass = iClass}
@@ -146,13 +157,16 @@ Namespace CylaTia.Migration
 
         ''' <summary>The value of the first line of the property (params ignored) in unfolded vCard or iCalendar text.</summary>
         Friend Shared Function PropertyValue(ByVal sText As String, ByVal sName As String) As String
-            Dim oMatch = Text.RegularExpressions.Regex.Match(sText.Replace(vbCrLf & " ", "").Replace(vbLf & " ", ""), "^" & sName & "(;[^:\r\n]*)?:(.*)$", Text.RegularExpressions.RegexOptions.Multiline Or Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim oMatch = Text.RegularExpressions.Regex.Match(sText.Replace(vbCrLf & " ", "").Replace(vbLf & " ", ""), "^" & sName & _
+                "(;[^:\r\n]*)?:(.*)$", Text.RegularExpressions.RegexOptions.Multiline Or Text.RegularExpressions.RegexOptions.IgnoreCase)
             Return If(oMatch.Success, oMatch.Groups(2).Value.TrimEnd(ChrW(13)).Replace("\,", ",").Replace("\;", ";").Replace("\n", vbCrLf), "")
         End Function
 
         ''' <summary>Imports the events of the CalDAV collection into the mailbox's calendar folder: True, else False with the reason in oLog.</summary>
-        Public Shared Function ImportCalDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
-            Const sQuery As String = "<?xml version=""1.0""?><c:calendar-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:caldav""><d:prop><c:calendar-data/></d:prop><c:filter><c:comp-filter name=""VCALENDAR""/></c:filter></c:calendar-query>"
+        Public Shared Function ImportCalDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, _
+            ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
+            Const sQuery As String = "<?xml version=""1.0""?><c:calendar-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:caldav"">" & _
+                "<d:prop><c:calendar-data/></d:prop><c:filter><c:comp-filter name=""VCALENDAR""/></c:filter></c:calendar-query>"
             Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 2, sQuery, "calendar-data", AddressOf StoreEvent)
         End Function
 
@@ -163,14 +177,17 @@ Namespace CylaTia.Migration
         End Sub
 
         ''' <summary>Imports the vCards of the CardDAV collection as contacts of the folder: True, else False with the reason in oLog.</summary>
-        Public Shared Function ImportCardDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
-            Const sQuery As String = "<?xml version=""1.0""?><c:addressbook-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:carddav""><d:prop><c:address-data/></d:prop></c:addressbook-query>"
+        Public Shared Function ImportCardDAVCollection(ByVal sURL As String, ByVal sUser As String, ByVal sPassword As String, _
+            ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sFolder As String, ByVal oLog As IO.StringWriter, ByVal iFlags As Integer) As Boolean
+            Const sQuery As String = "<?xml version=""1.0""?><c:addressbook-query xmlns:d=""DAV:"" xmlns:c=""urn:ietf:params:xml:ns:carddav"">" & _
+                "<d:prop><c:address-data/></d:prop></c:addressbook-query>"
             Return ImportCollection(sURL, sUser, sPassword, sMailbox, sPostoffice, sFolder, oLog, 1, sQuery, "address-data", AddressOf StoreCard)
         End Function
 
         Private Shared Sub StoreCard(ByVal oStore As StoreItem, ByVal sID As String, ByVal sCard As String)
             Dim aName As String() = PropertyValue(sCard, "N").Split(";"c)
-            For Each aField As String() In {({"PR_DISPLAY_NAME", "FN"}), ({"PR_EMAIL_ADDRESS", "EMAIL"}), ({"PR_NICKNAME", "NICKNAME"}), ({"PR_TITLE", "TITLE"}), ({"PR_NOTE", "NOTE"}),
+            For Each aField As String() In {({"PR_DISPLAY_NAME", "FN"}), ({"PR_EMAIL_ADDRESS", "EMAIL"}), ({"PR_NICKNAME", "NICKNAME"}), _
+                ({"PR_TITLE", "TITLE"}), ({"PR_NOTE", "NOTE"}),
                                             ({"PR_BUSINESS_HOME_PAGE", "URL"}), ({"PR_BIRTHDAY", "BDAY"})}
                 oStore.SetProperty(sID, aField(0), PropertyValue(sCard, aField(1)), -1)
             Next
@@ -182,14 +199,20 @@ Namespace CylaTia.Migration
             oStore.SetProperty(sID, "PR_HOME_TELEPHONE_NUMBER", PropertyValue(sCard, "TEL;TYPE=HOME"), -1)
         End Sub
 
-        ''' <summary>Copies every message of every folder of the IMAP account into the same folder of the mailbox (INBOX into Inbox); throws when the server cannot be reached or refuses the login.</summary>
-        Public Shared Sub ImportIMAPMailbox(ByVal sServer As String, ByVal iPort As Integer, ByVal sMailbox As Object, ByVal sPostoffice As Object, ByVal sUser As String, ByVal sPassword As String, ByVal iTLS As Integer, ByVal iFlags As Integer)
+        ''' <summary>
+        ''' Copies every message of every folder of the IMAP account into the same folder of the mailbox
+        ''' (INBOX into Inbox); throws when the server cannot be reached or refuses the login.
+        ''' </summary>
+        Public Shared Sub ImportIMAPMailbox(ByVal sServer As String, ByVal iPort As Integer, ByVal sMailbox As Object, ByVal sPostoffice As Object, _
+            ByVal sUser As String, ByVal sPassword As String, ByVal iTLS As Integer, ByVal iFlags As Integer)
             Using oClient As New MailKit.Net.Imap.ImapClient With {.Timeout = 20000}
-                oClient.Connect(sServer, iPort, If(iTLS = 1, MailKit.Security.SecureSocketOptions.SslOnConnect, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable))
+                oClient.Connect(sServer, iPort, If(iTLS = 1, MailKit.Security.SecureSocketOptions.SslOnConnect, _
+                    MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable))
                 oClient.Authenticate(sUser, sPassword)
                 For Each oFolder As MailKit.IMailFolder In oClient.GetFolders(oClient.PersonalNamespaces(0))
                     If oFolder.Attributes.HasFlag(MailKit.FolderAttributes.NoSelect) Then Continue For
-                    Dim sLocal As String = If(oFolder.FullName.Equals("INBOX", StringComparison.OrdinalIgnoreCase), "Inbox", oFolder.FullName.Replace(oFolder.DirectorySeparator, "\"c))
+                    Dim sLocal As String = If(oFolder.FullName.Equals("INBOX", StringComparison.OrdinalIgnoreCase), "Inbox", _
+                        oFolder.FullName.Replace(oFolder.DirectorySeparator, "\"c))
                     Dim sPath As String = MessageStore.FolderPath(CStr(sPostoffice), CStr(sMailbox), "\" & sLocal)
                     IO.Directory.CreateDirectory(sPath)
                     oFolder.Open(MailKit.FolderAccess.ReadOnly)

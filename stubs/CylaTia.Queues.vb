@@ -18,7 +18,10 @@ Namespace CylaTia.Queues
             IO.Directory.CreateDirectory(Path.GetDirectoryName(sFile))
             File.WriteAllText(sFile, sMessage)
         End Sub
-        ''' <summary>Queues the message sMessageID of the queue folder's Messages for the [SMTP:...] recipients of sTo: it is delivered as sent mail is, then leaves the queue.</summary>
+        ''' <summary>
+        ''' Queues the message sMessageID of the queue folder's Messages for the [SMTP:...] recipients of
+        ''' sTo: it is delivered as sent mail is, then leaves the queue.
+        ''' </summary>
         Public Sub CreateQueueFile(ByVal sQueue As Object, ByVal sFrom As String, ByVal sTo As String, ByVal sMessageID As String)
             Dim sFile As String = Path.Combine(CStr(sQueue).Replace("\"c, Path.DirectorySeparatorChar), "Messages", sMessageID)
             If Not File.Exists(sFile) Then Return

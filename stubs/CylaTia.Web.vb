@@ -64,7 +64,8 @@ Namespace CylaTia.Web
             Return CylaTia.Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Services\" & sService, "Running", 0, "") = 1
         End Function
         ''' <summary>The summary tool bar is used on touch clients.</summary>
-        Public Shared Function UseSummaryToolBar(ByVal oRequest As System.Web.HttpRequest, ByVal oSession As System.Web.SessionState.HttpSessionState) As Boolean
+        Public Shared Function UseSummaryToolBar(ByVal oRequest As System.Web.HttpRequest, _
+            ByVal oSession As System.Web.SessionState.HttpSessionState) As Boolean
             Return IsTouchClient(HttpContext.Current)
         End Function
     End Class

@@ -8,7 +8,8 @@ Namespace MEWebMail
 
     Public Class Features
         ''' <summary>Whether the mailbox may use the service: its "Service-<name>" option (mailbox, postoffice, then global) when set, else bDefault.</summary>
-        Public Shared Function HasAccessToService(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sService As String, ByVal bDefault As Boolean) As Boolean
+        Public Shared Function HasAccessToService(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sService As String, _
+            ByVal bDefault As Boolean) As Boolean
             Dim sValue As String = CylaTia.Administration.Options.GetOptionString("Service-" & sService, sPostoffice, sMailbox, "")
             Return If(String.IsNullOrEmpty(sValue), bDefault, sValue <> "0")
         End Function
@@ -83,7 +84,8 @@ Namespace MEWebMail
             If oLanguages Is Nothing Then Return ""
             Dim sOptions As String = ""
             For Each oEntry As DictionaryEntry In oLanguages
-                sOptions &= "<option value=""" & HttpUtility.HtmlAttributeEncode(CStr(oEntry.Key)) & """>" & HttpUtility.HtmlEncode(CStr(oEntry.Value)) & "</option>"
+                sOptions &= "<option value=""" & HttpUtility.HtmlAttributeEncode(CStr(oEntry.Key)) & """>" & _
+                    HttpUtility.HtmlEncode(CStr(oEntry.Value)) & "</option>"
             Next
             Return sOptions
         End Function

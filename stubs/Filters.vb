@@ -68,7 +68,8 @@ Namespace CylaTia.Administration
         End Function
 
         ''' <summary>True when the record is of this kind and mailbox, its keys match aKeys and its fields (DefaultOperator aside) match oWanted.</summary>
-        Private Function IsWanted(ByVal oSection As KeyValuePair(Of String, Dictionary(Of String, String)), ByVal aKeys As String(), ByVal oWanted As Dictionary(Of String, String)) As Boolean
+        Private Function IsWanted(ByVal oSection As KeyValuePair(Of String, Dictionary(Of String, String)), ByVal aKeys As String(), _
+            ByVal oWanted As Dictionary(Of String, String)) As Boolean
             Dim aParts As String() = oSection.Key.Split("|"c)
             If aParts.Length <> aKeys.Length + 2 OrElse aParts(0) <> Kind Then Return False
             If Not String.Equals(aParts(1), Postoffice & "/" & Mailbox, StringComparison.OrdinalIgnoreCase) Then Return False
@@ -118,7 +119,8 @@ Namespace CylaTia.Administration
         End Function
 
         Protected Overrides Function Fields() As Dictionary(Of String, String)
-            Return New Dictionary(Of String, String) From {{"CriteriaID", CriteriaID}, {"ActionID", ActionID}, {"Description", Description}, {"Note", Note}, {"Status", CStr(Status)}, {"DefaultOperator", CStr(DefaultOperator)}}
+            Return New Dictionary(Of String, String) From {{"CriteriaID", CriteriaID}, {"ActionID", ActionID}, {"Description", Description}, _
+                {"Note", Note}, {"Status", CStr(Status)}, {"DefaultOperator", CStr(DefaultOperator)}}
         End Function
 
         Protected Overrides Sub Load(ByVal sKey As String, ByVal oFields As Dictionary(Of String, String))
@@ -178,7 +180,8 @@ Namespace CylaTia.Administration
         End Function
 
         Protected Overrides Function Fields() As Dictionary(Of String, String)
-            Return New Dictionary(Of String, String) From {{"CriteriaType", CriteriaType}, {"Description", Description}, {"Frequency", CStr(Frequency)}, {"Status", CStr(Status)}, {"Values", Values}}
+            Return New Dictionary(Of String, String) From {{"CriteriaType", CriteriaType}, {"Description", Description}, _
+                {"Frequency", CStr(Frequency)}, {"Status", CStr(Status)}, {"Values", Values}}
         End Function
 
         Protected Overrides Sub Load(ByVal sKey As String, ByVal oFields As Dictionary(Of String, String))

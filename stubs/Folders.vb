@@ -11,7 +11,8 @@ Namespace CylaTia.Folders
         ''' The stand-in keeps no folder index (folders are read from disk): the change is told to the
         ''' mailbox's connected clients through the host's log, as notifications are.
         ''' </summary>
-        Public Shared Sub UpdateIndexCache(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String, ByVal sAction As String, ByVal sItem As String, ByVal sNewItem As String, ByVal sClient As String)
+        Public Shared Sub UpdateIndexCache(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String, _
+            ByVal sAction As String, ByVal sItem As String, ByVal sNewItem As String, ByVal sClient As String)
             HostLog.Write("NOTIFY", String.Join(" ", sClient, sAction, sPostoffice & "/" & sMailbox, """" & sFolder & """", sItem, sNewItem).Trim())
         End Sub
 
@@ -22,7 +23,8 @@ Namespace CylaTia.Folders
             Return If(sBase, "").TrimEnd("/"c, "\"c) & "/" & If(sFolder, "").Replace("\", "/").TrimStart("/"c)
         End Function
 
-        Public Shared Function CreateFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sParent As String, ByVal sName As Object, ByVal sFolderClass As String) As Boolean
+        Public Shared Function CreateFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, _
+            ByVal sParent As String, ByVal sName As Object, ByVal sFolderClass As String) As Boolean
             Dim sParentPath As String = MessageStore.FolderPath(sPostoffice, sMailbox, sParent)
             Dim sPath As String = Path.Combine(sParentPath, CStr(sName))
             If Not IO.Directory.Exists(sParentPath) OrElse IO.Directory.Exists(sPath) Then Return False
@@ -30,7 +32,8 @@ Namespace CylaTia.Folders
             Return True
         End Function
 
-        Public Shared Function DeleteFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String) As Boolean
+        Public Shared Function DeleteFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, _
+            ByVal sFolder As String) As Boolean
             Dim sPath As String = MessageStore.FolderPath(sPostoffice, sMailbox, sFolder)
             If String.IsNullOrEmpty(If(sFolder, "").Trim("\"c, "/"c)) OrElse Not IO.Directory.Exists(sPath) Then Return False
             IO.Directory.Delete(sPath, True)
@@ -38,7 +41,8 @@ Namespace CylaTia.Folders
         End Function
 
         ''' <summary>Renames the folder within its parent.</summary>
-        Public Shared Function RenameFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String, ByVal sNewName As Object) As Boolean
+        Public Shared Function RenameFolder(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, _
+            ByVal sFolder As String, ByVal sNewName As Object) As Boolean
             Dim sPath As String = MessageStore.FolderPath(sPostoffice, sMailbox, sFolder)
             If String.IsNullOrEmpty(If(sFolder, "").Trim("\"c, "/"c)) OrElse Not IO.Directory.Exists(sPath) Then Return False
             Dim sNewPath As String = Path.Combine(Path.GetDirectoryName(sPath.TrimEnd(Path.DirectorySeparatorChar)), CStr(sNewName))
@@ -108,7 +112,8 @@ End Namespace
 Namespace CylaTia.Connections
     ''' <summary>Notifications for a mailbox's connected clients, kept in the store's Logs\notify.log.</summary>
     Partial Public Class Notify
-        Public Function BuildGenericResponseHeader(ByVal sAction As String, ByVal sType As String, ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sPath As String, ByVal sFlags As String, ByVal sIDs As String) As String
+        Public Function BuildGenericResponseHeader(ByVal sAction As String, ByVal sType As String, ByVal sPostoffice As Object, _
+            ByVal sMailbox As String, ByVal sPath As String, ByVal sFlags As String, ByVal sIDs As String) As String
             Return String.Join(" ", sAction, sType, CStr(sPostoffice) & "/" & sMailbox, """" & sPath & """", sFlags, sIDs).Trim()
         End Function
 
@@ -120,7 +125,8 @@ Namespace CylaTia.Connections
             Return String.Join(" ", aIDs)
         End Function
 
-        Public Function SendToAllClients(ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sPath As String, ByVal sClient As String, ByVal sMessage As String, ByVal iLength As Integer) As Integer
+        Public Function SendToAllClients(ByVal sPostoffice As Object, ByVal sMailbox As String, ByVal sPath As String, ByVal sClient As String, _
+            ByVal sMessage As String, ByVal iLength As Integer) As Integer
             HostLog.Write("NOTIFY", sClient & " " & Left(sMessage, iLength))
             Return 1
         End Function
@@ -129,13 +135,17 @@ End Namespace
 
 Namespace CylaTia.Administration
     Partial Public Module modAudit
-        Public Sub AuditEntry(ByVal iEvent As Integer, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sText As String, ByVal iLevel As Integer, ByVal iCategory As Integer)
+        Public Sub AuditEntry(ByVal iEvent As Integer, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sText As String, _
+            ByVal iLevel As Integer, ByVal iCategory As Integer)
             HostLog.Write("AUDIT", String.Join(" ", iEvent, sPostoffice, sMailbox, sText, iLevel, iCategory))
         End Sub
     End Module
 
     Partial Public Class Mailbox
-        ''' <summary>A folder name in modified UTF-7 (RFC 3501): printable ASCII stays, "&amp;" becomes "&amp;-", other text a "&amp;...-" run of modified base64 UTF-16.</summary>
+        ''' <summary>
+        ''' A folder name in modified UTF-7 (RFC 3501): printable ASCII stays, "&amp;" becomes "&amp;-",
+        ''' other text a "&amp;...-" run of modified base64 UTF-16.
+        ''' </summary>
         Public Shared Function RFC3501_EncodeMailbox(ByVal sName As String, ByVal bEncode As Boolean) As String
             If Not bEncode Then Return sName
             Dim oText As New StringBuilder
@@ -153,7 +163,8 @@ Namespace CylaTia.Administration
                     While i < sName.Length AndAlso (AscW(sName(i)) < &H20 OrElse AscW(sName(i)) > &H7E)
                         i += 1
                     End While
-                    Dim sBase64 As String = Convert.ToBase64String(Encoding.BigEndianUnicode.GetBytes(sName.Substring(iStart, i - iStart))).TrimEnd("="c).Replace("/", ",")
+                    Dim sBase64 As String = Convert.ToBase64String(Encoding.BigEndianUnicode.GetBytes(sName.Substring(iStart, _
+                        i - iStart))).TrimEnd("="c).Replace("/", ",")
                     oText.Append("&").Append(sBase64).Append("-")
                 End If
             End While
@@ -218,10 +229,14 @@ Namespace CylaTia.Administration
             Return True
         End Function
 
-        ''' <summary>The current user's rights on the resource: "F" on their own mailbox (which no URI names), else the rights a share grants, else "".</summary>
+        ''' <summary>
+        ''' The current user's rights on the resource: "F" on their own mailbox (which no URI names), else
+        ''' the rights a share grants, else "".
+        ''' </summary>
         Public Function GetUserAccess(ByVal sURI As String) As String
             If String.IsNullOrEmpty(sURI) Then Return "F"
-            If String.Equals(GetMailboxFromURI(sURI), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(GetPostofficeFromURI(sURI), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Return "F"
+            If String.Equals(GetMailboxFromURI(sURI), CurrentUser, StringComparison.OrdinalIgnoreCase) AndAlso _
+                String.Equals(GetPostofficeFromURI(sURI), CurrentPostoffice, StringComparison.OrdinalIgnoreCase) Then Return "F"
             Dim sResource As String = BuildURI(GetPostofficeFromURI(sURI), GetMailboxFromURI(sURI), GetResourceFromURI(sURI)).TrimEnd("/"c)
             While sResource.Contains("/")
                 Dim sGranted As String = HostStore.GetValue("Shares.ini", sResource, CurrentPostoffice & "/" & CurrentUser, "")
@@ -240,7 +255,8 @@ Namespace CylaTia.Administration
             Dim sResource As String = BuildURI(CurrentPostoffice, CurrentUser, sFolder).TrimEnd("/"c)
             Dim bRemoved As Boolean = False
             For Each sShared As String In New List(Of String)(HostStore.ReadIni("Shares.ini").Keys)
-                If String.Equals(sShared, sResource, StringComparison.OrdinalIgnoreCase) OrElse (bSubfolders AndAlso sShared.StartsWith(sResource & "/", StringComparison.OrdinalIgnoreCase)) Then
+                If String.Equals(sShared, sResource, StringComparison.OrdinalIgnoreCase) OrElse _
+                    (bSubfolders AndAlso sShared.StartsWith(sResource & "/", StringComparison.OrdinalIgnoreCase)) Then
                     HostStore.RemoveSection("Shares.ini", sShared)
                     bRemoved = True
                 End If

@@ -3,7 +3,8 @@ Imports CylaTia.HostStandIn
 
 
 Public Module modLogging
-    Public Sub LogAction(ByVal lLevel As Long, ByVal sAction As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sDetails As String, ByVal iCode As Integer, ByVal iStatus As Integer)
+    Public Sub LogAction(ByVal lLevel As Long, ByVal sAction As String, ByVal sPostoffice As String, ByVal sMailbox As String, _
+        ByVal sDetails As String, ByVal iCode As Integer, ByVal iStatus As Integer)
         CylaTia.HostStandIn.HostLog.Write(sAction, String.Join(" ", sPostoffice, sMailbox, sDetails, iCode, iStatus))
     End Sub
 End Module

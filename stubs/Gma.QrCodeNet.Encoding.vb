@@ -48,7 +48,8 @@ Namespace Gma.QrCodeNet.Encoding
 
         Public Function Encode(ByVal sText As String) As QrCode
             Using oGenerator As New QRCodeGenerator
-                Dim oData As QRCodeData = oGenerator.CreateQrCode(sText, CType([Enum].Parse(GetType(QRCodeGenerator.ECCLevel), mLevel.ToString()), QRCodeGenerator.ECCLevel))
+                Dim oData As QRCodeData = oGenerator.CreateQrCode(sText, _
+                    CType([Enum].Parse(GetType(QRCodeGenerator.ECCLevel), mLevel.ToString()), QRCodeGenerator.ECCLevel))
                 Return New QrCode With {.Matrix = New BitMatrix(oData.ModuleMatrix)}
             End Using
         End Function

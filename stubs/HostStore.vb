@@ -88,7 +88,8 @@ Namespace CylaTia.HostStandIn
             End SyncLock
         End Sub
 
-        Public Shared Function GetValue(ByVal sFile As String, ByVal sSection As String, ByVal sName As String, Optional ByVal sDefault As String = Nothing) As String
+        Public Shared Function GetValue(ByVal sFile As String, ByVal sSection As String, ByVal sName As String, _
+            Optional ByVal sDefault As String = Nothing) As String
             Dim oSection As Dictionary(Of String, String) = Nothing
             Dim sValue As String = Nothing
             If ReadIni(sFile).TryGetValue(If(sSection, ""), oSection) AndAlso oSection.TryGetValue(If(sName, ""), sValue) Then Return sValue
@@ -169,7 +170,8 @@ Namespace CylaTia.HostStandIn
         ''' <summary>The folder's place in the store; a folder given as a URI "SF:postoffice/mailbox/folder" names its own mailbox.</summary>
         Public Shared Function FolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRelativeFolder As String) As String
             If If(sRelativeFolder, "").StartsWith("SF:", StringComparison.OrdinalIgnoreCase) Then
-                Return FolderPath(CylaTia.Administration.Security.GetPostofficeFromURI(sRelativeFolder), CylaTia.Administration.Security.GetMailboxFromURI(sRelativeFolder), CylaTia.Administration.Security.GetResourceFromURI(sRelativeFolder))
+                Return FolderPath(CylaTia.Administration.Security.GetPostofficeFromURI(sRelativeFolder), _
+                    CylaTia.Administration.Security.GetMailboxFromURI(sRelativeFolder), CylaTia.Administration.Security.GetResourceFromURI(sRelativeFolder))
             End If
             Return HostStore.StorePath("Postoffices", sPostoffice, "MAILROOT", sMailbox, If(sRelativeFolder, ""))
         End Function

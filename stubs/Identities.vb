@@ -42,7 +42,8 @@ Namespace CylaTia.Administration
         Public Function DeSerializeIdentitiesData(ByRef oIdentities As IdentityCollection) As Integer
             oIdentities = New IdentityCollection(mPostoffice, mMailbox)
             For Each oItem In Read("I")
-                Dim oIdentity As New ManagedIdentity With {.Postoffice = mPostoffice, .Mailbox = mMailbox, .DisplayName = oItem.Value("Name"), .EmailAddress = oItem.Value("Email"), .ReplyToAddress = oItem.Value("ReplyTo"), .SignatureID = oItem.Value("Signature")}
+                Dim oIdentity As New ManagedIdentity With {.Postoffice = mPostoffice, .Mailbox = mMailbox, .DisplayName = oItem.Value("Name"), _
+                    .EmailAddress = oItem.Value("Email"), .ReplyToAddress = oItem.Value("ReplyTo"), .SignatureID = oItem.Value("Signature")}
                 oIdentity.SetID(oItem.Key.Substring(Prefix("I").Length))
                 oIdentities.Identities(oIdentity.ID()) = oIdentity
             Next
@@ -53,7 +54,8 @@ Namespace CylaTia.Administration
             Dim oItems As New List(Of KeyValuePair(Of String, Dictionary(Of String, String)))
             For Each oIdentity As Identity In oIdentities.Identities.Values
                 oItems.Add(New KeyValuePair(Of String, Dictionary(Of String, String))(oIdentity.ID(), New Dictionary(Of String, String) From {
-                    {"Name", oIdentity.DisplayName}, {"Email", oIdentity.EmailAddress}, {"ReplyTo", If(oIdentity.ReplyToAddress, "")}, {"Signature", If(oIdentity.SignatureID, "")}}))
+                    {"Name", oIdentity.DisplayName}, {"Email", oIdentity.EmailAddress}, {"ReplyTo", If(oIdentity.ReplyToAddress, "")}, _
+                    {"Signature", If(oIdentity.SignatureID, "")}}))
             Next
             Write("I", oItems)
             Return 1
@@ -231,7 +233,8 @@ Namespace CylaTia.Administration
 
         ''' <summary>The text as HTML, or as plain text (tags removed, breaks as new lines).</summary>
         Public Function GetText(ByVal bHTML As Boolean) As String
-            If bHTML OrElse Not IsHTML Then Return If(bHTML AndAlso Not IsHTML, HttpUtility.HtmlEncode(Text).Replace(vbCrLf, "<br />").Replace(vbLf, "<br />"), Text)
+            If bHTML OrElse Not IsHTML Then Return If(bHTML AndAlso Not IsHTML, _
+                HttpUtility.HtmlEncode(Text).Replace(vbCrLf, "<br />").Replace(vbLf, "<br />"), Text)
             Return HttpUtility.HtmlDecode(Regex.Replace(Regex.Replace(Text, "<br\s*/?>|</p>", vbCrLf, RegexOptions.IgnoreCase), "<[^>]*>", ""))
         End Function
     End Class
@@ -240,7 +243,8 @@ Namespace CylaTia.Administration
         Public ReadOnly Property Signatures As New Dictionary(Of String, Signature)(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>Adds a signature of that name and text (HTML when bHTML) with a new ID, or sID when given: 1.</summary>
-        Public Function AddSignature(ByVal sName As String, ByVal sText As String, ByRef oSignature As Signature, ByVal sID As String, ByVal bHTML As Boolean) As Integer
+        Public Function AddSignature(ByVal sName As String, ByVal sText As String, ByRef oSignature As Signature, ByVal sID As String, _
+            ByVal bHTML As Boolean) As Integer
             oSignature = New Signature(If(String.IsNullOrEmpty(sID), Guid.NewGuid().ToString("N").ToUpperInvariant(), sID))
             oSignature.SetDisplayName(sName)
             oSignature.SetText(sText, bHTML)

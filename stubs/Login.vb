@@ -50,7 +50,9 @@ Namespace CylaTia
         End Function
 
         ''' <summary>Rewrites an existing login; returns 1, or 0 when the login is unknown.</summary>
-        Public Function EditLogin(ByVal sUserName As String, ByVal iStatus As Integer, ByVal sPassword As String, ByVal sAccount As String, ByVal sDescription As String, ByVal iLoginAttempts As Integer, ByVal iLastAttempt As Integer, ByVal iLastSuccessfulLogin As Integer, ByVal sRights As String) As Long
+        Public Function EditLogin(ByVal sUserName As String, ByVal iStatus As Integer, ByVal sPassword As String, ByVal sAccount As String, _
+            ByVal sDescription As String, ByVal iLoginAttempts As Integer, ByVal iLastAttempt As Integer, ByVal iLastSuccessfulLogin As Integer, _
+            ByVal sRights As String) As Long
             If HostStore.GetSection("Logins.ini", sUserName) Is Nothing Then Return 0
             For Each oPair In New Dictionary(Of String, String) From {
                 {"Password", sPassword}, {"Status", CStr(iStatus)}, {"Account", sAccount}, {"Description", sDescription},
@@ -81,7 +83,9 @@ Namespace CylaTia
         ''' the web client reads. Remember writes the MEWebMail-Mondo cookie with the name,
         ''' language and skin; otherwise that cookie is cleared.
         ''' </summary>
-        Public Shared Function ProcessLogin(ByVal oContext As HttpContext, ByVal oResult As WebMailLoginResult, ByVal sUserName As String, ByVal sPassword As String, ByVal sKey As String, ByVal sLanguage As String, ByVal sSkin As String, ByVal bIsSecure As Boolean, ByVal bRemember As Boolean, ByVal oCache As Caching.Cache) As Boolean
+        Public Shared Function ProcessLogin(ByVal oContext As HttpContext, ByVal oResult As WebMailLoginResult, ByVal sUserName As String, _
+            ByVal sPassword As String, ByVal sKey As String, ByVal sLanguage As String, ByVal sSkin As String, ByVal bIsSecure As Boolean, _
+            ByVal bRemember As Boolean, ByVal oCache As Caching.Cache) As Boolean
             If Not String.IsNullOrEmpty(sUserName) AndAlso Not sUserName.Contains("@") Then
                 Dim sSitePostoffice As String = MEWebMail.Features.GetSitePostoffice(oContext.Request.Url.Host)
                 If Not String.IsNullOrEmpty(sSitePostoffice) Then sUserName &= "@" & sSitePostoffice
@@ -130,7 +134,8 @@ Namespace CylaTia
         End Function
 
         Public Shared Sub ClearSession(ByVal oContext As HttpContext)
-            For Each sName As String In New String() {"AUTH_USERNAME", "AUTH_PASSWORD", "AUTH_ACCOUNT", "POSTOFFICE", "POSTOFFICE_ROOT_PATH", "VALID", "ME_SID", "ME_VALIDATIONTOKEN"}
+            For Each sName As String In New String() {"AUTH_USERNAME", "AUTH_PASSWORD", "AUTH_ACCOUNT", "POSTOFFICE", "POSTOFFICE_ROOT_PATH", _
+                "VALID", "ME_SID", "ME_VALIDATIONTOKEN"}
                 oContext.Session.Remove(sName)
             Next
         End Sub

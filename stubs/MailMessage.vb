@@ -52,7 +52,8 @@ Namespace CylaTia.Messages
             mMessage = Nothing
             mHeaderText = ""
             Subject = "" : Body = "" : FromRecipients = "" : FromRecipientsAlias = "" : FromRecipientsEmail = ""
-            ToRecipients = "" : CCRecipients = "" : BCCRecipients = "" : ReplyTo = "" : CharSet = "" : HeaderContentType = "" : ContentClass = "" : FlagStatus = "0" : Received = ""
+            ToRecipients = "" : CCRecipients = "" : BCCRecipients = "" : ReplyTo = "" : CharSet = ""
+            HeaderContentType = "" : ContentClass = "" : FlagStatus = "0" : Received = ""
         End Sub
         Public Function GetPostofficeRootPath() As String
             Return HostStore.PostofficeRoot(Postoffice)
@@ -132,7 +133,8 @@ Namespace CylaTia.Messages
         ''' object already holds is kept. With bBlockImages the remote images of an HTML body are
         ''' left out. MarkAsRead marks the message read.
         ''' </summary>
-        Public Function GetMessage(ByVal bHeaders As Boolean, ByVal bBody As Boolean, ByVal bAttachments As Boolean, ByVal bRecipients As Boolean, ByVal bReplyTo As Boolean, ByVal bHeaderFields As Boolean, ByVal bBlockImages As Boolean, Optional ByVal sCharset As String = Nothing) As Boolean
+        Public Function GetMessage(ByVal bHeaders As Boolean, ByVal bBody As Boolean, ByVal bAttachments As Boolean, ByVal bRecipients As Boolean, _
+            ByVal bReplyTo As Boolean, ByVal bHeaderFields As Boolean, ByVal bBlockImages As Boolean, Optional ByVal sCharset As String = Nothing) As Boolean
             Dim sKeptBody As String = If(bBody, "", Body)
             If Not Load() Then Return False
             If Not String.IsNullOrEmpty(sKeptBody) Then
@@ -395,7 +397,8 @@ Namespace CylaTia.Messages
                         oPart.Content.DecodeTo(oData)
                         lSize = oData.Length
                     End Using
-                    oTable.Rows.Add(iCount, If(oPart.ContentType.Name, oPart.FileName), If(oPart.FileName, ""), oPart.ContentType.MimeType, lSize, If(CObj(oPart.ContentId), DBNull.Value))
+                    oTable.Rows.Add(iCount, If(oPart.ContentType.Name, oPart.FileName), If(oPart.FileName, ""), oPart.ContentType.MimeType, lSize, _
+                        If(CObj(oPart.ContentId), DBNull.Value))
                 Next
             End If
             Dim oSet As New DataSet
@@ -408,7 +411,8 @@ Namespace CylaTia.Messages
             Dim aList As New List(Of Dictionary(Of String, Object))
             For Each oRow As DataRow In GetAttachments(False, False).Tables(0).Rows
                 aList.Add(New Dictionary(Of String, Object) From {
-                    {"name", oRow("ContentDepositionFileName")}, {"type", oRow("ContentType")}, {"size", oRow("ContentSize")}, {"sequence", oRow("ContentCount")}})
+                    {"name", oRow("ContentDepositionFileName")}, {"type", oRow("ContentType")}, {"size", oRow("ContentSize")}, _
+                    {"sequence", oRow("ContentCount")}})
             Next
             Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(aList)
         End Function
@@ -445,7 +449,8 @@ Namespace CylaTia.Messages
                 If sPart = "" Then Continue For
                 Dim oAddress As MailboxAddress = Nothing
                 Dim sText As String = sPart
-                If MailboxAddress.TryParse(sPart, oAddress) Then sText = If(String.IsNullOrEmpty(oAddress.Name), oAddress.Address, """" & oAddress.Name & """ <" & oAddress.Address & ">")
+                If MailboxAddress.TryParse(sPart, oAddress) Then sText = If(String.IsNullOrEmpty(oAddress.Name), oAddress.Address, """" & _
+                    oAddress.Name & """ <" & oAddress.Address & ">")
                 If Not bUnique OrElse oSeen.Add(sText) Then aParts.Add(sText)
             Next
             Return String.Join(", ", aParts)
@@ -470,7 +475,8 @@ Namespace CylaTia.Messages
                 Dim sPart As String = sSplit.Trim()
                 If sPart = "" Then Continue For
                 Dim oAddress As MailboxAddress = Nothing
-                If MailboxAddress.TryParse(sPart, oAddress) AndAlso oAddress.Address.Contains("@") Then aResolved.Add("[SMTP:" & oAddress.Address & "]") Else mUnresolved.Add(sPart)
+                If MailboxAddress.TryParse(sPart, oAddress) AndAlso _
+                    oAddress.Address.Contains("@") Then aResolved.Add("[SMTP:" & oAddress.Address & "]") Else mUnresolved.Add(sPart)
             Next
             For Each sResolved As String In aResolved
                 If oSeen.Add(sResolved) Then aUnique.Add(sResolved)
@@ -484,7 +490,8 @@ Namespace CylaTia.Messages
         ''' separated) into the valid addresses, bare and ";" separated, and the parts that are no
         ''' address: True when every part is an address.
         ''' </summary>
-        Public Function ResolveAddressList(ByVal sList As String, ByRef sResolved As String, ByRef sUnresolved As String, ByVal bExpand As Boolean, ByVal iMode As Integer, ByVal bUnique As Boolean) As Boolean
+        Public Function ResolveAddressList(ByVal sList As String, ByRef sResolved As String, ByRef sUnresolved As String, ByVal bExpand As Boolean, _
+            ByVal iMode As Integer, ByVal bUnique As Boolean) As Boolean
             Dim aGood As New List(Of String), aBad As New List(Of String)
             Dim oSeen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             For Each sSplit As String In Regex.Split(If(sList, ""), "(?<!;);(?!;)|,(?=(?:[^""]*""[^""]*"")*[^""]*$)")
@@ -516,7 +523,8 @@ Namespace CylaTia.Messages
         End Property
 
         ''' <summary>The line that introduces the quoted original in a reply, as HTML or text.</summary>
-        Public Function GetReplyPrefix(ByVal sBodyType As String, ByVal sFrom As String, ByVal sTo As String, ByVal sCc As String, ByVal sDate As String) As String
+        Public Function GetReplyPrefix(ByVal sBodyType As String, ByVal sFrom As String, ByVal sTo As String, ByVal sCc As String, _
+            ByVal sDate As String) As String
             Dim sText As String = "-----Original Message-----" & vbCrLf & "From: " & sFrom & vbCrLf & "Sent: " & sDate & vbCrLf & "To: " & sTo & vbCrLf
             If Not String.IsNullOrEmpty(sCc) Then sText &= "Cc: " & sCc & vbCrLf
             sText &= "Subject: " & Subject & vbCrLf & vbCrLf
@@ -525,7 +533,8 @@ Namespace CylaTia.Messages
         End Function
 
         ''' <summary>Adds an attachment (an inline one when it has a content id) to the message the next save writes.</summary>
-        Public Function AddAttachment(ByVal aData As Byte(), ByVal sFileName As String, ByVal sDescription As String, ByVal sMimeType As String, ByVal sContentID As String) As Boolean
+        Public Function AddAttachment(ByVal aData As Byte(), ByVal sFileName As String, ByVal sDescription As String, ByVal sMimeType As String, _
+            ByVal sContentID As String) As Boolean
             Dim oPart As New MimePart(If(String.IsNullOrEmpty(sMimeType), "application/octet-stream", sMimeType)) With {
                 .Content = New MimeContent(New MemoryStream(aData)), .ContentTransferEncoding = ContentEncoding.Base64}
             If Not String.IsNullOrEmpty(sFileName) Then oPart.FileName = sFileName
@@ -559,12 +568,15 @@ Namespace CylaTia.Messages
             Dim oMessage As New MimeMessage
             If oOld IsNot Nothing Then
                 For Each oHeader As Header In oOld.Headers
-                    If oHeader.Field.Equals("X-Priority", StringComparison.OrdinalIgnoreCase) OrElse oHeader.Field.Equals("X-MSMail-Priority", StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If oHeader.Field.StartsWith("X-", StringComparison.OrdinalIgnoreCase) OrElse oHeader.Field = "Disposition-Notification-To" Then oMessage.Headers.Add(oHeader.Field, oHeader.Value)
+                    If oHeader.Field.Equals("X-Priority", StringComparison.OrdinalIgnoreCase) OrElse _
+                        oHeader.Field.Equals("X-MSMail-Priority", StringComparison.OrdinalIgnoreCase) Then Continue For
+                    If oHeader.Field.StartsWith("X-", StringComparison.OrdinalIgnoreCase) OrElse _
+                        oHeader.Field = "Disposition-Notification-To" Then oMessage.Headers.Add(oHeader.Field, oHeader.Value)
                 Next
             End If
             oMessage.From.AddRange(ParseAddresses(FromRecipients))
-            If oMessage.From.Count = 1 AndAlso Not String.IsNullOrEmpty(FromRecipientsAlias) Then CType(oMessage.From(0), MailboxAddress).Name = FromRecipientsAlias
+            If oMessage.From.Count = 1 AndAlso Not String.IsNullOrEmpty(FromRecipientsAlias) Then CType(oMessage.From(0), _
+                MailboxAddress).Name = FromRecipientsAlias
             oMessage.To.AddRange(ParseAddresses(ToRecipients))
             Dim bToMailbox As Boolean = False
             For Each oMailbox As MailboxAddress In oMessage.To.Mailboxes
@@ -603,12 +615,16 @@ Namespace CylaTia.Messages
         ''' Adds a part to the stored message: the data, given in its transfer encoding, of the
         ''' content type (with its method parameter for text/calendar) under the file name.
         ''' </summary>
-        Public Sub Compose_AddMessagePart(ByVal iPosition As Integer, ByVal sContentType As String, ByVal sData As String, ByVal sCharset As String, ByVal sFileName As String, ByVal sContentID As String, ByVal sMethod As String, ByVal sTransferEncoding As String)
+        Public Sub Compose_AddMessagePart(ByVal iPosition As Integer, ByVal sContentType As String, ByVal sData As String, ByVal sCharset As String, _
+            ByVal sFileName As String, ByVal sContentID As String, ByVal sMethod As String, ByVal sTransferEncoding As String)
             Dim sFile As String = FileOf(FolderPath, MessageID)
             If Not File.Exists(sFile) Then Return
             Dim oMessage As MimeMessage = MimeMessage.Load(sFile)
             Dim bEncoded As Boolean = String.Equals(sTransferEncoding, "quoted-printable", StringComparison.OrdinalIgnoreCase)
-            Dim oPart As New MimePart(sContentType) With {.Content = New MimeContent(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(If(sData, ""))), If(bEncoded, ContentEncoding.QuotedPrintable, ContentEncoding.Default)), .ContentTransferEncoding = ContentEncoding.QuotedPrintable}
+            Dim oPart As New MimePart(sContentType) With {
+                .Content = New MimeContent(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(If(sData, ""))),
+                                           If(bEncoded, ContentEncoding.QuotedPrintable, ContentEncoding.Default)),
+                .ContentTransferEncoding = ContentEncoding.QuotedPrintable}
             oPart.ContentType.Charset = "utf-8"
             If Not String.IsNullOrEmpty(sMethod) Then oPart.ContentType.Parameters.Add("method", sMethod)
             If Not String.IsNullOrEmpty(sFileName) Then oPart.ContentType.Name = sFileName
@@ -655,7 +671,8 @@ Namespace CylaTia.Messages
                 Delivery.Deliver(sDelivered, oMatch.Groups(1).Value)
             Next
             If sDelivered <> sFile Then File.Delete(sDelivered)
-            Dim bKeep As Boolean = SaveToSentItems <> 0 AndAlso CylaTia.Administration.SystemOption.GetSystemOption(2, Postoffice & "/" & UserName, "WebMail-SaveToSentItems", "1") <> "0"
+            Dim bKeep As Boolean = SaveToSentItems <> 0 AndAlso _
+                CylaTia.Administration.SystemOption.GetSystemOption(2, Postoffice & "/" & UserName, "WebMail-SaveToSentItems", "1") <> "0"
             Dim sSent As String = MessageStore.FolderPath(Postoffice, UserName, "\Sent Items")
             If bKeep AndAlso Not String.Equals(Path.GetFullPath(FolderPath), Path.GetFullPath(sSent), StringComparison.OrdinalIgnoreCase) Then
                 System.IO.Directory.CreateDirectory(sSent)
@@ -704,7 +721,8 @@ Namespace CylaTia.Messages
             For Each sID As String In MessageStore.MessageIDs(sFolder)
                 Dim sFile As String = Path.Combine(sFolder, sID)
                 Dim oHeaders As HeaderList = HeaderList.Load(sFile)
-                Dim oMessage As New MailMessage With {.Postoffice = Postoffice, .UserName = UserName, .RelativeFolderPath = RelativeFolderPath, .MessageID = sID}
+                Dim oMessage As New MailMessage With {.Postoffice = Postoffice, .UserName = UserName, .RelativeFolderPath = RelativeFolderPath, _
+                    .MessageID = sID}
                 oMessage.GetMessageSummary()
                 Dim oMine As Dictionary(Of String, String) = Nothing
                 oFlags.TryGetValue(sID, oMine)
@@ -713,9 +731,12 @@ Namespace CylaTia.Messages
                 If DateTimeOffset.TryParse(oMessage.MessageDate, CultureInfo.InvariantCulture, DateTimeStyles.None, oDate) Then dReceived = oDate.UtcDateTime
                 If iFilter = 1 AndAlso Flag(oMine, "Read") = 1 Then Continue For
                 If iFilter = 2 AndAlso Flag(oMine, "FlagStatus") = 0 Then Continue For
-                If Not String.IsNullOrEmpty(sSearch) AndAlso Not (oMessage.Subject & " " & oMessage.FromRecipients & " " & oMessage.ToRecipients).ToLowerInvariant().Contains(sSearch.ToLowerInvariant()) Then Continue For
-                oTable.Rows.Add(sID, oMessage.Subject, oMessage.FromRecipientsEmail, oMessage.FromRecipientsAlias, oMessage.ToRecipients, dReceived, New FileInfo(sFile).Length,
-                                Flag(oMine, "Read"), Flag(oMine, "FlagStatus"), If(oMessage.Attachment, 1, 0), CInt(oMessage.Importance), Flag(oMine, "Sensitivity"))
+                If Not String.IsNullOrEmpty(sSearch) AndAlso Not (oMessage.Subject & " " & oMessage.FromRecipients & " " & _
+                    oMessage.ToRecipients).ToLowerInvariant().Contains(sSearch.ToLowerInvariant()) Then Continue For
+                oTable.Rows.Add(sID, oMessage.Subject, oMessage.FromRecipientsEmail, oMessage.FromRecipientsAlias, oMessage.ToRecipients, dReceived, _
+                    New FileInfo(sFile).Length,
+                                Flag(oMine, "Read"), Flag(oMine, "FlagStatus"), If(oMessage.Attachment, 1, 0), CInt(oMessage.Importance), _
+                                Flag(oMine, "Sensitivity"))
             Next
             Return New DataView(oTable, "", If(String.IsNullOrEmpty(SortOrder), "Received Desc", SortOrder), DataViewRowState.CurrentRows)
         End Function
@@ -795,10 +816,12 @@ Namespace CylaTia.Messages
                 Dim aParts As New List(Of MimePart)
                 For Each oEntity As MimeEntity In MimeMessage.Load(sFile).BodyParts
                     Dim oPart As MimePart = TryCast(oEntity, MimePart)
-                    If oPart IsNot Nothing AndAlso (oPart.IsAttachment OrElse oPart.ContentId IsNot Nothing OrElse oPart.FileName IsNot Nothing) Then aParts.Add(oPart)
+                    If oPart IsNot Nothing AndAlso (oPart.IsAttachment OrElse oPart.ContentId IsNot Nothing OrElse _
+                        oPart.FileName IsNot Nothing) Then aParts.Add(oPart)
                 Next
                 For Each oPart As MimePart In aParts
-                    If Not String.IsNullOrEmpty(AttachmentFileName) AndAlso String.Equals(oPart.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase) Then Return oPart
+                    If Not String.IsNullOrEmpty(AttachmentFileName) AndAlso _
+                        String.Equals(oPart.FileName, AttachmentFileName, StringComparison.OrdinalIgnoreCase) Then Return oPart
                     If String.IsNullOrEmpty(AttachmentFileName) AndAlso Not String.IsNullOrEmpty(ContentID) AndAlso
                         String.Equals(oPart.ContentId, ContentID.Trim("<"c, ">"c), StringComparison.OrdinalIgnoreCase) Then Return oPart
                 Next

@@ -63,7 +63,8 @@ Namespace CylaTia.Administration
             Return 1
         End Function
 
-        Public Function EditMailbox(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRedirectAddress As String, ByVal lRedirectStatus As Long, ByVal iStatus As Object, ByVal iLimit As Object, ByVal iSize As Object) As Long
+        Public Function EditMailbox(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRedirectAddress As String, _
+            ByVal lRedirectStatus As Long, ByVal iStatus As Object, ByVal iLimit As Object, ByVal iSize As Object) As Long
             Postoffice = sPostoffice
             mMailbox = sMailbox
             If Not IO.Directory.Exists(HostStore.MailboxRoot(Postoffice, mMailbox)) Then Return 0
@@ -124,7 +125,8 @@ Namespace CylaTia.Administration
             Return GetDisplayName(mMailbox, Postoffice)
         End Function
 
-        Public Shared Function GetDisplayName(ByVal sMailbox As String, ByVal sPostoffice As String, Optional ByVal sHost As String = "", Optional ByVal oOption As Object = Nothing) As String
+        Public Shared Function GetDisplayName(ByVal sMailbox As String, ByVal sPostoffice As String, Optional ByVal sHost As String = "", _
+            Optional ByVal oOption As Object = Nothing) As String
             Return SystemOption.GetSystemOption(2, sPostoffice & "/" & sMailbox, "DisplayName", "")
         End Function
 
@@ -155,10 +157,14 @@ Namespace CylaTia.Administration
             Return sAddress
         End Function
 
-        ''' <summary>One option as the client reads it: &lt;OPTION&gt;&lt;PROP&gt;name&lt;/PROP&gt;&lt;TYPE&gt;type&lt;/TYPE&gt;&lt;VALUE&gt;value&lt;/VALUE&gt;&lt;/OPTION&gt;.</summary>
+        ''' <summary>
+        ''' One option as the client reads it:
+        ''' &lt;OPTION&gt;&lt;PROP&gt;name&lt;/PROP&gt;&lt;TYPE&gt;type&lt;/TYPE&gt;&lt;VALUE&gt;value&lt;/VALUE&gt;&lt;/OPTION&gt;.
+        ''' </summary>
         Public Shared Function BuildMailboxOptionNode(ByVal sName As String, ByVal sType As String, ByVal oValue As Object) As String
             Dim sValue As String = If(TypeOf oValue Is Boolean, If(CBool(oValue), "1", "0"), CStr(oValue))
-            Return "<OPTION><PROP>" & HttpUtility.HtmlEncode(sName) & "</PROP><TYPE>" & sType & "</TYPE><VALUE><![CDATA[" & If(sValue, "").Replace("]]>", "]]]]><![CDATA[>") & "]]></VALUE></OPTION>" & vbCrLf
+            Return "<OPTION><PROP>" & HttpUtility.HtmlEncode(sName) & "</PROP><TYPE>" & sType & "</TYPE><VALUE><![CDATA[" & _
+                If(sValue, "").Replace("]]>", "]]]]><![CDATA[>") & "]]></VALUE></OPTION>" & vbCrLf
         End Function
 
         ''' <summary>Every stored option of the mailbox as option nodes; sFilter, when given, keeps the names that start with it.</summary>

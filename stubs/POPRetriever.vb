@@ -35,12 +35,14 @@ Namespace CylaTia.Administration
             Dim oValues = HostStore.GetSection(StoreFile, sSection)
             MailServer = aParts(1) : Port = CInt(aParts(2)) : UserName = aParts(3)
             Password = oValues("Password") : APOP = CInt(oValues("APOP")) : LeaveOnServer = CInt(oValues("LeaveOnServer"))
-            DownloadNewOnly = CInt(oValues("DownloadNewOnly")) : CheckEvery = CInt(oValues("CheckEvery")) : LastUsed = CInt(oValues("LastUsed")) : Status = CInt(oValues("Status"))
+            DownloadNewOnly = CInt(oValues("DownloadNewOnly")) : CheckEvery = CInt(oValues("CheckEvery"))
+            LastUsed = CInt(oValues("LastUsed")) : Status = CInt(oValues("Status"))
             mSelected = sSection
         End Sub
 
         Private Sub Save(ByVal sSection As String)
-            For Each oValue In New Dictionary(Of String, String) From {{"Password", If(Password, "")}, {"APOP", CStr(APOP)}, {"LeaveOnServer", CStr(LeaveOnServer)},
+            For Each oValue In New Dictionary(Of String, String) From {{"Password", If(Password, "")}, {"APOP", CStr(APOP)}, _
+                {"LeaveOnServer", CStr(LeaveOnServer)},
                     {"DownloadNewOnly", CStr(DownloadNewOnly)}, {"CheckEvery", CStr(CheckEvery)}, {"LastUsed", CStr(LastUsed)}, {"Status", CStr(Status)}}
                 HostStore.SetValue(StoreFile, sSection, oValue.Key, oValue.Value)
             Next
@@ -88,12 +90,15 @@ Namespace CylaTia.Administration
         End Property
 
         ''' <summary>Replaces the loaded account by one with the values given: 1, or 0 when none is loaded.</summary>
-        Public Function EditPOPRetreiver(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sServer As String, ByVal iPort As Integer, ByVal iStatus As Object, ByVal iLeave As Object, ByVal iAPOP As Object,
-                                         ByVal sUserName As String, ByVal sPassword As String, ByVal iDownloadNewOnly As Object, ByVal iCheckEvery As Integer, ByVal iLastUsed As Integer) As Integer
+        Public Function EditPOPRetreiver(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sServer As String, ByVal iPort As Integer, _
+            ByVal iStatus As Object, ByVal iLeave As Object, ByVal iAPOP As Object,
+                                         ByVal sUserName As String, ByVal sPassword As String, ByVal iDownloadNewOnly As Object, _
+                                         ByVal iCheckEvery As Integer, ByVal iLastUsed As Integer) As Integer
             If mSelected Is Nothing Then Return 0
             HostStore.RemoveSection(StoreFile, mSelected)
             LocalPostoffice = sPostoffice : LocalMailbox = sMailbox : MailServer = sServer : Port = iPort : UserName = sUserName : Password = sPassword
-            Status = CInt(iStatus) : LeaveOnServer = CInt(iLeave) : APOP = CInt(iAPOP) : DownloadNewOnly = CInt(iDownloadNewOnly) : CheckEvery = iCheckEvery : LastUsed = iLastUsed
+            Status = CInt(iStatus) : LeaveOnServer = CInt(iLeave) : APOP = CInt(iAPOP)
+            DownloadNewOnly = CInt(iDownloadNewOnly) : CheckEvery = iCheckEvery : LastUsed = iLastUsed
             mSelected = Section()
             Save(mSelected)
             Return 1

@@ -33,7 +33,8 @@ Namespace CylaTia.Administration
 
         ''' <summary>Replaces Value by the new one: 1, or 0 when Value is not listed or the new one is empty or listed.</summary>
         Public Function Edit(ByVal sNewValue As String) As Long
-            If Not Contains(If(Value, "").Trim()) OrElse String.IsNullOrWhiteSpace(sNewValue) OrElse sNewValue.Contains("=") OrElse Contains(sNewValue.Trim()) Then Return 0
+            If Not Contains(If(Value, "").Trim()) OrElse String.IsNullOrWhiteSpace(sNewValue) OrElse sNewValue.Contains("=") OrElse _
+                Contains(sNewValue.Trim()) Then Return 0
             HostStore.SetValue("SenderLists.ini", Section(), Value.Trim(), Nothing)
             HostStore.SetValue("SenderLists.ini", Section(), sNewValue.Trim(), "1")
             Return 1

@@ -17,7 +17,8 @@ Namespace CylaTia.Administration
         ''' <summary>Shares the user's folder: True when it was not shared yet.</summary>
         Public Function AddShare(ByVal sFolder As String, ByVal sDescription As String) As Boolean
             If String.IsNullOrEmpty(If(sFolder, "").Trim("/"c, "\"c)) OrElse sFolder.Contains("..") OrElse ShareExists(sFolder) Then Return False
-            HostStore.SetValue("Shares.ini", OwnURI(sFolder), DescriptionKey, If(String.IsNullOrEmpty(sDescription), sFolder.Replace("\", "/").Trim("/"c), sDescription))
+            HostStore.SetValue("Shares.ini", OwnURI(sFolder), DescriptionKey, _
+                If(String.IsNullOrEmpty(sDescription), sFolder.Replace("\", "/").Trim("/"c), sDescription))
             Return True
         End Function
 

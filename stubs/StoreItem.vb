@@ -20,7 +20,8 @@ Namespace CylaTia.Store
 
         Private Function FolderPath() As String
             Dim sFolder As String = If(Folder, "")
-            If sFolder.Trim("\"c, "/"c) = "" Then sFolder = If(MessageClass = 1, "Contacts", If(MessageClass = 2, "Calendar", If(MessageClass = 3, "Tasks", "Inbox")))
+            If sFolder.Trim("\"c, "/"c) = "" Then sFolder = If(MessageClass = 1, "Contacts", _
+                If(MessageClass = 2, "Calendar", If(MessageClass = 3, "Tasks", "Inbox")))
             Return HostStore.StorePath("Postoffices", Postoffice, "MAILROOT", Mailbox, sFolder)
         End Function
 
@@ -73,7 +74,8 @@ Namespace CylaTia.Store
         End Function
 
         ''' <summary>The index fields items are found by, and the properties that hold them.</summary>
-        Private Shared ReadOnly FieldProperties As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"APPOINTMENTUID", "PR_BNP_AppointmentUID"}}
+        Private Shared ReadOnly FieldProperties As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"APPOINTMENTUID", _
+            "PR_BNP_AppointmentUID"}}
 
         ''' <summary>1 when an item has that value in that field (or property); the first such becomes the current item.</summary>
         Public Function SelectItemByField(ByVal sField As String, ByVal sValue As String) As Integer
@@ -104,7 +106,8 @@ Namespace CylaTia.Store
                 oItem = ItemOf(sID)
             End If
             If Not String.IsNullOrEmpty(sID) Then mCurrent = sID
-            oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", If(TypeOf oValue Is Date, CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), CStr(oValue)))
+            oItem(sName) = If(oValue Is Nothing OrElse IsDBNull(oValue), "", _
+                If(TypeOf oValue Is Date, CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), CStr(oValue)))
         End Sub
 
         ''' <summary>Removes the item, or the message file (a note), of that ID: 1, or 0 when the folder holds neither.</summary>

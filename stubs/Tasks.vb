@@ -18,14 +18,17 @@ Namespace CylaTia.MailboxTaskList
 
         Friend Shared Function ReadDate(ByVal sValue As String) As Date
             Dim dValue As Date
-            Return If(Date.TryParseExact(If(sValue, ""), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dValue), dValue, Date.MinValue)
+            Return If(Date.TryParseExact(If(sValue, ""), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dValue), dValue, _
+                Date.MinValue)
         End Function
 
         ''' <summary>The tasks of the folder (filter 1: not complete, 2: complete, else all), a row each.</summary>
         Public Function ListTasks(ByVal iFilter As Integer) As DataView
-            Dim oStore As New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = CStr(UserName), .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Tasks", RelativeFolderPath), .MessageClass = 3}
+            Dim oStore As New StoreItem With {.Postoffice = CStr(Postoffice), .Mailbox = CStr(UserName), _
+                .Folder = If(String.IsNullOrEmpty(RelativeFolderPath), "\Tasks", RelativeFolderPath), .MessageClass = 3}
             Dim oTable As New DataTable("Tasks")
-            For Each sColumn As String In {"MessageID", "Name", "Subject", "Importance", "Status", "PercentComplete", "Complete", "Sensitivity", "ReadStatus", "ModifiedDate", "Size", "Attachments", "ActualWork", "TotalWork", "BillingInformation", "Company", "Mileage"}
+            For Each sColumn As String In {"MessageID", "Name", "Subject", "Importance", "Status", "PercentComplete", "Complete", "Sensitivity", _
+                "ReadStatus", "ModifiedDate", "Size", "Attachments", "ActualWork", "TotalWork", "BillingInformation", "Company", "Mileage"}
                 oTable.Columns.Add(sColumn, GetType(String))
             Next
             oTable.Columns.Add("StartDate", GetType(Date))
@@ -36,9 +39,11 @@ Namespace CylaTia.MailboxTaskList
                 Dim oValues As Dictionary(Of String, String) = oItem.Value
                 Dim bComplete As Boolean = Field(oValues, "PR_BNP_PercentComplete") = "100"
                 If (iFilter = 1 AndAlso bComplete) OrElse (iFilter = 2 AndAlso Not bComplete) Then Continue For
-                oTable.Rows.Add(oItem.Key, Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_IMPORTANCE"), Field(oValues, "PR_BNP_Status"),
+                oTable.Rows.Add(oItem.Key, Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_SUBJECT"), Field(oValues, "PR_IMPORTANCE"), _
+                    Field(oValues, "PR_BNP_Status"),
                                 Field(oValues, "PR_BNP_PercentComplete"), If(bComplete, "1", "0"),
-                                If(Field(oValues, "PR_SENSITIVITY") = "", "0", Field(oValues, "PR_SENSITIVITY")), Field(oValues, "PR_ME_ReadStatus"), Field(oValues, "ME_MODIFIED_DATE"),
+                                If(Field(oValues, "PR_SENSITIVITY") = "", "0", Field(oValues, "PR_SENSITIVITY")), Field(oValues, "PR_ME_ReadStatus"), _
+                                Field(oValues, "ME_MODIFIED_DATE"),
                                 "0", "0", Field(oValues, "PR_BNP_ActualWork"), Field(oValues, "PR_BNP_TotalWork"),
                                 Field(oValues, "PR_BNP_BillingInformation"), Field(oValues, "PR_BNP_Company"), Field(oValues, "PR_BNP_Mileage"),
                                 ReadDate(Field(oValues, "PR_BNP_StartDate")), ReadDate(Field(oValues, "PR_BNP_DueDate")))

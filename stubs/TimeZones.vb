@@ -31,7 +31,8 @@ Namespace CylaTia.Administration
 
         ''' <summary>The zone's offset from UTC at the time (a UTC time unless the kind says local to the zone).</summary>
         Public Function GetUtcOffset(ByVal dDate As Date, ByVal eKind As DateTimeKind) As TimeSpan
-            Return Zone.GetUtcOffset(If(eKind = DateTimeKind.Utc, New DateTimeOffset(Date.SpecifyKind(dDate, DateTimeKind.Utc)), New DateTimeOffset(Date.SpecifyKind(dDate, DateTimeKind.Unspecified), Zone.BaseUtcOffset)))
+            Return Zone.GetUtcOffset(If(eKind = DateTimeKind.Utc, New DateTimeOffset(Date.SpecifyKind(dDate, DateTimeKind.Utc)), _
+                New DateTimeOffset(Date.SpecifyKind(dDate, DateTimeKind.Unspecified), Zone.BaseUtcOffset)))
         End Function
     End Class
 
