@@ -686,9 +686,6 @@ Namespace CylaTia.Messages
     End Class
 
     Partial Public Class MailMessages
-    End Class
-
-    Partial Public Class MailMessages
 
         Public Postoffice As String = ""
         Public UserName As String = ""

@@ -10,9 +10,13 @@ Public Class CalendarTests
 
     Private Shared Function NewestMessage(ByVal sMailbox As String) As String
         Dim sNewest As String = Nothing
+        Dim dNewest As Date
         For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", sMailbox, "Inbox"), "*.MAI")
-            If sNewest Is Nothing OrElse IO.File.GetLastWriteTimeUtc(sFile) > IO.File.GetLastWriteTimeUtc(sNewest) OrElse
-                (IO.File.GetLastWriteTimeUtc(sFile) = IO.File.GetLastWriteTimeUtc(sNewest) AndAlso String.CompareOrdinal(sFile, sNewest) > 0) Then sNewest = sFile
+            Dim dWritten As Date = IO.File.GetLastWriteTimeUtc(sFile)
+            If sNewest Is Nothing OrElse dWritten > dNewest OrElse (dWritten = dNewest AndAlso String.CompareOrdinal(sFile, sNewest) > 0) Then
+                sNewest = sFile
+                dNewest = dWritten
+            End If
         Next
         Return IO.Path.GetFileName(sNewest)
     End Function

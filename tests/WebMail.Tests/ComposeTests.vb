@@ -8,7 +8,8 @@ Public Class ComposeTests
         Dim sPath As String = IO.Path.Combine(aPath.ToArray())
         If Not IO.Directory.Exists(sPath) Then Return Nothing
         For Each sFile As String In IO.Directory.GetFiles(sPath, "*.MAI")
-            If IO.File.ReadAllText(sFile).Contains(sText) Then Return IO.File.ReadAllText(sFile)
+            Dim sMessage As String = IO.File.ReadAllText(sFile)
+            If sMessage.Contains(sText) Then Return sMessage
         Next
         Return Nothing
     End Function

@@ -97,9 +97,10 @@ Public Class OptionsTests
             End Try
             Dim sMail As String = Nothing
             For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(Browser.StoreRoot, "Queue", "Outgoing"), "*.MAI")
-                If Not IO.File.ReadAllText(sFile).Contains("To: alice@elsewhere.example") Then Continue For
+                Dim sMessage As String = IO.File.ReadAllText(sFile)
+                If Not sMessage.Contains("To: alice@elsewhere.example") Then Continue For
                 Assert.Null(sMail)
-                sMail = IO.File.ReadAllText(sFile)
+                sMail = sMessage
             Next
             Assert.NotNull(sMail)
             Dim sMailedPassword = Text.RegularExpressions.Regex.Match(sMail, "Your new password is: (\S+)").Groups(1).Value
