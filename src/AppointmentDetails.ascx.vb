@@ -52,7 +52,7 @@ Partial Public Class AppointmentDetails
                     .Status = -1
                     If .FindFirstAddressMap = 1 Then
                         Do
-                            If InStr(1, .SourceAddress, "[SMTP:") And Not InStr(1, .SourceAddress, "*") Then
+                            If InStr(1, .SourceAddress, "[SMTP:") > 0 And InStr(1, .SourceAddress, "*") = 0 Then
                                 FromAddress += "<option value=" & """" & Mid(.SourceAddress, 7, Len(.SourceAddress) - 7) & """" & IIf(gDefaultAddress = Mid(.SourceAddress, 7, Len(.SourceAddress) - 7), " SELECTED", "") & ">" & Mid(.SourceAddress, 7, Len(.SourceAddress) - 7) & "</option>"
                             End If
                             ' Each match is read back through these same properties, so the search

@@ -67,10 +67,12 @@ Public Class QRCode
         End If
 
         Dim sQRUrl As String = "otpauth://totp/" & sDescription & "?secret=" & sKey
-        Dim serverKey As Bitmap = GenerateQRCode(sQRUrl, Color.Black, Color.White)
-        Dim templateGraphic As System.Drawing.Image = ResizeGraphic(serverKey, iSize, iSize)
+        Using serverKey As Bitmap = GenerateQRCode(sQRUrl, Color.Black, Color.White)
+            Using templateGraphic As System.Drawing.Image = ResizeGraphic(serverKey, iSize, iSize)
 
-        templateGraphic.Save(Context.Response.OutputStream, Imaging.ImageFormat.Jpeg)
+                templateGraphic.Save(Context.Response.OutputStream, Imaging.ImageFormat.Jpeg)
+            End Using
+        End Using
     End Sub
 
 End Class

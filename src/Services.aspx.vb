@@ -747,24 +747,26 @@ Public Class Services
             ' below ask for ReceiveBufferSize bytes, which must fit in it.
             Dim Buffer(100000) As [Byte]
             Dim SendBuffer As [Byte]() = Encoding.ASCII.GetBytes(szInputData)
+            Dim iRead As Integer
 
             returnObj.Status = 0
 
             If bUseSSL Then
-                Dim sslStream As New SslStream(client.GetStream())
+                Using sslStream As New SslStream(client.GetStream())
 
-                ' The certificate is checked against szHostName. A mismatched or untrusted
-                ' certificate raises AuthenticationException, which is handled below.
-                sslStream.AuthenticateAsClient(szHostName)
+                    ' The certificate is checked against szHostName. A mismatched or untrusted
+                    ' certificate raises AuthenticationException, which is handled below.
+                    sslStream.AuthenticateAsClient(szHostName)
 
-                'Send some insert data to the server to avoid the server closing the socket if no data is received initially
-                If Not String.IsNullOrEmpty(szInputData) Then
-                    sslStream.Write(SendBuffer, 0, SendBuffer.Length)
-                    sslStream.Flush()
-                End If
+                    'Send some insert data to the server to avoid the server closing the socket if no data is received initially
+                    If Not String.IsNullOrEmpty(szInputData) Then
+                        sslStream.Write(SendBuffer, 0, SendBuffer.Length)
+                        sslStream.Flush()
+                    End If
 
-                'wait for the response
-                sslStream.Read(Buffer, 0, client.ReceiveBufferSize)
+                    'wait for the response
+                    iRead = sslStream.Read(Buffer, 0, client.ReceiveBufferSize)
+                End Using
 
             Else
                 Dim Stream As NetworkStream = client.GetStream()
@@ -774,10 +776,10 @@ Public Class Services
                 Stream.Flush()
 
                 'wait for the response
-                Stream.Read(Buffer, 0, client.ReceiveBufferSize)
+                iRead = Stream.Read(Buffer, 0, client.ReceiveBufferSize)
             End If
 
-            returnObj.ResponseData = Encoding.ASCII.GetString(Buffer)
+            returnObj.ResponseData = Encoding.ASCII.GetString(Buffer, 0, iRead)
 
             If Not String.IsNullOrEmpty(returnObj.ResponseData) Then
                 returnObj.Status = 1
@@ -793,6 +795,8 @@ Public Class Services
             Else
                 returnObj.Status = 0
             End If
+        Finally
+            client.Close()
         End Try
 
         Return returnObj
@@ -820,6 +824,7 @@ Public Class Services
             responseData = New StreamReader(HTTPPageResponse.GetResponseStream()).ReadToEnd()
 
             result.Status = IIf(DirectCast(HTTPPageResponse, HttpWebResponse).StatusCode = HttpStatusCode.OK, 1, 0)
+            HTTPPageResponse.Close()
             If Not String.IsNullOrEmpty(responseData) Then
                 result.ResponseData = responseData
             End If
@@ -831,6 +836,7 @@ Public Class Services
             Else
                 result.Status = 0
             End If
+            If webResponse IsNot Nothing Then webResponse.Close()
         Catch ex As Exception
             result.Status = 0
         End Try

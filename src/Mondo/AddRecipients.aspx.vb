@@ -287,7 +287,7 @@ Namespace Mondo
             For i = 0 To strSplit.Length - 1
                 bIsNewAddress = False
 
-                sTemp = strSplit(i)
+                sTemp = Trim(strSplit(i))
 
                 If sTemp = "" Then
                     Continue For

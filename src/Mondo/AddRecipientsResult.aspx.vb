@@ -80,10 +80,11 @@ Public Class AddRecipientsResult
         Next
 
         parentTable.Controls.Add(table)
-        phAdded.Controls.Add(header)
         If (bSuccess) Then
+            phAdded.Controls.Add(header)
             phAdded.Controls.Add(parentTable)
         Else
+            phFailed.Controls.Add(header)
             phFailed.Controls.Add(parentTable)
         End If
     End Sub

@@ -667,10 +667,10 @@ Partial Class Request
             sIp = Request.ServerVariables("HTTP_X_FORWARDED_FOR")
             If String.IsNullOrEmpty(sIp) Then
                 sIp = Request.ServerVariables("REMOTE_ADDR")
-                If Not String.IsNullOrEmpty(sIp) Then
-                    ' Lookup the IP to get the country
-                    Session("Country_Code") = CylaTia.Administration.SystemOption.GetCountryCodeByIPAddress(sIp)
-                End If
+            End If
+            If Not String.IsNullOrEmpty(sIp) Then
+                ' Lookup the IP to get the country
+                Session("Country_Code") = CylaTia.Administration.SystemOption.GetCountryCodeByIPAddress(sIp)
             End If
 
             If Not String.IsNullOrEmpty(Session("Country_Code")) Then

@@ -480,11 +480,11 @@ Partial Class Request
         ' Turning spaces back into "+" restores the sign. Any other space also becomes "+".
         isoDateString = isoDateString.Replace(" ", "+")
 
-        ' Try to get the date
-        dateString = isoDateString.Substring(0, "yyyy-MM-ddTHH:mm:ss".Length)
         ' Only strings longer than the 19-character "yyyy-MM-ddTHH:mm:ss" are parsed. A bare
         ' date-time with no "Z" or offset returns False.
         If isoDateString.Length > "yyyy-MM-ddTHH:mm:ss".Length Then
+            ' Try to get the date
+            dateString = isoDateString.Substring(0, "yyyy-MM-ddTHH:mm:ss".Length)
             TryParseExactSuccess = DateTime.TryParseExact(dateString, "yyyy-MM-ddTHH:mm:ss", Cultures, System.Globalization.DateTimeStyles.None, ISODate)
             remainingOffsetString = isoDateString.Substring("yyyy-MM-ddTHH:mm:ss".Length)
         End If

@@ -1010,7 +1010,7 @@ Public Class Compose
 
                         litWindowTitle.Text = "Compose" + "-" + FrmMsgSubject
 
-                        Dim strPriorityHdr As String = oMessage.GetHeaderField("X-Priority")
+                        Dim strPriorityHdr As String = oMessage.GetHeaderField("X-MSMail-Priority")
                         Select Case strPriorityHdr
                             Case "High"
                                 ddlPriority.SelectedValue = "1"
@@ -1154,14 +1154,14 @@ Public Class Compose
 
                 If oStore.OpenFolder(1) <> 0 Then
                     If oStore.SelectItem(ContactID) <> 0 Then
-                        FirstName = CStr(oStore.GetProperty(MessageID, "PR_GIVEN_NAME"))
-                        LastName = CStr(oStore.GetProperty(MessageID, "PR_SURNAME"))
+                        FirstName = CStr(oStore.GetProperty(ContactID, "PR_GIVEN_NAME"))
+                        LastName = CStr(oStore.GetProperty(ContactID, "PR_SURNAME"))
                         sFullName = sFullName + IIf(FirstName.Length > 0, FirstName, "")
                         sFullName = sFullName + IIf(LastName.Length > 0, " " + LastName, "")
 
                         If sFullName.Length = 0 Then
-                            Dim sDisplayName As String = Trim(CStr(oStore.GetProperty(MessageID, "PR_DISPLAY_NAME")))
-                            Email = Trim(CStr(oStore.GetProperty(MessageID, "PR_EMAIL_ADDRESS")))
+                            Dim sDisplayName As String = Trim(CStr(oStore.GetProperty(ContactID, "PR_DISPLAY_NAME")))
+                            Email = Trim(CStr(oStore.GetProperty(ContactID, "PR_EMAIL_ADDRESS")))
                             If sDisplayName.Length > 0 Then
                                 sFullName = sDisplayName
                             ElseIf Email.Length > 0 Then
@@ -1414,7 +1414,7 @@ Public Class Compose
                     Next oIdentity
                 End If
             End If
-        Else
+        ElseIf Me.ddlMsgFrom.Items.FindByValue(FirstToRecipientEmail) IsNot Nothing Then
             Me.ddlMsgFrom.SelectedValue = FirstToRecipientEmail
         End If
     End Sub
@@ -1488,7 +1488,7 @@ Public Class Compose
 
                 If oAddr.FindFirstAddressMap = 1 Then
                     Do
-                        If (InStr(1, oAddr.SourceAddress, "[SMTP:") And Not InStr(1, oAddr.SourceAddress, "*")) Then
+                        If (InStr(1, oAddr.SourceAddress, "[SMTP:") > 0 And InStr(1, oAddr.SourceAddress, "*") = 0) Then
                             sSourceAddress = Mid(oAddr.SourceAddress, 7, Len(oAddr.SourceAddress) - 7)
                             bIsMailForwarder = True
 

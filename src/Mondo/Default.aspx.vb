@@ -260,12 +260,12 @@ Namespace Mondo
                     Response.Write("<REMINDERSET>" & IIf(ai.ReminderSet, "1", "0") & "</REMINDERSET>")
                     Response.Write("<REMINDERMINUTESBEFORESTART>" & Math.Abs(ai.ReminderMinutesBeforeStart) & "</REMINDERMINUTESBEFORESTART>") ' ABS : M12 - reminder minutes before start is being saved as negative
 
-                    Response.Write("<SENDERNAME>" & s.GetProperty(itemID, "PR_SENT_REPRESENTING_NAME") & "</SENDERNAME>")
+                    Response.Write("<SENDERNAME>" & System.Security.SecurityElement.Escape(s.GetProperty(itemID, "PR_SENT_REPRESENTING_NAME")) & "</SENDERNAME>")
 
                     ' Sender/owner detection; code copied from calendar appointment detection routines.
                     Dim strAppointmentOrganizerEmail As String = s.GetProperty(itemID, "PR_SENT_REPRESENTING_EMAIL_ADDRESS")
                     Dim IsOrganiser As Long = 0
-                    Response.Write("<SENDER_EMAIL_ADDRESS>" & strAppointmentOrganizerEmail & "</SENDER_EMAIL_ADDRESS>")
+                    Response.Write("<SENDER_EMAIL_ADDRESS>" & System.Security.SecurityElement.Escape(strAppointmentOrganizerEmail) & "</SENDER_EMAIL_ADDRESS>")
                     If CylaTia.Administration.Mailbox.MailboxHasAddress(Session("AUTH_ACCOUNT"), Session("AUTH_USERNAME"), strAppointmentOrganizerEmail) Then
                         IsOrganiser = 1
                     End If
@@ -388,9 +388,9 @@ Namespace Mondo
                                         Dim sCn As String = String.Empty
                                         sCn = GetVCalMultipartPropVal(v, "CN")
                                         Response.Write("<ATTENDEE ID=""" & HttpUtility.HtmlAttributeEncode(Replace(emailAddress, "&", "")) & """>")
-                                        Response.Write("<PARTSTAT>" & sPartStat & "</PARTSTAT>")
-                                        Response.Write("<ROLE>" & sRole & "</ROLE>")
-                                        Response.Write("<RSVP>" & sRsvp & "</RSVP>")
+                                        Response.Write("<PARTSTAT>" & System.Security.SecurityElement.Escape(sPartStat) & "</PARTSTAT>")
+                                        Response.Write("<ROLE>" & System.Security.SecurityElement.Escape(sRole) & "</ROLE>")
+                                        Response.Write("<RSVP>" & System.Security.SecurityElement.Escape(sRsvp) & "</RSVP>")
                                         Response.Write("<CN>" & WebRequest.CDATA(sCn) & "</CN>")
                                         Response.Write("</ATTENDEE>")
                                     End If
@@ -475,6 +475,7 @@ Namespace Mondo
                     Else
                         GMT_Offset = CLng(MyValue("offset", Nothing, SessionValidation.ArgumentShape.Any) * -1)
                     End If
+                    lOffset = GMT_Offset
                 End If
 
                 ti.GetTaskItemProps(tti, s, lOffset)

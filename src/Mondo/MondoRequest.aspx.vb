@@ -188,7 +188,7 @@ Namespace Mondo
 
                 If (oViewToSort Is Nothing) Then
                     oViewToSort = odirectory.ListDirectory("CYLATIA")
-                    If (CachePeriod > 0) Then
+                    If (CachePeriod > 0) AndAlso oViewToSort IsNot Nothing Then
                         ' Add to cache...
                         Cache.Insert("Directory-" & SelectedUser.Postoffice, oViewToSort.Table.Copy(), Nothing, System.DateTime.Now.AddMinutes(CachePeriod), System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
                     End If
@@ -207,7 +207,7 @@ Namespace Mondo
 
             If (Not IsNothing(oViewToSort)) Then
 
-                If (Not (Source = 0) And oViewToSort.Count > MaxContacts) Then
+                If (Not (Source = 0) And MaxContacts > 0 And oViewToSort.Count > MaxContacts) Then
                     Response.Write(CylaTia.Clients.WebMail.Mondo.WebRequest.BaseElement.Header(Cmd, "RESULT", ""))
                     Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
                     Response.Write("<ERROR_VALUE>3</ERROR_VALUE>" & vbCrLf)
@@ -442,6 +442,8 @@ Namespace Mondo
 
                                 Dim thumbnail As Drawing.Image = image.GetThumbnailImage(l, h, Nothing, IntPtr.Zero)
                                 thumbnail.Save(filePath, System.Drawing.Imaging.ImageFormat.Jpeg)
+                                thumbnail.Dispose()
+                                image.Dispose()
 
                                 result = 1
                             Catch ex As Exception
@@ -524,7 +526,7 @@ Namespace Mondo
 
             Response.Write(CylaTia.Clients.WebMail.Mondo.WebRequest.BaseElement.Header(Cmd, "RESULT", " ID=""" & oGroupID & """"))
 
-            If (oSecurity.HasAccess(MyValue("URI", Nothing, SessionValidation.ArgumentShape.Unrestricted), "F")) Then
+            If (oSecurity.HasAccess(Security.BuildURI(SelectedUser.Postoffice, SelectedUser.Mailbox, sFolder), "F")) Then
                 If (oContactGroupCuiode.UpdateGroup(oGroupID, sGroupName, sMembers)) Then
                     Response.Write("<UID>" & oGroupID & "</UID>" & vbCrLf)
 

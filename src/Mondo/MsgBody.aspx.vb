@@ -370,7 +370,7 @@ Public Class MsgBody
                     End If
                 End If
 
-                If Me.Request.UserAgent IsNot Nothing AndAlso Me.Request.UserAgent.Contains("MSIE 10") Then
+                If Me.Request.UserAgent IsNot Nothing AndAlso Me.Request.UserAgent.Contains("MSIE 10") AndAlso Body IsNot Nothing Then
                     Body = Body.Replace("<html>", String.Empty).Replace("</html>", String.Empty).Replace("</body>", String.Empty)
                     Body = Regex.Replace(Body, "\<body[^>]*\>", String.Empty)
                     oContentTypeMatch = Regex.Match(Body, "\<style\>.*?\</style\>", RegexOptions.Singleline)

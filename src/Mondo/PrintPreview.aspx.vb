@@ -214,6 +214,7 @@ Partial Public Class PrintPreview
                             End If
                         End If
                         Subject = Server.HtmlEncode(oMessage.Subject)
+                        WindowTitle = oLanguageTokens.GetTokenValue("[ME_TXT-Read-]", True) & Subject
                         Received = oMessage.MessageDate
                         Body = oMessage.Body
                         HTMLBody = oMessage.Body

@@ -738,7 +738,7 @@ Public Class Read
 
         For Each dlItem In dlCharSet.Items
             If UCase(dlItem.Value) = UCase(sCharSet) Then
-                dlCharSet.SelectedValue = sCharSet
+                dlCharSet.SelectedValue = dlItem.Value
                 Exit Sub
             End If
         Next

@@ -417,7 +417,7 @@ Partial Public Class Request
             If iPageStart >= gContactsPerPage Then
                 iStart = gContactsPerPage
             Else
-                iStart = iPageStart - gContactsPerPage
+                iStart = iPageStart
             End If
 
             If (iMessageCount - 1 - iPageEnd) >= gContactsPerPage Then
@@ -491,11 +491,11 @@ Partial Public Class Request
         If Len(sFilterParameters) > 0 Then
 
             Response.Write("<BASEELEMENT SCHEMA=" & Chr(34) & "CONTACTS" & Chr(34) & " ACCESS_MODE=" & Chr(34) & iFileStatus & Chr(34) & " SORT_COLUMN=" & Chr(34) & sSortAttr & Chr(34) & " SORT_ORDER=" & Chr(34) & sDirAttr & Chr(34) & " PAGE=" & Chr(34) & CurrentPage & Chr(34) & " TOP_INDEX=" & Chr(34) & iPageStart & Chr(34) & " ITEMS_CURRENT_PAGE=" & Chr(34) & iItemsOnPage & Chr(34) & _
-            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & " COLUMNS=" & Chr(34) & sFilterParameters & Chr(34) & ">")
+            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & System.Security.SecurityElement.Escape(MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString)) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & " COLUMNS=" & Chr(34) & sFilterParameters & Chr(34) & ">")
 
         Else
             Response.Write("<BASEELEMENT SCHEMA=" & Chr(34) & "CONTACTS" & Chr(34) & " ACCESS_MODE=" & Chr(34) & iFileStatus & Chr(34) & " SORT_COLUMN=" & Chr(34) & sSortAttr & Chr(34) & " SORT_ORDER=" & Chr(34) & sDirAttr & Chr(34) & " PAGE=" & Chr(34) & CurrentPage & Chr(34) & " TOP_INDEX=" & Chr(34) & iPageStart & Chr(34) & " ITEMS_CURRENT_PAGE=" & Chr(34) & iItemsOnPage & Chr(34) & _
-            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & ">")
+            " CPP=" & Chr(34) & gContactsPerPage & Chr(34) & " TOTAL_ITEMS=" & Chr(34) & iMessageCount & Chr(34) & " CONTEXT=" & Chr(34) & System.Security.SecurityElement.Escape(MyValue("Context", "", SessionValidation.ArgumentShape.lExpectString)) & Chr(34) & " METHOD=" & Chr(34) & "LIST-CONTACTS" & Chr(34) & " TARGET=" & Chr(34) & sTargetAttr & Chr(34) & ">")
         End If
 
         If iMessageCount > 0 Then

@@ -93,8 +93,8 @@ Partial Public Class Request
         If bIsAutoSave Then
             If Draft_IsLocked() Then
                 ' if this is an autosave, return immediately, we do not want to tie up the thread.
-                ' return a value that definitely indicates that kind of failure.
-                Return 1
+                ' nothing is saved, so 0 is returned as when the lock cannot be taken.
+                Return 0
             End If
         End If
 
@@ -508,7 +508,7 @@ Partial Public Class Request
 
                 Dim sGMTFinishDate As Date = Nothing
                 If String.IsNullOrEmpty(objGMTProps.EndTime) Then
-                    sGMTFinishDate = sStartDate.AddMinutes(gUserOffset)
+                    sGMTFinishDate = sGMTStartDate.AddMinutes(gUserOffset)
                 Else
                     sGMTFinishDate = modTime.GetGMTDateFromString(objGMTProps.EndTime, 0, True)
                 End If

@@ -208,7 +208,7 @@ Partial Public Class Request
             oSecurity.CurrentUser = gUserName
             oSecurity.CurrentPostoffice = gPostoffice
 
-            If oSecurity.HasAccess(sURI, "F") Then
+            If oSecurity.HasAccess(Security.BuildURI(oPOMailbox.Postoffice, oPOMailbox.Mailbox, oPOMailbox.RelativePath), "F") Then
                 iCheckApptPermission = 1
             Else
                 iCheckApptPermission = 0
@@ -350,7 +350,7 @@ Partial Public Class Request
         oAppointmentItem.Folder = oPOMailbox.RelativePath
         oAppointmentItem.MessageClass = 2
 
-        If oAppointmentItem.OpenFolder(1) <> 0 Then
+        If iResult = 1 AndAlso oAppointmentItem.OpenFolder(1) <> 0 Then
 
             iResult = oAppointmentItem.SelectItem(sNewAppointmentUID)
 

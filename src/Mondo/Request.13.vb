@@ -494,6 +494,7 @@ Partial Public Class Request
 
                 Catch ex As Exception
                     LogException(ex, "CylaTia")
+                    nResult = 0
                 End Try
 
                 oStoreItem.CloseFolder()
@@ -515,8 +516,8 @@ Partial Public Class Request
 
 
         ' nResult holds whatever the branch assigned last. In the directory branch that is the
-        ' final SetProperty, CreateEntry or RemoveDirectory call. In the store branch it is Save,
-        ' or the OpenFolder result when the folder did not open.
+        ' final SetProperty, CreateEntry or RemoveDirectory call. In the store branch it is Save, 0
+        ' when writing the contact threw, or the OpenFolder result when the folder did not open.
         If nResult = 1 Then
 
             Dim oNotify As New Connections.Notify

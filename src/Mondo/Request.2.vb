@@ -344,7 +344,11 @@ Namespace Mondo
                                     Else
                                         'Internal error; failed to serialise?
                                         Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                                        bStatus = 0
                                     End If
+                                Else
+                                    Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                                    bStatus = 0
                                 End If
                             Else
                                 Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-AddressDomainNotAssociatedWithPostoffice]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
@@ -468,28 +472,28 @@ Namespace Mondo
                 Dim oSignatures As SignatureCollection = Nothing
                 Dim oSignature As Signature = Nothing
 
-                oManagedIdentities.DeSerializeSignaturesData(oSignatures)
+                If (oManagedIdentities.DeSerializeSignaturesData(oSignatures) And (Not oSignatures Is Nothing)) Then
+                    oSignature = oSignatures.GetSignatureByName(sName)
+                    If (oSignature Is Nothing) Then
 
-                oSignature = oSignatures.GetSignatureByName(sName)
-                If (oSignature Is Nothing) Then
-
-                    ' AddSignature fills oSignature through its argument, since it is Nothing
-                    ' before this call. Its ID is read only after the add and the save both return
-                    ' 1.
-                    If (oSignatures.AddSignature(sName, sText, oSignature, "", True) = 1) Then
-                        If (oManagedIdentities.SerializeSignaturesData(oSignatures) = 1) Then
-                            Response.Write("<SIGNATURE_ID>" & oSignature.ID & "</SIGNATURE_ID>" & vbCrLf)
-                            bStatus = 1
+                        ' AddSignature fills oSignature through its argument, since it is Nothing
+                        ' before this call. Its ID is read only after the add and the save both return
+                        ' 1.
+                        If (oSignatures.AddSignature(sName, sText, oSignature, "", True) = 1) Then
+                            If (oManagedIdentities.SerializeSignaturesData(oSignatures) = 1) Then
+                                Response.Write("<SIGNATURE_ID>" & oSignature.ID & "</SIGNATURE_ID>" & vbCrLf)
+                                bStatus = 1
+                            Else
+                                'Internal error; failed to serialise?
+                                Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                            End If
                         Else
-                            'Internal error; failed to serialise?
-                            Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                            Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToAdd!]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
                         End If
-                    Else
-                        Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-FailedToAdd!]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
-                    End If
 
-                Else
-                    Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-SignatureWithSameNameAlreadyExists!]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                    Else
+                        Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-SignatureWithSameNameAlreadyExists!]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                    End If
                 End If
             End If
             Response.Write("<RETURNVALUE>" & bStatus & "</RETURNVALUE>" & vbCrLf)
@@ -498,8 +502,8 @@ Namespace Mondo
 
         ''' <summary>
         ''' Updates a signature's name and text. RETURNVALUE 1 means the name was unchanged ignoring
-        ''' case, and 2 that a free new name was applied. It is 0 when the signature is not found or
-        ''' the name is taken.
+        ''' case, and 2 that a free new name was applied. It is 0 when the signature is not found,
+        ''' the name is taken or the change is not stored.
         ''' </summary>
         Private Sub MeWM_SignatureUpdate()
             Dim oManagedIdentities As IdentitiesManager
@@ -520,9 +524,9 @@ Namespace Mondo
             oSignatures = Nothing
             oSignature = Nothing
 
-            oManagedIdentities.DeSerializeSignaturesData(oSignatures)
-
-            oSignature = oSignatures.GetSignatureByID(sID)
+            If (oManagedIdentities.DeSerializeSignaturesData(oSignatures) And (Not oSignatures Is Nothing)) Then
+                oSignature = oSignatures.GetSignatureByID(sID)
+            End If
             If (Not oSignature Is Nothing) Then
                 ' The ID is echoed as soon as the signature is found, before the name and text
                 ' steps decide RETURNVALUE.
@@ -550,10 +554,13 @@ Namespace Mondo
                     ' Text is set only when the name step left bStatus non-zero, so a name clash
                     ' leaves the text as it was.
                     If (oSignature.SetText(sText, True) = 1) Then
-                        If (oManagedIdentities.SerializeSignaturesData(oSignatures) = 1) Then
+                        If (oManagedIdentities.SerializeSignaturesData(oSignatures) <> 1) Then
+                            Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                            bStatus = 0
                         End If
                     Else
                         Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
+                        bStatus = 0
                     End If
                 End If
 

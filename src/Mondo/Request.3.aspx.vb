@@ -97,10 +97,11 @@ Namespace Mondo
             vz = Split(szRRule, ";")
             For i = 0 To UBound(vz)
                 szPart = vz(i)
-                ' Every part must contain "=", or vzNV(1) is out of range and the call throws.
-                ' This includes the single empty part that an empty rule or a trailing ";"
-                ' produces. Text after a second "=" in a part is dropped.
+                ' A part without "=" is skipped. This includes the single empty part that an
+                ' empty rule or a trailing ";" produces. Text after a second "=" in a part is
+                ' dropped.
                 vzNV = Split(szPart, "=")
+                If UBound(vzNV) < 1 Then Continue For
                 szN = vzNV(0)
                 szV = vzNV(1)
 

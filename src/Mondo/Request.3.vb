@@ -653,6 +653,7 @@ Partial Public Class Request
             oCriteria.Values = ""
 
             oCriteria.AddCriteria()
+            oCriteria.Dispose()
 
             ' No task is stored when Action is empty or SYSTEMDEFINED, so the filter is saved with
             ' criteria only.
@@ -694,10 +695,12 @@ Partial Public Class Request
                     End Select
 
                     oTask.AddTask()
+                    oTask.Dispose()
                 End If
             End If
             Response.Write("<FILTERID>" & oFilter.FilterEntryID & "</FILTERID>" & vbCrLf)
             Response.Write("<DESCRIPTION>" & WebRequest.CDATA(oFilter.Description) & "</DESCRIPTION>" & vbCrLf)
+            oFilter.Dispose()
         Else
             Response.Write("<ERRORMESSAGE>" & WebRequest.CDATA(sReturnMessage) & "</ERRORMESSAGE>" & vbCrLf)
         End If

@@ -822,9 +822,6 @@ Partial Public Class Request
 
             Else
                 Try
-                    Response.Write("<ITEM>")
-                    Response.Write("<ADDRESS>" & WebRequest.CDATA(mailbox.Value) & "</ADDRESS>" & vbNewLine)
-
                     Dim calResult As Long
                     If AppointmentItems.Mailbox.Length > 0 Then
 
@@ -834,6 +831,8 @@ Partial Public Class Request
                         calResult = 0
                     End If
 
+                    Response.Write("<ITEM>")
+                    Response.Write("<ADDRESS>" & WebRequest.CDATA(mailbox.Value) & "</ADDRESS>" & vbNewLine)
                     Response.Write("<STATUS>" & calResult & "</STATUS>" & vbNewLine)
                     Response.Write("</ITEM>")
                     If calResult = 1 Then
@@ -852,7 +851,7 @@ Partial Public Class Request
         Response.Write("<RETURNVALUE>" & OutResult & "</RETURNVALUE>" & vbNewLine)
         Response.Write("</BASEELEMENT>")
 
-        Return (CheckFreeBusy)
+        Return OutResult
 
     End Function
 

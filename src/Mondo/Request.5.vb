@@ -92,7 +92,7 @@ Partial Public Class Request
                 Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>")
             Else
                 'Group was not found
-                Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>")
+                Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>")
             End If
 
         Catch ex As Exception

@@ -42,10 +42,11 @@ Partial Public Class Request
         oSecurity.CurrentPostoffice = gPostoffice
         oSecurity.CurrentUser = gUserName
 
-        ' The key is built without a leading backslash, so "\Inbox" is stored as
-        ' "SF:po/user/Inbox". Only one leading backslash is stripped.
+        ' The key is built with "/" separators and without a leading one, as GrantAccess stores
+        ' it, so "\Inbox\Work" is "SF:po/user/Inbox/Work". Only one leading separator is stripped.
         If sFolderPath <> "" Then
-            If Left(sFolderPath, 1) = "\" Then
+            sFolderPath = Replace(sFolderPath, "\", "/")
+            If Left(sFolderPath, 1) = "/" Then
                 sFolderPath = Mid(sFolderPath, 2)
             End If
         End If
@@ -434,7 +435,7 @@ Partial Public Class Request
         Dim sPath As String
         ' ACLs are removed with the share only when RemoveACLs is exactly "1".
         bRemoveACLs = (MyValue("RemoveACLs", Nothing, SessionValidation.ArgumentShape.Any) = "1")
-        sPath = MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any)
+        sPath = Replace(MyValue("Resource", Nothing, SessionValidation.ArgumentShape.Any), "\", "/")
 
         oSecurity.CurrentPostoffice = gPostoffice
         oSecurity.CurrentUser = gUserName

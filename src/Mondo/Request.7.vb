@@ -175,12 +175,13 @@ Partial Class Request
                                         End Try
                                     End If
 
-                                    ' Any exception from the IMAP import is caught here. lngStatus
-                                    ' is not changed, so the response reports 1.
+                                    ' Any exception from the IMAP import is caught here. It sets
+                                    ' lngStatus to 0 and its message is returned.
                                     Try
                                         CylaTia.Migration.MailboxFolderMigration.ImportIMAPMailbox(strSource, lngPort, Session("AUTH_USERNAME"), Session("POSTOFFICE"), strSourceUserName, strSourcePassword, lngTLS, 0)
                                     Catch importEX As Exception
-
+                                        lngStatus = 0
+                                        oWriter.Write(importEX.Message)
                                     End Try
                                 Case Else
                             End Select
@@ -534,7 +535,7 @@ Partial Class Request
                 Case "LIST-ADDRESSBOOK"
                     Me.ListAddressBook()
                 Case "GET-CALENDAR"
-                    Response.AddHeader("Content-Disposition", "attachment; filename=" & Me.SelectedUser.Postoffice & "@" & Me.SelectedUser.Mailbox & ".ics")
+                    Response.AddHeader("Content-Disposition", "attachment; filename=" & Me.SelectedUser.Mailbox & "@" & Me.SelectedUser.Postoffice & ".ics")
                     Response.ContentType = "application/octet-stream"
                     Dim strCal As String = AppointmentItems.GetVCalendar(Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, "\Calendar", CylaTia.Store.StoreItem.StoreFlags.FromStorageMailbox)
                     Response.BinaryWrite(System.Text.Encoding.UTF8.GetBytes(strCal))

@@ -163,7 +163,7 @@ Namespace Mondo
                     If FirstIndex >= gItemsPerPage Then
                         I = gItemsPerPage
                     Else
-                        I = FirstIndex - gItemsPerPage
+                        I = FirstIndex
                     End If
 
                     If (NbrOfItem - 1 - LastIndex) >= gItemsPerPage Then

@@ -55,9 +55,9 @@ Partial Public Class Request
             Dim AccessDenied As String = ""
             Dim bSuccessfulCreate As Boolean = True
 
-            ' Group 1 is greedy and group 2 may match nothing, so group 2 is often empty; an empty
-            ' parent is treated below as the shared mailbox root.
-            Dim sharedRegex As New Regex("Root-Shares\\Mailbox-(.+)(\\.+)*", RegexOptions.IgnoreCase)
+            ' Group 1 is the mailbox name and group 2, the folder path under it, may match
+            ' nothing; an empty parent is treated below as the shared mailbox root.
+            Dim sharedRegex As New Regex("Root-Shares\\Mailbox-([^\\]+)(\\.+)*", RegexOptions.IgnoreCase)
             Dim sharedUserName As String = gUserName
 
             Dim sharedMatch As Match = sharedRegex.Match(ParentPath)
@@ -202,7 +202,7 @@ Partial Public Class Request
         Dim bDeleteSuccessful As Boolean = True
 
         'Check the path points to the Shared Mailbox on the server
-        Dim sharedRegex As New Regex("Root-Shares\\Mailbox-(.+)(\\.+)", RegexOptions.IgnoreCase)
+        Dim sharedRegex As New Regex("Root-Shares\\Mailbox-([^\\]+)(\\.+)", RegexOptions.IgnoreCase)
         Dim sharedUserName As String = gUserName
         Dim sharedFolderPath As String = Path
         Dim sharedMatch As Match = sharedRegex.Match(Path)
@@ -311,7 +311,7 @@ Partial Public Class Request
                 Dim bSharedMailboxAccess As Boolean = False
                 Dim shareUri As String = ""
                 Dim bRenameSuccessful As Boolean = True
-                Dim sharedRegex As New Regex("Root-Shares\\Mailbox-(.+)(\\.+)", RegexOptions.IgnoreCase)
+                Dim sharedRegex As New Regex("Root-Shares\\Mailbox-([^\\]+)(\\.+)", RegexOptions.IgnoreCase)
                 Dim sharedMatch As Match = sharedRegex.Match(Path)
                 Dim sharedUserName = gUserName
                 Dim sharedFolderPath = Path

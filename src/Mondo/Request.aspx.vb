@@ -151,9 +151,9 @@ Namespace Mondo
 			Dim sReturn As String = ""
 			Dim sRTLLangs As String = CylaTia.Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
 			
-			' A comma is appended to both values so a match must end at a list boundary. For
-			' example, "ar,he" becomes "ar,he,", and "he," is found. The comparison ignores case.
-			If InStr(sRTLLangs & ",", sLang & ",", CompareMethod.Text) > 0 Then
+			' A comma is put around both values so a match must start and end at a list boundary.
+			' For example, "ar,he" becomes ",ar,he,", and ",he," is found. The comparison ignores case.
+			If InStr("," & sRTLLangs & ",", "," & sLang & ",", CompareMethod.Text) > 0 Then
 				sReturn = " dir=""RTL"" "
 			End If
 			Return sReturn
@@ -443,11 +443,11 @@ Namespace Mondo
 				' Simple method, pass all this stuff in.. postoffice, mailbox, start date, end date, folder, color..
 				
 				If Not oTimeZone Is Nothing Then
-					' Both bounds are shifted by the offset in effect at the start date, and the
+					' Each bound is shifted by the offset in effect at its own date, and the
 					' value is in minutes despite the variable name. With an offset of +120
 					' minutes, a local 09:00 bound becomes 07:00 before the store is queried.
 					nSeconds = oTimeZone.GetUtcOffset(AppointmentStartDate, DateTimeKind.Local).TotalMinutes
-					nFreeBusyMinutes = oTimeZone.GetUtcOffset(AppointmentStartDate, DateTimeKind.Local).TotalMinutes
+					nFreeBusyMinutes = oTimeZone.GetUtcOffset(AppointmentEndDate, DateTimeKind.Local).TotalMinutes
 				End If
 				
 				AppointmentStartDate = AppointmentStartDate.AddMinutes(-nSeconds)

@@ -265,7 +265,7 @@ Partial Public Class Request
                         Response.Write("<SERVER>" & WebRequest.CDATA(oPOP.MailServer) & "</SERVER>" & vbCrLf)
                         Response.Write("<PORT>" & WebRequest.CDATA(oPOP.Port) & "</PORT>" & vbCrLf)
                         Response.Write("<USERNAME>" & WebRequest.CDATA(oPOP.UserName) & "</USERNAME>" & vbCrLf)
-                        Response.Write("<PASSWORD>" & WebRequest.CDATA(oPOP.Password) & "</PASSWORD>" & vbCrLf)
+                        Response.Write("<PASSWORD></PASSWORD>" & vbCrLf)
                         Response.Write("<APOP>" & WebRequest.CDATA(oPOP.APOP) & "</APOP>" & vbCrLf)
                         Response.Write("<LEAVE>" & WebRequest.CDATA(oPOP.LeaveOnServer) & "</LEAVE>" & vbCrLf)
                         Response.Write("<STATUS>" & WebRequest.CDATA(oPOP.Status) & "</STATUS>" & vbCrLf)

@@ -52,7 +52,7 @@ Namespace Mondo
         End Sub
 
         Public Function FormatResponse(ByVal sValue As String, Optional ByVal Target As SecurePage.OutputTarget = OutputTarget.HTML) As String
-            FormatResponse = Server.HtmlEncode(sValue)
+            FormatResponse = If(Target = OutputTarget.RAW, sValue, Server.HtmlEncode(sValue))
         End Function
 
         Public Sub WriteResponse(ByVal sValue As String)

@@ -81,7 +81,7 @@ Namespace Mondo
                 Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE", "") & vbCrLf)
                 Response.Write("<RETURNVALUE>" & WebRequest.RequestResult.Success & "</RETURNVALUE>" & vbCrLf)
                 Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
-                Response.Write("<VALUE>" & CylaTia.Administration.Options.GetMailboxOption(oMbx.Postoffice, oMbx.Mailbox, MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any), MyValue("Val", "", SessionValidation.ArgumentShape.Any), False) & "</VALUE>" & vbCrLf)
+                Response.Write("<VALUE>" & System.Security.SecurityElement.Escape(CylaTia.Administration.Options.GetMailboxOption(oMbx.Postoffice, oMbx.Mailbox, MyValue("Prop", Nothing, SessionValidation.ArgumentShape.Any), MyValue("Val", "", SessionValidation.ArgumentShape.Any), False)) & "</VALUE>" & vbCrLf)
                 Response.Write("<ERROR>" & vbCrLf)
                 Response.Write("<ERRORVALUE>0</ERRORVALUE>" & vbCrLf)
                 Response.Write("<ERRORDETAILS></ERRORDETAILS>" & vbCrLf)
@@ -94,7 +94,7 @@ Namespace Mondo
             Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE", "") & vbCrLf)
             Response.Write("<RETURNVALUE>" & WebRequest.RequestResult.Success & "</RETURNVALUE>" & vbCrLf)
             Response.Write("<OPTION>" & System.Security.SecurityElement.Escape(MyValue("Option", Nothing, SessionValidation.ArgumentShape.Any)) & "</OPTION>" & vbCrLf)
-            Response.Write("<VALUE>" & GetOptionValue(MyValue("Option", Nothing, SessionValidation.ArgumentShape.Any), Nothing) & "</VALUE>" & vbCrLf)
+            Response.Write("<VALUE>" & System.Security.SecurityElement.Escape(GetOptionValue(MyValue("Option", Nothing, SessionValidation.ArgumentShape.Any), Nothing)) & "</VALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End Sub
 

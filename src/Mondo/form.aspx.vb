@@ -280,7 +280,7 @@ Partial Public Class Request
             If iFirstRecord >= Me.gItemsPerPage Then
                 iPreviousRange = Me.gItemsPerPage
             Else
-                iPreviousRange = iFirstRecord - Me.gItemsPerPage
+                iPreviousRange = iFirstRecord
 
             End If
 
@@ -559,7 +559,7 @@ Partial Public Class Request
 
                     'Get vcal feed if attachment type text/calendar
                     If Len(Request("URI")) > 0 Then
-                        actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/CAL/Compose.aspx?" & "URI=" & Request("URI")
+                        actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/CAL/Compose.aspx?" & "URI=" & HttpUtility.UrlEncode(Request("URI"))
                     Else
                         actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/CAL/Compose.aspx?"
                     End If
@@ -569,7 +569,7 @@ Partial Public Class Request
                 Case Else
                     ReaderMode = ""
                     If Len(Request("URI")) > 0 Then
-                        actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/MAI/GetAttachment.aspx?" & "URI=" & Request("URI")
+                        actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/MAI/GetAttachment.aspx?" & "URI=" & HttpUtility.UrlEncode(Request("URI"))
                     Else
                         actualAttachmentReader = sPath & "/Mondo/lang/sys/Forms/MAI/GetAttachment.aspx?"
                     End If

@@ -154,7 +154,7 @@ Public Class login
     '' Test whether to display the Login background wallpaper.
     '' </summary>
     Function SetLoginBackgroundGraphic() As Boolean
-        Dim DisplayBackground As Boolean = True
+        Dim DisplayBackground As Boolean = False
         Dim wallpaper As String = ""
         ' The background needs both the registry option set to 1 and a product version above 9.
         If RegistryAccess.GetRegistryLong("Software\CylaTia\CylaTia\Services\WebMail\Options", "Show Login Wallpaper", 0, "") = 1 And _
@@ -605,7 +605,7 @@ Public Class login
                 'Try ;ogin with username and password.
                 CylaTia.Login.ProcessLogin(Context, iLoginResult, sLoginUsername, sLoginPassword, txtKey.Text, sLanguage, sSkinName, bIsSecure, False, Page.Cache)
 
-                CheckForLoginResultFailure(iLoginResult, txtUsername.Text, bIsSecure)
+                CheckForLoginResultFailure(iLoginResult, sLoginUsername, bIsSecure)
             End If
 
 
@@ -679,11 +679,11 @@ Public Class login
                     txtUsername.Text = cUsername
                 End If
 
-                If Not SiteLanguage = "" Then
+                If Not SiteLanguage = "" AndAlso ddlLanguages.Items.FindByValue(SiteLanguage) IsNot Nothing Then
                     ddlLanguages.SelectedValue = SiteLanguage
                 End If
 
-                If Not SiteSkinName = "" Then
+                If Not SiteSkinName = "" AndAlso ddlSkins.Items.FindByValue(SiteSkinName) IsNot Nothing Then
                     ddlSkins.SelectedValue = SiteSkinName
                 End If
 

@@ -354,6 +354,7 @@ Namespace Mondo
                                                 LogException(ex)
 
                                                 ErrorDetails = oLanguageTokens.GetTokenValue("[ME_TXT-Error(EditLogin)]", True) & ": " & CStr(Err.Number) & " - " & oLanguageTokens.GetTokenValue("[ME_TXT-Anerroroccuredchangingthepasswordof]", True) & " [" & Session.Item("AUTH_USERNAME") & "@" & Session.Item("AUTH_ACCOUNT") & "]."
+                                                iRetVal = 0
                                             End Try
                                         Else
                                             ErrorDetails = oLanguageTokens.GetTokenValue("[ME_TXT-Wecouldnotupdatebecausetheoldpasswordwasprobablywrong.]", True)
@@ -430,6 +431,7 @@ Namespace Mondo
             strEnabled = h.GetAutoResponderSubject()
 
             aSubject = h.GetAutoResponderContents()
+            h.Dispose()
             Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT") + vbCrLf)
             Response.Write("<RETURNVALUE>" + CStr(1) + "</RETURNVALUE>")
             Response.Write("<ENABLED>" + CStr(iReturnVal) + "</ENABLED>")
@@ -487,6 +489,7 @@ Namespace Mondo
                 Else
                     h.SetAutoResponderStatus(False)
                 End If
+                h.Dispose()
                 iRetVal = 1
             End If
 

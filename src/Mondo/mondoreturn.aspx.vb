@@ -68,7 +68,7 @@ Partial Public Class Request
             sTempCulture = modTime.ConvertLanguageToCulture(gLanguage)
         End If
 
-        If Me.Request.Item("Sensitivity") Is Nothing Or Me.Request.Item("Sensitivity") = "" Then
+        If Not IsNumeric(Me.Request.Item("Sensitivity")) Then
             iSensitivity = -1
         Else
             iSensitivity = Me.Request.Item("Sensitivity")
@@ -166,6 +166,7 @@ Partial Public Class Request
 
             If RelativeFolderPath = "" Or RelativeFolderPath = "/" Or RelativeFolderPath = "\" Then
                 RelativeFolderPath = "\Tasks"
+                oMessageOptions.RelativeFolderPath = RelativeFolderPath
             End If
 
             ' Set any filters to be applied if required
@@ -250,7 +251,7 @@ Partial Public Class Request
                 If iTopIndex >= gItemsPerPage Then
                     iItemsOnPrevButton = gItemsPerPage
                 Else
-                    iItemsOnPrevButton = iTopIndex - gItemsPerPage
+                    iItemsOnPrevButton = iTopIndex
                 End If
 
                 If (iTotalItems - 1 - iBottomIndex) >= gItemsPerPage Then

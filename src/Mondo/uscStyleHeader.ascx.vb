@@ -332,9 +332,9 @@ ErrHandler:
                 If sPath.Length > 0 Then
                     ' UrlEncode leaves apostrophes as they are, so they are turned into %27 here
                     ' as well.
-                    sWatermarkURL = "../../lang/sys/Forms/FLS/DownloadFile.aspx?Path=" & Server.UrlEncode(sPath).Replace("'", "%27") & "&Filename=" & Server.UrlEncode(sFileName)
+                    sWatermarkURL = "../../lang/sys/Forms/FLS/DownloadFile.aspx?Path=" & Server.UrlEncode(sPath).Replace("'", "%27") & "&Filename=" & Server.UrlEncode(sFileName).Replace("'", "%27")
                 Else
-                    sWatermarkURL = "../../lang/sys/Forms/FLS/DownloadFile.aspx?Filename=" & Server.UrlEncode(sFileName)
+                    sWatermarkURL = "../../lang/sys/Forms/FLS/DownloadFile.aspx?Filename=" & Server.UrlEncode(sFileName).Replace("'", "%27")
                 End If
             Else
                 If WatermarkURLIsRelativeWithinSkin(sWatermarkURL) Then

@@ -18,6 +18,11 @@ Public Class Browser
         mClient = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = False})
     End Sub
 
+    ''' <summary>Sends the header with every later request, as a proxy in front of the server would.</summary>
+    Public Sub Header(ByVal sName As String, ByVal sValue As String)
+        mClient.DefaultRequestHeaders.Add(sName, sValue)
+    End Sub
+
     Public Function [Get](ByVal sPath As String) As HttpResponseMessage
         Return mClient.GetAsync(BaseUrl & sPath).Result
     End Function

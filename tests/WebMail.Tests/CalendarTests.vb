@@ -24,10 +24,12 @@ Public Class CalendarTests
     <Fact>
     Public Sub AppointmentsAreAddedEditedReadAndDeleted()
         Using oBrowser = Browser.SignedIn()
-            Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-04-10-00", "FinishTime", "2027-01-04-11-00", "Description", "Standup", "Location", "Room 1"), "UID")
+            Dim sID = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-04-10-00", "FinishTime", "2027-01-04-11-00", "Description", "Standup", "Location", "Room 1",
+                                                       "SenderDisplayName", "Smith & Co"), "UID")
             Dim sAppointment = oBrowser.Command("GET-APPOINTMENT", "ID", sID)
             Assert.Equal("2027-01-04-10-00", Browser.Element(sAppointment, "STARTTIME"))
             Assert.Equal("Room 1", Browser.Element(sAppointment, "LOCATION"))
+            Assert.Equal("Smith &amp; Co", Browser.Element(sAppointment, "SENDERNAME"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-APPOINTMENT", "ID", sID, "StartTime", "2027-01-04-14-00", "FinishTime", "2027-01-04-15-30", "Description", "Planning", "Location", "Room 2"), "RETURNVALUE"))
             Assert.Equal("Planning", Browser.Element(oBrowser.Command("GET-APPOINTMENT", "ID", sID), "DESCRIPTION"))
             Dim sAllDay = Browser.Element(oBrowser.Command("ADD-APPOINTMENT", "StartTime", "2027-01-05", "FinishTime", "2027-01-05", "Description", "Holiday", "AllDayEvent", "1"), "UID")

@@ -145,7 +145,7 @@ Public Class ComposeTests
             Dim sQuery = "MsgTo=" & Uri.EscapeDataString(sAddress & ";bob@example.com") & "&ME_SID=" & oBrowser.SessionID & "&ME_VALIDATIONTOKEN=" & oBrowser.ValidationToken
             Dim sCompose = Browser.Sys & "Compose.aspx?" & sQuery
             Dim sList = Browser.Text(oBrowser.Submit(sCompose, New Dictionary(Of String, String) From {
-                {"__EVENTTARGET", "LinkBtn1"}, {"txtMsgTo", sAddress & ";bob@example.com"}, {"ME_SID", oBrowser.SessionID}, {"ME_VALIDATIONTOKEN", oBrowser.ValidationToken}}))
+                {"__EVENTTARGET", "LinkBtn1"}, {"txtMsgTo", sAddress & "; bob@example.com"}, {"ME_SID", oBrowser.SessionID}, {"ME_VALIDATIONTOKEN", oBrowser.ValidationToken}}))
             Assert.Contains(sAddress, sList)
             Assert.DoesNotContain("bob@example.com", sList)
             Dim oResult = oBrowser.Submit(Browser.Sys & "AddRecipients.aspx?" & sQuery, New Dictionary(Of String, String) From {

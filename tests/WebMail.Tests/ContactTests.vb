@@ -34,9 +34,19 @@ Public Class ContactTests
             Assert.Contains("TOTAL_ITEMS=""3""", sList)
             Assert.Contains("ITEMS_CURRENT_PAGE=""2""", sList)
             Assert.Matches("(?s)Amy Lister.*Kim Lister.*Zed Lister", sList)
+            Dim sBeyond = oBrowser.Command("LIST-CONTACTS", "Filter", "@list.example", "IPP", "5", "Page", "2", "Context", "list ""a""")
+            Assert.Contains("TOP_INDEX=""0""", sBeyond)
+            Assert.Contains("Amy Lister", sBeyond)
+            Assert.Contains("CONTEXT=""list &quot;a&quot;""", sBeyond)
             Assert.Contains("bob@example.com", oBrowser.Command("LIST-CONTACTS", "Source", "1", "Filter", "bob"))
             Assert.Contains("bob@example.com", oBrowser.Command("LIST-CONTACTS", "Source", "2"))
             Assert.Contains("<FULLNAME><![CDATA[Bob Builder]]></FULLNAME>", oBrowser.Command("LIST-ADDRESSBOOK", "Source", "1", "Columns", "Email,FullName"))
+            Browser.SetStoreValue("Options.ini", "0:GLOBAL", "WebMail-Max Contacts", "0")
+            Try
+                Assert.Contains("Bob Builder", oBrowser.Command("LIST-ADDRESSBOOK", "Source", "1", "Columns", "Email,FullName"))
+            Finally
+                Browser.SetStoreValue("Options.ini", "0:GLOBAL", "WebMail-Max Contacts", "500")
+            End Try
             Assert.Contains("amy@list.example", oBrowser.Command("LIST-ADDRESSBOOK", "Columns", "Email,FullName", "Filter", "Amy"))
             Assert.Contains("<COLUMNS>", oBrowser.Command("GET-CONTACTCOLS"))
             Assert.Contains("<ITEM ID=""1"">", oBrowser.Command("GET-DIRECTORY-SOURCES"))

@@ -187,6 +187,7 @@ Public Class OptionsTests
             Dim sList = oBrowser.Command("LIST-POP-ACCOUNTS")
             Assert.Contains("<PORT><![CDATA[995]]>", sList)
             Assert.DoesNotContain("<USERNAME><![CDATA[al]]>", sList)
+            Assert.Equal("", Browser.Element(sList, "PASSWORD"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-POP-ACCOUNT", "Server", "127.0.0.1", "Port", "995", "POPUsername", "al2"), "RETURNVALUE"))
             Assert.DoesNotContain("<ACCOUNT>", oBrowser.Command("LIST-POP-ACCOUNTS"))
         End Using

@@ -44,9 +44,15 @@ Public Class RequestHandlerTests
             Assert.Equal("1", Browser.Element(New Browser().Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
             Browser.SetStoreValue("Options.ini", "0:GLOBAL", "Login-Blocked Countries", "FR, GB")
             Assert.Equal("0", Browser.Element(New Browser().Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
+            Browser.SetStoreValue("Registry.ini", sGeoIP, "127.0.0.1", "US")
+            Browser.SetStoreValue("Registry.ini", sGeoIP, "192.0.2.1", "GB")
+            Dim oProxied As New Browser()
+            oProxied.Header("X-Forwarded-For", "192.0.2.1")
+            Assert.Equal("0", Browser.Element(oProxied.Login("alice@example.com", "Wonderland1"), "RETURNVALUE"))
         Finally
             Browser.SetStoreValue("Options.ini", "0:GLOBAL", "Login-Blocked Countries", Nothing)
             Browser.SetStoreValue("Registry.ini", sGeoIP, "127.0.0.1", Nothing)
+            Browser.SetStoreValue("Registry.ini", sGeoIP, "192.0.2.1", Nothing)
         End Try
     End Sub
 
@@ -76,6 +82,8 @@ Public Class RequestHandlerTests
             Assert.Equal("1", Browser.Element(oBrowser.Command("SET-MBX-OPTION", "Prop", "WebMail-EditorFont", "Val", "Georgia"), "RETURNVALUE"))
             Assert.Equal("Georgia", Browser.Element(oBrowser.Command("GET-MBX-OPTION", "Prop", "WebMail-EditorFont"), "VALUE"))
             Assert.Equal("Georgia", Browser.Element(oBrowser.Command("GET-OPTION-VALUE", "Option", "WebMail-EditorFont"), "VALUE"))
+            oBrowser.Command("SET-MBX-OPTION", "Prop", "WebMail-EditorFont", "Val", "Sans & Serif")
+            Assert.Equal("Sans &amp; Serif", Browser.Element(oBrowser.Command("GET-MBX-OPTION", "Prop", "WebMail-EditorFont"), "VALUE"))
             Assert.Contains("Invalid option", oBrowser.Command("SET-MBX-OPTION", "Prop", "NotAnOption", "Val", "1"))
             Dim sOptions = "<options><option><name>Theme</name><value>Dark</value></option><option><name>DisplayName</name><value>Alice &lt;L&gt;</value></option></options>"
             Assert.Equal("1", Browser.Element(oBrowser.Command("SET-MBX-OPTIONS", "Options", sOptions), "RETURNVALUE"))

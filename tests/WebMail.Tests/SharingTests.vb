@@ -13,6 +13,18 @@ Public Class SharingTests
             oBrowser.Command("REVOKE-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob")
             Assert.Equal("True", Browser.Element(oBrowser.Command("REMOVE-SHARE", "Resource", "Team"), "RETURNVALUE"))
             Assert.DoesNotContain("Team", oBrowser.Command("LIST-SHARES"))
+            oBrowser.Command("CREATE-FOLDER", "Parent", "\Team", "Name", "Sub")
+            oBrowser.Command("GRANT-ACCESS", "Folder", "\Team\Sub", "ME_MAILBOX_NAME", "bob", "ME_ACCESS", "FULL")
+            oBrowser.Command("REVOKE-ACCESS", "Folder", "\Team\Sub", "ME_MAILBOX_NAME", "bob")
+            Assert.DoesNotMatch("(?i)\[SF:example.com/alice/Team/Sub\][^\[]*example.com/bob=", IO.File.ReadAllText(IO.Path.Combine(Browser.StoreRoot, "Shares.ini")))
+            Browser.SetStoreValue("Shares.ini", "SF:example.com/bob/Inbox", "example.com/alice", "F")
+            Try
+                Assert.Equal("1", Browser.Element(oBrowser.Command("CREATE-FOLDER", "Parent", "\Root-Shares\Mailbox-bob\Inbox", "Name", "FromAlice"), "RETURNVALUE"))
+                Assert.True(IO.Directory.Exists(IO.Path.Combine(Browser.StoreRoot, "Postoffices", "example.com", "MAILROOT", "bob", "Inbox", "FromAlice")))
+                Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-FOLDER", "Path", "\Root-Shares\Mailbox-bob\Inbox\FromAlice"), "RETURNVALUE"))
+            Finally
+                Browser.SetStoreValue("Shares.ini", "SF:example.com/bob/Inbox", "example.com/alice", Nothing)
+            End Try
             For Each sCmd In {"ADD-SHARE", "HAS-ACCESS", "LIST-SHARED_MAILBOXES", "LIST-SHARED_FOLDERS", "LIST-MAILBOXES", "ADD-CONNECTION", "REMOVE-CONNECTION"}
                 Assert.Equal("5", Browser.Element(oBrowser.Command(sCmd, "Resource", "Team", "Mailbox", "bob"), "RETURNVALUE"))
             Next
@@ -94,6 +106,7 @@ Public Class SharingTests
             Dim sRefused = oBrowser.Command("IMPORT-FOLDER", "Protocol", "caldav", "Source", "http://127.0.0.1:9/calendar/", "SourceUserName", "bob", "SourcePassword", "x")
             Assert.Equal("0", Browser.Element(sRefused, "RETURNVALUE"))
             Assert.Contains("Import from http://127.0.0.1:9/calendar/ failed", sRefused)
+            Assert.Equal("0", Browser.Element(oBrowser.Command("IMPORT-FOLDER", "Protocol", "imap", "Source", "127.0.0.1", "SourceUserName", "bob", "SourcePassword", "x"), "RETURNVALUE"))
             Assert.Equal("True", Browser.Element(oBrowser.Command("QUEUE-MIGRATION", "ServerAddress", "127.0.0.1", "Port", "0", "SourceUserName", "old", "SourcePassword", "pw"), "RETURNVALUE"))
             Dim sQueued = oBrowser.Command("QUERY-MIGRATION")
             Assert.Equal("Queued", Browser.Element(sQueued, "STATUS"))
