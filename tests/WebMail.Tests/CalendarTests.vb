@@ -50,6 +50,8 @@ Public Class CalendarTests
             Assert.Contains("""2027-01-25T13:00:00""", sFeed)
             Assert.Contains("""2027-02-01T09:00:00""", sFeed)
             Assert.DoesNotContain("""2027-02-08T09:00:00""", sFeed)
+            Assert.StartsWith("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""EDIT-APPOINTMENT""", oBrowser.Command("EDIT-APPOINTMENT", "ID", sID, "InstanceScope", "occurrence",
+                                                                                                             "InstanceDate", "20270104T100000", "StartTime", "2027-01-04 13:00"))
             Assert.Equal("1", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sID), "RETURNVALUE"))
             Assert.Equal("0", Browser.Element(oBrowser.Command("DELETE-APPOINTMENT", "ID", sID), "RETURNVALUE"))
         End Using
@@ -155,9 +157,19 @@ Public Class CalendarTests
     <Fact>
     Public Sub AppointmentPageOpensForNewOwnAndSharedCalendars()
         Using oBrowser = Browser.SignedIn()
-            Dim sNew = oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Add&Date=2027-04-01")
+            For Each aField As String() In {New String() {"Source", "[SMTP:a*@example.com]"}, New String() {"Destination", "[SF:example.com/alice]"},
+                                            New String() {"Status", "1"}, New String() {"Account", "example.com"}}
+                Browser.SetStoreValue("AddressMap.ini", "9", aField(0), aField(1))
+            Next
+            Dim sNew As String
+            Try
+                sNew = oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Add&Date=2027-04-01")
+            Finally
+                Browser.SetStoreValue("AddressMap.ini", "9", "Account", Nothing)
+            End Try
             Assert.Contains("<title>New appointment</title>", sNew)
             Assert.Contains("<option value=""alice@example.com"">", sNew)
+            Assert.DoesNotContain("a*@example.com", sNew)
             Assert.Contains("access: 'F'", sNew)
             Assert.Contains("id: 'A1B2'", oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Read&ID=A1B2"))
             Assert.Contains("access: ''", oBrowser.OpenPage("Forms/CAL/Compose.aspx", "Mode=Read&ResourceID=SF:example.com/bob/Calendar"))
