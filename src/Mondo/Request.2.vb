@@ -291,8 +291,8 @@ Namespace Mondo
 
         ''' <summary>
         ''' Updates an identity's name, addresses and signature. RETURNVALUE is 1 on a saved update.
-        ''' It is 0 for a demo account, a missing identity, a taken name or an address outside this
-        ''' postoffice's domains.
+        ''' It is 0 for a demo account, a missing identity, a taken name, an address outside this
+        ''' postoffice's domains or an update that is not stored.
         ''' </summary>
         Private Sub MeWM_IdentityUpdate()
             Dim sID As String = CType(MyValue("IdentityID", Nothing, SessionValidation.ArgumentShape.Any), String)
@@ -337,16 +337,11 @@ Namespace Mondo
                             ' Same rule as for new identities: both addresses must be in this
                             ' postoffice's domains.
                             If ((Me.IsAddressInLocalDomains(sEmail)) And (Me.IsAddressInLocalDomains(sReplyTo))) Then
-                                If (oIdentity.Update(sName, sEmail, sReplyTo, sSignatureID) <> 0) Then
-                                    If (oManagedIdentities.SerializeIdentitiesData(oIdentities) = 1) Then
-                                        Response.Write("<IDENTITY_ID>" & sID & "</IDENTITY_ID>" & vbCrLf)
-                                        bStatus = 1
-                                    Else
-                                        'Internal error; failed to serialise?
-                                        Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
-                                        bStatus = 0
-                                    End If
+                                If (oIdentity.Update(sName, sEmail, sReplyTo, sSignatureID) <> 0) AndAlso (oManagedIdentities.SerializeIdentitiesData(oIdentities) = 1) Then
+                                    Response.Write("<IDENTITY_ID>" & sID & "</IDENTITY_ID>" & vbCrLf)
+                                    bStatus = 1
                                 Else
+                                    'Internal error; failed to update or serialise?
                                     Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
                                     bStatus = 0
                                 End If
@@ -553,12 +548,7 @@ Namespace Mondo
                 If bStatus <> 0 Then
                     ' Text is set only when the name step left bStatus non-zero, so a name clash
                     ' leaves the text as it was.
-                    If (oSignature.SetText(sText, True) = 1) Then
-                        If (oManagedIdentities.SerializeSignaturesData(oSignatures) <> 1) Then
-                            Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
-                            bStatus = 0
-                        End If
-                    Else
+                    If (oSignature.SetText(sText, True) <> 1) OrElse (oManagedIdentities.SerializeSignaturesData(oSignatures) <> 1) Then
                         Response.Write("<ERROR_DESCRIPTION>" & CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)
                         bStatus = 0
                     End If
