@@ -273,9 +273,6 @@ Namespace CylaTia.Administration
         End Function
     End Class
 
-    Public Class Security
-    End Class
-
     Public Class Settings
         ''' <summary>
         ''' A setting's value for the Postoffice and Mailbox the keys name: the mailbox's, else the

@@ -65,12 +65,6 @@ Namespace CylaTia.Administration
         End Sub
     End Class
 
-    Partial Public Class AuthToken
-    End Class
-
-    Partial Public Class DeviceCapabilities
-    End Class
-
     ''' <summary>
     ''' The directory: a mailbox's own entry is the section "postoffice/mailbox" of the store's
     ''' Directory.ini, holding the properties set on it (PR_DISPLAY_NAME, PR_EMAIL_ADDRESS ...) and
@@ -181,9 +175,6 @@ Namespace CylaTia.Administration
         End Sub
     End Class
 
-    Partial Public Class iPhoneConfiguration
-    End Class
-
     Partial Public Class Licensing
         Public Shared ReadOnly Property Features As Object
             Get
@@ -282,9 +273,6 @@ Namespace CylaTia.Administration
         End Enum
     End Class
 
-    Partial Public Module modAudit
-    End Module
-
     Partial Public Module modConfig
         ''' <summary>The address of a stored "[SMTP:address]" form; a value without that form as it is.</summary>
         Public Function GetSMTPAddress(ByVal sValue As Object) As Object
@@ -302,9 +290,6 @@ Namespace CylaTia.Administration
             HostLog.Write("EXCEPTION", If(sSource, "") & " " & If(sDetails, "") & " " & ex.ToString())
         End Sub
     End Module
-
-    Partial Public Class Options
-    End Class
 
     ''' <summary>
     ''' The password policy, in the registry key SOFTWARE\CylaTia\CylaTia\Services\WebMail\Password Policy:
@@ -368,9 +353,6 @@ Namespace CylaTia.Administration
         End Enum
     End Class
 
-    Partial Public Class RegistryAccess
-    End Class
-
     Public Enum ResultCode
         SUCCESS = 1
     End Enum
@@ -386,9 +368,6 @@ Namespace CylaTia.Administration
                 Return Licensing.AllowSharing()
             End Get
         End Property
-    End Class
-
-    Partial Public Class Settings
     End Class
 
     Public Class StoreLibrary
@@ -416,9 +395,6 @@ Namespace CylaTia.Administration
         Public Function FileExists(ByVal sPath As String) As Boolean
             Return File.Exists(sPath)
         End Function
-    End Class
-
-    Partial Public Class StringPredicate
     End Class
 
     Partial Public Class SystemOption
@@ -455,12 +431,6 @@ Namespace CylaTia.Administration
     Public Enum SystemOptionStatus
         Any = -1
     End Enum
-
-    Partial Public Class UseMobilePrompt
-    End Class
-
-    Partial Public Class WebMailLoginResult
-    End Class
 
     Public Enum WebMailOptionSwitch
         ForceOnSearch = 2

@@ -27,8 +27,3 @@ Public Module modCalendar
         Return dTime.ToString(If(bTime, "yyyyMMdd'T'HHmmss", "yyyyMMdd"), Globalization.CultureInfo.InvariantCulture) & If(bTime, sSuffix, "")
     End Function
 End Module
-
-Partial Public Class WebSecurityTokenRepository
-End Class
-
-

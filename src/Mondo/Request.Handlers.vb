@@ -2,8 +2,8 @@ Imports System.Text.RegularExpressions
 
 Namespace Mondo
     ''' <summary>
-    ''' Members of the request handler that its other pieces call and that had no body: batch
-    ''' handling, request checks and the handlers written for their commands.
+    ''' Members of the request handler that its other pieces call: batch handling, request
+    ''' checks and the handlers of their commands.
     ''' </summary>
     Partial Public Class Request
 
