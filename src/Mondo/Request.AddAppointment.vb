@@ -383,7 +383,7 @@ Partial Public Class Request
             sNotifyUID = oNotification.BuildGenericResponseHeader(MethodFlag, "MSG", oPOMailbox.Postoffice, oPOMailbox.Mailbox, oPOMailbox.RelativePath, "", oNotification.FormatDelimitedMessageList(sNewAppointmentUID, ","))
             Dim iSendResult As Integer = oNotification.SendToAllClients(oPOMailbox.Postoffice, oPOMailbox.Mailbox, RelativeFolderPath, "WEBMAIL", sNotifyUID, sNotifyUID.Length)
 
-            Response.Write("<RETURNVALUE>" & CStr(1) & "</RETURNVALUE>" & vbNewLine)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbNewLine)
             Response.Write("<UID>" & sNewAppointmentUID & "</UID>" & vbNewLine)
             Response.Write("<MODIFIEDDATE>" & strModifiedDateUTC & "</MODIFIEDDATE>" & vbNewLine)
             Response.Write("<STARTDATE>" & newAppointmentStartDate & "</STARTDATE>" & vbNewLine)

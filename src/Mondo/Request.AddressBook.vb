@@ -506,7 +506,7 @@ Namespace Mondo
 
             Dim sMembers As String
 
-            Dim oContactGroupCuiode As MailboxContact.ContactGroups
+            Dim oContactGroups As MailboxContact.ContactGroups
             Dim sFolder As String
 
             oGroupID = MyValue("ID", Nothing, SessionValidation.ArgumentShape.ItemNameOnly)
@@ -518,16 +518,16 @@ Namespace Mondo
                 sFolder = "\" & "Contacts"
             End If
 
-            oContactGroupCuiode = New MailboxContact.ContactGroups()
-            oContactGroupCuiode.Postoffice = SelectedUser.Postoffice
-            oContactGroupCuiode.UserName = SelectedUser.Mailbox
+            oContactGroups = New MailboxContact.ContactGroups()
+            oContactGroups.Postoffice = SelectedUser.Postoffice
+            oContactGroups.UserName = SelectedUser.Mailbox
 
-            oContactGroupCuiode.RelativeFolderPath = sFolder
+            oContactGroups.RelativeFolderPath = sFolder
 
             Response.Write(CylaTia.Clients.WebMail.Mondo.WebRequest.BaseElement.Header(Cmd, "RESULT", " ID=""" & oGroupID & """"))
 
             If (oSecurity.HasAccess(Security.BuildURI(SelectedUser.Postoffice, SelectedUser.Mailbox, sFolder), "F")) Then
-                If (oContactGroupCuiode.UpdateGroup(oGroupID, sGroupName, sMembers)) Then
+                If (oContactGroups.UpdateGroup(oGroupID, sGroupName, sMembers)) Then
                     Response.Write("<UID>" & oGroupID & "</UID>" & vbCrLf)
 
                     ' MODIFIEDDATE

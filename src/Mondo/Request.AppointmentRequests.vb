@@ -126,7 +126,7 @@ Partial Public Class Request
                 If oMessage.ResolveRecipients(True) Then
                     oMessage.FromRecipients = sFromHeader
                     oMessage.ToRecipients = sToHeader
-                    oMessage.FlagStatus = CStr(0)
+                    oMessage.FlagStatus = "0"
                     ' Local wall-clock time as yyyy-MM-dd-HH-mm, so 9:05 in the morning ends in
                     ' "-09-05".
                     sStartTime = oProps.oLocalStartTime.ToString("yyyy-MM-dd-HH-mm")
@@ -458,7 +458,7 @@ Partial Public Class Request
             ' is opened.
             If String.IsNullOrEmpty(sVCalendar) Then
                 Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
-                Response.Write("<RETURNVALUE>" & CStr(0) & "</RETURNVALUE>" & vbCrLf)
+                Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
                 Response.Write("</BASEELEMENT>")
                 Return iResult
             End If
@@ -514,7 +514,7 @@ Partial Public Class Request
             Response.Write("</BASEELEMENT>")
         Else
             Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Unrestricted)), "RESULT", ""))
-            Response.Write("<RETURNVALUE>" & CStr(0) & "</RETURNVALUE>" & vbCrLf)
+            Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("</BASEELEMENT>")
         End If
         Return iReturn

@@ -57,7 +57,7 @@ Partial Public Class Request
             ' Other clients get the same ADD or MOD arguments that describe the saved message.
             Dim inNotificationID As Integer = oNotify.SendToAllClients(Me.SelectedUser.Postoffice, Me.SelectedUser.Mailbox, Me.RelativeFolderPath, "WEBMAIL", ReturnArgs, ReturnArgs.Length)
 
-            Response.Write("<RETURNVALUE>" & CInt(1) & "</RETURNVALUE>" & vbCrLf)
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
             Response.Write("<UID>" & oMsg.MessageID & "</UID>" & vbCrLf)
 
             ' The modified date is always reported as "0" here.
@@ -65,7 +65,7 @@ Partial Public Class Request
 
             Response.Write("<MODIFIEDDATE>" & sLastModifiedDate & "</MODIFIEDDATE>" & vbCrLf)
         Else
-            Response.Write("<RETURNVALUE>" & CInt(0) & "</RETURNVALUE>" & vbCrLf)
+            Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
             Response.Write("<ERROR>" & vbCrLf)
             Response.Write("<ERROR_VALUE>3</ERROR_VALUE>" & vbCrLf)
             Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-Failedtosendmessage]", True)) & "</ERROR_DESCRIPTION>" & vbCrLf)

@@ -70,7 +70,7 @@ Namespace Mondo
             If Len(Username) > 0 And Len(Password) > 0 Then
                 If do_Login(Username, Password) <> 1 Then
                     Response.Write(WebRequest.BaseElement.Header(Cmd, "VALUE") + vbCrLf)
-                    Response.Write("<RETURNVALUE>" + CStr(0) + "</RETURNVALUE>" & vbCrLf)
+                    Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
                     Response.Write("<ERROR>" & vbCrLf)
                     Response.Write("<ERRORVALUE>0</ERRORVALUE>" & vbCrLf)
                     Response.Write("<ERRORDETAILS>Invalid Username or Password</ERRORDETAILS>" & vbCrLf)
@@ -433,7 +433,7 @@ Namespace Mondo
             aSubject = h.GetAutoResponderContents()
             h.Dispose()
             Response.Write(WebRequest.BaseElement.Header(Cmd, "RESULT") + vbCrLf)
-            Response.Write("<RETURNVALUE>" + CStr(1) + "</RETURNVALUE>")
+            Response.Write("<RETURNVALUE>1</RETURNVALUE>")
             Response.Write("<ENABLED>" + CStr(iReturnVal) + "</ENABLED>")
             Response.Write("<SUBJECT>" + WebRequest.CDATA(strEnabled) + "</SUBJECT>")
             Response.Write("<BODY>" + WebRequest.CDATA(aSubject) + "</BODY>")
@@ -573,7 +573,7 @@ Namespace Mondo
                         Dim mailboxOptionIndex As Integer = Array.IndexOf(AllMailboxOptions, optionName.ToLowerInvariant.Trim())
                         If mailboxOptionIndex < 0 Then
                             ' only known options may be set.
-                            Response.Write("<RETURNVALUE>" + CStr(0) + "</RETURNVALUE>" & vbCrLf)
+                            Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
                             Response.Write("</BASEELEMENT>")
                             Exit Sub
                         End If
@@ -632,12 +632,12 @@ Namespace Mondo
                 Next
 
 
-                Response.Write("<RETURNVALUE>" + CStr(1) + "</RETURNVALUE>" & vbCrLf)
+                Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
 
             Catch ex As Exception
 
                 LogException(ex)
-                Response.Write("<RETURNVALUE>" + CStr(0) + "</RETURNVALUE>" & vbCrLf)
+                Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
 
             End Try
 

@@ -295,7 +295,7 @@ Partial Public Class Request
 
         Response.Write(BaseElement.Header(Cmd, "RESULT", ""))
         Response.Write(GetMailboxMigrationStatus())
-        Response.Write("<RETURNVALUE>" & CBool(True) & "</RETURNVALUE>")
+        Response.Write("<RETURNVALUE>True</RETURNVALUE>")
         Response.Write("</BASEELEMENT>")
     End Sub
 

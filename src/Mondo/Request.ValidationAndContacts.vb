@@ -36,7 +36,7 @@ Partial Public Class Request
             ' folder is reported as missing rather than probed.
             If IsInsideFolder(sPhysicalPath, sPhysicalPath & "\" & sItemId) AndAlso System.IO.File.Exists(sPhysicalPath & "\" & sItemId) = True Then
                 Dim info As New System.IO.FileInfo(sPhysicalPath & "\" & sItemId)
-                Me.Response.Write("<RETURNVALUE>" & CType(1, String) & "</RETURNVALUE>")
+                Me.Response.Write("<RETURNVALUE>1</RETURNVALUE>")
                 Me.Response.Write("<NAME>" & WebRequest.CDATA(info.Name) & "</NAME>")
                 Me.Response.Write("<SIZE>" & Messages.MailMessages.WebPrep_Size(CType(info.Length, String)) & "</SIZE>")
                 ' SIZE is the display form of the length. SIZE_FULL carries the raw byte count.
@@ -45,11 +45,11 @@ Partial Public Class Request
 
                 Me.Response.Write("<MODIFIEDDATE>" & oMessages.WebPrep_DateVal(info.LastWriteTime) & "</MODIFIEDDATE>")
             Else
-                Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
+                Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>")
                 Me.Response.Write("<ERROR_DESCRIPTION>File does not exist on the server</ERROR_DESCRIPTION>")
             End If
         Else
-            Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
+            Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>")
             Me.Response.Write("<ERROR_DESCRIPTION>Folder does not exist on the server</ERROR_DESCRIPTION>")
             Return 0
         End If
@@ -93,7 +93,7 @@ Partial Public Class Request
             Me.Response.Write(WebRequest.BaseElement.Header(CStr(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any)), "RESULT", ""))
             Me.Response.Write("<SOURCE>0</SOURCE>")
 
-            Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
+            Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>")
             Me.Response.Write("</BASEELEMENT>")
 
             Return 0
@@ -105,9 +105,9 @@ Partial Public Class Request
 
         ' SelectItem returns 1 when the item was found.
         If nResult = 1 Then
-            Me.Response.Write("<RETURNVALUE>" & CType(1, String) & "</RETURNVALUE>")
+            Me.Response.Write("<RETURNVALUE>1</RETURNVALUE>")
         Else
-            Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
+            Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>")
         End If
 
         Me.Response.Write("</BASEELEMENT>")
@@ -123,7 +123,7 @@ Partial Public Class Request
     Private Sub ProcessError(ByVal nCode As WebRequest.RequestResult, ByVal SDescription As String)
         Me.Response.Write(WebRequest.BaseElement.Header(CType(MyValue("Cmd", Nothing, SessionValidation.ArgumentShape.Any), String), "RESULT", ""))
 
-        Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>")
+        Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>")
         Me.Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(SDescription) & "</ERROR_DESCRIPTION>")
 
         Me.Response.Write("</BASEELEMENT>")
@@ -508,9 +508,9 @@ Partial Public Class Request
 
         ' The opening element depends on Actioncode: 0 writes ADD-CONTACT, 1 writes EDIT-CONTACT.
         If Actioncode = 0 Then
-            Me.Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""ADD-CONTACT"">" + ChrW(13) + ChrW(10))
+            Me.Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""ADD-CONTACT"">" & vbCrLf)
         ElseIf Actioncode = 1 Then
-            Me.Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""EDIT-CONTACT"">" + ChrW(13) + ChrW(10))
+            Me.Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""EDIT-CONTACT"">" & vbCrLf)
             sMode = "MOD"
         End If
 
@@ -533,15 +533,15 @@ Partial Public Class Request
             End If
             nNotifyResult = oNotify.SendToAllClients(SelectedUser.Postoffice, SelectedUser.Mailbox, RelativeFolderPath, "WEBMAIL", NotifyResponse, NotifyResponse.Length)
 
-            Me.Response.Write("<RETURNVALUE>" & CType(1, String) & "</RETURNVALUE>" + ChrW(13) + ChrW(10))
-            Me.Response.Write("<UID>" & sUid & "</UID>" + ChrW(13) + ChrW(10))
-            Me.Response.Write("<MODIFIEDDATE>" & sModifiedDate & "</MODIFIEDDATE>" + ChrW(13) + ChrW(10))
+            Me.Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
+            Me.Response.Write("<UID>" & sUid & "</UID>" & vbCrLf)
+            Me.Response.Write("<MODIFIEDDATE>" & sModifiedDate & "</MODIFIEDDATE>" & vbCrLf)
 
 
         Else
-            Me.Response.Write("<RETURNVALUE>" & CType(0, String) & "</RETURNVALUE>" + ChrW(13) + ChrW(10))
-            Me.Response.Write("<ERROR_CODE>3</ERROR_CODE>" + ChrW(13) + ChrW(10))
-            Me.Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]")) & "</ERROR_DESCRIPTION>" + ChrW(13) + ChrW(10))
+            Me.Response.Write("<RETURNVALUE>0</RETURNVALUE>" & vbCrLf)
+            Me.Response.Write("<ERROR_CODE>3</ERROR_CODE>" & vbCrLf)
+            Me.Response.Write("<ERROR_DESCRIPTION>" & WebRequest.CDATA(oLanguageTokens.GetTokenValue("[ME_TXT-InternalServerError]")) & "</ERROR_DESCRIPTION>" & vbCrLf)
         End If
 
         Me.Response.Write("</BASEELEMENT>")
