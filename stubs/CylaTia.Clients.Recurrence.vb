@@ -4,7 +4,7 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Clients.Recurrence
     Public Module modRecurrence
-        Public Function GetVCalDOWMaskFromString(ByVal a0 As String) As Long
+        Public Function GetVCalDOWMaskFromString(ByVal sByDay As String) As Long
             Throw New NotImplementedException("modRecurrence.GetVCalDOWMaskFromString")
         End Function
     End Module

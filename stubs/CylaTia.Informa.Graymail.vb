@@ -4,7 +4,7 @@ Imports CylaTia.HostStandIn
 
 Namespace CylaTia.Informa.Graymail
     Public Class Options
-        Public Shared Function UserCanConfigureGreyListing(ByVal a0 As Object, ByVal a1 As Object) As Boolean
+        Public Shared Function UserCanConfigureGreyListing(ByVal sPostoffice As Object, ByVal sMailbox As Object) As Boolean
             Throw New NotImplementedException("Options.UserCanConfigureGreyListing")
         End Function
     End Class

@@ -72,7 +72,7 @@ Namespace CylaTia.MailboxSearching
             Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"total", _
                 aResults.Count}, {"results", aBest}})
         End Function
-        Public Shared Sub UpdateSearchIndex(ByVal a0 As Object, ByVal a1 As Object, ByVal a2 As CylaTia.MailboxSearching.IndexingOptions)
+        Public Shared Sub UpdateSearchIndex(ByVal sPostoffice As Object, ByVal sMailbox As Object, ByVal iOptions As CylaTia.MailboxSearching.IndexingOptions)
             Throw New NotImplementedException("MailboxSearch.UpdateSearchIndex")
         End Sub
     End Class

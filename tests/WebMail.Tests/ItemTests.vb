@@ -8,7 +8,7 @@ Public Class ItemTests
     End Function
 
     <Fact>
-    Public Sub NotesAreAddedEditedAndReadWhileListingIsLicensed()
+    Public Sub NotesAreAddedEditedAndReadWhileTheirListRefusesWithoutLicence()
         Using oBrowser = Browser.SignedIn()
             Dim sID = Browser.Element(oBrowser.Command("ADD-ITEM", "Folder", "\Notes", "Subject", "Groceries", "MsgBody", "milk"), "UID")
             Assert.Equal("1", Browser.Element(oBrowser.Command("EDIT-ITEM", "Folder", "\Notes", "ID", sID, "Subject", "Groceries", "MsgBody", "eggs"), "RETURNVALUE"))

@@ -2,7 +2,7 @@
 Public Class SharingTests
 
     <Fact>
-    Public Sub SharesAreGrantedListedAndRemovedWhileSharingIsLicensed()
+    Public Sub SharesAreGrantedListedAndRemovedWhileLicensedCommandsRefuse()
         Using oBrowser = Browser.SignedIn()
             oBrowser.Command("CREATE-FOLDER", "Parent", "\", "Name", "Team")
             Assert.Equal("True", Browser.Element(oBrowser.Command("GRANT-ACCESS", "Folder", "\Team", "ME_MAILBOX_NAME", "bob", "ME_ACCESS", "FULL"), "RETURNVALUE"))
