@@ -1392,7 +1392,7 @@ Public Class Compose
 
     End Function
 
-    Private Shared Function SortIdenitiesFunc(ByVal item1 As Identity, ByVal item2 As Identity) As Integer
+    Private Shared Function SortIdentities(ByVal item1 As Identity, ByVal item2 As Identity) As Integer
         Return String.Compare(item1.DisplayName, item2.DisplayName)
     End Function
 
@@ -1456,7 +1456,7 @@ Public Class Compose
                 End If
 
                 Dim list As New List(Of Identity)(identities.Identities.Values)
-                list.Sort(AddressOf SortIdenitiesFunc)
+                list.Sort(AddressOf SortIdentities)
                 list.AddRange(identities.GetMissingAddressMapIdentities())
                 For Each oIdentity In list
                     sItemName = oIdentity.DisplayName & " [" & oIdentity.EmailAddress & "]"

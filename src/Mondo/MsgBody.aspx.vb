@@ -488,8 +488,8 @@ Public Class MsgBody
             Return ""
         End If
     End Function
-    Public Function FixDate(ByVal DateString_Renamed As String) As String
-        FixDate = Server.HtmlEncode(DateString_Renamed)
+    Public Function FixDate(ByVal sDate As String) As String
+        FixDate = Server.HtmlEncode(sDate)
     End Function
     Private Sub CloseChildById(ByVal RefreshID As String)
         Dim sScript As String

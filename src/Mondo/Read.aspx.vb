@@ -923,8 +923,8 @@ Public Class Read
 
     End Function
 
-    Function FixDate(ByVal DateString_Renamed As String) As String
-        FixDate = Server.HtmlEncode(DateString_Renamed)
+    Function FixDate(ByVal sDate As String) As String
+        FixDate = Server.HtmlEncode(sDate)
     End Function
 
     Private Sub ReturnToMessageList(ByVal sMessageID As String)

@@ -105,15 +105,15 @@ Namespace Mondo
         ''' case-sensitive and sorts null names first. List.Sort is unstable, so equal names can
         ''' come out in any order.
         ''' </summary>
-        Private Shared Function SortIdentity(ByVal Array1 As Identity, ByVal Array2 As Identity) As Integer
-            Return String.Compare(Array1.DisplayName, Array2.DisplayName)
+        Private Shared Function SortIdentity(ByVal item1 As Identity, ByVal item2 As Identity) As Integer
+            Return String.Compare(item1.DisplayName, item2.DisplayName)
         End Function
 
         ''' <summary>
         ''' Same ordering as SortIdentity, applied to signatures.
         ''' </summary>
-        Private Shared Function SortSignature(ByVal Array1 As Signature, ByVal Array2 As Signature) As Integer
-            Return String.Compare(Array1.DisplayName, Array2.DisplayName)
+        Private Shared Function SortSignature(ByVal item1 As Signature, ByVal item2 As Signature) As Integer
+            Return String.Compare(item1.DisplayName, item2.DisplayName)
         End Function
 
         ''' <summary>
