@@ -456,7 +456,7 @@ Partial Public Class Request
 
                     If LCase(sSplit(0)) = "notes" Then
                         ' We will process line feeds to ensure vbcrlf
-                        PageVars.Add(Replace(sSplit(1), Chr(10), vbCrLf), sSplit(0))
+                        PageVars.Add(Replace(sSplit(1), vbLf, vbCrLf), sSplit(0))
                     Else
                         ' A repeated key makes Collection.Add throw, which ends the parsing.
                         PageVars.Add(sSplit(1), sSplit(0))

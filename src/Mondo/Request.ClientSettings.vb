@@ -24,8 +24,8 @@ Partial Public Class Request
             oMailbox.Postoffice = gPostoffice
             oMailbox.MailboxName = gUserName
 
-            sbContents.Append(WebRequest.BaseElement.Header(Cmd, "OPTIONS", "") & Chr(13) & Chr(10))
-            sbContents.Append("<RETURNVALUE>" & 1 & "</RETURNVALUE>" & Chr(13) & Chr(10))
+            sbContents.Append(WebRequest.BaseElement.Header(Cmd, "OPTIONS", "") & vbCrLf)
+            sbContents.Append("<RETURNVALUE>" & 1 & "</RETURNVALUE>" & vbCrLf)
 
             Using oSO As New CylaTia.Administration.SystemOption(True)
                 WriteStringOption(sbContents, "WebMail-AddNewContactsOnSend", AddNewContactsOnSend(Nothing))

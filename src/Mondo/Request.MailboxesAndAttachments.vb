@@ -246,14 +246,14 @@ Partial Public Class Request
         GroupIDList = GroupID.Split(",")
 
         For Each GroupIDItem In GroupIDList
-            Response.Write("<CONTACT ID=""" & GroupIDItem & """>" & Chr(13) & Chr(10))
+            Response.Write("<CONTACT ID=""" & GroupIDItem & """>" & vbCrLf)
 
             If oGroups.RemoveGroup(GroupIDItem) Then
-                Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>" & Chr(13) & Chr(10))
+                Response.Write("<RETURNVALUE>" & 1 & "</RETURNVALUE>" & vbCrLf)
             Else
-                Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & Chr(13) & Chr(10))
+                Response.Write("<RETURNVALUE>" & 0 & "</RETURNVALUE>" & vbCrLf)
             End If
-            Response.Write("</CONTACT>" & Chr(13) & Chr(10))
+            Response.Write("</CONTACT>" & vbCrLf)
         Next
         Response.Write("</BASEELEMENT>")
     End Sub

@@ -944,7 +944,7 @@ Public Class login
         sAvailableSkins = MEFeatures.AvailableSkins(PostOfficeName, Server.MapPath(mVirtualDirName & "/Mondo/skins"), False)
         If Len(sAvailableSkins) > 0 Then
             ' Skins are tab-separated, e.g. "Default<tab>Blue" gives 2 entries.
-            SkinList = Split(sAvailableSkins, Chr(9))
+            SkinList = Split(sAvailableSkins, vbTab)
             SkinListLength = SkinList.Length
             InitialiseDefaultSkin = 1
         Else
